@@ -74,22 +74,22 @@ namespace CloudStorage {
    await dud.LE();
    await T(request.GetText(),2,dud.r());
   }
-  internal async Task LookupBucketAsync(string bucketId) {
+  internal async Task ListNamesAsync(string bucketId) {
    await pd();
    W(bucketId,"BucketId must be specified when calling this method.",true);
    await L(0,bucketId);
   }
-  internal async Task LookupBucketPageAsync(string bucketId) {
+  internal async Task ListVersionsAsync(string bucketId) {
    await pd();
    W(bucketId,"BucketId must be specified when calling this method.",true);
    await L(2,bucketId);
   }
-  internal async Task LookupBucketListAsync(string bucketId) {
+  internal async Task ListUnfinishedFilesAsync(string bucketId) {
    await pd();
    W(bucketId,"BucketId must be specified when calling this method.",true);
    await L(1,bucketId);
   }
-  internal async Task UploadPartAsync(string multipartFileId) {
+  internal async Task ListLargeFilePartsAsync(string multipartFileId) {
    await pd();
    W(multipartFileId,"MultipartFileId must be specified when calling this method.",true);
    await p(multipartFileId,cwu,true,E,cwv);

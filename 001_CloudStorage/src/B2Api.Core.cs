@@ -288,7 +288,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       base.@in(applicationKey.GetText());
       authStage = -1;
       await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
-      await FlushBuffersAsync();
+      await RunReadAuthorizationAsync();
     }
 
 
@@ -316,7 +316,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         // Parts are listed in pages of up to 1000 until ics comes back empty. The whole list must
         // be gathered first, because the SHA-1 array is written in listed order.
         do {
-          await ProcessPartAsync(fileId, 1000, false, parts, ics);
+          await RunListPartsAsync(fileId, 1000, false, parts, ics);
         }
         while (ics.Length() > 0);
 

@@ -41,7 +41,7 @@ namespace CloudStorage
                 TextBuffer2 bodyBuilder = new TextBuffer2();
                 TextBuffer2 valueBuilder = new TextBuffer2();
 
-                await PrepareApiRequestAsync(BucketId, false, headerBuilder, bodyBuilder);
+                await FetchUploadUrlAsync(BucketId, false, headerBuilder, bodyBuilder);
 
                 // set special headers
                 valueBuilder.CatEncoded(FileName);
@@ -102,7 +102,7 @@ namespace CloudStorage
                 TextBuffer2 headerBuilder = new TextBuffer2();
                 TextBuffer2 bodyBuilder = new TextBuffer2();
 
-                await PrepareApiRequestAsync(MultipartFileId, true, headerBuilder, bodyBuilder);
+                await FetchUploadUrlAsync(MultipartFileId, true, headerBuilder, bodyBuilder);
 
                 AddRequestHeaderInt("X-Bz-Part-Number", PartNumber);
 
@@ -160,7 +160,7 @@ namespace CloudStorage
             }
         }
 
-        public async Task DownloadFileAsync(String BucketId, String FileName) 
+        public async Task DownloadFileAsync(String url, String token) 
         {
             // The Range header is added only when a byte range has been set; without it the whole
             // file is requested.
@@ -171,8 +171,8 @@ namespace CloudStorage
             {
                 ResumeIfNeeded(true);
                 BeginTransfer(true);
-                SetRemoteFileName(FileName);
-                await SendRequestAsync2(BucketId, 1, "", false);
+                SetDownloadAuthorization(token);
+                await SendRequestAsync2(url, 1, "", false);
             }
             finally 
             {
@@ -218,7 +218,7 @@ namespace CloudStorage
             AddHeader("fileId", FileId);
             await SendCommandAsync(requestBuilder.Value(), 1, "");
 
-            await FetchApiResult("/json", RequestBody);
+            await ReadFileEntryAsync("/json", RequestBody);
 
             requestBuilder = null;
         }
@@ -291,7 +291,7 @@ namespace CloudStorage
                 fileVersionObjects_.Clear();
             }
 
-            await ReceiveHttpResponse();
+            await ReadFileListAsync();
 
             int listKind = ListMode;
             switch (listKind) 

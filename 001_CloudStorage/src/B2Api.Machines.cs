@@ -712,7 +712,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketState : IAsyncStateMachine {
+		private sealed class ListNamesState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -722,10 +722,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListNamesAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketState machine = this;
+							ListNamesState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -746,7 +746,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketPageState : IAsyncStateMachine {
+		private sealed class ListVersionsState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -756,10 +756,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketPageAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListVersionsAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketPageState machine = this;
+							ListVersionsState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -780,7 +780,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketListState : IAsyncStateMachine {
+		private sealed class ListUnfinishedFilesState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -790,10 +790,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketListAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListUnfinishedFilesAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketListState machine = this;
+							ListUnfinishedFilesState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -814,7 +814,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class UploadPartState : IAsyncStateMachine {
+		private sealed class ListLargeFilePartsState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -824,10 +824,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.UploadPartAsync(multipartFileId).GetAwaiter();
+						awaiter = Client.ListLargeFilePartsAsync(multipartFileId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							UploadPartState machine = this;
+							ListLargeFilePartsState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -1352,7 +1352,7 @@ namespace CloudStorage {
 				c.AddHeaderIfInt(MaxPartCount > 0, "maxPartCount", MaxPartCount);
 				c.AddHeaderIfValue("startPartNumber", StartPartNumber.GetText());
 				await c.SendCommandAsync(url.GetText(), 1, "");
-				await c.ProcessListAsync(IncludeStart, Parts);
+				await c.RunReadPartListAsync(IncludeStart, Parts);
 				if (!await c.a("/json/nextPartNumber", true, StartPartNumber)) StartPartNumber.Clear();
 			}
 
@@ -1535,7 +1535,7 @@ namespace CloudStorage {
 				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					UploadEvents file = new UploadEvents();
-					await c.FetchApiResult(item, file);
+					await c.ReadFileEntryAsync(item, file);
 					c.cwe.Add(file);
 					c.FireFileList(file.l(), file.F(), file.v(), file.e(), file.a(), file.q(), file.o(), file.D(), file.T());
 					if (c.cws && c.ResponseJson.HasXPath(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
@@ -1751,7 +1751,7 @@ namespace CloudStorage {
 					long recommended = c.accountState.GetRecommendedPartSize();
 					c.FragmentBufferSize = (int)Math.Min(int.MaxValue, Math.Max(5242880L, recommended > 0 ? recommended : 104857600L));
 				}
-				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.BuildRequestAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
+				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.RunFetchUploadUrlAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
 				c.StartByte = (long)(c.resumablePartNumber - 1) * c.FragmentBufferSize;
 				await c.TransferFileAsync(partOffset, c.bufferedData, "");
 				await c.FinishLargeFileAsync(fileId);
@@ -1806,7 +1806,7 @@ namespace CloudStorage {
 				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.GetBytes();
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
 					c.AddRequestHeader("X-Bz-Content-Sha1", RequestSigner.Hex(sha1.ComputeHash(data)));
-				c.SetUploadUrl(contentType);
+				c.SetUploadAuthorization(contentType);
 				await c.WriteBytesAsync(fileName, 2, data, data.Length, preserveTimestamp);
 			}
 
@@ -1860,7 +1860,7 @@ namespace CloudStorage {
 					} catch (ApiException error) {
 						if (error.GetCode() != 702 || attempt >= 3) throw;
 					}
-					await c.BuildRequestAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
+					await c.RunFetchUploadUrlAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
 				}
 			}
 

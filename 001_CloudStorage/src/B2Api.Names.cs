@@ -128,20 +128,20 @@ namespace CloudStorage {
 		private Task g(string name, bool force) { return RunWriteFileInfoAsync(name, force); }
 		private new Task j(string fileId, UploadEvents file) { return RunRequestFileInfoAsync(fileId, file); }
 		private new void j(string path, string fileName, string fileId, ObjectList2 entries) { AddMetadataList(path, fileName, fileId, entries); }
-		private Task R(string bucketId, string fileName, StringList2 fileIds) { return ReadResponseAsync(bucketId, fileName, fileIds); }
-		private Task Q(bool includeBucketInfo, bool collectBucketInfo) { return SetUploadFlagsAsync(includeBucketInfo, collectBucketInfo); }
+		private Task R(string bucketId, string fileName, StringList2 fileIds) { return RunCollectFileVersionsAsync(bucketId, fileName, fileIds); }
+		private Task Q(bool includeBucketInfo, bool collectBucketInfo) { return RunReadBucketListAsync(includeBucketInfo, collectBucketInfo); }
 		private Task L(int listMode, string bucketId) { return RunListFileNamesAsync(listMode, bucketId); }
 		private Task p(string fileId, int maxPartCount, bool fireEvents, ObjectList2 parts, TextBuffer2 startPartNumber) {
-			return ProcessPartAsync(fileId, maxPartCount, fireEvents, parts, startPartNumber);
+			return RunListPartsAsync(fileId, maxPartCount, fireEvents, parts, startPartNumber);
 		}
-		private Task PrepareApiRequestAsync(string id, bool isPartUpload, TextBuffer2 url, TextBuffer2 token) { return BuildRequestAsync(id, isPartUpload, url, token); }
-		private Task PerformRequestAsync(string url, string token, bool readBody) { return SendChunkAsync(url, token, readBody); }
-		private Task<string> UploadLargeFileAsync(string bucketId, string fileName, long totalSize) { return ReadRangeAsync(bucketId, fileName, totalSize); }
-		private Task FetchApiResult(string path, UploadEvents file) { return WriteStreamAsync(path, file); }
-		private Task ReceiveHttpResponse() { return ResetUploadAsync(); }
+		private Task FetchUploadUrlAsync(string id, bool isPartUpload, TextBuffer2 url, TextBuffer2 token) { return RunFetchUploadUrlAsync(id, isPartUpload, url, token); }
+		private Task PerformRequestAsync(string url, string token, bool readBody) { return RunPostUploadDataAsync(url, token, readBody); }
+		private Task<string> UploadLargeFileAsync(string bucketId, string fileName, long totalSize) { return RunUploadLargeFileAsync(bucketId, fileName, totalSize); }
+		private Task ReadFileEntryAsync(string path, UploadEvents file) { return RunReadFileEntryAsync(path, file); }
+		private Task ReadFileListAsync() { return RunReadFileListAsync(); }
 		/// <summary>The Authorization value of an upload (the upload URL's token) or a download.</summary>
-		private void SetUploadUrl(string token) { SetAuthorizationValue(token); }
-		private void SetRemoteFileName(string token) { SetAuthorizationValue(token); }
+		private void SetUploadAuthorization(string token) { SetAuthorizationValue(token); }
+		private void SetDownloadAuthorization(string token) { SetAuthorizationValue(token); }
 
 		/// <summary>A custom request (SendRequest) with the caller's authorization token: stage 1, so a bad token is error 701.</summary>
 		private async Task p(string url, int method, string token, bool readBody) {

@@ -12,7 +12,7 @@ namespace CloudStorage
         {
             // Stage 3 makes an auth-token error clear the resumable name and hash and raise 702.
             authStage = 3;
-            SetUploadUrl(resumableFileName.GetText());
+            SetUploadAuthorization(resumableFileName.GetText());
             AddRequestHeaderInt("X-Bz-Part-Number", resumablePartNumber);
             AddRequestHeader("X-Bz-Content-Sha1", fileName);
             await UploadPartAsync(

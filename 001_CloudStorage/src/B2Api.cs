@@ -512,8 +512,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task GetPartUploadUrlAsync(String id) {
-		LookupBucketState machine = new LookupBucketState();
+	public System.Threading.Tasks.Task RunListNamesAsync(String id) {
+		ListNamesState machine = new ListNamesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -521,8 +521,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ReadStreamAsync(String id) {
-		LookupBucketPageState machine = new LookupBucketPageState();
+	public System.Threading.Tasks.Task RunListVersionsAsync(String id) {
+		ListVersionsState machine = new ListVersionsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -530,8 +530,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task SendRequestAsync(String id) {
-		LookupBucketListState machine = new LookupBucketListState();
+	public System.Threading.Tasks.Task RunListUnfinishedFilesAsync(String id) {
+		ListUnfinishedFilesState machine = new ListUnfinishedFilesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -539,8 +539,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadSmallFileAsync(String id) {
-		UploadPartState machine = new UploadPartState();
+	public System.Threading.Tasks.Task RunListLargeFilePartsAsync(String id) {
+		ListLargeFilePartsState machine = new ListLargeFilePartsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.multipartFileId = id;
@@ -680,7 +680,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ReadResponseAsync(string secondBucket, string bucket, StringList2 fileIds) {
+	private System.Threading.Tasks.Task RunCollectFileVersionsAsync(string secondBucket, string bucket, StringList2 fileIds) {
 		ListFileVersionsStateMachine machine = new ListFileVersionsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -691,7 +691,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ProcessPartAsync(string id, int maxPartCount, bool includeStart, ObjectList2 parts, TextBuffer2 startPartNumber) {
+	private System.Threading.Tasks.Task RunListPartsAsync(string id, int maxPartCount, bool includeStart, ObjectList2 parts, TextBuffer2 startPartNumber) {
 		ListPartsStateMachine machine = new ListPartsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -704,7 +704,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task FlushBuffersAsync() {
+	private System.Threading.Tasks.Task RunReadAuthorizationAsync() {
 		AuthorizeAccountStateMachine machine = new AuthorizeAccountStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -720,7 +720,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SetUploadFlagsAsync(bool includeBucketInfo, bool filterByType) {
+	private System.Threading.Tasks.Task RunReadBucketListAsync(bool includeBucketInfo, bool filterByType) {
 		ListBucketsStateMachine machine = new ListBucketsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -730,7 +730,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ResetUploadAsync() {
+	private System.Threading.Tasks.Task RunReadFileListAsync() {
 		ListFilesStateMachine machine = new ListFilesStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -738,7 +738,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task WriteStreamAsync(String json, UploadEvents handler) {
+	private System.Threading.Tasks.Task RunReadFileEntryAsync(String json, UploadEvents handler) {
 		FileInfoReader machine = new FileInfoReader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -774,7 +774,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 			}
 		}
 	}
-	private System.Threading.Tasks.Task ProcessListAsync(bool isFirstPage, ObjectList2 parts) {
+	private System.Threading.Tasks.Task RunReadPartListAsync(bool isFirstPage, ObjectList2 parts) {
 		PartListLoader machine = new PartListLoader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -784,7 +784,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task BuildRequestAsync(String id, bool isPartUpload, TextBuffer2 urlRequest, TextBuffer2 tokenRequest) {
+	private System.Threading.Tasks.Task RunFetchUploadUrlAsync(String id, bool isPartUpload, TextBuffer2 urlRequest, TextBuffer2 tokenRequest) {
 		UploadUrlFetcher machine = new UploadUrlFetcher();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -796,7 +796,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task<string> ReadRangeAsync(string remoteName, string type, long offset) {
+	private System.Threading.Tasks.Task<string> RunUploadLargeFileAsync(string remoteName, string type, long offset) {
 		LargeFileUploader machine = new LargeFileUploader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Owner = this;
@@ -809,7 +809,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SendChunkAsync(string name, string type, bool preserveTimestamp) {
+	private System.Threading.Tasks.Task RunPostUploadDataAsync(string name, string type, bool preserveTimestamp) {
 		SmallFileUploader machine = new SmallFileUploader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;

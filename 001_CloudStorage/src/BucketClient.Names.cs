@@ -19,8 +19,8 @@ namespace CloudStorage {
 		private new string o() { return nameCursor.GetText(); }
 		private string ph() { return nameCursor.GetText(); }
 		private ObjectList2 K() { return GetFiles(); }
-		private Task pA(string bucketId) { return GetPartUploadUrlAsync(bucketId); }
-		private Task pI(string bucketId) { return SendRequestAsync(bucketId); }
+		private Task pA(string bucketId) { return RunListNamesAsync(bucketId); }
+		private Task pI(string bucketId) { return RunListUnfinishedFilesAsync(bucketId); }
 		private new Task<string> t(string bucketName, string bucketType) { return RunCreateBucketAsync(bucketName, bucketType); }
 		private Task<string> H(string bucketId, string fileName) { return RunUploadFileAsync(bucketId, fileName); }
 		private Task pq(string fileId) { return RunCancelLargeFileAsync(fileId); }
