@@ -102,9 +102,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("AutoAddBlocks")) {
       if (request.IsQuery()) {
-        return retryEnabled ? "True" : "False";
+        return autoAddBlocks ? "True" : "False";
       }
-      retryEnabled = request.GetBool();
+      autoAddBlocks = request.GetBool();
       return "";
     }
     if (request.Matches("BlobAccessTier") && request.IsQuery()) {
@@ -189,9 +189,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("EncodeBlockIds")) {
       if (request.IsQuery()) {
-        return readOnlyMode ? "True" : "False";
+        return encodeBlockIds ? "True" : "False";
       }
-      readOnlyMode = request.GetBool();
+      encodeBlockIds = request.GetBool();
       return "";
     }
     if (request.Matches("Endpoint")) {
@@ -210,36 +210,36 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("IncludeSnapshots")) {
       if (request.IsQuery()) {
-        return sharedKeyAuth ? "True" : "False";
+        return includeSnapshots ? "True" : "False";
       }
-      sharedKeyAuth = request.GetBool();
+      includeSnapshots = request.GetBool();
       return "";
     }
     if (request.Matches("IncludeSoftDeleted")) {
       if (request.IsQuery()) {
-        return allowAnonymous ? "True" : "False";
+        return includeSoftDeleted ? "True" : "False";
       }
-      allowAnonymous = request.GetBool();
+      includeSoftDeleted = request.GetBool();
       return "";
     }
     if (request.Matches("IncludeUncommittedBlobs")) {
       if (request.IsQuery()) {
-        return writeThrough ? "True" : "False";
+        return includeUncommittedBlobs ? "True" : "False";
       }
-      writeThrough = request.GetBool();
+      includeUncommittedBlobs = request.GetBool();
       return "";
     }
     if (request.Matches("LastStringToSign") && request.IsQuery()) {
       return requestSigner.r();
     }
     if (request.Matches("LeaseBreakPeriod") && request.IsQuery()) {
-      return resultCount.ToString();
+      return leaseBreakPeriod.ToString();
     }
     if (request.Matches("ListWithMetadata")) {
       if (request.IsQuery()) {
-        return includeDeleted ? "True" : "False";
+        return listWithMetadata ? "True" : "False";
       }
-      includeDeleted = request.GetBool();
+      listWithMetadata = request.GetBool();
       return "";
     }
     if (request.Matches("MaxResults")) {
@@ -265,44 +265,44 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("PreviousSnapshot")) {
       if (request.IsQuery()) {
-        return continuationToken.GetText();
+        return previousSnapshot.GetText();
       }
-      continuationToken.Set(request.GetValue());
+      previousSnapshot.Set(request.GetValue());
       return "";
     }
     if (request.Matches("SendMetadata")) {
       if (request.IsQuery()) {
-        return copyOverwrite ? "True" : "False";
+        return sendMetadata ? "True" : "False";
       }
-      copyOverwrite = request.GetBool();
+      sendMetadata = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnCopy")) {
       if (request.IsQuery()) {
-        return deleteSnapshots ? "True" : "False";
+        return sendMetadataOnCopy ? "True" : "False";
       }
-      deleteSnapshots = request.GetBool();
+      sendMetadataOnCopy = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnPutBlockList")) {
       if (request.IsQuery()) {
-        return allowBlobOverwrite ? "True" : "False";
+        return sendMetadataOnPutBlockList ? "True" : "False";
       }
-      allowBlobOverwrite = request.GetBool();
+      sendMetadataOnPutBlockList = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnSnapshot")) {
       if (request.IsQuery()) {
-        return isSnapshot ? "True" : "False";
+        return sendMetadataOnSnapshot ? "True" : "False";
       }
-      isSnapshot = request.GetBool();
+      sendMetadataOnSnapshot = request.GetBool();
       return "";
     }
     if (request.Matches("SharedAccessSignature")) {
       if (request.IsQuery()) {
-        return etagCondition.GetText();
+        return sharedAccessSignature.GetText();
       }
-      etagCondition.Set(request.GetValue());
+      sharedAccessSignature.Set(request.GetValue());
       return "";
     }
     if (request.Matches("SimpleUploadLimit")) {
@@ -314,9 +314,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("StorePrefixList")) {
       if (request.IsQuery()) {
-        return GetUseSharedAccess() ? "True" : "False";
+        return GetStorePrefixList() ? "True" : "False";
       }
-      SetUseSharedAccess(request.GetBool());
+      SetStorePrefixList(request.GetBool());
       return "";
     }
     if (request.Matches("DateFormat")) {

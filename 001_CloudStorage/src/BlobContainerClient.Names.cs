@@ -21,14 +21,14 @@ namespace CloudStorage {
     private TextBuffer2 cmi { get { return leaseId; } }
     private TextBuffer2 cmv { get { return snapshotId; } }
     private TextBuffer2 snapshot { get { return snapshotId; } }
-    private TextBuffer2 cmo { get { return continuationToken; } }
+    private TextBuffer2 cmo { get { return previousSnapshot; } }
     private TextBuffer2 clx { get { return containerMarker; } }
     private TextBuffer2 clu { get { return blobMarker; } }
     private TextBuffer2 cmm { get { return prefix; } }
     private TextBuffer2 clt { get { return blobDelimiter; } }
     private TextBuffer2 cmy { get { return otherHeaders; } }
     private TextBuffer2 cmx { get { return authorizationValue; } }
-    private TextBuffer2 clo { get { return etagCondition; } }
+    private TextBuffer2 clo { get { return sharedAccessSignature; } }
     private TextBuffer2 cml { get { return dateFormat; } }
     private new TextBuffer2 a { get { return ifMatch; } }
     private new RequestXmlWriter X { get { return xmlWriter; } }
@@ -44,16 +44,16 @@ namespace CloudStorage {
     private SharedKeySigner cna { get { return requestSigner; } }
     private OAuthAuthorizer cnb { get { return credentials; } }
     private int cmk { get { return maxResults; } }
-    private bool cmj { get { return includeDeleted; } }
-    private bool cmf { get { return allowAnonymous; } }
-    private bool cme { get { return sharedKeyAuth; } }
-    private bool cmg { get { return writeThrough; } }
-    private bool cmw { get { return useSharedAccess; } }
-    private bool cmc { get { return readOnlyMode; } set { readOnlyMode = value; } }
-    private bool clr { get { return retryEnabled; } set { retryEnabled = value; } }
-    private bool cmr { get { return allowBlobOverwrite; } set { allowBlobOverwrite = value; } }
-    private bool cmp { get { return copyOverwrite; } }
-    private int cmh { get { return resultCount; } set { resultCount = value; } }
+    private bool cmj { get { return listWithMetadata; } }
+    private bool cmf { get { return includeSoftDeleted; } }
+    private bool cme { get { return includeSnapshots; } }
+    private bool cmg { get { return includeUncommittedBlobs; } }
+    private bool cmw { get { return storePrefixList; } }
+    private bool cmc { get { return encodeBlockIds; } set { encodeBlockIds = value; } }
+    private bool clr { get { return autoAddBlocks; } set { autoAddBlocks = value; } }
+    private bool cmr { get { return sendMetadataOnPutBlockList; } set { sendMetadataOnPutBlockList = value; } }
+    private bool cmp { get { return sendMetadata; } }
+    private int cmh { get { return leaseBreakPeriod; } set { leaseBreakPeriod = value; } }
 
     // Methods under their second names.
     private void fk() { EnsureContainerSet(); }

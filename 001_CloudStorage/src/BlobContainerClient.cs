@@ -5,20 +5,20 @@ namespace CloudStorage {
     /// values ValidateMaxResults accepts.
     /// </summary>
     private long lastOffset;
-    private bool retryEnabled;
-    private bool readOnlyMode;
-    private bool sharedKeyAuth;
-    private bool allowAnonymous;
-    private bool writeThrough;
-    private int resultCount;
-    private bool includeDeleted;
+    private bool autoAddBlocks;
+    private bool encodeBlockIds;
+    private bool includeSnapshots;
+    private bool includeSoftDeleted;
+    private bool includeUncommittedBlobs;
+    private int leaseBreakPeriod;
+    private bool listWithMetadata;
     private int maxResults;
-    private bool copyOverwrite;
-    private bool deleteSnapshots;
-    private bool allowBlobOverwrite;
-    private bool isSnapshot;
+    private bool sendMetadata;
+    private bool sendMetadataOnCopy;
+    private bool sendMetadataOnPutBlockList;
+    private bool sendMetadataOnSnapshot;
     private long simpleUploadLimit;
-    private bool useSharedAccess;
+    private bool storePrefixList;
     private bool useHttps;
     private SharedKeySigner requestSigner;
     private OAuthAuthorizer credentials;
@@ -49,8 +49,8 @@ namespace CloudStorage {
     private TextBuffer2 dateFormat = new TextBuffer2();
     private TextBuffer2 blobDelimiter = new TextBuffer2();
     private StringList2 valueList = new StringList2();
-    private TextBuffer2 continuationToken = new TextBuffer2();
-    private TextBuffer2 etagCondition = new TextBuffer2();
+    private TextBuffer2 previousSnapshot = new TextBuffer2();
+    private TextBuffer2 sharedAccessSignature = new TextBuffer2();
     private TextBuffer2 prefix = new TextBuffer2();
     private TextBuffer2 authorizationValue = new TextBuffer2();
     private TextBuffer2 otherHeaders = new TextBuffer2();
@@ -70,25 +70,25 @@ namespace CloudStorage {
     }
     private void ResetDefaults() {
       lastOffset = -1L;
-      retryEnabled = true;
-      readOnlyMode = true;
+      autoAddBlocks = true;
+      encodeBlockIds = true;
       // 104857600 bytes is 100 MiB (100 * 1024 * 1024).
       FragmentBufferSize = 104857600;
-      sharedKeyAuth = false;
-      allowAnonymous = false;
-      writeThrough = false;
-      resultCount = -1;
-      includeDeleted = false;
+      includeSnapshots = false;
+      includeSoftDeleted = false;
+      includeUncommittedBlobs = false;
+      leaseBreakPeriod = -1;
+      listWithMetadata = false;
       maxResults = -1;
       valueList.Clear();
       DisableResume = true;
-      copyOverwrite = false;
-      deleteSnapshots = false;
-      allowBlobOverwrite = false;
-      isSnapshot = false;
+      sendMetadata = false;
+      sendMetadataOnCopy = false;
+      sendMetadataOnPutBlockList = false;
+      sendMetadataOnSnapshot = false;
       // 268435456 bytes is 256 MiB, well inside the range SetSimpleUploadLimit allows.
       simpleUploadLimit = 268435456L;
-      useSharedAccess = false;
+      storePrefixList = false;
       this.useHttps = true;
       accountKey.Clear();
       metadataList.Clear();
@@ -116,10 +116,10 @@ namespace CloudStorage {
       signedIdentifiers.Clear();
       leaseId.Clear();
       blobDelimiter.Clear();
-      continuationToken.Clear();
+      previousSnapshot.Clear();
       pageRanges.Clear();
       rangeHeaders.Clear();
-      etagCondition.Clear();
+      sharedAccessSignature.Clear();
       prefix.Clear();
       authorizationValue.Clear();
       otherHeaders.Clear();
@@ -247,7 +247,7 @@ namespace CloudStorage {
       RangeHeader.Set(value);
     }
     public string GetEtagCondition() {
-      return etagCondition.GetText();
+      return sharedAccessSignature.GetText();
     }
     public long GetSimpleUploadLimit() {
       return simpleUploadLimit;
@@ -264,11 +264,11 @@ namespace CloudStorage {
     public void SetListPrefix(string value) {
       prefix.Set(value);
     }
-    public bool GetUseSharedAccess() {
-      return useSharedAccess;
+    public bool GetStorePrefixList() {
+      return storePrefixList;
     }
-    public void SetUseSharedAccess(bool value) {
-      useSharedAccess = value;
+    public void SetStorePrefixList(bool value) {
+      storePrefixList = value;
     }
     public bool GetUseHttps() {
       return this.useHttps;
