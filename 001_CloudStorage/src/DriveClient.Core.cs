@@ -180,7 +180,7 @@ namespace CloudStorage {
                     }
                 }
             } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.presentation")) {
-                format.Set(presentationExtension.GetText());
+                format.Set(slidesExportFormat.GetText());
                 if (format.IndexOf('.') == 0) {
                     format.RemoveStart(1);
                 }
@@ -498,7 +498,7 @@ namespace CloudStorage {
                     return true;
                 }
                 if (request.Matches("IncludeItemsFromAllDrives")) {
-                    if (request.IsQuery()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.GetBool();
+                    if (request.IsQuery()) result = client.includeItemsFromAllDrives ? "True" : "False"; else client.includeItemsFromAllDrives = request.GetBool();
                     return true;
                 }
                 if (request.Matches("ListResourcesMode")) {
@@ -548,7 +548,7 @@ namespace CloudStorage {
                     return true;
                 }
                 if (request.Matches("SlidesExportFormat")) {
-                    if (request.IsQuery()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.GetValue());
+                    if (request.IsQuery()) result = client.slidesExportFormat.GetText(); else client.slidesExportFormat.Set(request.GetValue());
                     return true;
                 }
                 if (request.Matches("TransferOwnership")) {
@@ -561,16 +561,16 @@ namespace CloudStorage {
                 }
                 if (request.Matches("IncludeAllFields")) {
                     if (request.IsQuery()) {
-                        result = client.defaultFieldsMode.EqualsIgnoreCase("*") ? "True" : "False";
+                        result = client.requestedFields.EqualsIgnoreCase("*") ? "True" : "False";
                     } else if (request.GetBool()) {
-                        client.defaultFieldsMode.Set("*");
+                        client.requestedFields.Set("*");
                     } else {
-                        client.defaultFieldsMode.Set("default");
+                        client.requestedFields.Set("default");
                     }
                     return true;
                 }
                 if (request.Matches("RequestedFields")) {
-                    if (request.IsQuery()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.GetValue());
+                    if (request.IsQuery()) result = client.requestedFields.GetText(); else client.requestedFields.Set(request.GetValue());
                     return true;
                 }
                 if (request.Matches("RevisionId")) {

@@ -37,7 +37,7 @@ namespace CloudStorage {
 		private ObjectList2 drives { get { return stringsList; } }
 		private ObjectList2 changes { get { return fieldsList; } }
 		private FileLock about { get { return requestOptions; } }
-		private TextBuffer2 fieldsMode { get { return defaultFieldsMode; } }
+		private TextBuffer2 fieldsMode { get { return requestedFields; } }
 		private TextBuffer2 resumeUrl { get { return fileName; } }
 		private TextBuffer2 uploadSessionUrl { get { return fileName; } }
 		private TextBuffer2 changesToken { get { return changesPageToken; } }

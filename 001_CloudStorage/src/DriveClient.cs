@@ -17,7 +17,7 @@ namespace CloudStorage
 		private IDriveFileOperations eventSink = null;
 
 		private bool includeFolderProperties;
-		private bool useDefaultScope;
+		private bool includeItemsFromAllDrives;
 
 		private int listResourcesMode;
 		private int listResourcesScope;
@@ -64,7 +64,7 @@ namespace CloudStorage
 
 		private TextBuffer2 sheetsExportFormat = new TextBuffer2();
 
-		private TextBuffer2 presentationExtension = new TextBuffer2();
+		private TextBuffer2 slidesExportFormat = new TextBuffer2();
 
 		private TextBuffer2 clientId = new TextBuffer2();
 
@@ -82,7 +82,7 @@ namespace CloudStorage
 
 		private TextBuffer2 searchQuery = new TextBuffer2();
 
-		private TextBuffer2 defaultFieldsMode = new TextBuffer2();
+		private TextBuffer2 requestedFields = new TextBuffer2();
 
 		private TextBuffer2 sortOrder = new TextBuffer2();
 
@@ -129,7 +129,7 @@ namespace CloudStorage
 		{
 			this.isCancelled = false;
 			this.includeFolderProperties = false;
-			this.useDefaultScope = true;
+			this.includeItemsFromAllDrives = true;
 			this.listResourcesMode = 0;
 			this.listResourcesScope = 0;
 			// The limits start at -1, which is the only value below 1 that their setters accept.
@@ -156,7 +156,7 @@ namespace CloudStorage
 			this.docsExportFormat.Set("docx");
 			this.drawingsExportFormat.Set("png");
 			this.sheetsExportFormat.Set("xlsx");
-			this.presentationExtension.Set("pptx");
+			this.slidesExportFormat.Set("pptx");
 
 			this.baseUrl.Set("https://www.googleapis.com");
 			this.clientId.Clear();
@@ -168,7 +168,7 @@ namespace CloudStorage
 			this.folderId.Clear();
 			// "default" selects the branch in ApplyDefaultFields that uses the caller's field
 			// list. Any other text here replaces that list.
-			this.defaultFieldsMode.Set("default");
+			this.requestedFields.Set("default");
 			this.fileName.Clear();
 			this.mimeType.Clear();
 			this.fieldsList.Clear();
@@ -876,12 +876,12 @@ namespace CloudStorage
 		/// </summary>
 		private void ApplyDefaultFields(string fields)
 		{
-			if (this.defaultFieldsMode.EqualsIgnoreCase("default"))
+			if (this.requestedFields.EqualsIgnoreCase("default"))
 			{
 				this.jR("fields", fields);
 				return;
 			}
-			this.jM("fields", this.defaultFieldsMode.GetText());
+			this.jM("fields", this.requestedFields.GetText());
 			return;
 		}
 
