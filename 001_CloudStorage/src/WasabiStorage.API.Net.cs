@@ -20,7 +20,7 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
 
   // default state
   private void Reset() {
-    j = true;
+    overwriteOnRename = true;
     bucketCompliance.Clear();
     objectCompliance.Clear();
   }
@@ -81,9 +81,9 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
     // value it sets the flag and returns an empty string.
     if (request.Matches("OverwriteOnRename")) {
       if (request.IsQuery())
-        return j.ToString();
+        return overwriteOnRename.ToString();
 
-      j = request.GetBool();
+      overwriteOnRename = request.GetBool();
       return "";
     }
 
@@ -103,7 +103,7 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.GetText(), path, url); // build api url
+    e(bucket.GetText(), path, url); // build api url
     // The append header is added alongside the object path so the request adds data to the
     // existing object.
     AddHeader("append", "");
@@ -116,7 +116,7 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.GetText(), path, url); // build api url
+    e(bucket.GetText(), path, url); // build api url
     AddHeader("compliance", "");
 
     await SendCommandAsync(url.GetText(), 1, ""); // request
@@ -188,7 +188,7 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
 
     SimpleXmlWriter xml = new SimpleXmlWriter();
 
-    e(htl.GetText(), path, url); // build api url
+    e(bucket.GetText(), path, url); // build api url
     AddHeader("compliance", "");
 
     // generate xml from state
@@ -234,12 +234,12 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.GetText(), path, url); // build api url
+    e(bucket.GetText(), path, url); // build api url
     AddRequestHeader("Destination", destination);
 
     // The overwrite flag is read at call time, so a rename uses whatever OverwriteOnRename last
     // set, defaulting to true.
-    if (j)
+    if (overwriteOnRename)
       AddRequestHeader("Overwrite", "true");
 
     // Folder renames send the prefix header so every key under the path moves; object renames

@@ -14,9 +14,9 @@ namespace CloudStorage {
 	/// and the bucket, object and part lists whose entries the client creates (Gf, Gm, GQ).</summary>
 	internal abstract class S3CompatibleClientBase<TBucket, TObject, TPart> : XmlResponseBase {
 		/// <summary>The bucket the object calls work on.</summary>
-		protected internal readonly TextBuffer2 htl = new TextBuffer2();
+		protected internal readonly TextBuffer2 bucket = new TextBuffer2();
 		/// <summary>A rename may replace an object that is there (OverwriteOnRename).</summary>
-		protected internal new bool j = true;
+		protected internal new bool overwriteOnRename = true;
 		private readonly int provider;
 		private readonly RequestSigner signer;
 		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
@@ -40,7 +40,7 @@ namespace CloudStorage {
 		/// <summary>The settings of the S3 client: Bucket, AccessKey, SecretKey, Region and URL (the endpoint);
 		/// the rest go to the transfer settings.</summary>
 		protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
-			if (request.Matches("Bucket")) { if (request.IsQuery()) return htl.GetText(); htl.Set(request.GetValue()); return ""; }
+			if (request.Matches("Bucket")) { if (request.IsQuery()) return bucket.GetText(); bucket.Set(request.GetValue()); return ""; }
 			if (request.Matches("AccessKey")) { if (request.IsQuery()) return accessKey; accessKey = request.GetValue() ?? ""; return ""; }
 			if (request.Matches("SecretKey")) { if (request.IsQuery()) return ""; secretKey = request.GetValue() ?? ""; return ""; }
 			if (request.Matches("Region")) { if (request.IsQuery()) return region; region = request.GetValue() ?? ""; return ""; }
@@ -61,16 +61,16 @@ namespace CloudStorage {
 
 		/// <summary>A bucket must be set before an object call.</summary>
 		protected internal void qa() {
-			if (htl.Length() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
+			if (bucket.Length() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
 		}
 
-		public void SetContainer(string value) { htl.Set(value); }
+		public void SetContainer(string value) { bucket.Set(value); }
 
 		/// <summary>Gets an object of the bucket into the output stream or local file, else the object data (A).</summary>
 		public async Task DownloadFileAsync(string path) {
 			qa();
 			TextBuffer2 url = new TextBuffer2();
-			e(htl.GetText(), path, url);
+			e(bucket.GetText(), path, url);
 			BeginTransfer(true);
 			try {
 				await SendRequestAsync2(url.GetText(), 1, "", false);
