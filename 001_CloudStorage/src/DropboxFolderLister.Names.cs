@@ -37,7 +37,7 @@ namespace CloudStorage {
 		private ObjectList2 sharedLinks = new ObjectList2();
 		private TextBuffer2 headers = new TextBuffer2();
 
-		private UploadState requestContext { get { return requestOptions; } }
+		private UploadState account { get { return accountInfo; } }
 		private new bool N { get { return includeDeletedEntries; } }
 		private bool dwh { get { return renameIfExists; } }
 		private bool autoRename { get { return renameIfExists; } }

@@ -95,14 +95,14 @@ namespace CloudStorage
 			{
 				busy = true;
 				eh();
-				requestContext.J();
+				account.J();
 				// dwv is set again before each call, so both requests run with it true.
 				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
-				await LoadAccountInfoAsync(requestContext);
+				await LoadAccountInfoAsync(account);
 				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
-				await LoadSpaceAllocationAsync(requestContext);
+				await LoadSpaceAllocationAsync(account);
 			}
 			finally
 			{

@@ -218,17 +218,17 @@ namespace CloudStorage {
         // every check and reach the request paths in Advance.
         if (this.request.Matches("AccountHomeNamespace") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.e();
+          value = this.owner.account.e();
           return true;
         }
         if (this.request.Matches("AccountHomePath") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.T();
+          value = this.owner.account.T();
           return true;
         }
         if (this.request.Matches("AccountRootNamespace") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.I();
+          value = this.owner.account.I();
           return true;
         }
         if (this.request.Matches("AllowCopySharedFolders"))

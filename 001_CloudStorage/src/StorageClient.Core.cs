@@ -169,7 +169,7 @@ namespace CloudStorage {
             this.session.thumbnailSize = 0;
             this.session.SetRequestContentType("application/json");
             this.session.SetRedirectLimit(1);
-            this.session.pageMetadata.U();
+            this.session.accountInfo.U();
             this.session.createLinkExpiration.Clear();
             this.session.createLinkPassword.Clear();
             this.session.defaultAccountFields.Set("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
@@ -360,7 +360,7 @@ namespace CloudStorage {
             // is true. A write to them is not rejected here; it falls through to tokenManager or
             // the base class.
             if(this.query.Matches("AccountMaxFileSize") && this.query.IsQuery()) {
-              result = this.session.pageMetadata.S().ToString() ?? "";
+              result = this.session.accountInfo.S().ToString() ?? "";
             } else if(this.query.Matches("ClientCreatedTime")) {
               if(this.query.IsQuery()) {
                 result = this.session.clientCreatedTime.GetText();

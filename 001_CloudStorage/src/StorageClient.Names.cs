@@ -19,7 +19,7 @@ namespace CloudStorage {
 		private bool ddb;
 		private bool isDownload;
 
-		private TransferState dca { get { return pageMetadata; } }
+		private TransferState dca { get { return accountInfo; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 tempFilePath { get { return uploadTempFile; } }
 		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }

@@ -21,9 +21,9 @@ namespace CloudStorage
             AsyncHelper.RunSync(InitializeAsync());
         }
 
-        public TransferState GetPageMetadata()
+        public TransferState GetAccountInfo()
         {
-            return pageMetadata;
+            return accountInfo;
         }
 
         public override void SetUserAgent(string value)
@@ -575,7 +575,7 @@ namespace CloudStorage
         IFileResource listener = null;
         TextBuffer2 uploadTempFile = new TextBuffer2();
 
-        TransferState pageMetadata = new TransferState();
+        TransferState accountInfo = new TransferState();
         ObjectList2 metadataItems = new ObjectList2();
         ObjectList2 folderItems = new ObjectList2();
         ObjectList2 webhookList = new ObjectList2();

@@ -3,7 +3,7 @@ namespace CloudStorage {
         private bool busy;
         private bool pendingAuthorization;
         private bool legacyMode;
-        private UploadState requestOptions = new UploadState();
+        private UploadState accountInfo = new UploadState();
         private int createLinkVisibility;
         private int downloadType;
         private bool includeMediaInfo;
@@ -85,7 +85,7 @@ namespace CloudStorage {
             // its default branch as "w64h64".
             thumbnailSize = 1;
             this.SetRequestContentType("application/json");
-            requestOptions.J();
+            accountInfo.J();
             filePath.Clear();
             workBuffer.Clear();
             tokenBuffer.Clear();
@@ -114,8 +114,8 @@ namespace CloudStorage {
         /// <summary>
         /// Returns the live object, not a copy; ResetProperties resets this same instance.
         /// </summary>
-        public UploadState GetRequestOptions() {
-            return requestOptions;
+        public UploadState GetAccountInfo() {
+            return accountInfo;
         }
         public override void SetAccessToken(string value) {
             // The token is kept in a local buffer as well as in the base class. GetAccessToken
