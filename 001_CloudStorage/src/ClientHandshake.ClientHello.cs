@@ -13,7 +13,7 @@ namespace CloudStorage {
 				await IV("ClientHello");
 			}
 			ReportSslStatus(Cf());
-			if (bvp && bun != null && bun.iiw) {
+			if (bvp && bun != null && bun.HelloRetried) {
 			} else {
 				bun = Cd();
 			}
@@ -302,11 +302,11 @@ namespace CloudStorage {
 					// If no share matches but a common group exists, a single retry is allowed.
 					// bun.iiw records that a retry was already sent, so a second miss ends in an
 					// alert instead of another retry.
-					if (MatchedGroups.Count > 0 && !bun.iiw) {
+					if (MatchedGroups.Count > 0 && !bun.HelloRetried) {
 						bun.SessionId = SessionId;
-						bun.iir.H(CipherSuite);
-						bun.iir.S(CompressionMethod);
-						bun.Vy();
+						bun.ReadState.SelectSuiteOf(CipherSuite);
+						bun.ReadState.SetCompression(CompressionMethod);
+						bun.SetPrfHashId();
 						// Replaces the transcript with a synthetic message of type 254. It has a
 						// zero 24-bit length prefix followed by the transcript hash, so the
 						// retried ClientHello hashes onto it.
@@ -334,9 +334,9 @@ namespace CloudStorage {
 					KeyShareState = HandshakeHashContext.g();
 					KeyShareState.l(false, SelectedGroup, true);
 				}
-				bun.j = KeyShareState;
+				bun.KeyAgreement = KeyShareState;
 				cQ("selectedKeyShare", SelectedKeyShare);
-				bun.j.uj(SelectedKeyShare);
+				bun.KeyAgreement.uj(SelectedKeyShare);
 				SelectedKeyShare = null;
 				KeyShareState = null;
 			} else if (CipherSuite.IsEllipticCurve()) {
@@ -355,7 +355,7 @@ namespace CloudStorage {
 				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(ServerGroup));
 				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.W();
 				((EcdhKeyExchange)ServerKeyExchange).C(ServerGroup, false);
-				bun.j = ServerKeyExchange;
+				bun.KeyAgreement = ServerKeyExchange;
 				ServerKeyExchange = null;
 			}
 			// A fresh session id is issued only for a new session under the older protocol. A
@@ -364,11 +364,11 @@ namespace CloudStorage {
 				SessionId = CB();
 			}
 			bun.SessionId = SessionId;
-			bun.iir.H(CipherSuite);
-			bun.iir.S(CompressionMethod);
-			bun.c.H(CipherSuite);
-			bun.c.S(CompressionMethod);
-			bun.Vy();
+			bun.ReadState.SelectSuiteOf(CipherSuite);
+			bun.ReadState.SetCompression(CompressionMethod);
+			bun.WriteState.SelectSuiteOf(CipherSuite);
+			bun.WriteState.SetCompression(CompressionMethod);
+			bun.SetPrfHashId();
 			await If(ResumedSession);
 		}
 		/// <summary>
@@ -384,7 +384,7 @@ namespace CloudStorage {
 			Request.WriteUInt8(Handshake.SessionId.Length);
 			Request.Write(Handshake.SessionId);
 			Request.WriteUInt16(GroupCode);
-			Request.WriteUInt8(Handshake.iir.g());
+			Request.WriteUInt8(Handshake.ReadState.GetCompression());
 			ByteReader Extensions = new ByteReader();
 			Extensions.WriteUInt16(51);
 			Extensions.WriteUInt16(2);
@@ -398,7 +398,7 @@ namespace CloudStorage {
 			ReportSslStatus("HelloRetryRequest message sent");
 			// Set after sending, so the next ClientHello keeps this bun state and cannot trigger
 			// another retry.
-			Handshake.iiw = true;
+			Handshake.HelloRetried = true;
 		}
 	}
 }

@@ -127,11 +127,11 @@ namespace CloudStorage
                 // challenge has been normalised above.
                 Engine.bun.SessionId = SecretA;
                 Engine.bun.ClientRandom = Challenge;
-                Engine.bun.iir.H(CipherSuiteInfo);
-                Engine.bun.c.H(CipherSuiteInfo);
-                Engine.bun.iir.S(0);
-                Engine.bun.c.S(0);
-                Engine.bun.Vy();
+                Engine.bun.ReadState.SelectSuiteOf(CipherSuiteInfo);
+                Engine.bun.WriteState.SelectSuiteOf(CipherSuiteInfo);
+                Engine.bun.ReadState.SetCompression(0);
+                Engine.bun.WriteState.SetCompression(0);
+                Engine.bun.SetPrfHashId();
                 await Engine.If(null);
             }
 
@@ -258,7 +258,7 @@ namespace CloudStorage
                 {
                     Engine.pf();
                     await Engine.II(Engine.bun);
-                    if (Engine.buq && !Engine.bun.iir.J.IsAnonymous())
+                    if (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pK();
                     }
@@ -268,7 +268,7 @@ namespace CloudStorage
                     Engine.Ix(true);
                     // The next expected state depends on the same condition that decided whether
                     // the extra step at 236 ran.
-                    Engine.buo = (Engine.buq && !Engine.bun.iir.J.IsAnonymous()) ? 3 : 8;
+                    Engine.buo = (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous()) ? 3 : 8;
                     return;
                 }
                 Engine.buo = 8;
@@ -291,12 +291,12 @@ namespace CloudStorage
                 // its exception would replace the earlier one.
                 try
                 {
-                    if (Engine.bur != null && !Engine.bun.iir.J.IsAnonymous())
+                    if (Engine.bur != null && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pX();
                     }
                     await Engine.pv();
-                    if (Engine.buq && !Engine.bun.iir.J.IsAnonymous())
+                    if (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pS();
                     }
@@ -417,12 +417,12 @@ namespace CloudStorage
                 // second one in the same session is refused.
                 if (StringUtil2.BytesEqual(Engine.bun.ServerRandom, HostNameMatcher.HelloRetryRequestRandom))
                 {
-                    if (Engine.bun.iiw)
+                    if (Engine.bun.HelloRetried)
                     {
                         await Engine.c(10, "HELLO_RETRY_REQUEST can only be sent once.");
                     }
                     HelloRetryRequested = true;
-                    Engine.bun.iiw = true;
+                    Engine.bun.HelloRetried = true;
                 }
                 RemainingLength -= 32;
                 Engine.bun.Version = Version;
@@ -478,12 +478,12 @@ namespace CloudStorage
                         await Engine.c(47, "Cipher suite invalid.");
                     }
                     Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.GetNameOrCode(CipherSuiteId));
-                    Engine.bun.iir.v(CipherSuiteId);
-                    Engine.bun.c.v(CipherSuiteId);
+                    Engine.bun.ReadState.SelectSuite(CipherSuiteId);
+                    Engine.bun.WriteState.SelectSuite(CipherSuiteId);
                     CompressionMethod = Input.ReadUInt8();
                     RemainingLength--;
-                    Engine.bun.iir.S(CompressionMethod);
-                    Engine.bun.c.S(CompressionMethod);
+                    Engine.bun.ReadState.SetCompression(CompressionMethod);
+                    Engine.bun.WriteState.SetCompression(CompressionMethod);
                     if (RemainingLength > 0)
                     {
                         ExtensionsRemaining = Input.ReadInt16();
@@ -526,7 +526,7 @@ namespace CloudStorage
                                     {
                                         // A key share already set from an earlier entry means the
                                         // server sent a second one.
-                                        if (Engine.bun.j != null)
+                                        if (Engine.bun.KeyAgreement != null)
                                         {
                                             await Engine.c(47, "The server sent more than one server_share entry.");
                                         }
@@ -542,11 +542,11 @@ namespace CloudStorage
                                             KeyShareGroup = (HandshakeHashContext)Engine.bvu[GroupIndex];
                                             if (KeyShareGroup.v() == GroupId)
                                             {
-                                                Engine.bun.j = KeyShareGroup;
+                                                Engine.bun.KeyAgreement = KeyShareGroup;
                                                 break;
                                             }
                                         }
-                                        if (Engine.bun.j == null)
+                                        if (Engine.bun.KeyAgreement == null)
                                         {
                                             await Engine.c(47, "No matching group found.");
                                         }
@@ -572,7 +572,7 @@ namespace CloudStorage
                         if (!HelloRetryRequested)
                         {
                             Engine.cQ("group_key", KeyExchangeKey);
-                            Engine.bun.j.uj(KeyExchangeKey);
+                            Engine.bun.KeyAgreement.uj(KeyExchangeKey);
                             Engine.pf();
                         }
                         KeyExchangeKey = null;
@@ -580,7 +580,7 @@ namespace CloudStorage
                     if (HelloRetryRequested)
                     {
                         Engine.bun.SessionId = null;
-                        Engine.bun.Vy();
+                        Engine.bun.SetPrfHashId();
                         Record = Engine.bup.GetArray();
                         // The split point is where this message starts within the transcript
                         // buffer: its length minus the body length plus the 4-byte header, and one
@@ -653,18 +653,18 @@ namespace CloudStorage
                 // Three bytes: two for the cipher suite and one for the compression flag.
                 RemainingLength -= 3;
                 Engine.bun.SessionId = SessionId;
-                Engine.bun.iir.v(NegotiatedCipher);
-                Engine.bun.iir.S(CompressionFlag);
-                Engine.bun.c.v(NegotiatedCipher);
-                Engine.bun.c.S(CompressionFlag);
-                Engine.bun.Vy();
+                Engine.bun.ReadState.SelectSuite(NegotiatedCipher);
+                Engine.bun.ReadState.SetCompression(CompressionFlag);
+                Engine.bun.WriteState.SelectSuite(NegotiatedCipher);
+                Engine.bun.WriteState.SetCompression(CompressionFlag);
+                Engine.bun.SetPrfHashId();
                 if (RemainingLength > 0)
                 {
                     ExtensionLength = Input.ReadInt16();
                     Engine.S(Input, ExtensionLength);
                 }
                 Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.Version));
-                Engine.ReportSslStatus("Selected " + Engine.bun.iir.J + " cipher suite");
+                Engine.ReportSslStatus("Selected " + Engine.bun.ReadState.Suite + " cipher suite");
                 Engine.buo = 1;
                 Engine.l = false;
                 // An empty session id never resumes; a non-empty one that the cache accepts

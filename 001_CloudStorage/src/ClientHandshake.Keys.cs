@@ -5,11 +5,11 @@ namespace CloudStorage {
             // Cleared first so that, unless it is set again before the check below, the early
             // secret is extracted from the zero block.
             SecurityContext.Psk = null;
-            SecurityContext.j.uE();
-            byte[] sharedSecret = SecurityContext.j.uX();
+            SecurityContext.KeyAgreement.uE();
+            byte[] sharedSecret = SecurityContext.KeyAgreement.uX();
             LogHexDump("dhSecret", sharedSecret);
-            SecurityContext.Vy();
-            CipherSuiteNames suite = SecurityContext.iir.J;
+            SecurityContext.SetPrfHashId();
+            CipherSuiteNames suite = SecurityContext.ReadState.Suite;
             // The zero block has hash length, e.g. 32 bytes when GetMacLength() is 32. It stands in for a
             // missing PSK and is also the input for the master-secret extract.
             byte[] zeros = new byte[suite.GetMacLength()];
@@ -64,8 +64,8 @@ namespace CloudStorage {
             LogHexDump("server_finished_key", serverFinishedKey);
             SecurityContext.SetMacKeys(clientFinishedKey, serverFinishedKey);
             SecurityContext.SetStaticIvs(clientIv, serverIv);
-            SecurityContext.iir.v();
-            SecurityContext.c.v();
+            SecurityContext.ReadState.Activate();
+            SecurityContext.WriteState.Activate();
             // The first context becomes PreviousContext; later ones are passed to its D.
             if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.CopyFrom(SecurityContext);
         }
@@ -168,16 +168,16 @@ namespace CloudStorage {
             // one. An empty key raises 276 without a certificate and 278 with one.
             byte[] publicKey = reader.ReadBytes(reader.ReadInt16());
             if (publicKey.Length != 0) {
-                SecurityContext.j.uj(publicKey);
+                SecurityContext.KeyAgreement.uj(publicKey);
             }
             else {
                 if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
                 throw new ApiException(278, "Certificates with Fixed Diffie-Hellman keys not supported at this time");
             }
-            byte[] preMasterSecret = SecurityContext.j.uQ();
+            byte[] preMasterSecret = SecurityContext.KeyAgreement.uQ();
             // Unlike the ECDH path, the DH secret passes through TlsContext.F before the master
             // secret is set.
-            this.SetMasterSecret(TlsContext.F(preMasterSecret));
+            this.SetMasterSecret(TlsContext.StripLeadingZeros(preMasterSecret));
             ClearBuffer(preMasterSecret);
         }
 
@@ -187,7 +187,7 @@ namespace CloudStorage {
             int keyLength = reader.ReadUInt8() & 255;
             byte[] publicKey = reader.ReadBytes(keyLength);
             if (publicKey.Length != 0) {
-                SecurityContext.j.uj(publicKey);
+                SecurityContext.KeyAgreement.uj(publicKey);
             }
             else {
                 if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
@@ -196,11 +196,11 @@ namespace CloudStorage {
             byte[] preMasterSecret;
             // For suite kinds 13 and 14, the key from Certificate is handed to the exchange before
             // the secret is computed.
-            if (SecurityContext.iir.J.GetKeyExchangeKind() == 14 || SecurityContext.iir.J.GetKeyExchangeKind() == 13) {
+            if (SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 14 || SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 13) {
                 ServerKey serverKey = ChainValidator.EcKeyOf(Certificate);
-                ((IKeyExchange) (object) (SecurityContext.j)).n(serverKey);
+                ((IKeyExchange) (object) (SecurityContext.KeyAgreement)).n(serverKey);
             }
-            preMasterSecret = SecurityContext.j.uQ();
+            preMasterSecret = SecurityContext.KeyAgreement.uQ();
             this.SetMasterSecret(preMasterSecret);
             ClearBuffer(preMasterSecret);
         }
@@ -289,7 +289,7 @@ namespace CloudStorage {
                     bool sendShare = PreferredKeyGroups.Contains(groupName);
                     // With iiw set, PreferredKeyGroups is ignored and only the group equal to
                     // SecurityContext.RetryGroup gets a key share.
-                    if (SecurityContext.iiw) {
+                    if (SecurityContext.HelloRetried) {
                         sendShare = groupId == SecurityContext.RetryGroup;
                     }
                     if (sendShare) {
@@ -310,7 +310,7 @@ namespace CloudStorage {
                         keyShares.WriteUInt16(publicKey.Length);
                         keyShares.Write(publicKey);
                         LogHexDump("send keyshare pbk", publicKey);
-                        if (SecurityContext.iiw) {
+                        if (SecurityContext.HelloRetried) {
                             // Stopping here also leaves every later group out of groups and
                             // KeyShareGroupIds, so with iiw set the supported-groups extension
                             // ends at the group that got a share.
@@ -322,7 +322,7 @@ namespace CloudStorage {
                 this.WriteExtension(extensions, 51, keyShares.ToArray(), 2);
                 // 44 is sent only with iiw set and SecurityContext.RetryCookie present, as raw bytes behind
                 // a two-byte length.
-                if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.RetryCookie != null) {
+                if (IsVersionFlagSet() && SecurityContext.HelloRetried && SecurityContext.RetryCookie != null) {
                     this.WriteExtension(extensions, 44, SecurityContext.RetryCookie, 2);
                 }
                 ByteReader pskModes = new ByteReader();
@@ -416,13 +416,13 @@ namespace CloudStorage {
         }
 
         private void RestoreHandshakeState(TlsContext context) {
-            context.iir.v(context.iir.J.GetCode());
-            context.c.v(context.c.J.GetCode());
+            context.ReadState.SelectSuite(context.ReadState.Suite.GetCode());
+            context.WriteState.SelectSuite(context.WriteState.Suite.GetCode());
             context.SetClientKey(context.ClientTrafficKey, context.ClientTrafficIv);
             context.SetServerKey(context.ServerTrafficKey, context.ServerTrafficIv);
             context.SetStaticIvs(context.ClientTrafficIv, context.ServerTrafficIv);
-            context.iir.v();
-            context.c.v();
+            context.ReadState.Activate();
+            context.WriteState.Activate();
         }
 
         private byte[] GetHandshakeBytes() {
@@ -448,9 +448,9 @@ namespace CloudStorage {
             }
             else {
                 byte[] digest = context.HashTranscript(messages);
-                CipherSuiteNames suite = context.c.J;
+                CipherSuiteNames suite = context.WriteState.Suite;
                 // If c has no suite yet, the iir suite supplies GetPrfHash().
-                if (suite == null) suite = context.iir.J;
+                if (suite == null) suite = context.ReadState.Suite;
                 return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.GetPrfHash());
             }
         }
@@ -525,8 +525,8 @@ namespace CloudStorage {
         /// </summary>
         private TlsContext CreateContext() {
             TlsContext context = new TlsContext();
-            context.iir.g(EnableRecordProtection);
-            context.c.g(EnableRecordProtection);
+            context.ReadState.SetProtection(EnableRecordProtection);
+            context.WriteState.SetProtection(EnableRecordProtection);
             context.IsClient = IsClient;
             context.Version = 769;
             context.LocalCertificate = Certificate;
@@ -556,7 +556,7 @@ namespace CloudStorage {
 
         private void DeriveKeyBlock(TlsContext context) {
             byte[] masterSecret = context.MasterSecret;
-            CipherSuiteNames suite = context.iir.J;
+            CipherSuiteNames suite = context.ReadState.Suite;
             // The key-block seed puts the server random first, the reverse of the master-secret
             // seed.
             byte[] label = context.IsSsl3() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
@@ -624,7 +624,7 @@ namespace CloudStorage {
 
         private void WriteEncryptedRecord(byte[] data, ByteReader output, long sequence, byte contentType) {
             // PreviousContext must be set; its c state is used to build the record.
-            byte[] record = ProtectRecord(PreviousContext.c, data, 0, data.Length, sequence, contentType);
+            byte[] record = ProtectRecord(PreviousContext.WriteState, data, 0, data.Length, sequence, contentType);
             output.Write(record);
         }
     }

@@ -73,9 +73,9 @@ namespace CloudStorage
     internal async Task t(ByteReader buffer, int messageLength)
     {
       // Only one retry request is allowed per handshake, so a second one is rejected.
-      if (bun.iiw)
+      if (bun.HelloRetried)
         await c(10, "HELLO_RETRY_REQUEST can only be sent once.");
-      bun.iiw = true;
+      bun.HelloRetried = true;
       int suiteId = buffer.ReadInt16();
       // The starting value of 2 counts the suite id that has already been read, so the total can
       // be checked against messageLength.
@@ -135,7 +135,7 @@ namespace CloudStorage
         case 1:
           // After a retry, the transcript buffer is kept rather than restarted, so both hellos
           // stay in the running transcript.
-          if (!(bvp && bun != null && bun.iiw))
+          if (!(bvp && bun != null && bun.HelloRetried))
             bup = new ByteReader();
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvj)
@@ -213,7 +213,7 @@ namespace CloudStorage
             if (bun.IsClient)
             {
               Ix(false);
-              if (bun.x)
+              if (bun.CertificateRequested)
               {
                 await pX();
                 await Cq();

@@ -77,13 +77,13 @@ namespace CloudStorage
             // Key exchange types 13 and 14 take the static ECDH key from the certificate itself,
             // so no ServerKeyExchange follows; see OnServerKeyExchange, which rejects it for these
             // types.
-            if (bun.iir.J.GetKeyExchangeKind() == 13 || bun.iir.J.GetKeyExchangeKind() == 14)
+            if (bun.ReadState.Suite.GetKeyExchangeKind() == 13 || bun.ReadState.Suite.GetKeyExchangeKind() == 14)
             {
                 HandshakeHashContext keyHolder = HandshakeHashContext.W();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
                 CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.PeerCertificate);
                 keyParams.D(certWrapper);
-                bun.j = keyHolder;
+                bun.KeyAgreement = keyHolder;
                 keyHolder = null;
                 keyParams = null;
                 certWrapper = null;
@@ -120,9 +120,9 @@ namespace CloudStorage
             if (sigAlgName.Length == 0)
             {
                 sigAlgName = (isRsa ? "MD5SHA1" : "SHA1");
-                if (isRsa && bun.iio == 1)
+                if (isRsa && bun.PrfHashId == 1)
                     sigAlgName = "SHA256";
-                if (isRsa && bun.iio == 2)
+                if (isRsa && bun.PrfHashId == 2)
                     sigAlgName = "SHA384";
             }
             byte[] toVerify = null;
@@ -163,7 +163,7 @@ namespace CloudStorage
             if (buo != 1)
                 await IV("ServerKeyExchange");
 
-            int keyExchangeType = bun.iir.J.GetKeyExchangeKind();
+            int keyExchangeType = bun.ReadState.Suite.GetKeyExchangeKind();
             switch (keyExchangeType)
             {
                 case 1:
@@ -268,7 +268,7 @@ namespace CloudStorage
             }
             // State 3 then lets OnCertificate accept the server certificate.
             buo = 3;
-            bun.x = true;
+            bun.CertificateRequested = true;
         }
 
         public async global::System.Threading.Tasks.Task OnCertificateRequest(ByteReader reader, int index)
@@ -288,7 +288,7 @@ namespace CloudStorage
             }
             int extensionLength = reader.ReadInt16();
             reader.ReadBytes(extensionLength);
-            bun.x = true;
+            bun.CertificateRequested = true;
         }
 
         public async global::System.Threading.Tasks.Task OnServerEcdhKeyExchange(ByteReader reader, int index)
@@ -316,10 +316,10 @@ namespace CloudStorage
             int endPosition = reader.GetPosition();
             int length = endPosition - startPosition;
             byte[] publicKey = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.IsAnonymous())
+            if (!bun.ReadState.Suite.IsAnonymous())
             {
                 bool useSha2 = false;
-                string hashName = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+                string hashName = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
                 if (bun.IsTls12())
                 {
                     int hashValue = reader.ReadUInt8();
@@ -364,7 +364,7 @@ namespace CloudStorage
                 await S(publicKey, reader, hashName, useSha2);
                 hashName = null;
             }
-            bun.j = group;
+            bun.KeyAgreement = group;
         }
 
         public async global::System.Threading.Tasks.Task OnServerDhKeyExchange(ByteReader reader, int index)
@@ -387,18 +387,18 @@ namespace CloudStorage
             // the bytes passed to S.
             int length = endPosition - startPosition;
             byte[] signature = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.IsAnonymous())
+            if (!bun.ReadState.Suite.IsAnonymous())
             {
-                string hashName = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+                string hashName = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
                 if (bun.IsTls12())
                 {
                     int hashCode = reader.ReadInt16();
                     // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio
                     // is 2, before the explicit code overrides it.
-                    if (bun.iir.J.UsesRsaAuthentication())
+                    if (bun.ReadState.Suite.UsesRsaAuthentication())
                     {
                         hashName = "SHA256";
-                        if (bun.iio == 2)
+                        if (bun.PrfHashId == 2)
                             hashName = "SHA384";
                     }
                     // 16-bit hash/signature pairs: the high byte is the hash (2 = SHA1 up to 6 =
@@ -421,7 +421,7 @@ namespace CloudStorage
                 await S(signature, reader, hashName, false);
                 hashName = null;
             }
-            bun.j = dhParams;
+            bun.KeyAgreement = dhParams;
         }
     }
 

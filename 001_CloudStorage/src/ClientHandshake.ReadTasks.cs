@@ -9,7 +9,7 @@ namespace CloudStorage {
 				return;
 			}
 			byte type = fragment.GetByteAt(0);
-			if (this.bum != null && this.bum.Vk()) {
+			if (this.bum != null && this.bum.ReadsEncrypted()) {
 				if (!this.bvp || type == 23) {
 					if (this.bvk) {
 						// The record bytes are copied before decryption, so line 37 can be given
@@ -83,60 +83,60 @@ namespace CloudStorage {
 			byte contentType = input.ReadUInt8();
 			short version = input.ReadInt16();
 			int length = input.ReadInt16();
-			if (this.bum.iir.J.IsAead()) {
+			if (this.bum.ReadState.Suite.IsAead()) {
 				ByteReader nonce = new ByteReader();
 				ByteReader additionalData = new ByteReader();
 				byte[] encrypted = CharsetHolder.awa;
 				byte[] tag = CharsetHolder.awa;
 				if (this.bvp) {
 					// A record no longer than the tag has no room for even the content-type byte.
-					if (length <= this.bum.iir.J.GetTagLength()) {
+					if (length <= this.bum.ReadState.Suite.GetTagLength()) {
 						await this.cM(2, 50);
 						throw new ApiException(286, "AEAD encrypted packet is too short.");
 					}
-					byte[] iv = this.bum.iir.W();
-					long sequence = this.bum.iir.S();
+					byte[] iv = this.bum.ReadState.GetStaticIv();
+					long sequence = this.bum.ReadState.NextSequence();
 					nonce.Write(this.L(iv, sequence));
 					// Everything left before the trailing tag is ciphertext. The tag is read after
 					// it, so the order of these two reads matters.
-					encrypted = input.ReadBytes(input.GetRemaining() - this.bum.iir.J.GetTagLength());
-					tag = input.ReadBytes(this.bum.iir.J.GetTagLength());
+					encrypted = input.ReadBytes(input.GetRemaining() - this.bum.ReadState.Suite.GetTagLength());
+					tag = input.ReadBytes(this.bum.ReadState.Suite.GetTagLength());
 					additionalData.WriteByte(contentType);
 					additionalData.WriteInt16(version);
 					additionalData.WriteUInt16(length);
 				} else {
 					// The record must hold the 8-byte explicit nonce plus the tag, or the lengths
 					// computed below would go negative.
-					if (length < 8 + this.bum.iir.J.GetTagLength()) {
+					if (length < 8 + this.bum.ReadState.Suite.GetTagLength()) {
 						await this.cM(2, 50);
 						throw new ApiException(286, "AEAD encrypted packet is too short.");
 					}
-					long sequence = this.bum.iir.S();
+					long sequence = this.bum.ReadState.NextSequence();
 					byte[] explicitNonce = input.ReadBytes(8);
 					// Example: a 40-byte record with a 16-byte tag leaves 40 - 8 - 16 = 16 bytes
 					// of ciphertext.
-					int dataLength = length - 8 - this.bum.iir.J.GetTagLength();
-					nonce.Write(this.bum.iir.J.GetImplicitIv());
+					int dataLength = length - 8 - this.bum.ReadState.Suite.GetTagLength();
+					nonce.Write(this.bum.ReadState.Suite.GetImplicitIv());
 					nonce.Write(explicitNonce);
 					additionalData.WriteUInt64(sequence);
 					additionalData.WriteByte(contentType);
 					additionalData.WriteInt16(version);
 					additionalData.WriteUInt16(dataLength);
 					encrypted = input.ReadBytes(dataLength);
-					tag = input.ReadBytes(this.bum.iir.J.GetTagLength());
+					tag = input.ReadBytes(this.bum.ReadState.Suite.GetTagLength());
 				}
 				try {
 					// Nonce, additional data and tag must be set before the decrypt call on line
 					// 124.
-					this.bum.iir.J.SetAeadInputs(nonce.ToArray(), additionalData.ToArray(), tag);
+					this.bum.ReadState.Suite.SetAeadInputs(nonce.ToArray(), additionalData.ToArray(), tag);
 					if (this.bvj) {
 						this.cQ("AEAD decrypt Nonce", nonce.ToArray());
 						this.cQ("AEAD decrypt additional_data", additionalData.ToArray());
 						this.cQ("AEAD decrypt tag", tag);
-						this.cQ("AEAD encrypt Key", this.bum.iir.J.GetCipherKey());
+						this.cQ("AEAD encrypt Key", this.bum.ReadState.Suite.GetCipherKey());
 						this.cQ("AEAD encrypted data", encrypted);
 					}
-					byte[] plain = this.bum.iir.J.Decrypt(encrypted);
+					byte[] plain = this.bum.ReadState.Suite.Decrypt(encrypted);
 					this.cQ("PlainText from Decrypted", plain);
 					if (this.bvp) {
 						int padding = 0;
@@ -174,16 +174,16 @@ namespace CloudStorage {
 				output.WriteInt16(version);
 				byte[] encrypted = input.ReadBytes(length);
 				this.cQ("Encrypted data", encrypted);
-				byte[] decrypted = this.bum.iir.J.Decrypt(encrypted);
+				byte[] decrypted = this.bum.ReadState.Suite.Decrypt(encrypted);
 				this.cQ("Decrypted data", decrypted);
 				int total = decrypted.Length;
 				int paddingLength = 0;
 				int start = 0;
-				int macLength = this.bum.iir.J.GetMacLength();
+				int macLength = this.bum.ReadState.Suite.GetMacLength();
 				bool paddingValid = true;
-				if (!this.bum.iir.J.IsStreamCipher()) {
+				if (!this.bum.ReadState.Suite.IsStreamCipher()) {
 					if (this.bum.HasExplicitIv()) {
-						start += this.bum.iir.J.GetIvLength();
+						start += this.bum.ReadState.Suite.GetIvLength();
 					}
 					// Needs at least the explicit IV, the MAC and the padding-length byte.
 					// Otherwise the index on the next line could fall outside the array.
@@ -205,11 +205,11 @@ namespace CloudStorage {
 				}
 				// Example: 64 decrypted bytes, a 20-byte MAC and a padding byte of 11 give dataEnd
 				// = 64 - 20 - 12 = 32.
-				int dataEnd = total - macLength - (this.bum.iir.J.IsStreamCipher() ? 0 : paddingLength + 1);
-				long sequence = this.bum.iir.S();
-				byte[] mac = this.Q(this.bum.iir, decrypted, start, dataEnd - start, sequence, contentType);
+				int dataEnd = total - macLength - (this.bum.ReadState.Suite.IsStreamCipher() ? 0 : paddingLength + 1);
+				long sequence = this.bum.ReadState.NextSequence();
+				byte[] mac = this.Q(this.bum.ReadState, decrypted, start, dataEnd - start, sequence, contentType);
 				int difference = 0;
-				if (!this.bum.iir.J.IsStreamCipher() && this.bum.IsTls10To12()) {
+				if (!this.bum.ReadState.Suite.IsStreamCipher() && this.bum.IsTls10To12()) {
 					for (int i = 1; i <= 255 && i < total; i++) {
 						// The shift yields -1 (all bits set) while i <= paddingLength and 0 beyond
 						// it. With paddingLength 3, i = 1..3 gives -1 and i = 4 gives 0. Every

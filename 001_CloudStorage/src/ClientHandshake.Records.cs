@@ -22,11 +22,11 @@ namespace CloudStorage {
 			record.WriteInt16(PreviousContext.Version);
 			record.WriteUInt16(length);
 			record.Write(data, offset, length);
-			return (context.J.ComputeMac(record.ToArray()));
+			return (context.Suite.ComputeMac(record.ToArray()));
 		}
 
 		private byte[] BuildMacRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
-			CipherSuiteNames suite = context.J;
+			CipherSuiteNames suite = context.Suite;
 			byte[] secret = suite.GetMacKey();
 			byte[] innerPad = suite.GetPad1();
 			// Capacity is the sum of what is written below, in order: secret, inner pad, 8 for the

@@ -81,7 +81,7 @@ namespace CloudStorage {
 					// through the same shared awaiter, so the branch does not need to be known on
 					// resume.
 					if (state != 0 && state != 1 && state != 2) {
-						FlightType = Owner.bun.iir.J.GetKeyExchangeKind();
+						FlightType = Owner.bun.ReadState.Suite.GetKeyExchangeKind();
 						switch (FlightType) {
 						case 5:
 						case 6:
@@ -113,7 +113,7 @@ namespace CloudStorage {
 							awaiter.GetResult();
 							break;
 						case 2:
-							if (Owner.bun.Vd()) {
+							if (Owner.bun.IsExportSuite()) {
 								awaiter = Owner.pL().GetAwaiter();
 								if (!awaiter.IsCompleted) {
 									state = this.State = 0;
@@ -245,12 +245,12 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						this.HashContext = HandshakeHashContext.g();
-						this.HashContext.l(Owner.bun.iir.J.IsExport(), Owner.bvh, false);
+						this.HashContext.l(Owner.bun.ReadState.Suite.IsExport(), Owner.bvh, false);
 						// Each of prime, generator and public value is written with a two-byte
 						// length. The +6 in the capacity covers those three prefixes.
-						Prime = CryptoUtils.F(this.HashContext.p());
+						Prime = CryptoUtils.StripLeadingZeros(this.HashContext.p());
 						Generator = this.HashContext.r();
-						PublicKey = CryptoUtils.F(this.HashContext.uc());
+						PublicKey = CryptoUtils.StripLeadingZeros(this.HashContext.uc());
 						ParamsMessage = new ByteReader(Prime.Length + Generator.Length + PublicKey.Length + 6);
 						ParamsMessage.WriteUInt16(Prime.Length);
 						ParamsMessage.Write(Prime);
@@ -262,19 +262,19 @@ namespace CloudStorage {
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
 						// Suites for which IsAnonymous holds send the parameters unsigned.
-						if (!Owner.bun.iir.J.IsAnonymous()) {
-							UseMd5Sha1 = Owner.bun.iir.J.UsesRsaAuthentication();
+						if (!Owner.bun.ReadState.Suite.IsAnonymous()) {
+							UseMd5Sha1 = Owner.bun.ReadState.Suite.UsesRsaAuthentication();
 							HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
 							// When IsTls12 holds, a signature-algorithm identifier goes before the
 							// signature. sha256 or sha384 replaces sha1 only for RSA-signed
 							// suites, where iio is 1 or 2. DSA suites always use sha1.
 							if (Owner.bun.IsTls12()) {
 								SigHashName = "sha1";
-								if (UseMd5Sha1 && Owner.bun.iio == 1) {
+								if (UseMd5Sha1 && Owner.bun.PrfHashId == 1) {
 									SigHashName = "sha256";
 									HashName = "SHA256";
 								}
-								if (UseMd5Sha1 && Owner.bun.iio == 2) {
+								if (UseMd5Sha1 && Owner.bun.PrfHashId == 2) {
 									SigHashName = "sha384";
 									HashName = "SHA384";
 								}
@@ -292,7 +292,7 @@ namespace CloudStorage {
 						// Stores the key context on the pending state before the send. Later steps
 						// can then derive the shared secret even if the send completes
 						// asynchronously.
-						Owner.bun.j = this.HashContext;
+						Owner.bun.KeyAgreement = this.HashContext;
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -359,8 +359,8 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						RsaParams = CryptoUtils.CreateExportRsaKey();
-						Modulus = CryptoUtils.F(RsaParams.Modulus);
-						Exponent = CryptoUtils.F(RsaParams.Exponent);
+						Modulus = CryptoUtils.StripLeadingZeros(RsaParams.Modulus);
+						Exponent = CryptoUtils.StripLeadingZeros(RsaParams.Exponent);
 						// Hands the generated key to the pending state before anything is sent, so
 						// the matching private key is available to decrypt the reply.
 						Owner.bun.SetTemporaryRsaKey(RsaParams);
@@ -372,15 +372,15 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						UseMd5Sha1 = Owner.bun.iir.J.UsesRsaAuthentication();
+						UseMd5Sha1 = Owner.bun.ReadState.Suite.UsesRsaAuthentication();
 						HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
 						if (Owner.bun.IsTls12()) {
 							SigHashName = "sha1";
-							if (UseMd5Sha1 && Owner.bun.iio == 1) {
+							if (UseMd5Sha1 && Owner.bun.PrfHashId == 1) {
 								SigHashName = "sha256";
 								HashName = "SHA256";
 							}
-							if (UseMd5Sha1 && Owner.bun.iio == 2) {
+							if (UseMd5Sha1 && Owner.bun.PrfHashId == 2) {
 								SigHashName = "sha384";
 								HashName = "SHA384";
 							}
@@ -559,8 +559,8 @@ namespace CloudStorage {
 					if (!Owner.buk || Owner.bum == null) {
 						Owner.bum = Owner.bun;
 					}
-					Owner.bum.c = Owner.bun.c;
-					Owner.bum.c.v();
+					Owner.bum.WriteState = Owner.bun.WriteState;
+					Owner.bum.WriteState.Activate();
 					Owner.ReportSslStatus("ChangeCipherSpec message sent. Switching write context");
 				} catch (System.Exception ex) {
 					this.State = -2;
@@ -657,7 +657,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0 && state != 1 && state != 2) {
-						KeyExchangeType = Owner.bun.c.J.GetKeyExchangeKind();
+						KeyExchangeType = Owner.bun.WriteState.Suite.GetKeyExchangeKind();
 						int nextState;
 						if (KeyExchangeType == 1 || KeyExchangeType == 2) {
 							awaiter = Owner.CJ().GetAwaiter();
@@ -778,7 +778,7 @@ namespace CloudStorage {
 
 						if (Owner.bur == null) {
 							Message.WriteUInt24(0);
-							if (Owner.bun.IsClient && Owner.bun.x) {
+							if (Owner.bun.IsClient && Owner.bun.CertificateRequested) {
 								Owner.ReportSslStatus("Client certificate is not specified.");
 							}
 						} else {
@@ -878,7 +878,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						EcdhParams = (EcdhKeyExchange)Owner.bun.j;
+						EcdhParams = (EcdhKeyExchange)Owner.bun.KeyAgreement;
 						EcdhParams.n();
 						PublicKey = EcdhParams.uc();
 						ParamsMessage = new ByteReader();
@@ -893,15 +893,15 @@ namespace CloudStorage {
 						Message.Write(ParamsBytes);
 						// Suites for which IsAnonymous holds skip the signature. Otherwise MD5SHA1 is used
 						// unless IsTls12 holds.
-						if (!Owner.bun.iir.J.IsAnonymous()) {
+						if (!Owner.bun.ReadState.Suite.IsAnonymous()) {
 							HashName = "MD5SHA1";
 							if (Owner.bun.IsTls12()) {
 								// Hash codes are 4 for sha256, 5 for sha384 and 2 for sha1.
-								if (Owner.bun.iio == 1) {
+								if (Owner.bun.PrfHashId == 1) {
 									HashAlg = 4;
 									HashName = "sha256";
 								} else {
-									if (Owner.bun.iio == 2) {
+									if (Owner.bun.PrfHashId == 2) {
 										HashAlg = 5;
 										HashName = "sha384";
 									} else {
@@ -912,7 +912,7 @@ namespace CloudStorage {
 
 								// The signature code is 3 for suite type 11 and 1 for all others.
 								// These two bytes go before the signature length.
-								if (Owner.bun.iir.J.GetKeyExchangeKind() == 11) SigAlg = 3; else SigAlg = 1;
+								if (Owner.bun.ReadState.Suite.GetKeyExchangeKind() == 11) SigAlg = 3; else SigAlg = 1;
 								Message.WriteUInt8(HashAlg);
 								Message.WriteUInt8(SigAlg);
 							}

@@ -16,14 +16,14 @@ namespace CloudStorage
             // Reads exponentLength - modulusLength bytes starting at modulusLength, the span
             // between the two positions taken before and after the key fields.
             byte[] exponentBytes = input.CopyRange(modulusLength, exponentLength - modulusLength);
-            string hashAlgorithm = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+            string hashAlgorithm = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
             if (bun.IsTls12())
             {
                 int hashCode = input.ReadInt16();
-                if (bun.iir.J.UsesRsaAuthentication())
+                if (bun.ReadState.Suite.UsesRsaAuthentication())
                 {
                     hashAlgorithm = "SHA256";
-                    if (bun.iio == 2)
+                    if (bun.PrfHashId == 2)
                     {
                         hashAlgorithm = "SHA384";
                     }
@@ -72,12 +72,12 @@ namespace CloudStorage
             pd();
             try
             {
-                if (bun.x)
+                if (bun.CertificateRequested)
                 {
                     await pX();
                 }
                 await pZ();
-                if (bun.x)
+                if (bun.CertificateRequested)
                 {
                     await Cq();
                 }
@@ -125,7 +125,7 @@ namespace CloudStorage
             {
                 await IV("ClientKeyExchange");
             }
-            int messageType = bun.iir.J.GetKeyExchangeKind();
+            int messageType = bun.ReadState.Suite.GetKeyExchangeKind();
             // Suite types 1 and 2, types 11 to 15, and all other types each build the key exchange
             // body in their own way.
             if (messageType == 1 || messageType == 2)
@@ -172,7 +172,7 @@ namespace CloudStorage
                     break;
             }
             summary += protocolName;
-            CipherSuiteNames cipher = bum.iir.J;
+            CipherSuiteNames cipher = bum.ReadState.Suite;
             // GetKeyLength() is multiplied by 8, so a 16 from GetKeyLength() is reported as 128.
             summary = summary + " Cipher: " + cipher.GetCipherName() + " Cipher strength: " + (cipher.GetKeyLength() * 8).ToString();
             if (!cipher.IsAead())
@@ -183,7 +183,7 @@ namespace CloudStorage
             string keyExchangeName = "";
             if (bvp)
             {
-                keyExchangeName = HostNameMatcher.GroupName(bum.j.v());
+                keyExchangeName = HostNameMatcher.GroupName(bum.KeyAgreement.v());
             }
             else
             {
@@ -206,7 +206,7 @@ namespace CloudStorage
             // it is no longer needed.
             bup = null;
             buo = 10;
-            bum.iiw = false;
+            bum.HelloRetried = false;
             await jy(null);
         }
 
@@ -286,7 +286,7 @@ namespace CloudStorage
             bvb = null;
             // The transcript and state are kept only on a TLS 1.3 retry whose state has not yet
             // been marked done. In every other case both start fresh.
-            if (!(bup != null && U()) || bun != null && !bun.iiw)
+            if (!(bup != null && U()) || bun != null && !bun.HelloRetried)
             {
                 bup = new ByteReader();
                 bun = Cd();
@@ -294,7 +294,7 @@ namespace CloudStorage
             bun.OfferedVersion = CO();
             // Outside TLS 1.3, the version offered is also taken as the negotiated version until
             // the server replies.
-            if (!bvp && !bun.iiw)
+            if (!bvp && !bun.HelloRetried)
             {
                 bun.Version = bun.OfferedVersion;
             }
@@ -328,17 +328,17 @@ namespace CloudStorage
             writer.Write(parameters.ServerRandom);
             writer.WriteUInt8(parameters.SessionId.Length);
             writer.Write(parameters.SessionId);
-            int cipherCode = parameters.iir.J.GetCode();
+            int cipherCode = parameters.ReadState.Suite.GetCode();
             writer.WriteUInt16(cipherCode);
             ByteReader extensions = new ByteReader();
             if (bvp)
             {
-                writer.WriteUInt8(parameters.iir.g());
+                writer.WriteUInt8(parameters.ReadState.GetCompression());
                 // Extension type 51 is key_share: a group code, then a length-prefixed public key.
                 extensions.WriteUInt16(51);
                 ByteReader keyShareWriter = new ByteReader();
-                keyShareWriter.WriteUInt16(parameters.j.v());
-                byte[] keyBytes = parameters.j.ut();
+                keyShareWriter.WriteUInt16(parameters.KeyAgreement.v());
+                byte[] keyBytes = parameters.KeyAgreement.ut();
                 keyShareWriter.WriteUInt16(keyBytes.Length);
                 keyShareWriter.Write(keyBytes);
                 extensions.WriteUInt16(keyShareWriter.GetLength());
@@ -353,7 +353,7 @@ namespace CloudStorage
             }
             else
             {
-                writer.WriteUInt8(parameters.iir.g());
+                writer.WriteUInt8(parameters.ReadState.GetCompression());
                 if (CipherSuiteNames.IsEllipticCurveCode(cipherCode))
                 {
                     ByteReader groupWriter = new ByteReader();

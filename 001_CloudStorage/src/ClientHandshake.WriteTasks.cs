@@ -325,7 +325,7 @@ namespace CloudStorage
             this.Record.Write(this.Data, this.Offset, this.Length);
             // With an active encrypting state, the record is handed to jC for encryption;
             // otherwise it is written as plaintext through jK.
-            if (this.Owner.bum != null && this.Owner.bum.uz())
+            if (this.Owner.bum != null && this.Owner.bum.WritesEncrypted())
             {
               // M() is called before jC; jC reads the record from its start, so this step must not
               // be skipped.
@@ -541,7 +541,7 @@ namespace CloudStorage
               this.ContentType = 23;
             this.Length = this.Input.ReadInt16();
             this.PlaintextBuffer = new ByteReader();
-            this.BlockSize = this.Owner.bum.c.J.GetIvLength();
+            this.BlockSize = this.Owner.bum.WriteState.Suite.GetIvLength();
             this.Payload = this.Input.ReadBytes(this.Length);
             if (this.Owner.bvp)
             {
@@ -558,26 +558,26 @@ namespace CloudStorage
               this.PaddedPayload = null;
             }
             this.OutputRecord = this.Owner.f(this.ContentType, this.ProtocolVersion);
-            if (this.Owner.bum.c.J.IsAead())
+            if (this.Owner.bum.WriteState.Suite.IsAead())
             {
               this.NonceBuffer = new ByteReader();
               this.AdditionalDataBuffer = new ByteReader();
-              this.AeadSequence = this.Owner.bum.c.S();
+              this.AeadSequence = this.Owner.bum.WriteState.NextSequence();
               // In bvp mode the nonce is derived from the static IV and the sequence number, and
               // the additional data is the outer header with the ciphertext length (payload plus
               // tag size GetTagLength()).
               if (this.Owner.bvp)
               {
-                this.Iv = this.Owner.bum.c.W();
+                this.Iv = this.Owner.bum.WriteState.GetStaticIv();
                 this.NonceBuffer.Write(this.Owner.L(this.Iv, this.AeadSequence));
                 this.AdditionalDataBuffer.WriteByte(this.ContentType);
                 this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
-                this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.c.J.GetTagLength());
+                this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.WriteState.Suite.GetTagLength());
                 this.Iv = null;
               }
               else
               {
-                this.NonceBuffer.Write(this.Owner.bum.c.W());
+                this.NonceBuffer.Write(this.Owner.bum.WriteState.GetStaticIv());
                 this.NonceBuffer.WriteUInt64(this.AeadSequence);
                 this.AdditionalDataBuffer.WriteUInt64(this.AeadSequence);
                 this.AdditionalDataBuffer.WriteByte(this.ContentType);
@@ -586,14 +586,14 @@ namespace CloudStorage
               }
               // The nonce and additional data must be set on the cipher before Encrypt() encrypts, since
               // that call uses them.
-              this.Owner.bum.c.J.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), null);
+              this.Owner.bum.WriteState.Suite.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), null);
               if (this.Owner.bvj)
               {
                 this.Owner.cQ("AEAD encrypt Nonce", this.NonceBuffer.ToArray());
                 this.Owner.cQ("AEAD encrypt additional_data", this.AdditionalDataBuffer.ToArray());
-                this.Owner.cQ("AEAD encrypt Key", this.Owner.bum.c.J.GetCipherKey());
+                this.Owner.cQ("AEAD encrypt Key", this.Owner.bum.WriteState.Suite.GetCipherKey());
               }
-              this.EncryptedPayload = this.Owner.bum.c.J.Encrypt(this.Payload);
+              this.EncryptedPayload = this.Owner.bum.WriteState.Suite.Encrypt(this.Payload);
               this.Owner.cQ("AEAD encrypted data+tag", this.EncryptedPayload);
               if (this.Owner.bvp)
               {
@@ -627,21 +627,21 @@ namespace CloudStorage
               // For a non-stream cipher when the session flag HasExplicitIv() is set, a random block of
               // BlockSize bytes is written ahead of the payload; it must come before the payload
               // so it is encrypted as the first block.
-              if (!this.Owner.bum.c.J.IsStreamCipher() && this.Owner.bum.HasExplicitIv())
+              if (!this.Owner.bum.WriteState.Suite.IsStreamCipher() && this.Owner.bum.HasExplicitIv())
               {
                 this.Padding = HashFactory.mm(this.BlockSize);
                 this.PlaintextBuffer.Write(this.Padding);
                 this.Padding = null;
               }
               this.PlaintextBuffer.Write(this.Payload);
-              this.MacSequence = this.Owner.bum.c.S();
+              this.MacSequence = this.Owner.bum.WriteState.NextSequence();
               // The MAC is computed over the unpadded payload with the sequence number taken just
               // before, and is appended to the plaintext buffer before padding, so padding covers
               // payload plus MAC.
               this.Owner.H(this.Payload, this.PlaintextBuffer, this.MacSequence, this.ContentType);
               // Stream ciphers (IsStreamCipher() true) take no padding; only block ciphers reach the padding
               // step.
-              if (!this.Owner.bum.c.J.IsStreamCipher())
+              if (!this.Owner.bum.WriteState.Suite.IsStreamCipher())
               {
                 this.Remainder = this.PlaintextBuffer.GetLength();
                 // Block padding: pad so that total plus one length byte is a multiple of the block
@@ -665,7 +665,7 @@ namespace CloudStorage
               }
               this.PlainBlock = this.PlaintextBuffer.ToArray();
               this.Owner.cQ("Plain", this.PlainBlock);
-              this.EncryptedBlock = this.Owner.bum.c.J.Encrypt(this.PlainBlock);
+              this.EncryptedBlock = this.Owner.bum.WriteState.Suite.Encrypt(this.PlainBlock);
               this.Owner.cQ("Encrypted", this.EncryptedBlock);
               this.OutputRecord.WriteUInt16(this.EncryptedBlock.Length);
               this.OutputRecord.Write(this.EncryptedBlock);

@@ -294,7 +294,7 @@ namespace CloudStorage
 		public CipherSuiteNames GetKeySchedule()
 		{
 			// PreviousContext must already be set, which happens on the first SwitchReadContext.
-			return PreviousContext.iir.J;
+			return PreviousContext.ReadState.Suite;
 		}
 		
 		public byte[] GetClientHandshakeSecret()
@@ -714,11 +714,11 @@ namespace CloudStorage
 			if (PreviousContext == null)
 				PreviousContext = SecurityContext;
 			// iir is shared before D copies the rest of SecurityContext.
-			PreviousContext.iir = SecurityContext.iir;
-			PreviousContext.iir.v();
+			PreviousContext.ReadState = SecurityContext.ReadState;
+			PreviousContext.ReadState.Activate();
 			ReportSslStatus("ChangeCipherSpec message received. Switching read context");
 			PreviousContext.CopyFrom(SecurityContext);
-			PreviousContext.Vy();
+			PreviousContext.SetPrfHashId();
 		}
 		
 		// derives the TLS 1.3 client and server traffic secrets, the exporter secret

@@ -6,9 +6,9 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.j.K();
+            Owner.bun.KeyAgreement.K();
             // The public key is written with a length prefix taken from its own byte count.
-            Bytes=Owner.bun.j.uc();Index=Bytes.Length;
+            Bytes=Owner.bun.KeyAgreement.uc();Index=Bytes.Length;
             KeyExchangeWriter=Owner.ja(16);
             KeyExchangeWriter.WriteUInt8(Index);KeyExchangeWriter.Write(Bytes);
             awaiter=Owner.jQ(KeyExchangeWriter).GetAwaiter();
@@ -24,7 +24,7 @@ namespace CloudStorage {
           Owner.ReportSslStatus("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
           // The value from uQ() is passed to Iy unchanged here, while the DH path passes it
           // through CryptoUtils.F first.
-          Buffer=Owner.bun.j.uQ();
+          Buffer=Owner.bun.KeyAgreement.uQ();
           Owner.Iy(Buffer);
           Owner.Ia(Buffer);
         }catch(System.Exception ex) {State=-2;Bytes=null;KeyExchangeWriter=null;Buffer=null;Builder.SetException(ex);return;}
@@ -46,8 +46,8 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.j.K();
-            PublicKey=Owner.bun.j.ut();
+            Owner.bun.KeyAgreement.K();
+            PublicKey=Owner.bun.KeyAgreement.ut();
             KeyExchangeWriter=Owner.ja(16);
             // An odd-length public key has its first byte dropped, so only Length-1 bytes are
             // written after the length prefix; even-length keys go out whole.
@@ -69,9 +69,9 @@ namespace CloudStorage {
           }
           awaiter.GetResult();
           Owner.ReportSslStatus("ClientKeyExchange message with Diffie-Hellman public key sent");
-          PreMasterSecret=Owner.bun.j.uQ();
+          PreMasterSecret=Owner.bun.KeyAgreement.uQ();
           // Iy receives the transformed secret, but Ia receives the raw one.
-          Owner.Iy(CryptoUtils.F(PreMasterSecret));
+          Owner.Iy(CryptoUtils.StripLeadingZeros(PreMasterSecret));
           Owner.Ia(PreMasterSecret);
         }catch(System.Exception ex) {State=-2;PublicKey=null;KeyExchangeWriter=null;PreMasterSecret=null;Builder.SetException(ex);return;}
         State=-2;PublicKey=null;KeyExchangeWriter=null;PreMasterSecret=null;Builder.SetResult();
@@ -121,8 +121,8 @@ namespace CloudStorage {
               if(Owner.bun.IsTls12()) {
                 UseRsa=Owner.bun.LocalCertificate.KeyType()==1;
                 HashName="sha1";
-                if(UseRsa&&Owner.bun.iio==1)HashName="sha256";
-                if(UseRsa&&Owner.bun.iio==2)HashName="sha384";
+                if(UseRsa&&Owner.bun.PrfHashId==1)HashName="sha256";
+                if(UseRsa&&Owner.bun.PrfHashId==2)HashName="sha384";
                 SignatureWriter.Write(ClientHandshake.IO(string.Concat(HashName,UseRsa?"-rsa":"-dsa")));
                 HashName=null;
               }else if(Owner.bun.IsTls13()) {SignatureWriter.WriteUInt16(Owner.bun.LocalSignatureScheme);}

@@ -6,7 +6,7 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>The cipher state of one direction of a TLS connection: its suite (J), keys, sequence number and compression.</summary>
 	internal sealed class ConnectionContext2 {
-		public CipherSuiteNames J;
+		public CipherSuiteNames Suite;
 		public byte[] Key = Constants.NoBytes, Iv = Constants.NoBytes, MacKey = Constants.NoBytes, StaticIv = Constants.NoBytes;
 		private readonly bool encrypting;
 		private long sequence;
@@ -16,32 +16,32 @@ namespace CloudStorage {
 
 		public ConnectionContext2(bool encrypting) { this.encrypting = encrypting; }
 		/// <summary>Takes the suite of a code (a fresh, unkeyed cipher).</summary>
-		public void v(int code) {
-			J = CipherSuiteNames.ForCode(code, encrypting);
-			if (J == null) throw new ApiException(276, "Unsupported cipher suite: " + CipherSuiteNames.GetNameOrCode(code));
+		public void SelectSuite(int code) {
+			Suite = CipherSuiteNames.ForCode(code, encrypting);
+			if (Suite == null) throw new ApiException(276, "Unsupported cipher suite: " + CipherSuiteNames.GetNameOrCode(code));
 			active = false;
 		}
-		public void H(CipherSuiteNames suite) { v(suite.GetCode()); }
+		public void SelectSuiteOf(CipherSuiteNames suite) { SelectSuite(suite.GetCode()); }
 		/// <summary>Sets the compression method.</summary>
-		public void S(int method) { compression = method; }
+		public void SetCompression(int method) { compression = method; }
 		/// <summary>The sequence number of the next record.</summary>
-		public long S() { return sequence++; }
-		public int g() { return compression; }
+		public long NextSequence() { return sequence++; }
+		public int GetCompression() { return compression; }
 		/// <summary>Whether records are protected once the keys are active.</summary>
-		public void g(bool value) { protection = value; }
+		public void SetProtection(bool value) { protection = value; }
 		/// <summary>The AEAD implicit (TLS 1.2) or static (TLS 1.3) IV.</summary>
-		public byte[] W() { return StaticIv; }
+		public byte[] GetStaticIv() { return StaticIv; }
 		/// <summary>Keys the suite and starts counting records from 0.</summary>
-		public void v() {
-			if (J == null) throw new ApiException(276, "No cipher suite was negotiated.");
-			J.Init(Key, Iv, MacKey, StaticIv);
+		public void Activate() {
+			if (Suite == null) throw new ApiException(276, "No cipher suite was negotiated.");
+			Suite.Init(Key, Iv, MacKey, StaticIv);
 			sequence = 0;
 			active = protection;
 		}
-		public bool Active() { return active && J != null; }
+		public bool Active() { return active && Suite != null; }
 		public ConnectionContext2 Copy() {
 			var c = new ConnectionContext2(encrypting) { Key = Key, Iv = Iv, MacKey = MacKey, StaticIv = StaticIv, compression = compression, protection = protection };
-			if (J != null) c.v(J.GetCode());
+			if (Suite != null) c.SelectSuite(Suite.GetCode());
 			return c;
 		}
 	}
@@ -56,18 +56,18 @@ namespace CloudStorage {
 		/// <summary>The session id.</summary>
 		public byte[] SessionId;
 		/// <summary>The read (iir) and write (c) cipher states.</summary>
-		public ConnectionContext2 iir = new ConnectionContext2(false), c = new ConnectionContext2(true);
+		public ConnectionContext2 ReadState = new ConnectionContext2(false), WriteState = new ConnectionContext2(true);
 		/// <summary>True once a HelloRetryRequest was sent or received.</summary>
-		public bool iiw;
+		public bool HelloRetried;
 		/// <summary>The key exchange.</summary>
-		public HandshakeHashContext j;
+		public HandshakeHashContext KeyAgreement;
 		/// <summary>True on the client side.</summary>
 		public bool IsClient;
 
 		/// <summary>True for a TLS 1.3 version number (0x0304 or a draft 0x7Fxx).</summary>
 		public static bool IsTls13Version(short version) { return version == 772 || (version & 0xFF00) == 0x7F00; }
 		/// <summary>A number's bytes without leading zeros.</summary>
-		public static byte[] F(byte[] value) {
+		public static byte[] StripLeadingZeros(byte[] value) {
 			if (value == null) return Constants.NoBytes;
 			int i = 0;
 			while (i < value.Length - 1 && value[i] == 0) i++;
@@ -101,10 +101,10 @@ namespace CloudStorage {
 		public byte[] RetryCookie;
 		public int RetryGroup;
 		/// <summary>The PRF hash selector (1 SHA-256, 2 SHA-384), the peer's and our signature scheme, the certificate request context.</summary>
-		public int iio, PeerSignatureScheme, LocalSignatureScheme;
+		public int PrfHashId, PeerSignatureScheme, LocalSignatureScheme;
 		public byte[] CertificateRequestContext;
 		/// <summary>True when the peer asked for our certificate.</summary>
-		public bool x;
+		public bool CertificateRequested;
 		private RSAParameters? tempRsa;
 
 		public TlsContext() { }
@@ -117,26 +117,26 @@ namespace CloudStorage {
 		public bool IsTls12() { return Version == 771; }
 		public bool IsTls13() { return IsTls13Version(Version); }
 		/// <summary>True while records are encrypted when written (uz) and read (Vk).</summary>
-		public bool uz() { return c.Active(); }
-		public bool Vk() { return iir.Active(); }
+		public bool WritesEncrypted() { return WriteState.Active(); }
+		public bool ReadsEncrypted() { return ReadState.Active(); }
 		/// <summary>True when an RSA export key exchange needs a temporary key.</summary>
-		public bool Vd() { return iir.J != null && iir.J.IsExport(); }
+		public bool IsExportSuite() { return ReadState.Suite != null && ReadState.Suite.IsExport(); }
 
 		/// <summary>Copies another context's state into this one.</summary>
 		public void CopyFrom(TlsContext other) {
 			if (other == this) return;
-			Version = other.Version; OfferedVersion = other.OfferedVersion; ServerRandom = other.ServerRandom; ClientRandom = other.ClientRandom; SessionId = other.SessionId; iir = other.iir; c = other.c; iiw = other.iiw; j = other.j; IsClient = other.IsClient;
+			Version = other.Version; OfferedVersion = other.OfferedVersion; ServerRandom = other.ServerRandom; ClientRandom = other.ClientRandom; SessionId = other.SessionId; ReadState = other.ReadState; WriteState = other.WriteState; HelloRetried = other.HelloRetried; KeyAgreement = other.KeyAgreement; IsClient = other.IsClient;
 			MasterSecret = other.MasterSecret; Psk = other.Psk; ExporterSecret = other.ExporterSecret; PeerCertificate = other.PeerCertificate; LocalCertificate = other.LocalCertificate; ClientTrafficKey = other.ClientTrafficKey; ClientTrafficIv = other.ClientTrafficIv; ServerTrafficKey = other.ServerTrafficKey; ServerTrafficIv = other.ServerTrafficIv;
-			RetryCookie = other.RetryCookie; RetryGroup = other.RetryGroup; iio = other.iio; PeerSignatureScheme = other.PeerSignatureScheme; LocalSignatureScheme = other.LocalSignatureScheme; CertificateRequestContext = other.CertificateRequestContext; x = other.x; tempRsa = other.tempRsa;
+			RetryCookie = other.RetryCookie; RetryGroup = other.RetryGroup; PrfHashId = other.PrfHashId; PeerSignatureScheme = other.PeerSignatureScheme; LocalSignatureScheme = other.LocalSignatureScheme; CertificateRequestContext = other.CertificateRequestContext; CertificateRequested = other.CertificateRequested; tempRsa = other.tempRsa;
 		}
 		/// <summary>Settles what follows from the suite: the PRF hash selector.</summary>
-		public void Vy() {
-			CipherSuiteNames suite = iir.J ?? c.J;
-			iio = suite == null ? 0 : suite.GetPrfHash() == "SHA384" ? 2 : suite.GetPrfHash() == "SHA256" ? 1 : 0;
+		public void SetPrfHashId() {
+			CipherSuiteNames suite = ReadState.Suite ?? WriteState.Suite;
+			PrfHashId = suite == null ? 0 : suite.GetPrfHash() == "SHA384" ? 2 : suite.GetPrfHash() == "SHA256" ? 1 : 0;
 		}
 
 		// ---- keys by side ----
-		private ConnectionContext2 Side(bool client) { return client == IsClient ? c : iir; }
+		private ConnectionContext2 Side(bool client) { return client == IsClient ? WriteState : ReadState; }
 		/// <summary>The client's write key and IV.</summary>
 		public void SetClientKey(byte[] key, byte[] iv) { Side(true).Key = key; Side(true).Iv = iv; }
 		/// <summary>The server's write key and IV.</summary>
@@ -147,14 +147,14 @@ namespace CloudStorage {
 		public void SetStaticIvs(byte[] clientIv, byte[] serverIv) { Side(true).StaticIv = clientIv; Side(false).StaticIv = serverIv; }
 		/// <summary>The suite keyed for one side's finished key (TLS 1.3 Finished).</summary>
 		public CipherSuiteNames GetFinishedSuite(bool ours) {
-			ConnectionContext2 side = ours ? c : iir;
-			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.GetCode(), false);
+			ConnectionContext2 side = ours ? WriteState : ReadState;
+			CipherSuiteNames s = CipherSuiteNames.ForCode(side.Suite.GetCode(), false);
 			s.Init(Constants.NoBytes, Constants.NoBytes, side.MacKey, Constants.NoBytes);
 			return s;
 		}
 
 		// ---- PRF and hashes ----
-		private string PrfHash() { CipherSuiteNames s = iir.J ?? c.J; return s == null ? "" : s.GetPrfHash(); }
+		private string PrfHash() { CipherSuiteNames s = ReadState.Suite ?? WriteState.Suite; return s == null ? "" : s.GetPrfHash(); }
 		/// <summary>The PRF over secret and a seed that holds the label.</summary>
 		public byte[] ComputePrfFromSeed(byte[] secret, byte[] seed, int length) { return Prf(secret, seed, length, PrfHash()); }
 		/// <summary>PRF(secret, label, seed) of length bytes.</summary>
@@ -196,7 +196,7 @@ namespace CloudStorage {
 		private static byte[] Take(byte[] data, int length) { byte[] r = new byte[length]; Array.Copy(data, r, length); return r; }
 		/// <summary>The transcript hash: the suite's hash (TLS 1.2, 1.3), else MD5 and SHA-1 side by side.</summary>
 		public byte[] HashTranscript(byte[] messages) {
-			CipherSuiteNames s = iir.J ?? c.J;
+			CipherSuiteNames s = ReadState.Suite ?? WriteState.Suite;
 			if (s != null && (IsTls13() || IsTls12()) && s.GetHkdfHash().Length > 0) return HashFactory.I(IsTls13() ? s.GetHkdfHash() : (s.GetPrfHash().Length > 0 ? s.GetPrfHash() : "SHA256")).ComputeHash(messages);
 			return HashFactory.I("MD5SHA1").ComputeHash(messages);
 		}
@@ -279,13 +279,13 @@ namespace CloudStorage {
 
 		/// <summary>The strength of the key exchange in bits.</summary>
 		public int GetKeyExchangeBits() {
-			if (j != null) return j.Bits();
+			if (KeyAgreement != null) return KeyAgreement.Bits();
 			PublicKeyInfo key = PeerCertificate == null || PeerCertificate.Entry() == null ? null : PeerCertificate.Entry().PublicKey();
 			return key == null ? 0 : key.KeyBits();
 		}
 		/// <summary>The session of this context, to resume.</summary>
 		public SessionState ToSession() {
-			return new SessionTicket { Id = SessionId, MasterSecret = MasterSecret, Version = Version, Suite = iir.J == null ? 0 : iir.J.GetCode() };
+			return new SessionTicket { Id = SessionId, MasterSecret = MasterSecret, Version = Version, Suite = ReadState.Suite == null ? 0 : ReadState.Suite.GetCode() };
 		}
 	}
 }
