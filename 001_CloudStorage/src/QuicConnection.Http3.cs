@@ -32,7 +32,7 @@ namespace CloudStorage {
 		/// <summary>The charset of the text sent on streams.</summary>
 		public string asv { get { return C(); } set { e(value); } }
 		/// <summary>Connects to host:port.</summary>
-		public Task r(string host, int port) { return SendControlAsync(host, port); }
+		public Task r(string host, int port) { return ConnectAsync(host, port); }
 		/// <summary>Opens a unidirectional stream.</summary>
 		public long I() { return OpenUnidirectionalStream(); }
 		/// <summary>Opens a request stream (bidirectional by UseBidirectionalStream).</summary>
@@ -42,7 +42,7 @@ namespace CloudStorage {
 		/// <summary>Sends without waiting for the stream to drain.</summary>
 		public Task e(long streamId, byte[] data, int offset, int length, bool fin) { return SendStreamSegmentAsync(streamId, data, offset, length, fin); }
 		/// <summary>Closes a stream with an application error code.</summary>
-		public Task D(long streamId, long code) { return SendMaxStreamDataAsync(streamId, code); }
+		public Task D(long streamId, long code) { return CloseStreamAsync(streamId, code); }
 		/// <summary>The connection's initial receive window (initial_max_data that this side gives).</summary>
 		public long GetInitialMaxData() { return initialMaxData; }
 		/// <summary>The open streams.</summary>

@@ -91,7 +91,7 @@ namespace CloudStorage
 		{
 			if (connect)
 			{
-				await SendControlAsync(GetRemoteHostName(), GetRemotePort());
+				await ConnectAsync(GetRemoteHostName(), GetRemotePort());
 			}
 			else
 			{
@@ -165,14 +165,14 @@ namespace CloudStorage
 			}
 		}
 
-		public async Task SendMaxStreamDataAsync(long streamId, long code)
+		public async Task CloseStreamAsync(long streamId, long code)
 		{
 			currentStreamId = streamId;
 			errorCode = code;
 			await RunActionAsync(4);
 		}
 
-		public async Task SendControlAsync(string host, int port)
+		public async Task ConnectAsync(string host, int port)
 		{
 			if (IsConnected()) return;
 			SetRemoteHost(host);

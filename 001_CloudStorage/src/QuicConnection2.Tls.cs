@@ -17,7 +17,7 @@ namespace CloudStorage {
 			return Task.FromResult(0);
 		}
 		void IQuicConnection.OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept) {
-			OnRequestHeader(data, label, name, value, accept);
+			OnServerAuthentication(data, label, name, value, accept);
 		}
 		void IQuicConnection.OnMessage(string message) { OnDebugMessage(message); }
 
@@ -26,8 +26,8 @@ namespace CloudStorage {
 		bool IQuicConnection.ShouldLogRtt() { return IsRttLogEnabled(); }
 		bool IQuicConnection.ShouldLogLoss() { return IsLossLogEnabled(); }
 		bool IQuicConnection.ShouldLogReceived() { return IsReceivedLogEnabled(); }
-		bool IQuicConnection.IsClient() { return IsServerRole(); }
-		int IQuicConnection.GetLocalStreamLimit() { return GetMaxPacketSize(); }
+		bool IQuicConnection.IsClient() { return IsClient(); }
+		int IQuicConnection.GetLocalStreamLimit() { return GetAckDelayExponent(); }
 		long IQuicConnection.GetMaxWindow() { return GetConnectionReceiveWindow(); }
 		bool IQuicConnection.IsAppDataReady() { return IsReadyForData(); }
 		bool IQuicConnection.IsOneRttKeyReady() { return IsHandshakeDone(); }

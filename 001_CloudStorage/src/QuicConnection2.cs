@@ -131,11 +131,11 @@ namespace CloudStorage
         {
             return state == 4;
         }
-        public void SetServerName(string serverName)
+        public void LogHandshake(string serverName)
         {
             this.tls.Log(serverName);
         }
-        public int GetMaxPacketSize()
+        public int GetAckDelayExponent()
         {
             return localParams.AckDelayExponent;
         }
@@ -163,7 +163,7 @@ namespace CloudStorage
         public long OpenBidirectionalStream()
         {
             QuicStream stream;
-            stream = streams.OpenLocalStream(useBidirectionalStream, this.IsServerRole());
+            stream = streams.OpenLocalStream(useBidirectionalStream, this.IsClient());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
@@ -172,7 +172,7 @@ namespace CloudStorage
         }
         public long OpenUnidirectionalStream()
         {
-            QuicStream stream = streams.OpenLocalStream(false, this.IsServerRole());
+            QuicStream stream = streams.OpenLocalStream(false, this.IsClient());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
@@ -324,7 +324,7 @@ namespace CloudStorage
 
             return "";
         }
-        protected internal bool IsServerRole()
+        protected internal bool IsClient()
         {
             return transport == null;
         }
@@ -335,7 +335,7 @@ namespace CloudStorage
                 PacketBuffer2 buffer = new PacketBuffer2(datagram);
                 SetRemoteHost(remoteHost);
                 this.SetRemotePort(remotePort);
-                if (this.IsServerRole())
+                if (this.IsClient())
                 {
                     // Packets are processed one at a time from a datagram that may hold several.
                     // Parsing stops at the first failure or queued packet, and the rest of the
@@ -744,7 +744,7 @@ namespace CloudStorage
                             FireError(1001, "Ignore CRYPTO frame in the 0RTT packet.");
                         break;
                     case 7:
-                        if (this.IsServerRole())
+                        if (this.IsClient())
                         {
                             LogVerbose("Receive NEW_TOKEN frame, ignore it");
                         }
@@ -914,7 +914,7 @@ namespace CloudStorage
                     case 30:
                         // HANDSHAKE_DONE completes the handshake and moves to connected. Here the
                         // role check is true only when no shared transport was given.
-                        if (this.IsServerRole())
+                        if (this.IsClient())
                         {
                             this.CompleteHandshake();
                             state = 4;
@@ -1415,7 +1415,7 @@ namespace CloudStorage
                     handshakeFrames.Add(new PaddingFrame2(1200 - data.Length - (handshakeAck == null ? 0 : handshakeAck.GetEncodedLength())));
                     HandshakePacket handshakePacket = BuildHandshakePacket(handshakeFrames);
                     pendingPackets.Add(handshakePacket);
-                    if (this.IsServerRole())
+                    if (this.IsClient())
                         DiscardKeys(0);
                     return;
                 case 4:
@@ -1604,7 +1604,7 @@ namespace CloudStorage
         }
         public bool IsReadyForData()
         {
-            if (this.IsServerRole())
+            if (this.IsClient())
             {
                 return this.handshakeDone || handshakeAcked;
             }
@@ -1832,7 +1832,7 @@ namespace CloudStorage
         public void OnHandshakeConfirmed()
         {
             OnKeyAvailable(2);
-            if (!this.IsServerRole())
+            if (!this.IsClient())
             {
                 this.CompleteHandshake();
             }
@@ -1981,7 +1981,7 @@ namespace CloudStorage
         public virtual void OnDebugMessage(string message)
         {
         }
-        public virtual void OnRequestHeader(byte[] data, string name, string value, string extra, bool[] flags)
+        public virtual void OnServerAuthentication(byte[] data, string name, string value, string extra, bool[] flags)
         {
         }
         public virtual void OnHeadersReceived(string id, byte[] data, string name, string value, string extra, bool[] flags)
