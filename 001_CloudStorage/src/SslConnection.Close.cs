@@ -6,7 +6,7 @@ namespace CloudStorage {
 		/// <summary>Reports an error and drops the security context: the connection can no longer be used.</summary>
 		private void J(Exception error) {
 			handshaking = false;
-			resuming = encrypting = false;
+			decrypting = encrypting = false;
 			ReportError(error);
 			DeleteContext();
 		}

@@ -71,7 +71,7 @@ namespace CloudStorage {
         /// Both are set together when the handshake finishes, and are cleared separately on
         /// shutdown.
         /// </summary>
-        bool resuming = false, encrypting = false;
+        bool decrypting = false, encrypting = false;
         bool shutting_down = false;
         bool handshaking = false;
         bool client_mode1 = true;
@@ -79,14 +79,14 @@ namespace CloudStorage {
         /// Set by DecryptReceived when the peer asks to renegotiate. ProcessReceived reads it to
         /// restart the handshake.
         /// </summary>
-        bool reset_cli_auth = false;
-        bool policy1 = false;
-        bool verify1 = true;
+        bool renegotiate_requested = false;
+        bool resume_session = false;
+        bool verify_cert = true;
         bool scheckrev1 = false;
         bool return_full_chain = false;
         bool renegotiate_allowed = true;
         CertificateOptions cert_options = new CertificateOptions();
-        int prot1 = 0, proto = 0, schannel_checkmode = 0;
+        int store_type = 0, protocols = 0, schannel_checkmode = 0;
         /// <summary>
         /// uExtraOfs counts the decrypted bytes at the start of recv_buf. total_received counts all
         /// buffered bytes, decrypted and still encrypted. While resuming, uExtraOfs &lt;=
@@ -104,7 +104,7 @@ namespace CloudStorage {
         Hashtable ht = new Hashtable(6);
         string ca_file = "";
         byte[] recv_buf = null;
-        byte[] tx1 = null;
+        byte[] send_buf = null;
         object outlock = new object();
         object inlock = new object();
         CredentialHandle cred = null;
@@ -122,10 +122,10 @@ namespace CloudStorage {
             bool set_alpn) : base(new object()) {
             client_mode1 = client_mode;
             scheckrev1 = check_server_cert;
-            prot1 = prot;
+            store_type = prot;
             host_for_SSL = smtpserver;
             schannel_checkmode = options;
-            policy1 = resumesession;
+            resume_session = resumesession;
             chain_mode = alpn_type;
             return_full_chain = set_alpn;
         }
@@ -150,7 +150,7 @@ namespace CloudStorage {
         }
 
         public void SetVerifyCertificate(bool a) {
-            verify1 = a;
+            verify_cert = a;
         }
 
         public void SetClientCertificate(Certificate2 c) {
@@ -166,7 +166,7 @@ namespace CloudStorage {
         }
 
         public void SetProtocolFlags(int a) {
-            proto = a;
+            protocols = a;
         }
 
         public void SetCallback(ISslCallback a) {
@@ -179,7 +179,7 @@ namespace CloudStorage {
         }
 
         public void SetResumeSession(bool a) {
-            policy1 = a;
+            resume_session = a;
         }
 
         public void SetReturnFullChain(bool a) {
@@ -224,7 +224,7 @@ namespace CloudStorage {
             my_storage = obj;
             recv_buf = new byte[65536];
             shutting_down = false;
-            resuming = encrypting = false;
+            decrypting = encrypting = false;
             alpn_selected = "";
             handshaking = true;
             try {
@@ -233,27 +233,27 @@ namespace CloudStorage {
                 // The cached credential is reused only when resuming is enabled and cred.j accepts
                 // the current settings. Otherwise it is disposed, so new credentials are acquired
                 // below.
-                if (policy1 && cred != null) {
-                    if (!cred.j(proto, client_mode1, verify1, scheckrev1, prot1,
+                if (resume_session && cred != null) {
+                    if (!cred.j(protocols, client_mode1, verify_cert, scheckrev1, store_type,
                     target_host, host_for_SSL, p)) {
                         cred.Dispose();
                         cred = null;
                     }
                 }
-                if (!policy1 || cred == null) {
+                if (!resume_session || cred == null) {
                     try {
                         SecHandle dh1 = null;
                         if (cred != null) {
                             cred.Dispose();
                             cred = null;
                         }
-                        dh1 = CertLib.AcquireCredentials(proto,
-                        client_mode1, verify1, scheckrev1, prot1,
+                        dh1 = CertLib.AcquireCredentials(protocols,
+                        client_mode1, verify_cert, scheckrev1, store_type,
                         target_host, host_for_SSL, p, null);
                         cred = new CredentialHandle(dh1);
-                        cred.R(proto, client_mode1, verify1, scheckrev1, prot1,
+                        cred.R(protocols, client_mode1, verify_cert, scheckrev1, store_type,
                             target_host, host_for_SSL, p);
-                        event_target.FireSSLStatus(DescribeProtocols(proto));
+                        event_target.FireSSLStatus(DescribeProtocols(protocols));
                     } catch (NSSystemException e1) {
                         throw new ServiceException(e1, 273, e1.Message);
                     }
@@ -279,7 +279,7 @@ namespace CloudStorage {
         /// </summary>
         public bool HasBufferedData()
         {
-            if (resuming) {
+            if (decrypting) {
                 return uExtraOfs > 0;
             } else if (!handshaking) {
                 return total_received > 0;
@@ -295,7 +295,7 @@ namespace CloudStorage {
         /// </summary>
         public int ReadDecrypted(byte[] sz, int _StartI, int l) {
             l = Math.Min(sz.Length - _StartI, l);
-            if (resuming) {
+            if (decrypting) {
                 l = Math.Min(uExtraOfs, l);
             } else {
                 l = Math.Min(total_received, l);
@@ -303,7 +303,7 @@ namespace CloudStorage {
             Array.Copy(recv_buf, 0, sz, _StartI, l);
             Array.Copy(recv_buf, l, recv_buf, 0, total_received - l);
             total_received -= l;
-            if (resuming) {
+            if (decrypting) {
                 uExtraOfs -= l;
             }
             // Once a shutdown has started and the last buffered byte has been read, the close
@@ -349,40 +349,40 @@ namespace CloudStorage {
                         Convert.ToString(receivedbytes) + " bytes of handshake data.");
                 }
                 bool _boolRWTemp;
-                _boolRWTemp = resuming || handshaking;
+                _boolRWTemp = decrypting || handshaking;
                 // Keeps processing while records can still be completed from the buffer. A
                 // handshake step that finishes can turn handshaking off and resuming on, so
                 // leftover application data is then decrypted in the same pass.
                 while (_boolRWTemp) {
                     // On the server side, a renegotiation request from DecryptReceived switches
                     // straight back to handshake processing inside the loop.
-                    if (reset_cli_auth && !client_mode1) {
+                    if (renegotiate_requested && !client_mode1) {
                         handshaking = true;
-                        reset_cli_auth = false;
+                        renegotiate_requested = false;
                     }
                     if (handshaking) {
                         _boolRWTemp = ProcessHandshake();
-                    } else if (resuming) {
+                    } else if (decrypting) {
                         _boolRWTemp = DecryptReceived();
                     }
                 }
             }
             // On the client side, renegotiation sends a new hello after the loop ends, and
             // incoming data is then treated as handshake data.
-            if (reset_cli_auth) {
+            if (renegotiate_requested) {
                 if (client_mode1) {
                     InitiateHandshake();
                 }
                 handshaking = true;
-                reset_cli_auth = false;
+                renegotiate_requested = false;
             }
             // Outside a handshake, buffered bytes are offered to the transport. While resuming
             // only decrypted bytes are offered; otherwise all bytes are offered. AL returns how
             // many it took, and that many are removed from the front of the buffer.
             if (!handshaking) {
-                _Retcode = resuming ? uExtraOfs : total_received;
+                _Retcode = decrypting ? uExtraOfs : total_received;
                 _Retcode = my_storage.AL(recv_buf, 0, _Retcode);
-                if (resuming) {
+                if (decrypting) {
                     uExtraOfs = uExtraOfs - _Retcode;
                 }
                 total_received = total_received - _Retcode;
@@ -413,15 +413,15 @@ namespace CloudStorage {
                     // three records: 16384, 16384 and 7232 bytes.
                     while (l > 0) {
                         _nextchunk = Math.Min(l, max_message);
-                        Array.Copy(sz, _StartI, tx1, headers, _nextchunk);
+                        Array.Copy(sz, _StartI, send_buf, headers, _nextchunk);
                         _encrlen = 0;
                         try {
-                            _encrlen = SSLSockFilter.Encrypt(tx1, headers,
+                            _encrlen = SSLSockFilter.Encrypt(send_buf, headers,
                             trailers, _nextchunk, hSA);
                         } catch (NSSystemException e2) {
                             throw new ServiceException(e2, 283, e2.Message);
                         }
-                        my_storage.Au(tx1, 0, _encrlen, 1, _nextchunk);
+                        my_storage.Au(send_buf, 0, _encrlen, 1, _nextchunk);
                         // params1 selects what is passed to sX for each chunk: 2 passes a copy of
                         // the plaintext chunk, 3 passes null, and any other value calls nothing.
                         if (params1 == 2) {
@@ -501,7 +501,7 @@ namespace CloudStorage {
             bool server_side = !client_mode1;
             string calling = client_mode1 ? "server" : "client";
             // A server asks for a client certificate only when verification is on.
-            bool mutual_auth = server_side && verify1;
+            bool mutual_auth = server_side && verify_cert;
             if (mutual_auth) {
                 reqattr = reqattr | ASC_REQ_MUTUAL_AUTH;
             }
@@ -578,7 +578,7 @@ namespace CloudStorage {
             if (_Retcode == SEC_E_OK) {
                 // A client always checks the server certificate. A server checks the client
                 // certificate only when verification is on.
-                bool check_cert = server_side ? verify1 : true;
+                bool check_cert = server_side ? verify_cert : true;
                 if (check_cert) {
                     IntPtr server_cert_ctx = IntPtr.Zero;
                     string status_text = null;
@@ -729,7 +729,7 @@ namespace CloudStorage {
                 // This point is reached only on SEC_E_OK. Buffer sizes must be queried before
                 // CompleteHandshake lets the caller send encrypted data.
                 handshaking = false;
-                resuming = encrypting = true;
+                decrypting = encrypting = true;
                 event_target.FireSSLStatus(GetConnectionInfo());
                 QueryStreamSizes();
                 CompleteHandshake(null);
@@ -792,7 +792,7 @@ namespace CloudStorage {
             // drained.
             if (_Retcode == SEC_I_CONTEXT_EXPIRED) {
                 shutting_down = true;
-                resuming = false;
+                decrypting = false;
                 event_target.FireSSLStatus("Remote end signaled end of session.");
                 if (encrypting) {
                     SendCloseNotify();
@@ -801,7 +801,7 @@ namespace CloudStorage {
                 // Renegotiation is either accepted by setting the flag that ProcessReceived acts
                 // on, or refused with a NO_RENEGOTIATION alert while keeping the connection open.
                 if (renegotiate_allowed) {
-                    reset_cli_auth = true;
+                    renegotiate_requested = true;
                 } else {
                     event_target.FireSSLStatus(
                         "Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
@@ -817,7 +817,7 @@ namespace CloudStorage {
             }
             SSLSockFilter.LocateData(recv_buf, BuffInfoList, ref uExtraOfs, ref total_received);
             // Loops only while still decrypting and undecrypted bytes remain.
-            return resuming && total_received > uExtraOfs;
+            return decrypting && total_received > uExtraOfs;
         }
 
         /// <summary>
@@ -971,7 +971,7 @@ namespace CloudStorage {
             trailers = Sizes.cbTrailer;
             try {
                 // The send buffer holds one full record: header, maximum message and trailer.
-                tx1 = new byte[headers + max_message + trailers];
+                send_buf = new byte[headers + max_message + trailers];
             } catch (SystemException e4) {
                 Fail(e4);
             }
