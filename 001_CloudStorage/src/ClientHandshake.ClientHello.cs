@@ -325,18 +325,18 @@ namespace CloudStorage {
 				}
 				HandshakeHashContext KeyShareState;
 				if (ClientHandshake.fx(SelectedGroup)) {
-					KeyShareState = HandshakeHashContext.W();
+					KeyShareState = HandshakeHashContext.CreateEcdh();
 					EcdhKeyExchange KeyExchange = (EcdhKeyExchange)KeyShareState;
-					KeyExchange.C(SelectedGroup, true);
-					KeyExchange.n();
+					KeyExchange.SelectGroup(SelectedGroup, true);
+					KeyExchange.NewKeyPair();
 					KeyExchange = null;
 				} else {
-					KeyShareState = HandshakeHashContext.g();
-					KeyShareState.l(false, SelectedGroup, true);
+					KeyShareState = HandshakeHashContext.CreateDh();
+					KeyShareState.UseNamedGroup(false, SelectedGroup, true);
 				}
 				bun.KeyAgreement = KeyShareState;
 				cQ("selectedKeyShare", SelectedKeyShare);
-				bun.KeyAgreement.uj(SelectedKeyShare);
+				bun.KeyAgreement.SetPeerKey(SelectedKeyShare);
 				SelectedKeyShare = null;
 				KeyShareState = null;
 			} else if (CipherSuite.IsEllipticCurve()) {
@@ -344,7 +344,7 @@ namespace CloudStorage {
 				// Suites for which IsFixedEllipticCurve() holds take the group from the certificate's own key. Other
 				// suites use the first group shared with the client.
 				if (CipherSuite.IsFixedEllipticCurve()) {
-					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).fco);
+					ServerGroup = EcdhKeyExchange.GroupOfCurve(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).CurveCode);
 				} else if (MatchedPeerGroups.Count == 0) {
 					await cM(2, 40);
 					throw new ApiException(278, "Could not agree on a group");
@@ -353,8 +353,8 @@ namespace CloudStorage {
 					ServerGroup = (int)MatchedPeerGroups[0];
 				}
 				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(ServerGroup));
-				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.W();
-				((EcdhKeyExchange)ServerKeyExchange).C(ServerGroup, false);
+				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.CreateEcdh();
+				((EcdhKeyExchange)ServerKeyExchange).SelectGroup(ServerGroup, false);
 				bun.KeyAgreement = ServerKeyExchange;
 				ServerKeyExchange = null;
 			}

@@ -540,7 +540,7 @@ namespace CloudStorage
                                         for (GroupIndex = 0; GroupIndex < Engine.bvu.Count; KeyShareGroup = null, GroupIndex++)
                                         {
                                             KeyShareGroup = (HandshakeHashContext)Engine.bvu[GroupIndex];
-                                            if (KeyShareGroup.v() == GroupId)
+                                            if (KeyShareGroup.GetGroup() == GroupId)
                                             {
                                                 Engine.bun.KeyAgreement = KeyShareGroup;
                                                 break;
@@ -572,7 +572,7 @@ namespace CloudStorage
                         if (!HelloRetryRequested)
                         {
                             Engine.cQ("group_key", KeyExchangeKey);
-                            Engine.bun.KeyAgreement.uj(KeyExchangeKey);
+                            Engine.bun.KeyAgreement.SetPeerKey(KeyExchangeKey);
                             Engine.pf();
                         }
                         KeyExchangeKey = null;

@@ -5,8 +5,8 @@ namespace CloudStorage {
             // Cleared first so that, unless it is set again before the check below, the early
             // secret is extracted from the zero block.
             SecurityContext.Psk = null;
-            SecurityContext.KeyAgreement.uE();
-            byte[] sharedSecret = SecurityContext.KeyAgreement.uX();
+            SecurityContext.KeyAgreement.ComputeSecret();
+            byte[] sharedSecret = SecurityContext.KeyAgreement.GetSecret();
             LogHexDump("dhSecret", sharedSecret);
             SecurityContext.SetPrfHashId();
             CipherSuiteNames suite = SecurityContext.ReadState.Suite;
@@ -168,13 +168,13 @@ namespace CloudStorage {
             // one. An empty key raises 276 without a certificate and 278 with one.
             byte[] publicKey = reader.ReadBytes(reader.ReadInt16());
             if (publicKey.Length != 0) {
-                SecurityContext.KeyAgreement.uj(publicKey);
+                SecurityContext.KeyAgreement.SetPeerKey(publicKey);
             }
             else {
                 if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
                 throw new ApiException(278, "Certificates with Fixed Diffie-Hellman keys not supported at this time");
             }
-            byte[] preMasterSecret = SecurityContext.KeyAgreement.uQ();
+            byte[] preMasterSecret = SecurityContext.KeyAgreement.GetPreMasterSecret();
             // Unlike the ECDH path, the DH secret passes through TlsContext.F before the master
             // secret is set.
             this.SetMasterSecret(TlsContext.StripLeadingZeros(preMasterSecret));
@@ -187,7 +187,7 @@ namespace CloudStorage {
             int keyLength = reader.ReadUInt8() & 255;
             byte[] publicKey = reader.ReadBytes(keyLength);
             if (publicKey.Length != 0) {
-                SecurityContext.KeyAgreement.uj(publicKey);
+                SecurityContext.KeyAgreement.SetPeerKey(publicKey);
             }
             else {
                 if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
@@ -198,9 +198,9 @@ namespace CloudStorage {
             // the secret is computed.
             if (SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 14 || SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 13) {
                 ServerKey serverKey = ChainValidator.EcKeyOf(Certificate);
-                ((IKeyExchange) (object) (SecurityContext.KeyAgreement)).n(serverKey);
+                ((IKeyExchange) (object) (SecurityContext.KeyAgreement)).UseStaticKey(serverKey);
             }
-            preMasterSecret = SecurityContext.KeyAgreement.uQ();
+            preMasterSecret = SecurityContext.KeyAgreement.GetPreMasterSecret();
             this.SetMasterSecret(preMasterSecret);
             ClearBuffer(preMasterSecret);
         }
@@ -295,18 +295,18 @@ namespace CloudStorage {
                     if (sendShare) {
                         KeyExchange keyExchange; IKeyExchange ecdh;
                         if (IsSupportedNamedGroup(groupId)) {
-                            keyExchange = KeyExchange.W();
+                            keyExchange = KeyExchange.CreateEcdh();
                             ecdh = (IKeyExchange) (object) keyExchange;
-                            ecdh.C(groupId, true);
-                            ecdh.n();
+                            ecdh.SelectGroup(groupId, true);
+                            ecdh.NewKeyPair();
                         } else {
-                            keyExchange = KeyExchange.H();
-                            keyExchange.l(false, groupId, true);
+                            keyExchange = KeyExchange.CreateServerDh();
+                            keyExchange.UseNamedGroup(false, groupId, true);
                         }
                         KeyExchanges.Add(keyExchange);
                         // Each share is a group id, a two-byte key length, then the key.
                         keyShares.WriteUInt16(groupId);
-                        byte[] publicKey = keyExchange.ut();
+                        byte[] publicKey = keyExchange.GetKeyShare();
                         keyShares.WriteUInt16(publicKey.Length);
                         keyShares.Write(publicKey);
                         LogHexDump("send keyshare pbk", publicKey);

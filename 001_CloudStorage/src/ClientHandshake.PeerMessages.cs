@@ -79,10 +79,10 @@ namespace CloudStorage
             // types.
             if (bun.ReadState.Suite.GetKeyExchangeKind() == 13 || bun.ReadState.Suite.GetKeyExchangeKind() == 14)
             {
-                HandshakeHashContext keyHolder = HandshakeHashContext.W();
+                HandshakeHashContext keyHolder = HandshakeHashContext.CreateEcdh();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
                 CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.PeerCertificate);
-                keyParams.D(certWrapper);
+                keyParams.UsePeerCertificate(certWrapper);
                 bun.KeyAgreement = keyHolder;
                 keyHolder = null;
                 keyParams = null;
@@ -293,7 +293,7 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnServerEcdhKeyExchange(ByteReader reader, int index)
         {
-            HandshakeHashContext group = HandshakeHashContext.W();
+            HandshakeHashContext group = HandshakeHashContext.CreateEcdh();
             int startPosition = reader.GetPosition();
             byte curveType = reader.ReadUInt8();
             if (curveType == 3)
@@ -302,8 +302,8 @@ namespace CloudStorage
                 ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(namedCurve));
                 byte[] pointBytes = reader.ReadBytes(reader.ReadUInt8() & 255);
                 EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
-                ecParams.C(namedCurve, false);
-                ecParams.uj(pointBytes);
+                ecParams.SelectGroup(namedCurve, false);
+                ecParams.SetPeerKey(pointBytes);
                 pointBytes = null;
                 ecParams = null;
             }
@@ -369,14 +369,14 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnServerDhKeyExchange(ByteReader reader, int index)
         {
-            HandshakeHashContext dhParams = HandshakeHashContext.H();
+            HandshakeHashContext dhParams = HandshakeHashContext.CreateServerDh();
             int startPosition = reader.GetPosition();
-            dhParams.e(reader.ReadBytes(reader.ReadInt16()));
-            dhParams.v(reader.ReadBytes(reader.ReadInt16()));
-            dhParams.uj(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetPrime(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetGenerator(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetPeerKey(reader.ReadBytes(reader.ReadInt16()));
             // p is a byte array, so Length * 8 is its bit size; e.g. 128 bytes gives 1024 bits,
             // which passes. bvg skips the check.
-            if (!bvg && dhParams.p().Length * 8 < 1024)
+            if (!bvg && dhParams.GetPrime().Length * 8 < 1024)
             {
                 // An alert is sent before throwing so the peer learns why the handshake stopped.
                 await cM(2, 47);

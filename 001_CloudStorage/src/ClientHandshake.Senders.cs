@@ -244,13 +244,13 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						this.HashContext = HandshakeHashContext.g();
-						this.HashContext.l(Owner.bun.ReadState.Suite.IsExport(), Owner.bvh, false);
+						this.HashContext = HandshakeHashContext.CreateDh();
+						this.HashContext.UseNamedGroup(Owner.bun.ReadState.Suite.IsExport(), Owner.bvh, false);
 						// Each of prime, generator and public value is written with a two-byte
 						// length. The +6 in the capacity covers those three prefixes.
-						Prime = CryptoUtils.StripLeadingZeros(this.HashContext.p());
-						Generator = this.HashContext.r();
-						PublicKey = CryptoUtils.StripLeadingZeros(this.HashContext.uc());
+						Prime = CryptoUtils.StripLeadingZeros(this.HashContext.GetPrime());
+						Generator = this.HashContext.GetGenerator();
+						PublicKey = CryptoUtils.StripLeadingZeros(this.HashContext.GetPublicKey());
 						ParamsMessage = new ByteReader(Prime.Length + Generator.Length + PublicKey.Length + 6);
 						ParamsMessage.WriteUInt16(Prime.Length);
 						ParamsMessage.Write(Prime);
@@ -879,13 +879,13 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						EcdhParams = (EcdhKeyExchange)Owner.bun.KeyAgreement;
-						EcdhParams.n();
-						PublicKey = EcdhParams.uc();
+						EcdhParams.NewKeyPair();
+						PublicKey = EcdhParams.GetPublicKey();
 						ParamsMessage = new ByteReader();
 						// Curve type 3, then a two-byte curve id, then the point with a one-byte
 						// length. This layout limits the point to 255 bytes.
 						ParamsMessage.WriteUInt8(3);
-						ParamsMessage.WriteUInt16(EcdhParams.D());
+						ParamsMessage.WriteUInt16(EcdhParams.GetCurveGroup());
 						ParamsMessage.WriteUInt8(PublicKey.Length);
 						ParamsMessage.Write(PublicKey);
 						ParamsBytes = ParamsMessage.ToArray();

@@ -183,7 +183,7 @@ namespace CloudStorage
             string keyExchangeName = "";
             if (bvp)
             {
-                keyExchangeName = HostNameMatcher.GroupName(bum.KeyAgreement.v());
+                keyExchangeName = HostNameMatcher.GroupName(bum.KeyAgreement.GetGroup());
             }
             else
             {
@@ -337,8 +337,8 @@ namespace CloudStorage
                 // Extension type 51 is key_share: a group code, then a length-prefixed public key.
                 extensions.WriteUInt16(51);
                 ByteReader keyShareWriter = new ByteReader();
-                keyShareWriter.WriteUInt16(parameters.KeyAgreement.v());
-                byte[] keyBytes = parameters.KeyAgreement.ut();
+                keyShareWriter.WriteUInt16(parameters.KeyAgreement.GetGroup());
+                byte[] keyBytes = parameters.KeyAgreement.GetKeyShare();
                 keyShareWriter.WriteUInt16(keyBytes.Length);
                 keyShareWriter.Write(keyBytes);
                 extensions.WriteUInt16(keyShareWriter.GetLength());

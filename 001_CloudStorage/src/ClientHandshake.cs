@@ -790,7 +790,7 @@ namespace CloudStorage
 					}
 				}
 			} else if (keyType == 3) {
-				int curve = ChainValidator.EcKeyOf(certificate).fco;
+				int curve = ChainValidator.EcKeyOf(certificate).CurveCode;
 				for (int n = 0; n < codes.Length; n++) {
 					int code = codes[n];
 					if (curve == 0 && code == 1027) {
@@ -802,7 +802,7 @@ namespace CloudStorage
 					}
 				}
 			} else if (keyType == 4) {
-				int curve = ChainValidator.EdKeyOf(certificate).fco;
+				int curve = ChainValidator.EdKeyOf(certificate).CurveCode;
 				for (int n = 0; n < codes.Length; n++) {
 					int code = codes[n];
 					if (curve == 3 && code == 2055) {

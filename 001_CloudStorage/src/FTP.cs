@@ -6,9 +6,9 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.KeyAgreement.K();
+            Owner.bun.KeyAgreement.GenerateKeyPair();
             // The public key is written with a length prefix taken from its own byte count.
-            Bytes=Owner.bun.KeyAgreement.uc();Index=Bytes.Length;
+            Bytes=Owner.bun.KeyAgreement.GetPublicKey();Index=Bytes.Length;
             KeyExchangeWriter=Owner.ja(16);
             KeyExchangeWriter.WriteUInt8(Index);KeyExchangeWriter.Write(Bytes);
             awaiter=Owner.jQ(KeyExchangeWriter).GetAwaiter();
@@ -24,7 +24,7 @@ namespace CloudStorage {
           Owner.ReportSslStatus("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
           // The value from uQ() is passed to Iy unchanged here, while the DH path passes it
           // through CryptoUtils.F first.
-          Buffer=Owner.bun.KeyAgreement.uQ();
+          Buffer=Owner.bun.KeyAgreement.GetPreMasterSecret();
           Owner.Iy(Buffer);
           Owner.Ia(Buffer);
         }catch(System.Exception ex) {State=-2;Bytes=null;KeyExchangeWriter=null;Buffer=null;Builder.SetException(ex);return;}
@@ -46,8 +46,8 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.KeyAgreement.K();
-            PublicKey=Owner.bun.KeyAgreement.ut();
+            Owner.bun.KeyAgreement.GenerateKeyPair();
+            PublicKey=Owner.bun.KeyAgreement.GetKeyShare();
             KeyExchangeWriter=Owner.ja(16);
             // An odd-length public key has its first byte dropped, so only Length-1 bytes are
             // written after the length prefix; even-length keys go out whole.
@@ -69,7 +69,7 @@ namespace CloudStorage {
           }
           awaiter.GetResult();
           Owner.ReportSslStatus("ClientKeyExchange message with Diffie-Hellman public key sent");
-          PreMasterSecret=Owner.bun.KeyAgreement.uQ();
+          PreMasterSecret=Owner.bun.KeyAgreement.GetPreMasterSecret();
           // Iy receives the transformed secret, but Ia receives the raw one.
           Owner.Iy(CryptoUtils.StripLeadingZeros(PreMasterSecret));
           Owner.Ia(PreMasterSecret);
