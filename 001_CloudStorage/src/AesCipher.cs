@@ -22,11 +22,11 @@ namespace CloudStorage
 		} 
 		public override void GenerateKey() {
 			// Asks for KeySizeValue/8 bytes: 256/8 = 32 by default, or 16 for a 128-bit key.
-			this.SetKeyBytes(HashFactory.mm(KeySizeValue/8));
+			this.SetKeyBytes(HashFactory.RandomBytes(KeySizeValue/8));
 		} 
 		public override void GenerateIV() {
 			// 128/8 = 16 bytes, one block.
-			SetIVBytes(HashFactory.mm(BlockSizeValue/8));
+			SetIVBytes(HashFactory.RandomBytes(BlockSizeValue/8));
 		} 
 		public override ICryptoTransform CreateDecryptor(byte[] key,byte[] iv) {
 			// Mode 7 uses AesKeyWrapTransform, built from the key alone, so the IV is not passed.

@@ -80,7 +80,7 @@ namespace CloudStorage {
 		public int GetIvLength() { return entry.Cipher == "AESGCM" ? 12 : entry.IvLen; }
 		/// <summary>The MAC hash and its length.</summary>
 		public string GetMacHash() { return entry.Aead ? entry.Prf : entry.Mac; }
-		public int GetMacLength() { return HashFactory.I(GetMacHash()).HashSize / 8; }
+		public int GetMacLength() { return HashFactory.CreateHash(GetMacHash()).HashSize / 8; }
 		/// <summary>The hash of the TLS 1.2 PRF (empty: the MD5/SHA-1 PRF of the older versions) and of HKDF.</summary>
 		public string GetPrfHash() { return entry.Prf; }
 		public string GetHkdfHash() { return entry.Prf.Length > 0 ? entry.Prf : "SHA256"; }
@@ -202,7 +202,7 @@ namespace CloudStorage {
 
 		/// <summary>HKDF-Extract(salt, ikm).</summary>
 		public static byte[] HkdfExtract(string hash, byte[] salt, byte[] ikm) {
-			if (salt == null || salt.Length == 0) salt = new byte[HashFactory.I(hash).HashSize / 8];
+			if (salt == null || salt.Length == 0) salt = new byte[HashFactory.CreateHash(hash).HashSize / 8];
 			return HashFactory.HMAC(hash, salt, ikm ?? Constants.NoBytes);
 		}
 		/// <summary>HKDF-Expand-Label(secret, label, context, length) with the "tls13 " prefix (prefix kind 0).</summary>
@@ -216,7 +216,7 @@ namespace CloudStorage {
 		}
 		/// <summary>Derive-Secret(secret, label, transcript hash).</summary>
 		public static byte[] DeriveSecret(string hash, byte[] secret, byte[] label, byte[] transcriptHash, int prefixKind) {
-			return HkdfExpandLabel(hash, secret, label, transcriptHash, HashFactory.I(hash).HashSize / 8, prefixKind);
+			return HkdfExpandLabel(hash, secret, label, transcriptHash, HashFactory.CreateHash(hash).HashSize / 8, prefixKind);
 		}
 		private static byte[] Expand(string hash, byte[] prk, byte[] info, int length) {
 			var output = new MemoryStream();

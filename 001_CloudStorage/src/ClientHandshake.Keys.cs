@@ -22,7 +22,7 @@ namespace CloudStorage {
             // ClientRandom.
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.ClientRandom, earlySecret);
             LogHexDump("Tls13_EarlySecret", earlySecret);
-            byte[] emptyHash = HashFactory.b(suite.GetMacHash()).ComputeHash(CharsetHolder.awa);
+            byte[] emptyHash = HashFactory.CreateHashAlgorithm(suite.GetMacHash()).ComputeHash(CharsetHolder.awa);
             LogHexDump("h0", emptyHash);
             byte[] derivedSecret = earlySecret;
             // Derived from the early secret with the hash of the empty input, before being
@@ -155,7 +155,7 @@ namespace CloudStorage {
             // A wrong version in the first two bytes does not abort here. A random 48-byte secret
             // replaces it, so the handshake goes on and the failure shows up later, when the two
             // sides' master secrets differ.
-            if (preMasterSecret[0] != majorVersion || !(preMasterSecret[1] == minorVersion)) { preMasterSecret = HashFactory.mm(48); this.ReportSslStatus("Failed to decrypt Client RSA pre-master-secret, generating new random one"); }
+            if (preMasterSecret[0] != majorVersion || !(preMasterSecret[1] == minorVersion)) { preMasterSecret = HashFactory.RandomBytes(48); this.ReportSslStatus("Failed to decrypt Client RSA pre-master-secret, generating new random one"); }
             this.SetMasterSecret(preMasterSecret);
             // preMasterSecret must not be cleared before SetMasterSecret has derived the master
             // secret from it.
@@ -460,8 +460,8 @@ namespace CloudStorage {
         /// constant)). A null sender is left out of the inner hash.
         /// </summary>
         private byte[] ComputeMd5Sha1Prf(byte[] sender, byte[] masterSecret, byte[] messages) {
-            System.Security.Cryptography.HashAlgorithm md5 = HashFactory.I("MD5");
-            System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.I("SHA1");
+            System.Security.Cryptography.HashAlgorithm md5 = HashFactory.CreateHash("MD5");
+            System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.CreateHash("SHA1");
             ByteReader data = new ByteReader();
             data.Write(messages);
             if (sender != null) {
@@ -508,7 +508,7 @@ namespace CloudStorage {
             hash.Initialize();
             hash.TransformBlock(data, 0, data.Length, data, 0);
             hash.TransformFinalBlock(final, 0, final.Length);
-            return HashFactory.C(hash);
+            return HashFactory.FinishHash(hash);
         }
 
         private byte[] HashWithSeed(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] seed, byte[] final) {
@@ -516,7 +516,7 @@ namespace CloudStorage {
             hash.TransformBlock(data, 0, data.Length, data, 0);
             hash.TransformBlock(seed, 0, seed.Length, seed, 0);
             hash.TransformFinalBlock(final, 0, final.Length);
-            return HashFactory.C(hash);
+            return HashFactory.FinishHash(hash);
         }
 
         /// <summary>

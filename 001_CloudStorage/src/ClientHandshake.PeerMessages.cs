@@ -143,7 +143,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    var hashAlgorithm = HashFactory.I(sigAlgName);
+                    var hashAlgorithm = HashFactory.CreateHash(sigAlgName);
                     toVerify = hashAlgorithm.ComputeHash(handshakeData);
                 }
                 cQ("toVerify", toVerify);

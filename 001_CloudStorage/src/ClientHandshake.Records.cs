@@ -46,7 +46,7 @@ namespace CloudStorage {
 		}
 
 		private static byte[] ComputeHashBytes(string hashName, byte[] data) {
-			System.Security.Cryptography.HashAlgorithm hash = HashFactory.I(hashName);
+			System.Security.Cryptography.HashAlgorithm hash = HashFactory.CreateHash(hashName);
 			return (hash.ComputeHash(data));
 		}
 
@@ -57,7 +57,7 @@ namespace CloudStorage {
 		}
 
 		private byte[] GenerateRandomBytes() {
-			return (HashFactory.mm(32));
+			return (HashFactory.RandomBytes(32));
 		}
 
 		private void ClearBuffer(byte[] buffer) {

@@ -591,7 +591,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						PreMasterSecret = HashFactory.mm(48);
+						PreMasterSecret = HashFactory.RandomBytes(48);
 						// The first two bytes carry the offered version, high byte first. For
 						// example, 0x0303 gives 03 03.
 						PreMasterSecret[0] = (byte)(Owner.bun.OfferedVersion >> 8);

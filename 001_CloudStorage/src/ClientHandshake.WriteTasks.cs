@@ -629,7 +629,7 @@ namespace CloudStorage
               // so it is encrypted as the first block.
               if (!this.Owner.bum.WriteState.Suite.IsStreamCipher() && this.Owner.bum.HasExplicitIv())
               {
-                this.Padding = HashFactory.mm(this.BlockSize);
+                this.Padding = HashFactory.RandomBytes(this.BlockSize);
                 this.PlaintextBuffer.Write(this.Padding);
                 this.Padding = null;
               }

@@ -377,10 +377,10 @@ namespace CloudStorage
 				useManagedHashFirst = (SecurityContext != null && SecurityContext.IsTls10To12() && !SecurityContext.IsSsl3() && !SecurityContext.IsTls12());
 			
 			if (useManagedHashFirst) {
-				return HashFactory.I(algorithmName);
+				return HashFactory.CreateHash(algorithmName);
 			}
 			
-			return HashFactory.b(algorithmName);
+			return HashFactory.CreateHashAlgorithm(algorithmName);
 		}
 		
 		private void RaiseAlert(int e, string es)

@@ -749,7 +749,7 @@ namespace CloudStorage {
 
 		internal void WriteHash(string algorithm) {
 			try {
-				System.Security.Cryptography.HashAlgorithm hasher = HashFactory.b(algorithm);
+				System.Security.Cryptography.HashAlgorithm hasher = HashFactory.CreateHashAlgorithm(algorithm);
 				// The hash is computed over all of Source. The result is written raw, or as hex
 				// when hashAsHex is set.
 				byte[] hash = hasher.ComputeHash(Source.g);

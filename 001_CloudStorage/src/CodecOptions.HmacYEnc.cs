@@ -104,11 +104,11 @@ namespace CloudStorage
 
                 if (partCrc != null)
                 {
-                    partCrc.p(current);
+                    partCrc.Update(current);
                 }
                 if (fileCrc != null)
                 {
-                    fileCrc.p(current);
+                    fileCrc.Update(current);
                 }
 
                 encoded = (byte)(current + 42);
@@ -303,10 +303,10 @@ namespace CloudStorage
                     value -= 42;
 
                     c.WriteLowByte(value);
-                    partCrc.p(value);
+                    partCrc.Update(value);
                     if (fileCrc != null)
                     {
-                        fileCrc.p(value);
+                        fileCrc.Update(value);
                     }
                 }
                 catch (Exception e)

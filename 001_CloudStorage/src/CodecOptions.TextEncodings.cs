@@ -697,8 +697,8 @@ namespace CloudStorage {
         /// </summary><param name="algorithm">The algorithm.</param>
         /// <returns>System.Byte[].</returns>
         private byte[] ComputeKeyedHash(string algorithm) {
-            System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.Z(algorithm);
-            HashFactory.K(hmac, hmacKey);
+            System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.CreateHmac(algorithm);
+            HashFactory.SetHmacKey(hmac, hmacKey);
             byte[] hash = hmac.ComputeHash(Source);
             return hash;
         }
@@ -743,7 +743,7 @@ namespace CloudStorage {
         private string BuildYEndTrailer(long size, Crc32 fullCrc) {
             string trailer = "=yend size=" + size;
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.GetValue(), 4, isDisposed);
             }
             return trailer;
         }
@@ -763,9 +763,9 @@ namespace CloudStorage {
         private string BuildYEndPartTrailer(long part, long partSize, Crc32 partCrc, Crc32 fullCrc) {
             string trailer = "=yend size=" + partSize +
                 " part=" + part +
-                " pcrc32=" + StringUtil2.FormatHex(partCrc.uf(), 4, isDisposed);
+                " pcrc32=" + StringUtil2.FormatHex(partCrc.GetValue(), 4, isDisposed);
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.GetValue(), 4, isDisposed);
             }
             return trailer;
         }
@@ -785,10 +785,10 @@ namespace CloudStorage {
                 }
                 // update crc
                 if (partCrc != null) {
-                    partCrc.p(value);
+                    partCrc.Update(value);
                 }
                 if (fullCrc != null) {
-                    fullCrc.p(value);
+                    fullCrc.Update(value);
                 }
                 byte encoded = (byte)(value + 42);
                 //escape null, newline, carriage return, equal sign
@@ -922,7 +922,7 @@ namespace CloudStorage {
         /// </summary><param name="line">The line.</param><param name="head">The head.</param><param name="crc">The crc32.</param>
         /// <exception cref="ApiException">ApiException</exception>
         private void VerifyTrailerCrc(string line, string head, Crc32 crc) {
-            if (this.ParseTrailerNumber(line, head) != (int)crc.uf()) {
+            if (this.ParseTrailerNumber(line, head) != (int)crc.GetValue()) {
                 throw new ApiException(1, "Protocol error. Failed CRC32 verification.");
             }
         }
@@ -940,9 +940,9 @@ namespace CloudStorage {
                 try {
                     value -= 42;
                     OutputStream.WriteLowByte(value);
-                    partCrc.p(value);
+                    partCrc.Update(value);
                     if (fullCrc != null) {
-                        fullCrc.p(value);
+                        fullCrc.Update(value);
                     }
                 } catch (System.Exception ex) {
                     throw new ApiException(ex);

@@ -424,7 +424,7 @@ namespace CloudStorage {
 				RsaPublicKey rsa = key as RsaPublicKey;
 				if (rsa != null) return rsa.Verify(data, signature, hash);
 				EcPublicKey ec = key as EcPublicKey;
-				if (ec != null) return EcCurve.ForOid(ec.CurveOid()).Verify(HashFactory.I(hash).ComputeHash(data), signature, new[] { TlsMath.Num(ec.Point().X()), TlsMath.Num(ec.Point().Y()) });
+				if (ec != null) return EcCurve.ForOid(ec.CurveOid()).Verify(HashFactory.CreateHash(hash).ComputeHash(data), signature, new[] { TlsMath.Num(ec.Point().X()), TlsMath.Num(ec.Point().Y()) });
 			} catch (CryptographicException) {
 			} catch (ApiException) {
 			}

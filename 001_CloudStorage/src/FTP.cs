@@ -110,7 +110,7 @@ namespace CloudStorage {
               }else {
                 if(Owner.bun.IsTls13()) {
                   ToVerify=Owner.bun.BuildCertificateVerifyContent(HandshakeMessages,true);
-                }else {ToVerify=Owner.bun.LocalCertificate.KeyType()==1?Owner.bun.HashTranscript(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
+                }else {ToVerify=Owner.bun.LocalCertificate.KeyType()==1?Owner.bun.HashTranscript(HandshakeMessages):HashFactory.CreateHash("SHA1").ComputeHash(HandshakeMessages);}
               }
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
               this.Signature=Owner.bun.Sign(ToVerify);

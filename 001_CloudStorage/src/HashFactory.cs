@@ -7,35 +7,35 @@ namespace CloudStorage {
 	internal static class HashFactory {
 		static string Plain(string name) { return (name ?? "").Replace("-", "").Replace("_", "").ToUpperInvariant(); }
 
-		public static HashAlgorithm I(string name) {
+		public static HashAlgorithm CreateHash(string name) {
 			string n = Plain(name);
-			if (n.StartsWith("HMAC")) return Z(n);
+			if (n.StartsWith("HMAC")) return CreateHmac(n);
 			if (n == "MD5SHA1") return new Md5Sha1Hash();
 			HashAlgorithm h = HashAlgorithm.Create(n);
 			if (h == null) throw new ApiException(2, "Unsupported hash algorithm: " + name);
 			return h;
 		}
-		public static HashAlgorithm b(string name) { return I(name); }
-		public static HashAlgorithm W(string name) { return I(name); }
+		public static HashAlgorithm CreateHashAlgorithm(string name) { return CreateHash(name); }
+		public static HashAlgorithm GetHashAlgorithm(string name) { return CreateHash(name); }
 
-		public static KeyedHashAlgorithm Z(string name) {
+		public static KeyedHashAlgorithm CreateHmac(string name) {
 			string n = Plain(name);
 			if (!n.StartsWith("HMAC")) n = "HMAC" + n;
 			KeyedHashAlgorithm h = KeyedHashAlgorithm.Create(n);
 			if (h == null) throw new ApiException(2, "Unsupported HMAC algorithm: " + name);
 			return h;
 		}
-		public static KeyedHashAlgorithm K(string name) { return Z(name); }
-		public static void Z(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
-		public static void K(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
+		public static KeyedHashAlgorithm CreateKeyedHash(string name) { return CreateHmac(name); }
+		public static void SetKey(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
+		public static void SetHmacKey(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
 
 		/// <summary>Ends a hash fed through TransformBlock and gives its value.</summary>
-		public static byte[] C(HashAlgorithm hash) { hash.TransformFinalBlock(new byte[0], 0, 0); return hash.Hash; }
+		public static byte[] FinishHash(HashAlgorithm hash) { hash.TransformFinalBlock(new byte[0], 0, 0); return hash.Hash; }
 		public static byte[] HMAC(string name, byte[] key, byte[] data) {
-			using (KeyedHashAlgorithm h = Z(name)) { h.Key = key; return h.ComputeHash(data); }
+			using (KeyedHashAlgorithm h = CreateHmac(name)) { h.Key = key; return h.ComputeHash(data); }
 		}
 		/// <summary>count random bytes.</summary>
-		public static byte[] mm(int count) {
+		public static byte[] RandomBytes(int count) {
 			byte[] r = new byte[count];
 			using (var rng = RandomNumberGenerator.Create()) rng.GetBytes(r);
 			return r;
@@ -56,9 +56,9 @@ namespace CloudStorage {
 			}
 			return t;
 		}
-		public void p(int b) { crc = Table[(crc ^ (uint)b) & 0xFF] ^ (crc >> 8); }
+		public void Update(int b) { crc = Table[(crc ^ (uint)b) & 0xFF] ^ (crc >> 8); }
 		/// <summary>The CRC of the bytes so far.</summary>
-		public long uf() { return ~crc & 0xFFFFFFFFL; }
+		public long GetValue() { return ~crc & 0xFFFFFFFFL; }
 	}
 
 	/// <summary>The sync family's byte collector of the text codec.</summary>

@@ -74,7 +74,7 @@ namespace CloudStorage {
 			peerPoint = certificate.Point;
 		}
 		public void NewKeyPair() {
-			if (group == 29) { xPrivate = HashFactory.mm(32); xPublic = X25519.Multiply(xPrivate, X25519.BasePoint); return; }
+			if (group == 29) { xPrivate = HashFactory.RandomBytes(32); xPublic = X25519.Multiply(xPrivate, X25519.BasePoint); return; }
 			if (curve == null) throw new ApiException(276, "Unsupported group for ECDH: " + group);
 			privateKey = TlsMath.Random(curve.N);
 			publicPoint = curve.Multiply(privateKey, curve.Gx, curve.Gy);

@@ -2146,7 +2146,7 @@ namespace CloudStorage
         {
             try
             {
-                var hash = HashFactory.W(algorithm);
+                var hash = HashFactory.GetHashAlgorithm(algorithm);
                 byte[] digest = hash.ComputeHash(input.BaseStream);
 
                 if (encodeHash)
@@ -2916,8 +2916,8 @@ namespace CloudStorage
 
         byte[] ComputeHmacBytes(string name)
         {
-            var hmac = HashFactory.K(name);
-            HashFactory.Z(hmac, hmacKey);
+            var hmac = HashFactory.CreateKeyedHash(name);
+            HashFactory.SetKey(hmac, hmacKey);
 
             byte[] result = hmac.ComputeHash(input);
 

@@ -168,8 +168,8 @@ namespace CloudStorage {
 				for (int i = 0; ms.Length < length; i++) {
 					byte[] salt = new byte[i + 1];
 					for (int k = 0; k <= i; k++) salt[k] = (byte)('A' + i);
-					byte[] inner = HashFactory.I("SHA1").ComputeHash(Asn1Node.Concat(salt, secret, seed));
-					byte[] outer = HashFactory.I("MD5").ComputeHash(Asn1Node.Concat(secret, inner));
+					byte[] inner = HashFactory.CreateHash("SHA1").ComputeHash(Asn1Node.Concat(salt, secret, seed));
+					byte[] outer = HashFactory.CreateHash("MD5").ComputeHash(Asn1Node.Concat(secret, inner));
 					ms.Write(outer, 0, outer.Length);
 				}
 				return Take(ms.ToArray(), length);
@@ -197,8 +197,8 @@ namespace CloudStorage {
 		/// <summary>The transcript hash: the suite's hash (TLS 1.2, 1.3), else MD5 and SHA-1 side by side.</summary>
 		public byte[] HashTranscript(byte[] messages) {
 			CipherSuiteNames s = ReadState.Suite ?? WriteState.Suite;
-			if (s != null && (IsTls13() || IsTls12()) && s.GetHkdfHash().Length > 0) return HashFactory.I(IsTls13() ? s.GetHkdfHash() : (s.GetPrfHash().Length > 0 ? s.GetPrfHash() : "SHA256")).ComputeHash(messages);
-			return HashFactory.I("MD5SHA1").ComputeHash(messages);
+			if (s != null && (IsTls13() || IsTls12()) && s.GetHkdfHash().Length > 0) return HashFactory.CreateHash(IsTls13() ? s.GetHkdfHash() : (s.GetPrfHash().Length > 0 ? s.GetPrfHash() : "SHA256")).ComputeHash(messages);
+			return HashFactory.CreateHash("MD5SHA1").ComputeHash(messages);
 		}
 		/// <summary>The TLS 1.3 CertificateVerify content over the transcript: ours (signing) or the peer's.</summary>
 		public byte[] BuildCertificateVerifyContent(byte[] messages, bool ours) {
@@ -215,7 +215,7 @@ namespace CloudStorage {
 		public bool VerifyCertificateVerify(byte[] data, byte[] signature, string hashName) {
 			if (IsTls13()) {
 				string hash = SchemeHash(PeerSignatureScheme);
-				return VerifyWith(PeerCertificate, HashFactory.I(hash).ComputeHash(data), signature, hash, IsPss(PeerSignatureScheme));
+				return VerifyWith(PeerCertificate, HashFactory.CreateHash(hash).ComputeHash(data), signature, hash, IsPss(PeerSignatureScheme));
 			}
 			return VerifyWith(PeerCertificate, data, signature, hashName, false);
 		}
@@ -226,7 +226,7 @@ namespace CloudStorage {
 			PrivateKeyInfo key = LocalCertificate == null || LocalCertificate.Entry() == null ? null : LocalCertificate.Entry().PrivateKey;
 			if (key == null) throw new ApiException(271, "The certificate has no private key.");
 			string hash; bool pss = false;
-			if (IsTls13()) { hash = SchemeHash(LocalSignatureScheme); pss = IsPss(LocalSignatureScheme); data = HashFactory.I(hash).ComputeHash(data); }
+			if (IsTls13()) { hash = SchemeHash(LocalSignatureScheme); pss = IsPss(LocalSignatureScheme); data = HashFactory.CreateHash(hash).ComputeHash(data); }
 			else hash = data.Length == 36 ? "MD5SHA1" : data.Length == 20 ? "SHA1" : data.Length == 48 ? "SHA384" : data.Length == 64 ? "SHA512" : "SHA256";
 			if (key.Rsa.HasValue) return pss ? RsaMath.SignPss(key.Rsa.Value, data, hash) : RsaMath.SignPkcs1(key.Rsa.Value, data, hash);
 			if (key.IsEc()) {
@@ -274,7 +274,7 @@ namespace CloudStorage {
 			if (!key.HasValue && LocalCertificate != null && LocalCertificate.Entry() != null && LocalCertificate.Entry().PrivateKey != null) key = LocalCertificate.Entry().PrivateKey.Rsa;
 			if (!key.HasValue) throw new ApiException(271, "The certificate has no RSA private key.");
 			byte[] plain = RsaMath.Decrypt(key.Value, encrypted);
-			return plain.Length == 48 ? plain : HashFactory.mm(48);
+			return plain.Length == 48 ? plain : HashFactory.RandomBytes(48);
 		}
 
 		/// <summary>The strength of the key exchange in bits.</summary>

@@ -252,7 +252,7 @@ namespace CloudStorage {
 		}
 		private static byte[] Mgf1(string hash, byte[] seed, int len) {
 			var ms = new System.IO.MemoryStream();
-			for (int c = 0; ms.Length < len; c++) ms.Write(HashFactory.I(hash).ComputeHash(Asn1Node.Concat(seed, StringUtil2.ToBigEndian(c, 4))), 0, HashFactory.I(hash).HashSize / 8);
+			for (int c = 0; ms.Length < len; c++) ms.Write(HashFactory.CreateHash(hash).ComputeHash(Asn1Node.Concat(seed, StringUtil2.ToBigEndian(c, 4))), 0, HashFactory.CreateHash(hash).HashSize / 8);
 			byte[] r = new byte[len]; Array.Copy(ms.ToArray(), r, len); return r;
 		}
 		/// <summary>Verifies an RSASSA-PSS signature (MGF1 with the same hash, salt as long as the hash).</summary>
@@ -269,13 +269,13 @@ namespace CloudStorage {
 			for (int i = 0; i < ps; i++) if (db[i] != 0) return false;
 			if (db[ps] != 1) return false;
 			byte[] salt = new byte[hLen]; Array.Copy(db, db.Length - hLen, salt, 0, hLen);
-			byte[] check = HashFactory.I(hashName).ComputeHash(Asn1Node.Concat(new byte[8], hash, salt));
+			byte[] check = HashFactory.CreateHash(hashName).ComputeHash(Asn1Node.Concat(new byte[8], hash, salt));
 			return StringUtil2.BytesEqual(check, h);
 		}
 		public static byte[] SignPss(RSAParameters key, byte[] hash, string hashName) {
 			int modBits = (int)Math.Ceiling(BigInteger.Log(TlsMath.Num(key.Modulus), 2)), emLen = (modBits - 1 + 7) / 8, hLen = hash.Length;
-			byte[] salt = HashFactory.mm(hLen);
-			byte[] h = HashFactory.I(hashName).ComputeHash(Asn1Node.Concat(new byte[8], hash, salt));
+			byte[] salt = HashFactory.RandomBytes(hLen);
+			byte[] h = HashFactory.CreateHash(hashName).ComputeHash(Asn1Node.Concat(new byte[8], hash, salt));
 			byte[] db = new byte[emLen - hLen - 1];
 			db[emLen - 2 * hLen - 2] = 1;
 			Array.Copy(salt, 0, db, db.Length - hLen, hLen);

@@ -204,7 +204,7 @@ namespace CloudStorage {
 		private void ReadServerHello(PacketBuffer2 body) {
 			body.Skip(2);
 			byte[] random = body.ReadBytes(32);
-			if (ByteBuffer3.BytesEqual(random, HashFactory.I(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
+			if (ByteBuffer3.BytesEqual(random, HashFactory.CreateHash(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
 				throw new ApiException(1999, "TLS HelloRetryRequest is not supported.");
 			}
 			body.Skip(body.ReadUInt8());
@@ -325,12 +325,12 @@ namespace CloudStorage {
 		public byte[] GetServerCertificate() { return serverCertificate; }
 
 		// ---- helpers ----
-		private byte[] TranscriptHash() { return HashFactory.I(Hash).ComputeHash(transcript.ToArray()); }
+		private byte[] TranscriptHash() { return HashFactory.CreateHash(Hash).ComputeHash(transcript.ToArray()); }
 		private static byte[] ExpandLabel(byte[] secret, string label, int length) {
 			return CipherSuiteNames.HkdfExpandLabel(Hash, secret, Encoding.ASCII.GetBytes(label), CharsetHolder.Empty, length, 0);
 		}
 		private static byte[] DeriveSecret(byte[] secret, string label, byte[] messages) {
-			return CipherSuiteNames.DeriveSecret(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.I(Hash).ComputeHash(messages), 0);
+			return CipherSuiteNames.DeriveSecret(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.CreateHash(Hash).ComputeHash(messages), 0);
 		}
 		private static byte[] U16(int value) { return new byte[] { (byte)(value >> 8), (byte)value }; }
 		private static byte[] Message(int type, byte[] body) {
