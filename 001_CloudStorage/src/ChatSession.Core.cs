@@ -415,12 +415,12 @@ namespace CloudStorage {
 			public bool HasChallenge;
 
 			public void ParseChallenge(string header) {
-				digest.C(header);
+				digest.ReadChallenge(header);
 				HasChallenge = true;
 			}
-			public void SetCredentials(string user, string password) { digest.K(user, password); }
-			public void Compute(string method, string uri, byte[] body) { digest.g(method, uri, body); }
-			public string GetAuthorization() { return digest.C(); }
+			public void SetCredentials(string user, string password) { digest.SetCredentials(user, password); }
+			public void Compute(string method, string uri, byte[] body) { digest.BuildAuthorization(method, uri, body); }
+			public string GetAuthorization() { return digest.GetAuthorization(); }
 		}
 
 		/// <summary>Bytes collected from the connection: status lines, headers and data.</summary>

@@ -17,14 +17,14 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Forgets the challenge and the last value.</summary>
-		public void I() {
+		public void Reset() {
 			challenge.Clear();
 			authorization = "";
 			nonceCount = 0;
 		}
 
 		/// <summary>Reads a "Digest realm=..., nonce=..., qop=..." challenge.</summary>
-		public void C(string header) {
+		public void ReadChallenge(string header) {
 			string lastNonce;
 			challenge.TryGetValue("nonce", out lastNonce);
 			challenge.Clear();
@@ -56,13 +56,13 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The user and password to answer with.</summary>
-		public void K(string user, string password) {
+		public void SetCredentials(string user, string password) {
 			this.user = user ?? "";
 			this.password = password ?? "";
 		}
 
 		/// <summary>Builds the value for a request: its method, its URI and its body (for qop=auth-int).</summary>
-		public void g(string method, string uri, byte[] body) {
+		public void BuildAuthorization(string method, string uri, byte[] body) {
 			string realm = Value("realm");
 			string nonce = Value("nonce");
 			string opaque = Value("opaque");
@@ -97,7 +97,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The Authorization value that g built.</summary>
-		public string C() {
+		public string GetAuthorization() {
 			return authorization;
 		}
 

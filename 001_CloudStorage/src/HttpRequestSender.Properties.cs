@@ -101,11 +101,11 @@ namespace CloudStorage
 			if (lowered.StartsWith("ntlm", StringComparison.Ordinal) || lowered.StartsWith("negotiate", StringComparison.Ordinal))
 			{
 				NtlmToken token = new NtlmToken(header);
-				this.authScheme = token.I();
+				this.authScheme = token.NextToken();
 				// When q() is false, certificatePassword is cleared so no value from an earlier
 				// round carries over.
-				if (token.q())
-					this.certificatePassword = token.I();
+				if (token.HasMoreTokens())
+					this.certificatePassword = token.NextToken();
 				else
 					this.certificatePassword = "";
 			}
@@ -154,7 +154,7 @@ namespace CloudStorage
 					if ((this.ggt == 7 || this.ggt == 1) && loweredValue.IndexOf("digest", StringComparison.Ordinal) > -1)
 					{
 						this.boundary = value;
-						this.digestAuth.C(this.boundary);
+						this.digestAuth.ReadChallenge(this.boundary);
 					}
 					else if ((this.ggt == 7 || this.ggt == 4) && loweredValue.IndexOf("ntlm", StringComparison.Ordinal) > -1)
 					{
@@ -190,7 +190,7 @@ namespace CloudStorage
 					if ((proxyScheme == 6 || proxyScheme == 1) && loweredProxy.IndexOf("digest", StringComparison.Ordinal) > -1)
 					{
 						this.proxyAuthenticate = value;
-						this.proxyDigestAuth.C(this.proxyAuthenticate);
+						this.proxyDigestAuth.ReadChallenge(this.proxyAuthenticate);
 					}
 					else if ((proxyScheme == 6 || proxyScheme == 4) && (loweredProxy.IndexOf("ntlm", StringComparison.Ordinal) > -1 || loweredProxy.IndexOf("negotiate", StringComparison.Ordinal) > -1))
 					{
@@ -292,8 +292,8 @@ namespace CloudStorage
 			}
 			this.emptyBytes = CharsetHolder.awa;
 			this.cacheKey = this.rangeHeader = this.redirectLocation = this.encoding = base.j = base.k = this.ResponseStatusLine = this.requestMethod = this.cookieHeader = this.contentType2 = this.acceptLanguage = this.userAgentHeader = this.cookieDomain = this.contentType = this.connectionName = this.urlPath = this.proxyUrl = "";
-			this.digestAuth.I();
-			this.proxyDigestAuth.I();
+			this.digestAuth.Reset();
+			this.proxyDigestAuth.Reset();
 			// Same rule as SetAuthScheme: only schemes 4 and 5 set followRedirects.
 			this.followRedirects = this.ggt == 4 || this.ggt == 5;
 			this.proxyAuthenticate = (this.boundary = (this.certificatePassword = ""));
@@ -492,10 +492,10 @@ namespace CloudStorage
 					this.port = portResult[0];
 				// Reset auth where appropriate.
 				if (reconnected || !this.keepDigestState)
-					this.digestAuth.I();
+					this.digestAuth.Reset();
 				// Proxy digest state is reset on every non-empty URL. Server digest state survives
 				// only on the same server with keepDigestState set.
-				this.proxyDigestAuth.I();
+				this.proxyDigestAuth.Reset();
 				// Restore for further processing.
 				this.urlScheme = hostResult[0];
 				this.SetTargetHost(serverHostResult[0]);
@@ -689,9 +689,9 @@ namespace CloudStorage
 					{
 						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.proxyDigestAuth.K(this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword());
-						this.proxyDigestAuth.g(this.cacheKey, this.GetUrlPath(), this.GetResponseBody());
-						this.ProxySettings.authorizationValue = this.proxyDigestAuth.C();
+						this.proxyDigestAuth.SetCredentials(this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword());
+						this.proxyDigestAuth.BuildAuthorization(this.cacheKey, this.GetUrlPath(), this.GetResponseBody());
+						this.ProxySettings.authorizationValue = this.proxyDigestAuth.GetAuthorization();
 					}
 				break;
 				case 4:

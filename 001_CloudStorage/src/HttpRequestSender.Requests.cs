@@ -364,9 +364,9 @@ namespace CloudStorage
 					if ((AuthUser.Length != 0 || authPassword.Length != 0) && (fpu.Length > 0 || fqc))
 					{
 						if (trace) WriteVerbose("AuthScheme: Digest", "Info");
-						fqd.K(AuthUser, authPassword);
-						fqd.g(fqo, eh(), eS());
-						Authorization = fqd.C();
+						fqd.SetCredentials(AuthUser, authPassword);
+						fqd.BuildAuthorization(fqo, eh(), eS());
+						Authorization = fqd.GetAuthorization();
 					}
 					break;
 				case 4:

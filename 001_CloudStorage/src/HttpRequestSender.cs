@@ -381,8 +381,8 @@ namespace CloudStorage {
 			}
 			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
-			while (tokenizer.q()) {
-				string entry = tokenizer.I();
+			while (tokenizer.HasMoreTokens()) {
+				string entry = tokenizer.NextToken();
 				int separator = entry.IndexOf("=",StringComparison.Ordinal);
 				if (separator < 0) {
 					separator = entry.IndexOf("://",StringComparison.Ordinal);
@@ -416,8 +416,8 @@ namespace CloudStorage {
 			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
 			result = 0;
-			while (tokenizer.q()) {
-				string entry = tokenizer.I();
+			while (tokenizer.HasMoreTokens()) {
+				string entry = tokenizer.NextToken();
 				int separator = entry.IndexOf("=",StringComparison.Ordinal);
 				int colon = entry.LastIndexOf(":",StringComparison.Ordinal);
 				if (((colon > -1) && ((!((separator >= 0) || scheme.Equals("socks"))) || entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal))))
@@ -768,8 +768,8 @@ namespace CloudStorage {
 		{
 			try {
 				NtlmToken tokenizer = new NtlmToken(statusLine);
-				tokenizer.I();
-				return tokenizer.I();
+				tokenizer.NextToken();
+				return tokenizer.NextToken();
 			} catch (Exception) {
 				string message = "Http protocol error. Cannot parse status line";
 				if ((object)statusLine != null) {
@@ -784,8 +784,8 @@ namespace CloudStorage {
 		{
 			try {
 				NtlmToken tokenizer = new NtlmToken(statusLine);
-				tokenizer.I();
-				string code = tokenizer.I();
+				tokenizer.NextToken();
+				string code = tokenizer.NextToken();
 				// The message starts one character after the first occurrence of the code. For
 				// "HTTP/1.1 404 Not Found": 9 + 3 + 1 = 13, giving "Not Found". Any failure
 				// returns an empty string.

@@ -21,14 +21,14 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True while another token follows.</summary>
-		public bool q() {
+		public bool HasMoreTokens() {
 			SkipDelimiters();
 			return position < text.Length;
 		}
 
 		/// <summary>The next token; throws when there is none.</summary>
-		public string I() {
-			if (!q()) throw new InvalidOperationException("No more tokens.");
+		public string NextToken() {
+			if (!HasMoreTokens()) throw new InvalidOperationException("No more tokens.");
 			int start = position;
 			while (position < text.Length && delimiters.IndexOf(text[position]) < 0) position++;
 			return text.Substring(start, position - start);
