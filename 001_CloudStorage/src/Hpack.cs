@@ -63,7 +63,7 @@ namespace CloudStorage {
 		};
 
 		/// <summary>The Huffman encoding of the string's bytes (ISO-8859-1), padded with ones.</summary>
-		public static byte[] C(string text) {
+		public static byte[] Encode(string text) {
 			MemoryStream output = new MemoryStream();
 			ulong bits = 0;
 			int count = 0;
@@ -81,7 +81,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Decodes Huffman-coded bytes to a string (one char a byte).</summary>
-		public static string q(byte[] data) {
+		public static string Decode(byte[] data) {
 			StringBuilder text = new StringBuilder();
 			ulong bits = 0;
 			int count = 0;
@@ -185,7 +185,7 @@ namespace CloudStorage {
 		public HeaderTable() { }
 
 		/// <summary>The entry at an index (1-based: static, then dynamic).</summary>
-		public HeaderField C(int index) {
+		public HeaderField GetEntry(int index) {
 			if (index >= 1 && index <= Static.Length) return Static[index - 1];
 			int position = index - Static.Length - 1;
 			if (position >= 0 && position < dynamic.Count) return dynamic[position];
@@ -193,21 +193,21 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Empties the dynamic table.</summary>
-		public void C() {
+		public void Clear() {
 			dynamic.Clear();
 			size = 0;
 		}
 
 		/// <summary>Adds an entry at the front of the dynamic table.</summary>
-		public void e(string name, string value) {
+		public void Add(string name, string value) {
 			HeaderField field = new HeaderField(name, value);
 			dynamic.Insert(0, field);
 			size += EntrySize(field);
-			l(maxSize);
+			SetMaxSize(maxSize);
 		}
 
 		/// <summary>Sets the size limit and evicts the oldest entries over it.</summary>
-		public void l(int limit) {
+		public void SetMaxSize(int limit) {
 			maxSize = limit;
 			while (size > maxSize && dynamic.Count > 0) {
 				size -= EntrySize(dynamic[dynamic.Count - 1]);
@@ -216,18 +216,18 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The index of an entry with this name and value, or -1.</summary>
-		public int v(HeaderField field) {
+		public int IndexOf(HeaderField field) {
 			for (int index = 1; index <= Static.Length + dynamic.Count; index++) {
-				HeaderField entry = C(index);
+				HeaderField entry = GetEntry(index);
 				if (entry.b() == field.b() && entry.n() == field.n()) return index;
 			}
 			return -1;
 		}
 
 		/// <summary>The index of an entry with this name, or -1.</summary>
-		public int I(string name) {
+		public int IndexOfName(string name) {
 			for (int index = 1; index <= Static.Length + dynamic.Count; index++) {
-				if (C(index).b() == name) return index;
+				if (GetEntry(index).b() == name) return index;
 			}
 			return -1;
 		}
@@ -244,7 +244,7 @@ namespace CloudStorage {
 		public ZlibInflater() { inflater = new DeflateStream(input, CompressionMode.Decompress); }
 
 		/// <summary>Adds compressed bytes.</summary>
-		public void x(byte[] data, int offset, int count) {
+		public void Feed(byte[] data, int offset, int count) {
 			long position = input.Position;
 			input.Seek(0, SeekOrigin.End);
 			input.Write(data, offset, count);
@@ -253,13 +253,13 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Reads inflated bytes; 0 when the input so far is used up.</summary>
-		public int I(byte[] buffer, int offset, int count) {
+		public int Read(byte[] buffer, int offset, int count) {
 			lastRead = inflater.Read(buffer, offset, count);
 			return lastRead;
 		}
 
 		/// <summary>More inflated bytes may follow (the last read was not empty).</summary>
-		public int C() { return lastRead; }
+		public int GetLastRead() { return lastRead; }
 	}
 
 	/// <summary>The connection under a blocking body stream: sends data (option 1 text, 2 body) and pumps its events.</summary>

@@ -112,8 +112,8 @@ namespace CloudStorage {
         /// </summary>
         public void ResetState() {
 			piH2Conn = null;
-			iqLocalSettings.C();
-            ipRemoteSettings.C();
+			iqLocalSettings.Clear();
+            ipRemoteSettings.Clear();
 			maxFrameSize = 4096;
             connectionWindow = 0;
             maxConcurrentStreams = 100;

@@ -379,7 +379,7 @@ namespace CloudStorage {
 			bool huffman = (input.GetByteAt(input.GetPosition()) & (1 << prefixBits)) != 0;
 			int length = (int)ReadInteger(input, prefixBits);
 			byte[] data = input.ReadBytes(length);
-			return huffman ? HuffmanCoder.q(data) : Encoding.UTF8.GetString(data);
+			return huffman ? HuffmanCoder.Decode(data) : Encoding.UTF8.GetString(data);
 		}
 
 		/// <summary>Drops the bytes read so far from a stream buffer; the rest waits for more data.</summary>

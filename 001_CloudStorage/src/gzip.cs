@@ -195,12 +195,12 @@ namespace CloudStorage
             }
             else
             {
-                inflater.x(data, offset, count);
+                inflater.Feed(data, offset, count);
                 do
                 {
-                    read = inflater.I(chunk, 0, chunk.Length);
+                    read = inflater.Read(chunk, 0, chunk.Length);
                     output.Append(chunk, 0, read);
-                } while (inflater.C() > 0);
+                } while (inflater.GetLastRead() > 0);
             }
 
             return true;
@@ -817,7 +817,7 @@ namespace CloudStorage
                         break;
                     }
                 }
-                tableIndex = table.v(new HeaderField(name, value));
+                tableIndex = table.IndexOf(new HeaderField(name, value));
                 if (tableIndex != -1)
                 {
                     byte[] prefix = EncodeInteger(tableIndex, 7);
@@ -826,7 +826,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    tableIndex = table.I(name);
+                    tableIndex = table.IndexOfName(name);
                     if (tableIndex != -1)
                     {
                         byte[] prefix = null;
@@ -851,7 +851,7 @@ namespace CloudStorage
 
                         if (huffman)
                         {
-                            byte[] encoded = HuffmanCoder.C(name);
+                            byte[] encoded = HuffmanCoder.Encode(name);
                             int length = encoded.Length;
                             byte[] prefix = EncodeInteger(length, 7);
                             prefix[0] |= 128;
@@ -868,7 +868,7 @@ namespace CloudStorage
 
                     if (huffman)
                     {
-                        byte[] encoded = HuffmanCoder.C(value);
+                        byte[] encoded = HuffmanCoder.Encode(value);
                         int length = encoded.Length;
                         byte[] prefix = EncodeInteger(length, 7);
                         prefix[0] |= 128;
@@ -884,8 +884,8 @@ namespace CloudStorage
 
                     if (!neverIndex)
                     {
-                        table.e(name, value);
-                        table.l(4096);
+                        table.Add(name, value);
+                        table.SetMaxSize(4096);
                     }
                 }
             }
@@ -898,7 +898,7 @@ namespace CloudStorage
             bool huffman = (first & 128) == 128;
             int length = DecodeInteger(reader, 7);
             if (huffman)
-                return HuffmanCoder.q(reader.ReadBytes(length));
+                return HuffmanCoder.Decode(reader.ReadBytes(length));
             else
                 return StringUtil2.RawString(reader.ReadBytes(length));
         }
@@ -916,15 +916,15 @@ namespace CloudStorage
                 if ((first & 128) == 128)
                 {
                     index = DecodeInteger(reader, 7);
-                    name = table.C(index).b();
-                    value = table.C(index).n();
+                    name = table.GetEntry(index).b();
+                    value = table.GetEntry(index).n();
                 }
                 else if ((first & 64) == 64)
                 {
                     if (first != 64)
                     {
                         index = DecodeInteger(reader, 6);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -932,15 +932,15 @@ namespace CloudStorage
                         name = ReadString(reader);
                     }
                     value = ReadString(reader);
-                    table.e(name, value);
-                    table.l(context.Y().S());
+                    table.Add(name, value);
+                    table.SetMaxSize(context.Y().S());
                 }
                 else if ((first & 48) == 16)
                 {
                     if (first != 16)
                     {
                         index = DecodeInteger(reader, 4);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -954,7 +954,7 @@ namespace CloudStorage
                     if (first != 0)
                     {
                         index = DecodeInteger(reader, 4);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -967,7 +967,7 @@ namespace CloudStorage
                 {
                     int size = DecodeInteger(reader, 5);
                     context.Y().U(size);
-                    table.l(size);
+                    table.SetMaxSize(size);
                     context.Y().T("HTTP/2 Headers frame received. SETTINGS_HEADER_TABLE_SIZE : " + size.ToString() + ".", "Info");
                     continue;
                 }
