@@ -357,14 +357,14 @@ namespace CloudStorage {
     }
   }
   internal sealed class CredentialsHandle:System.IDisposable {
-    private int configCode;
-    private bool firstFlag;
-    private bool secondFlag;
-    private bool thirdFlag;
-    private int configValue;
-    private string firstText;
-    private string secondText;
-    private nint pointer;
+    private int protocols;
+    private bool client;
+    private bool verify;
+    private bool wantCertificate;
+    private int storeType;
+    private string certificateName;
+    private string store;
+    private nint certContext;
     private nsoftware.Sys.Internal.Public.SecHandle handle=null;
     private bool disposed=false;
     public CredentialsHandle(nsoftware.Sys.Internal.Public.SecHandle handle) {
@@ -420,14 +420,14 @@ namespace CloudStorage {
       return base.GetHashCode();
     }
     public void Configure(int code,bool first,bool second,bool third,int value,string text1,string text2,nint ptr) {
-      configCode=code;firstFlag=first;this.secondFlag=second;this.thirdFlag=third;configValue=value;firstText=text1;secondText=text2;pointer=ptr;
+      protocols=code;client=first;this.verify=second;this.wantCertificate=third;storeType=value;certificateName=text1;store=text2;certContext=ptr;
     }
     /// <summary>
     /// A null string matches only null; a non-null string is compared by ordinal value with
     /// string.Equals.
     /// </summary>
     public bool MatchesConfiguration(int code,bool first,bool second,bool third,int value,string text1,string text2,System.IntPtr ptr) {
-      return configCode==code&&firstFlag==first&&this.secondFlag==second&&this.thirdFlag==third&&configValue==value&&((object)firstText==null&&(object)text1==null||(object)firstText!=null&&firstText.Equals(text1))&&((object)secondText==null&&(object)text2==null||(object)secondText!=null&&secondText.Equals(text2))&&pointer==ptr;
+      return protocols==code&&client==first&&this.verify==second&&this.wantCertificate==third&&storeType==value&&((object)certificateName==null&&(object)text1==null||(object)certificateName!=null&&certificateName.Equals(text1))&&((object)store==null&&(object)text2==null||(object)store!=null&&store.Equals(text2))&&certContext==ptr;
     }
   }
 }
