@@ -1749,8 +1749,8 @@ namespace CloudStorage
 		public void MarkHandshakeComplete()
 		{
 			hasOneRttKeys = true;
-			initialCrypto.T();
-			handshakeCrypto.T();
+			initialCrypto.Reset();
+			handshakeCrypto.Reset();
 			DiscardKeySpace(1);
 		}
 
@@ -1855,8 +1855,8 @@ namespace CloudStorage
 			lastAckElicitingTicks = -1L;
 			lastActivity = -1L;
 			version = ConnectionBase3.awa;
-			initialCrypto.T();
-			handshakeCrypto.T();
+			initialCrypto.Reset();
+			handshakeCrypto.Reset();
 			pendingHandshakePackets.Clear();
 			pendingAppPackets.Clear();
 		}

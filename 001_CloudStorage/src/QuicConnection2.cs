@@ -1840,8 +1840,8 @@ namespace CloudStorage
         public void CompleteHandshake()
         {
             handshakeDone = true;
-            initialCrypto.T();
-            handshakeCrypto.T();
+            initialCrypto.Reset();
+            handshakeCrypto.Reset();
             DiscardKeys(1);
         }
         public void EnqueueFrame(Frame2 frame)
@@ -1942,8 +1942,8 @@ namespace CloudStorage
             lastSendTick = -1;
             lastActivityTick = -1;
             version = ConnectionBase3.awa;
-            initialCrypto.T();
-            handshakeCrypto.T();
+            initialCrypto.Reset();
+            handshakeCrypto.Reset();
             queuedHandshakePackets.Clear();
             queuedAppPackets.Clear();
         }

@@ -390,7 +390,7 @@ namespace CloudStorage {
 		/// <summary>The number of bytes delivered in order so far.</summary>
 		public long GetDeliveredLength() { return delivered; }
 
-		public void T() {
+		public void Reset() {
 			delivered = 0;
 			pending.Clear();
 			ready.SetLength(0);
