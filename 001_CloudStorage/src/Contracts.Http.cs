@@ -290,7 +290,7 @@ namespace CloudStorage {
 					header = new MetadataEntry(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim());
 					headers.Add(header);
 				} else if (header != null) {
-					header.H(" " + line.Trim());
+					header.AppendValue(" " + line.Trim());
 				}
 			}
 		}

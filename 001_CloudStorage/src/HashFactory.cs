@@ -66,12 +66,12 @@ namespace CloudStorage {
 		public void Od(int b) { AppendByte((byte)b); }
 		public void OG(byte[] bytes) { Append(bytes); }
 		public void q(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public int K() { return count; }
-		public byte[] r() { return Copy(); }
+		public int GetCount() { return count; }
+		public byte[] ToArray() { return Copy(); }
 		/// <summary>The bytes as chars one for one.</summary>
-		public string W() { return TextFormat.Raw(data, 0, count); }
-		public void n() { count = 0; }
-		public static bool o(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
+		public string ToRawString() { return TextFormat.Raw(data, 0, count); }
+		public void Clear() { count = 0; }
+		public static bool BytesEqual(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 	}
 
 	/// <summary>An HTTP header of the async family: a name and a value (continuation lines are appended).</summary>
@@ -84,10 +84,10 @@ namespace CloudStorage {
 		public string J() { return name; }
 		public string GetValue() { return value; }
 		public string p() { return value; }
-		public void v(string text) { value = text ?? ""; }
-		public void H(string text) { value += text; }
+		public void SetValue(string text) { value = text ?? ""; }
+		public void AppendValue(string text) { value += text; }
 		/// <summary>True when the name matches pattern (case-insensitive; '*' matches any run of chars).</summary>
-		public bool S(string pattern) {
+		public bool NameMatches(string pattern) {
 			string rx = "^" + System.Text.RegularExpressions.Regex.Escape((pattern ?? "").Trim()).Replace("\\*", ".*") + "$";
 			return System.Text.RegularExpressions.Regex.IsMatch(name, rx, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 		}

@@ -1097,7 +1097,7 @@ namespace CloudStorage
 			// it, yet FireHeader still runs for every header.
 			if (name.Length == 0 && (this.lastCookieIndex == -1 || this.ExtraHeaders.Count <= this.lastCookieIndex))
 			{
-				((MetadataEntry)this.ExtraHeaders.Peek()).H(value); //continuation line
+				((MetadataEntry)this.ExtraHeaders.Peek()).AppendValue(value); //continuation line
 			}
 			else if (this.lastCookieIndex == -1 || this.ExtraHeaders.Count < this.lastCookieIndex)
 			{

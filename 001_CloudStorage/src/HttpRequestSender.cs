@@ -655,9 +655,9 @@ namespace CloudStorage {
 					MetadataEntry header = (MetadataEntry) headers[headerIndex];
 					for (int patternIndex = 0; patternIndex < patterns.Length; patternIndex++)
 					{
-						if (header.S(patterns[patternIndex]))
+						if (header.NameMatches(patterns[patternIndex]))
 						{
-							header.v("******");
+							header.SetValue("******");
 							masked = true;
 							break;
 						}

@@ -619,7 +619,7 @@ namespace CloudStorage
                 byte[] expectedTag = this.tls.CheckRetryIntegrity(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
-                if (!ByteComparer.o(integrityTag, expectedTag))
+                if (!ByteComparer.BytesEqual(integrityTag, expectedTag))
                 {
                     NotifyFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
                     return;

@@ -1772,7 +1772,7 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            string text = ByteArrayHelper.GetUtf8String(collector.r());
+            string text = ByteArrayHelper.GetUtf8String(collector.ToArray());
             int value;
             for (int idx = 0; idx < text.Length; idx++)
             {
@@ -1805,7 +1805,7 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.Write(ByteArrayHelper.GetEncodedBytes(ByteArrayHelper.GetString(collector.r()), "ISO-2022-JP"));
+            output.Write(ByteArrayHelper.GetEncodedBytes(ByteArrayHelper.GetString(collector.ToArray()), "ISO-2022-JP"));
         }
 
         internal void DecodeJis()
@@ -1818,7 +1818,7 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.Write(ByteArrayHelper.GetBytes(ByteArrayHelper.DecodeBytes(collector.r(), "ISO-2022-JP")));
+            output.Write(ByteArrayHelper.GetBytes(ByteArrayHelper.DecodeBytes(collector.ToArray(), "ISO-2022-JP")));
         }
 
         internal void EncodeUu()
@@ -2315,7 +2315,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = ByteArrayHelper.GetUtf8String(collector.r());
+            string text = ByteArrayHelper.GetUtf8String(collector.ToArray());
             CharBuffer result = new CharBuffer();
             CharBuffer entity = new CharBuffer();
 
@@ -2395,7 +2395,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.GetString(collector.r());            
+            string text = TextConverter.GetString(collector.ToArray());            
             if (text == null) return;
             CharBuffer result = new CharBuffer(text.Length);
             
@@ -2504,7 +2504,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.GetString(collector.r());
+            string text = TextConverter.GetString(collector.ToArray());
             if (text == null) return;
             // Encoder
             string encoded = EncodePunycode(text);
@@ -2523,7 +2523,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.GetString(collector.r());
+            string text = TextConverter.GetString(collector.ToArray());
             if (text == null) return;
 
             string decoded = DecodePunycode(text);            
@@ -2694,22 +2694,22 @@ namespace CloudStorage
                 if (!inBase64 && b == markers[0])
                 {
                     inBase64 = true;
-                    base64.n();
+                    base64.Clear();
                 }
                 else if (inBase64 && b == markers[1])
                 {
                     inBase64 = false;
-                    if (base64.K() == 0)
+                    if (base64.GetCount() == 0)
                     {
                         if (useStreams) output.Write(markers[0]); else result.Append((char)(markers[0] & 0xff));
                     }
                     else
                     {
-                        while ((base64.K() % 4) != 0)
+                        while ((base64.GetCount() % 4) != 0)
                         {
                             base64.Od(61 /* (byte)'=' */);
                         }
-                        ByteSource encoded = new ByteSource(base64.r());
+                        ByteSource encoded = new ByteSource(base64.ToArray());
                         decoded.M();
                         DecodeBase64Stream(encoded, decoded, false);
                         byte[] bytes = decoded.Y();
@@ -2759,10 +2759,10 @@ namespace CloudStorage
                     UpdateProgress();
                     collector.q(buffer, 0, read);
                 }
-                source = TextConverter.GetString(collector.r());
+                source = TextConverter.GetString(collector.ToArray());
                 useStreams = true;
             }
-            if (source == null) return result.W();
+            if (source == null) return result.ToRawString();
 
             byte[] markers = new byte[] { (byte)'+', (byte)'-' };
             if (useModifiedUtf7) markers[0] = (byte)'&';
@@ -2830,13 +2830,13 @@ namespace CloudStorage
             {
                 result.OG(FlushUtf7(pending, markers));
             }
-            return result.W();
+            return result.ToRawString();
         }
 
         private byte[] FlushUtf7(ByteComparer pending, byte[] markers)
         {
-            if (pending == null || pending.K() <= 0) return StringUtil.EmptyBytes;
-            ByteSource source = new ByteSource(pending.r());
+            if (pending == null || pending.GetCount() <= 0) return StringUtil.EmptyBytes;
+            ByteSource source = new ByteSource(pending.ToArray());
             ByteCollector target = new ByteCollector();
             target.Write(markers[0]);
             EncodeBase64Stream(source, target, false, false, false);
@@ -2849,7 +2849,7 @@ namespace CloudStorage
 					if (encoded[j] == '/') encoded[j] = (byte)',';
 				}
             }
-            pending.n();
+            pending.Clear();
             return encoded;
         }
 

@@ -1274,7 +1274,7 @@ namespace CloudStorage {
       ObjectList2 headers = tw();
       for (int i = 0; i < headers.Count; i++) {
         MetadataEntry entry = (MetadataEntry)headers[i];
-        if (entry.S(name)) return entry.p();
+        if (entry.NameMatches(name)) return entry.p();
       }
       return "";
     }
