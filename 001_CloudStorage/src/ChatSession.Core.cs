@@ -525,7 +525,7 @@ namespace CloudStorage {
 		internal string eG() { return servicePrincipalName; }
 		internal void SetServicePrincipalName(string value) { servicePrincipalName = value ?? ""; }
 		/// <summary>What the session authenticates with, for the log.</summary>
-		internal new string DescribeAuthentication() { return GetAuthInfo(); }
+		internal string DescribeAuthentication() { return GetAuthInfo(); }
 		/// <summary>Sends what waits and reports the session ready (a kept-alive connection between requests).</summary>
 		internal Task eh() { return WaitReadyAsync(); }
 	}

@@ -103,6 +103,6 @@ namespace CloudStorage {
 			return accepted[0];
 		}
 		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
-		public new ApiException LastError { get { return base.awo as ApiException; } }
+		public ApiException LastError { get { return base.awo as ApiException; } }
 	}
 }
