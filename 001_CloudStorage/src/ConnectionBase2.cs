@@ -5,7 +5,7 @@ using System.Threading;
 
 namespace CloudStorage {
 	/// <summary>
-	/// The sync family's component whose socket can be active (a()): the base of the sync UDP connection.
+	/// The sync family's component whose socket can be active (IsActive()): the base of the sync UDP connection.
 	/// </summary>
 	internal abstract class ConnectionLifecycle : ITimeoutSettings {
 		private bool active;

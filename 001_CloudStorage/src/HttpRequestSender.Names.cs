@@ -6,8 +6,8 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>
 	/// The half of HttpRequestSender that its files call but do not hold. Most names are a second name of a
-	/// field or method the readable half holds (the status line is Cookies and fpn, the response framing is
-	/// ResponseSize and fok ...): they read and write the same state. The rest is the state that only the
+	/// field or method the readable half holds (the status line is ResponseStatusLine and ResponseStatus, the response framing is
+	/// bodyFraming and BodyFraming ...): they read and write the same state. The rest is the state that only the
 	/// short names reach: request headers, the body sink, the transfer counters and the config flags.
 	/// </summary>
 	internal partial class HttpRequestSender {
@@ -438,7 +438,7 @@ namespace CloudStorage {
 		private IAuthMethod CreateResponseTarget() { return eC(); }
 		private void OpenResponseTarget(IAuthMethod target) { this.SetResponseTarget(target); }
 
-		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
+		/// <summary>Writes response body bytes to the target stream that SetResponseTarget() set.</summary>
 		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
 			IAuthMethod target = ResponseTarget;
 			if (target == null || count <= 0) return;

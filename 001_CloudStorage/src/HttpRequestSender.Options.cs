@@ -775,7 +775,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				// The SSLNegotiated* names go to Http3Session only when fpo is exactly "3.0". In every
+				// The SSLNegotiated* names go to Http3Session only when HttpVersion is exactly "3.0". In every
 				// other case, including those names under other versions, they go to qL.
 				if (!this.HttpVersion.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
 				{

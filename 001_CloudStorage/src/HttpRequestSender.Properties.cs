@@ -33,7 +33,7 @@ namespace CloudStorage
 			// Any 2xx and 101 pass; everything else throws below.
 			if (!statusCode.StartsWith("2", StringComparison.Ordinal) && !statusCode.Equals("101"))
 			{
-				// For 304 and 305 while requestCount is 1 or 3, the recorded redirect target is
+				// For 304 and 305 while activeAction is 1 or 3, the recorded redirect target is
 				// dropped.
 				if ((this.activeAction == 1 || this.activeAction == 3) && (statusCode.Equals("304") || statusCode.Equals("305")))
 					this.redirectLocation = "";
@@ -301,7 +301,7 @@ namespace CloudStorage
 			this.ProxySettings.SetUser("");
 			this.ProxySettings.SetPassword("");
 			this.ProxySettings.authorizationValue = "";
-			// acceptHeader and referer survive only when connectionPool2 exists, its HasToken() holds
+			// authPassword and authUser survive only when connectionPool2 exists, its HasToken() holds
 			// and reuseSession is set.
 			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
 				this.authPassword = (this.authUser = "");
@@ -778,7 +778,7 @@ namespace CloudStorage
 
 		public void SetAuthScheme(int value)
 		{
-			// Only an actual change clears authorization, acceptHeader and referer;
+			// Only an actual change clears authorization, authPassword and authUser;
 			// followRedirects is recomputed either way.
 			if (this.ggt != value)
 			{

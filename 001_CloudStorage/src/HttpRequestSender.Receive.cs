@@ -76,8 +76,8 @@ namespace CloudStorage
             ContentCodec.g(BodyBuffer, 0, BodyBuffer.Length);
             BodyBuffer = ContentCodec.a();
             BytesRead = ContentCodec.l();
-            // When dataInBuffer is off and the decoded count differs from the buffer length, fra.I() is used
-            // instead of fra.a().
+            // When dataInBuffer is off and the decoded count differs from the buffer length, ContentCodec.I() is used
+            // instead of ContentCodec.a().
             if (!dataInBuffer && BodyBuffer.Length != BytesRead)
             {
               BodyBuffer = ContentCodec.I();
@@ -88,7 +88,7 @@ namespace CloudStorage
             WriteDebug(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
           }
           fon = fon + BodyLength;
-          // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
+          // Q adds the decoded count when ContentCodec.M() is set and produced bytes. Otherwise it adds the
           // raw length. fon always adds the raw length.
           Q = Q + (!(ContentCodec.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
           if (fol == 1)
@@ -96,7 +96,7 @@ namespace CloudStorage
             int WriteLength = BytesRead;
             if (MaxResponseSize > 0)
             {
-              // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
+              // The output is capped at MaxResponseSize bytes in total. For example, with MaxResponseSize 1000, 900
               // already written and 300 read, only 100 are written. Once the cap is reached, the
               // result is zero or negative and nothing is written.
               WriteLength = Math.Min(WriteLength, (int)(MaxResponseSize - fqt.GetCount()));
@@ -132,7 +132,7 @@ namespace CloudStorage
         }
         else
         {
-          // When fpe is non-empty, body bytes are only counted, not stored.
+          // When RedirectLocation is non-empty, body bytes are only counted, not stored.
           fon = fon + BodyBuffer.Length;
           Q = Q + BodyBuffer.Length;
         }
@@ -152,7 +152,7 @@ namespace CloudStorage
       // With dataInBuffer set, validByteCount gives the valid byte count and the buffer may be longer than that.
       int BytesRead = dataInBuffer ? validByteCount : Buffer.Length;
 
-      // When both fpo and X are "2.0", Http2Session handles the data entirely and none of the states below
+      // When both HttpVersion and X are "2.0", Http2Session handles the data entirely and none of the states below
       // are used.
       if (HttpVersion.Equals("2.0") && X.Equals("2.0"))
       {
@@ -196,7 +196,7 @@ namespace CloudStorage
             }
             int Index = int.Parse(LM(ResponseStatus).Trim());
             fpr = ((Index == 401) || (Index == 407)) && !fov;
-            // No body is read for 204, 304 or 101, or when fok is 1 and fom is 0. foj 3 skips the
+            // No body is read for 204, 304 or 101, or when BodyFraming is 1 and BodyBytesLeft is 0. foj 3 skips the
             // body phase.
             if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((Index == 204 || Index == 304)) || Index == 101)
             {
@@ -240,8 +240,8 @@ namespace CloudStorage
               }
               if (BodyFraming != 2)
               {
-                // A read never asks for more than GetMaxDeliverySize() bytes. When fok is 1 and fom is below GetMaxDeliverySize(),
-                // exactly fom bytes are requested so the read stops at the end of the body.
+                // A read never asks for more than GetMaxDeliverySize() bytes. When BodyFraming is 1 and BodyBytesLeft is below GetMaxDeliverySize(),
+                // exactly BodyBytesLeft bytes are requested so the read stops at the end of the body.
                 if ((BodyFraming == 1) && (BodyBytesLeft < GetMaxDeliverySize()))
                 {
                   await v(false, BodyBytesLeft);
@@ -336,9 +336,9 @@ namespace CloudStorage
             }
             else if (BodyFraming == 5)
             {
-              // fom counts how many of the two bytes after a chunk's data are still due. After the
-              // subtraction, a single byte goes to index 1 - fom: with 2 due it lands at 0 (fom is
-              // now 1), and the next single byte lands at 1 (fom is now 0).
+              // BodyBytesLeft counts how many of the two bytes after a chunk's data are still due. After the
+              // subtraction, a single byte goes to index 1 - BodyBytesLeft: with 2 due it lands at 0 (BodyBytesLeft is
+              // now 1), and the next single byte lands at 1 (BodyBytesLeft is now 0).
               BodyBytesLeft = BodyBytesLeft - (int)Math.Min(BytesRead, BodyBytesLeft);
               if (BytesRead == 1)
               {
@@ -358,7 +358,7 @@ namespace CloudStorage
                 int ChunkBytes = BytesRead;
                 if (BodyFraming == 3 || BodyFraming == 1)
                 {
-                  // In states 1 and 3, the byte count is clamped to the remaining fom so fom never
+                  // In states 1 and 3, the byte count is clamped to the remaining BodyBytesLeft so BodyBytesLeft never
                   // goes below zero.
                   ChunkBytes = (int)Math.Min(ChunkBytes, BodyBytesLeft);
                   BodyBytesLeft = BodyBytesLeft - ChunkBytes;
@@ -377,7 +377,7 @@ namespace CloudStorage
                   }
                   else
                   {
-                    // When fra.g returns false, nothing is counted or written. r() is still called
+                    // When ContentCodec.g returns false, nothing is counted or written. r() is still called
                     // so reading continues.
                     await r();
                     return;
@@ -396,7 +396,7 @@ namespace CloudStorage
                   ChunkBytes = BytesRead;
                   if (MaxResponseSize > 0)
                   {
-                    // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
+                    // Same cap as in phase 2: with MaxResponseSize set, the total in fqt never exceeds MaxResponseSize.
                     ChunkBytes = Math.Min(ChunkBytes, (int)(MaxResponseSize - fqt.GetCount()));
                   }
                   if (ChunkBytes > 0)
@@ -431,7 +431,7 @@ namespace CloudStorage
               }
               else
               {
-                // When fpe is non-empty, fom still has to shrink in states 1 and 3 so the chunk
+                // When RedirectLocation is non-empty, BodyBytesLeft still has to shrink in states 1 and 3 so the chunk
                 // and body boundaries stay correct.
                 if (BodyFraming == 3 || BodyFraming == 1)
                 {
@@ -457,7 +457,7 @@ namespace CloudStorage
       {
         case 1:
           {
-            // In state 1 a fom of zero means the whole body has been read, so the end is signalled
+            // In state 1 a BodyBytesLeft of zero means the whole body has been read, so the end is signalled
             // with v(true, 0).
             if (BodyBytesLeft == 0)
             {

@@ -18,7 +18,7 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// Compresses the body only once, because a result already held in fra.S() is returned
+		/// Compresses the body only once, because a result already held in ContentCodec.S() is returned
 		/// unchanged. A body opened here from file path k is always disposed. On failure, error 305
 		/// is raised and null is returned.
 		/// </summary>
@@ -79,7 +79,7 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// A nonempty fpe is a redirect location. Mode j 1 always follows it, mode 2 follows it
+		/// A nonempty RedirectLocation is a redirect location. Mode j 1 always follows it, mode 2 follows it
 		/// only when K leaves the host fox unchanged, and any other mode ignores it. The method
 		/// returns true only when the redirect is taken.
 		/// </summary>
@@ -167,7 +167,7 @@ namespace CloudStorage
 		/// <summary>
 		/// Method 0 only calls u. Otherwise this runs one request with the method codes 1 GET, 2
 		/// POST, 3 HEAD, 5 PUT, 6 DELETE, and 4 calls Z. It loops for as long as a redirect or
-		/// retry is taken, and foi holds the active method until the finally block clears it.
+		/// retry is taken, and ActiveAction holds the active method until the finally block clears it.
 		/// </summary>
 		internal async Task ExecuteRequestAsync(int method)
 		{
@@ -176,7 +176,7 @@ namespace CloudStorage
 				await u();
 				return;
 			}
-			// A nonzero foi means another request is still running, so this one is rejected.
+			// A nonzero ActiveAction means another request is still running, so this one is rejected.
 			if (ActiveAction != 0)
 			{
 				throw new ApiException(143, "Busy performing other action.");
@@ -385,11 +385,11 @@ namespace CloudStorage
 					{
 						if (trace) WriteVerbose("AuthScheme: Negotiate", "Info");
 						string spn = ((ChatSession)this).eG();
-						// Falls back to "HTTP/" plus foy when eG gives no SPN.
+						// Falls back to "HTTP/" plus ServerHost when eG gives no SPN.
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + ServerHost;
 						if (frk || !StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()))
 						{
-							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
+							// The password (authPassword) is passed to frl only when frl has neither an S value nor
 							// an e value.
 							if (StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()) && StringUtil2.IsNullOrEmpty(frl.GetCacheFile()))
 							{

@@ -294,7 +294,7 @@ namespace CloudStorage
 					throw LastError;
 				}
 
-				// Waits until foj is 3, or until foi is 3 and foj is 2.
+				// Waits until foj is 3, or until ActiveAction is 3 and foj is 2.
 				while (HasConnection() && !(foj == 3 || (ActiveAction == 3 && foj == 2)))
 				{
 					await HandleNextEventAsync();
@@ -303,7 +303,7 @@ namespace CloudStorage
 				if (foj != 3 && (ActiveAction != 3 || foj != 2))
 				{
 					// A closed connection with chunk state 2 or 3, or with bytes still expected
-					// (fom > 0) in mode 1, means the body was cut short.
+					// (BodyBytesLeft > 0) in mode 1, means the body was cut short.
 					if (BodyFraming == 3 || BodyFraming == 2)
 					{
 						throw new ApiException(164, "Connection was closed before all chunked data was received. Chunked data is incomplete.");

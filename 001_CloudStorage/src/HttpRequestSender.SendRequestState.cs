@@ -121,7 +121,7 @@ internal partial class HttpRequestSender : FormUploader
                     Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
                     Owner.transferCounters [0].total = BytesSent;
                     Owner.ggu = 0;
-                    // Transfer events fire only when fpe is empty, unless fou forces them.
+                    // Transfer events fire only when RedirectLocation is empty, unless TrackProgress forces them.
                     if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
                     {
                         Owner.FireStartTransfer(0);

@@ -199,7 +199,7 @@ namespace CloudStorage {
 			cookieIndex = -1;
 			lastCookieIndex = -1;
 			ExtraHeaders = new ObjectList2();
-			// chunkReader is reset in place, not replaced.
+			// contentCodec is reset in place, not replaced.
 			contentCodec.Reset();
 			isAborted = false;
 			timeoutSeconds = 20;
