@@ -5,12 +5,12 @@ namespace CloudStorage {
 	/// <summary>
 	/// B2Api's other half: the second names under which its other files and BucketClient reach its
 	/// fields, settings and steps. The B2 settings behind them: cwk/cwj the ApplicationKeyId and ApplicationKey
-	/// (bucketName, bucketId), cxf the account's authorization token (lastError, cleared on a bad token), cwn/cwo the
-	/// DownloadAuthToken and DownloadURL, cwl the ContentType, s the ClientModifiedTime (sessionHeaders), cwf the
-	/// file info fields (pendingParts), cwr IfRevision (responseBody), cws ListWithMetadata (isFinished), cwx
-	/// SendMetadataOnCopy (isDirty), icq the flag that keeps the request state between the requests of one call
-	/// (isCancelled), intOperation the authorization stage (authStage). Lists: cwd the buckets (headers), cwe the
-	/// files (files), cwc the application keys (metadata), E the parts (partList).
+	/// (applicationKeyId, applicationKey), cxf the account's authorization token (authorizationToken, cleared on a bad token), cwn/cwo the
+	/// DownloadAuthToken and DownloadURL, cwl the ContentType, s the ClientModifiedTime (clientModifiedTime), cwf the
+	/// file info fields (fileInfoFields), cwr IfRevision (ifRevision), cws ListWithMetadata (listWithMetadata), cwx
+	/// SendMetadataOnCopy (sendMetadataOnCopy), icq the flag that keeps the request state between the requests of one call
+	/// (isCancelled), intOperation the authorization stage (authStage). Lists: cwd the buckets (buckets), cwe the
+	/// files (files), cwc the application keys (appKeys), E the parts (partList).
 	/// </summary>
 	internal partial class B2Api {
 		private readonly TextBuffer2 downloadAuthToken = new TextBuffer2();

@@ -96,7 +96,7 @@ namespace CloudStorage
                 int errorCode = 700;
                 int authState = authStage;
                 // Stages 2 and 3 give 702, stage 1 gives 701, and stage 0 or any other stage keeps
-                // 700. Only stage 0 clears lastError.
+                // 700. Only stage 0 clears authorizationToken.
                 switch (authState)
                 {
                 case 0:

@@ -719,7 +719,7 @@ namespace CloudStorage {
             return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
-            // flag comes from includeDeleted.
+            // flag comes from renameIfExists.
             return owner.WriteJsonBooleanAsync("autorename", this.owner.renameIfExists);
           case 4:
             return this.owner.JsonBody.EndObjectAsync();

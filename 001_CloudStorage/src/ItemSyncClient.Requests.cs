@@ -50,7 +50,7 @@ namespace CloudStorage
                 case 10:
                     link = createLinkOptions;
                     // Cases 10, 29, 30 and 31 differ only in the two leading arguments passed to
-                    // BuildShareBody with shareSettings.
+                    // BuildShareBody with createLinkOptions.
                     BuildShareBody(0, false, link);
                     if (shareBody.Size() > 0) SetRequestBody(shareBody.GetBytes());
                     break;

@@ -14,7 +14,7 @@ namespace CloudStorage
 		public async Task RunCommandAsync(int operation) {
 			TextBuffer2 urlBuffer=new TextBuffer2();
 			TextBuffer2 methodBuffer=new TextBuffer2();
-			// Runs only while baseUrl.W() is 0, and v(false) is awaited first when I() is false.
+			// Runs only while authorizationText.Length() is 0, and v(false) is awaited first when I() is false.
 			if (oauthHelper.x() && authorizationText.Length()==0) {
 				if (!oauthHelper.I()) {
 					await oauthHelper.v(false);
@@ -47,7 +47,7 @@ namespace CloudStorage
 					break;
 				case 7:
 					await ReadToBufferAsync("/json/ChunkUri",fallbackItemId);
-					// With streamedUpload set, the same ChunkUri is also stored in primaryItemId.
+					// With streamedUpload set, the same ChunkUri is also stored in resumeUrl.
 					if (streamedUpload) {
 						await ReadToBufferAsync("/json/ChunkUri",resumeUrl);
 					}

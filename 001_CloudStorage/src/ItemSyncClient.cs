@@ -201,7 +201,7 @@ namespace CloudStorage
 		}
 		public void SetAuthorizationText(string aa)
 		{
-			// SetAuthorizationValue receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
+			// SetAuthorizationValue receives the buffer after T() has run, not the raw argument. GetAuthorizationText returns
 			// that same processed value.
 			authorizationText.Set(aa);
 			authorizationText.UrlDecode();
@@ -236,7 +236,7 @@ namespace CloudStorage
 		}
 		public string GetResumeUrl()
 		{
-			// The value is held in primaryItemId, which status 7 and ResetState both clear.
+			// The value is held in resumeUrl, which status 7 and ResetState both clear.
 			return resumeUrl.GetText();
 		}
 		public void SetResumeUrl(string aa)
