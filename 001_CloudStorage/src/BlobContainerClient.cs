@@ -1,7 +1,7 @@
 namespace CloudStorage {
   internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent, ICertificateHolder, ICloudClient {
     /// <summary>
-    /// lastOffset, resultCount and maxResults start at -1 in ResetDefaults, and -1 is one of the
+    /// lastOffset, leaseBreakPeriod and maxResults start at -1 in ResetDefaults, and -1 is one of the
     /// values ValidateMaxResults accepts.
     /// </summary>
     private long lastOffset;
