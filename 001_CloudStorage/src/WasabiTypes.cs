@@ -16,7 +16,7 @@ namespace CloudStorage {
 		/// <summary>The bucket the object calls work on.</summary>
 		protected internal readonly TextBuffer2 bucket = new TextBuffer2();
 		/// <summary>A rename may replace an object that is there (OverwriteOnRename).</summary>
-		protected internal new bool overwriteOnRename = true;
+		protected internal bool overwriteOnRename = true;
 		private readonly int provider;
 		private readonly RequestSigner signer;
 		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
