@@ -6,7 +6,7 @@ namespace CloudStorage {
 	/// DriveClient's other half: the second names under which its other files reach its fields,
 	/// settings and steps. Lists: resources (fileList; a revision listing fills it too), permissionList
 	/// (excludedFileIds), sharedDrives (stringsList), changes (fieldsList). about the About record
-	/// (requestOptions), fieldsMode (defaultFieldsMode), resumeUrl the resumable upload's session URL (fileName),
+	/// (requestOptions), fieldsMode (requestedFields), resumeUrl the resumable upload's session URL (fileName),
 	/// changesToken/startToken the changes page token and start page token, sharedDriveId the drive id, domainAdminAccess UseDomainAdminAccess, keepRequestState the flag that
 	/// keeps the request state between the requests of one call (isDirty), credentials the OAuth authorizer.
 	/// </summary>

@@ -870,7 +870,7 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// The result depends on whether defaultFieldsMode passes the Z("default") test. If it
+		/// The result depends on whether requestedFields passes the Z("default") test. If it
 		/// does, the caller's fields go to jR. Otherwise the stored mode text goes to jM and the
 		/// fields argument is ignored.
 		/// </summary>

@@ -9,7 +9,7 @@ using System.Threading.Tasks;
 // requests, the XML answer selected by path), its bucket/object/part entry records WasabiBucketEntry, WasabiObjectEntry, WasabiPartEntry, the
 // owner's event sink IWasabiEventSink, the compliance settings BucketComplianceSettings (bucket) and ObjectComplianceSettings (object), and the XML writer SimpleXmlWriter.
 namespace CloudStorage {
-	/// <summary>The base of an S3-compatible client: bucket (htl) and object URLs on the provider's endpoint,
+	/// <summary>The base of an S3-compatible client: bucket and object URLs on the provider's endpoint,
 	/// requests signed with AWS Signature V4 from its credentials, the XML answers read by path (b, T, I, g),
 	/// and the bucket, object and part lists whose entries the client creates (Gf, Gm, GQ).</summary>
 	internal abstract class S3CompatibleClientBase<TBucket, TObject, TPart> : XmlResponseBase {
