@@ -96,7 +96,7 @@ namespace CloudStorage {
 			authorization = value.ToString();
 		}
 
-		/// <summary>The Authorization value that g built.</summary>
+		/// <summary>The Authorization value that BuildAuthorization built.</summary>
 		public string GetAuthorization() {
 			return authorization;
 		}

@@ -22,8 +22,8 @@ namespace CloudStorage {
           }
           awaiter.GetResult();
           Owner.ReportSslStatus("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
-          // The value from uQ() is passed to Iy unchanged here, while the DH path passes it
-          // through CryptoUtils.F first.
+          // The value from GetPreMasterSecret() is passed to Iy unchanged here, while the DH path passes it
+          // through CryptoUtils.StripLeadingZeros first.
           Buffer=Owner.bun.KeyAgreement.GetPreMasterSecret();
           Owner.Iy(Buffer);
           Owner.Ia(Buffer);
@@ -116,7 +116,7 @@ namespace CloudStorage {
               this.Signature=Owner.bun.Sign(ToVerify);
               Owner.cQ("Calc certificate verify, signature:",this.Signature);
               // When IsTls12() holds, the signature is preceded by an algorithm identifier. SHA-1 is
-              // the default; sha256 and sha384 are chosen by iio values 1 and 2, but only with
+              // the default; sha256 and sha384 are chosen by PrfHashId values 1 and 2, but only with
               // RSA. DSA always uses sha1.
               if(Owner.bun.IsTls12()) {
                 UseRsa=Owner.bun.LocalCertificate.KeyType()==1;

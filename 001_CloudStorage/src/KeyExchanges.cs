@@ -3,7 +3,7 @@ using System.Numerics;
 
 namespace CloudStorage {
 	/// <summary>A key exchange of a TLS handshake (named group or server-sent DH parameters): our key pair, the peer's
-	/// public key and the shared secret. W() makes an elliptic-curve one, g() a named finite-field one, H() one on
+	/// public key and the shared secret. CreateEcdh() makes an elliptic-curve one, CreateDh() a named finite-field one, CreateServerDh() one on
 	/// parameters the server sends.</summary>
 	internal abstract class HandshakeHashContext {
 		protected int group;
@@ -16,13 +16,13 @@ namespace CloudStorage {
 		public int GetGroup() { return group; }
 		/// <summary>Generates our key pair.</summary>
 		public abstract void GenerateKeyPair();
-		/// <summary>Our public key as the handshake sends it (ut: TLS 1.3 key share and DH ClientKeyExchange; uc: ServerKeyExchange and ECDH ClientKeyExchange).</summary>
+		/// <summary>Our public key as the handshake sends it (GetKeyShare: TLS 1.3 key share and DH ClientKeyExchange; GetPublicKey: ServerKeyExchange and ECDH ClientKeyExchange).</summary>
 		public abstract byte[] GetKeyShare();
 		public abstract byte[] GetPublicKey();
 		/// <summary>Takes the peer's public key.</summary>
 		public abstract void SetPeerKey(byte[] peerKey);
 		protected abstract byte[] Agree();
-		/// <summary>Computes the shared secret (TLS 1.3) and returns it (uX).</summary>
+		/// <summary>Computes the shared secret (TLS 1.3) and returns it (GetSecret).</summary>
 		public bool ComputeSecret() { secret = Agree(); return true; }
 		public byte[] GetSecret() { return secret ?? (secret = Agree()); }
 		/// <summary>The shared secret (the pre-master secret).</summary>
@@ -45,7 +45,7 @@ namespace CloudStorage {
 		public static new KeyExchange CreateServerDh() { return new DhKeyExchange(); }
 	}
 
-	/// <summary>An elliptic-curve group's setup: C(group) chooses it, n() makes our key pair, n(key) takes a certificate's key.</summary>
+	/// <summary>An elliptic-curve group's setup: SelectGroup(group) chooses it, NewKeyPair() makes our key pair, UseStaticKey(key) takes a certificate's key.</summary>
 	internal interface IKeyExchange {
 		void SelectGroup(int group, bool generate);
 		void NewKeyPair();
@@ -142,7 +142,7 @@ namespace CloudStorage {
 		public override int Bits() { return Size() * 8; }
 	}
 
-	/// <summary>A certificate's elliptic-curve or EdDSA key as the handshake uses it: fco is its curve
+	/// <summary>A certificate's elliptic-curve or EdDSA key as the handshake uses it: CurveCode is its curve
 	/// (0 P-256, 1 P-384, 2 P-521, 3 Ed25519, 4 Ed448).</summary>
 	internal class ServerKey {
 		public int CurveCode;

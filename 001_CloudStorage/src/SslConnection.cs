@@ -66,7 +66,7 @@ namespace CloudStorage {
         const long SP_PROT_PCT1 = 0x3;
 
         /// <summary>
-        /// resuming means the handshake is done and received data goes through DecryptReceived.
+        /// decrypting means the handshake is done and received data goes through DecryptReceived.
         /// encrypting means outgoing data and the close notify go through the security context.
         /// Both are set together when the handshake finishes, and are cleared separately on
         /// shutdown.
@@ -89,7 +89,7 @@ namespace CloudStorage {
         int store_type = 0, protocols = 0, schannel_checkmode = 0;
         /// <summary>
         /// uExtraOfs counts the decrypted bytes at the start of recv_buf. total_received counts all
-        /// buffered bytes, decrypted and still encrypted. While resuming, uExtraOfs &lt;=
+        /// buffered bytes, decrypted and still encrypted. While decrypting, uExtraOfs &lt;=
         /// total_received.
         /// </summary>
         int uExtraOfs = 0, total_received = 0;
@@ -274,7 +274,7 @@ namespace CloudStorage {
         }
 
         /// <summary>
-        /// While resuming, only decrypted bytes count as readable. Before the first handshake, or
+        /// While decrypting, only decrypted bytes count as readable. Before the first handshake, or
         /// after a shutdown, all buffered bytes count. During a handshake nothing counts.
         /// </summary>
         public bool HasBufferedData()
@@ -351,7 +351,7 @@ namespace CloudStorage {
                 bool _boolRWTemp;
                 _boolRWTemp = decrypting || handshaking;
                 // Keeps processing while records can still be completed from the buffer. A
-                // handshake step that finishes can turn handshaking off and resuming on, so
+                // handshake step that finishes can turn handshaking off and decrypting on, so
                 // leftover application data is then decrypted in the same pass.
                 while (_boolRWTemp) {
                     // On the server side, a renegotiation request from DecryptReceived switches
@@ -376,7 +376,7 @@ namespace CloudStorage {
                 handshaking = true;
                 renegotiate_requested = false;
             }
-            // Outside a handshake, buffered bytes are offered to the transport. While resuming
+            // Outside a handshake, buffered bytes are offered to the transport. While decrypting
             // only decrypted bytes are offered; otherwise all bytes are offered. AL returns how
             // many it took, and that many are removed from the front of the buffer.
             if (!handshaking) {
@@ -408,7 +408,7 @@ namespace CloudStorage {
                 if (encrypting) {
                     int _nextchunk, _encrlen;
                     // Data is split into chunks of max_message bytes. Each chunk is encrypted in
-                    // place in tx1 between the header and trailer space that QueryStreamSizes
+                    // place in send_buf between the header and trailer space that QueryStreamSizes
                     // reserved. For example, with max_message 16384, a 40000-byte write becomes
                     // three records: 16384, 16384 and 7232 bytes.
                     while (l > 0) {

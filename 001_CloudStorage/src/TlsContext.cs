@@ -4,7 +4,7 @@ using System.Security.Cryptography;
 using System.Text;
 
 namespace CloudStorage {
-	/// <summary>The cipher state of one direction of a TLS connection: its suite (J), keys, sequence number and compression.</summary>
+	/// <summary>The cipher state of one direction of a TLS connection: its suite (Suite), keys, sequence number and compression.</summary>
 	internal sealed class ConnectionContext2 {
 		public CipherSuiteNames Suite;
 		public byte[] Key = Constants.NoBytes, Iv = Constants.NoBytes, MacKey = Constants.NoBytes, StaticIv = Constants.NoBytes;
@@ -55,7 +55,7 @@ namespace CloudStorage {
 		public byte[] ServerRandom;
 		/// <summary>The session id.</summary>
 		public byte[] SessionId;
-		/// <summary>The read (iir) and write (c) cipher states.</summary>
+		/// <summary>The read (ReadState) and write (WriteState) cipher states.</summary>
 		public ConnectionContext2 ReadState = new ConnectionContext2(false), WriteState = new ConnectionContext2(true);
 		/// <summary>True once a HelloRetryRequest was sent or received.</summary>
 		public bool HelloRetried;
@@ -116,7 +116,7 @@ namespace CloudStorage {
 		public bool HasExplicitIv() { return Version >= 770 && !IsTls13(); }
 		public bool IsTls12() { return Version == 771; }
 		public bool IsTls13() { return IsTls13Version(Version); }
-		/// <summary>True while records are encrypted when written (uz) and read (Vk).</summary>
+		/// <summary>True while records are encrypted when written (WritesEncrypted) and read (ReadsEncrypted).</summary>
 		public bool WritesEncrypted() { return WriteState.Active(); }
 		public bool ReadsEncrypted() { return ReadState.Active(); }
 		/// <summary>True when an RSA export key exchange needs a temporary key.</summary>
