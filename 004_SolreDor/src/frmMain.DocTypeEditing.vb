@@ -412,7 +412,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub btnClearROI_CheckedChanged(sender As Object, e As System.EventArgs) Handles btnClearROI.CheckedChanged
-        CLearZones()
+        ClearZones()
     End Sub
 
     Private Sub cmbDocTypeFileName_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbDocTypeFileName.SelectedIndexChanged
@@ -483,7 +483,7 @@ Partial Public Class frmMain
                     Me.gdviewerminingOverview.CloseDocument()
                     ' Zones are cleared before the profile is loaded, so zones from the previous
                     ' profile are not mixed into this one.
-                    CLearZones()
+                    ClearZones()
 
                     LoadProfileDBSettings(AdvTreeDocTypes.SelectedNode.Text, MiningProps)
                     LoadDocTypeUI(MiningProps)
@@ -538,7 +538,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub btnClearROI_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClearROI.Click
-        CLearZones()
+        ClearZones()
     End Sub
 
     Private Sub btnCheckForUpdates_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -242,7 +242,7 @@ Partial Public Class frmMain
 
                 ' The project is cleared only after the user confirms a file, so cancelling the
                 ' dialog keeps the current document.
-                CLearProject()
+                ClearProject()
 
                 Dim strFile As String
                 strFile = OpenFileDialog1.FileName
@@ -309,7 +309,7 @@ Partial Public Class frmMain
                     TotalDocCOunt = 1
 
                 Else
-                    CLearProject()
+                    ClearProject()
                 End If
 
 

@@ -34,7 +34,7 @@ Partial Public Class frmMain
             Else
                 ' The old project is cleared before NewPDF, so no pages from it carry into the new
                 ' one.
-                CLearProject()
+                ClearProject()
                 Me.GDcurrentPDF.NewPDF()
                 SetupUI(True, False, False)
                 exPanelSizing.Visible = False

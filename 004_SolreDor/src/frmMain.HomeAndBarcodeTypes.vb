@@ -369,7 +369,7 @@ Partial Public Class frmMain
     ''' Resets viewers, trees, per-page stores, document fields and the temp folder. An exception at
     ''' any step skips everything after it and is logged only as a temp-directory warning.
     ''' </summary>
-    Private Sub CLearProject()
+    Private Sub ClearProject()
         Try
             If strBrand.ToLower.Contains("debug") Then
                 WriteLog("ClearingProject", 1)

@@ -325,7 +325,7 @@ Partial Public Class frmMain
 
     Private Function HasMoreTextControls() As Boolean
         ' Returns True while the current edit index is below EditableCount.
-        If CurrentEditCOntrol >= EditableCount Then
+        If CurrentEditControl >= EditableCount Then
             Return False
         Else
             Return True

@@ -487,7 +487,7 @@ Partial Public Class frmMain
             ' shows the warning instead of finishing the layout.
             EditableControls(1).Focus()
             EditableControls(1).Select()
-            CurrentEditCOntrol = 1
+            CurrentEditControl = 1
 
 
             If IndexProps.AutoIndex Then
@@ -610,10 +610,10 @@ Partial Public Class frmMain
 
                     ' Text and list targets each need their matching control to be set before any
                     ' reading starts.
-                    If TypeOf (EditableControls(CurrentEditCOntrol)) Is TextBox Then
+                    If TypeOf (EditableControls(CurrentEditControl)) Is TextBox Then
                         If IsNothing(myTextControl) Then Exit Sub
 
-                    ElseIf TypeOf (EditableControls(CurrentEditCOntrol)) Is ComboBox Then
+                    ElseIf TypeOf (EditableControls(CurrentEditControl)) Is ComboBox Then
                         If IsNothing(myComboControl) Then Exit Sub
                     End If
 
@@ -713,7 +713,7 @@ Partial Public Class frmMain
 
                         'populate the control
                         If ISText <> "" Then
-                            If TypeOf (EditableControls(CurrentEditCOntrol)) Is TextBox Then
+                            If TypeOf (EditableControls(CurrentEditControl)) Is TextBox Then
                                 myTextControl.Text = ISText
                                 ' Confidence colours: above 80 is green, 66 to 80 is gold,
                                 ' anything lower is salmon, so a score of 80 shows gold.
@@ -724,7 +724,7 @@ Partial Public Class frmMain
                                 Else
                                     myTextControl.BackColor = Color.Salmon
                                 End If
-                            ElseIf TypeOf (EditableControls(CurrentEditCOntrol)) Is ComboBox Then
+                            ElseIf TypeOf (EditableControls(CurrentEditControl)) Is ComboBox Then
                                 myComboControl.Text = ISText
                             End If
                             Application.DoEvents()

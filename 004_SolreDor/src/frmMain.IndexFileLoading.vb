@@ -98,7 +98,7 @@ Partial Public Class frmMain
 
 
             GdViewerIndexing.Clear()
-            CurrentEditCOntrol = 0
+            CurrentEditControl = 0
 
             ' With Preserve Properties checked, the entered field controls and hidden-field lists
             ' carry over to the next file.

@@ -61,7 +61,7 @@ Partial Public Class frmMain
             If strBrand.ToLower.Contains("debug") Then
                 IRSession.loggingLevel = 1
             End If
-            CLearProject()
+            ClearProject()
             _gdPictureOcr = New GdPictureOCR()
             ' The document is built from the OCR engine created on the line above, so that line
             ' must come first.

@@ -44,7 +44,7 @@ Partial Public Class frmMain
                 ' Without Preserve this clears every field of the last profile. Indices 0 to 10
                 ' exist, and the zone loader reads 1 to 5.
                 ReDim MiningProps.Fields(10)
-                CLearZones()    'Sets the zones to blank because file meta data sits on the node
+                ClearZones()    'Sets the zones to blank because file meta data sits on the node
 
                 'Everything gets reloaded to be sure that the info is fresh
                 Me.Cursor = Cursors.WaitCursor

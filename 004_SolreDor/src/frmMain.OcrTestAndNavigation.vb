@@ -247,7 +247,7 @@ Partial Public Class frmMain
 
     Private Sub mtPrivacyAudit_Click(sender As Object, e As EventArgs) Handles mtPrivacyAudit.Click
 
-        Call CLearProject()
+        Call ClearProject()
         tabMain.SelectedTab = tabItemAuditor
         CollapseMenuPanel()
         DisableAnimations()

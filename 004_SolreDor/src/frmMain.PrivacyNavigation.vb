@@ -427,7 +427,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub btnDocClose_Click(sender As Object, e As EventArgs) Handles btnDocClose.Click
-        CLearProject()
+        ClearProject()
         ' Downloaded files for the closed project are removed from the temp folder.
         Dim strFolder As String = Path.Combine(Path.GetTempPath, "ComposerDownloads\")
         DeleteDirectory(strFolder)

@@ -156,7 +156,7 @@ Partial Public Class frmMain
             gdviewerminingOverview.CloseDocument()
             lblProfileName.Text = NewDocTypeName
             MiningProps.DocumentType = NewDocTypeName
-            CLearZones()
+            ClearZones()
             enableDocTypeEditing(True)
             ' Marks the new type as unsaved. Nothing is written until the user saves.
             blnDocTypeChangesMade = True

@@ -650,7 +650,7 @@ NextField:
     ''' Resets the overview regions, the ROI, five simple fields and Fields 1 to 9. Fields must
     ''' reach index 9; otherwise the exception is swallowed after the earlier resets are done.
     ''' </summary>
-    Private Sub CLearZones()
+    Private Sub ClearZones()
         Try
             gdviewerminingOverview.RemoveAllRegions()
             CurrentDoc.ROILeft = 0

@@ -33,7 +33,7 @@ Partial Public Class frmMain
     Public GDcurrentPDF As New GdPicturePDF
     Private _RunningAlertId As Long = 0
     Dim locPageText As String = ""
-    Dim CurrentEditCOntrol As Integer = 1
+    Dim CurrentEditControl As Integer = 1
     Dim EditableCount As Integer = 0
     ''' <summary>
     ''' VB array bounds are inclusive, so each of these arrays has 31 slots (0 to 30). They run in

@@ -461,7 +461,7 @@ Partial Public Class frmMain
                         TotalDocCOunt = 1
 
                     Else
-                        CLearProject()
+                        ClearProject()
                     End If
 
 
