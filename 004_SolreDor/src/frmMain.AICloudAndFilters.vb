@@ -28,7 +28,7 @@ Partial Public Class frmMain
             Dim DPI As Integer
             Dim mvarDOCID As Integer
             Dim dbtotal As Integer
-            Dim MAx As Integer
+            Dim Max As Integer
             Dim strPassword As String
             Dim mCredentials As String
             Dim strName As String

@@ -570,20 +570,20 @@ Partial Public Class frmMain
     Public Function PagesAreSelected() As Integer
 
         Try
-            Dim pageCOunt As Integer = 0
+            Dim pageCount As Integer = 0
             For lPageIndex As Integer = 0 To ThumbPages2.ItemCount - 1
 
                 ' Thumbnail indexes start at 0 and PDF pages start at 1, hence the +1. The PDF is
                 ' left with its last page selected.
                 GDcurrentPDF.SelectPage(lPageIndex + 1)
                 If Me.ThumbPages2.GetItemSelectState(lPageIndex) = True Then
-                    pageCOunt = pageCOunt + 1
+                    pageCount = pageCount + 1
                     GDcurrentPDF.SetPagePrivateTag("selected", "1")
                 Else
                     GDcurrentPDF.SetPagePrivateTag("selected", "0")
                 End If
             Next
-            Return pageCOunt
+            Return pageCount
         Catch ex As Exception
             Return -1
         End Try

@@ -385,7 +385,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub PublishTreeDocument(ByVal filePath As String, ByVal DocIndex As Integer, ByVal DOcType As String)
+    Private Sub PublishTreeDocument(ByVal filePath As String, ByVal DocIndex As Integer, ByVal DocType As String)
         Try
             Dim mycontDoc As New GdPicture14.GdPicturePDF
             Dim docName As String = ""
@@ -416,16 +416,16 @@ Partial Public Class frmMain
 
                 Select Case strExt.ToUpper
                     Case ".JPG", ".JPEG", ".PNG", "BMP", "TIF", "TIFF"
-                        Dim strImagePDf As String = Temp_Path() & "\" & Path.GetFileNameWithoutExtension(filePath) & ".pdf"
+                        Dim strImagePDF As String = Temp_Path() & "\" & Path.GetFileNameWithoutExtension(filePath) & ".pdf"
                         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
-                        IRServices.ConvertImageToPDF(filePath, strImagePDf, IRSession.RenderDPI, iPgCount)
-                        filePath = strImagePDf
+                        IRServices.ConvertImageToPDF(filePath, strImagePDF, IRSession.RenderDPI, iPgCount)
+                        filePath = strImagePDF
                         Me.Cursor = System.Windows.Forms.Cursors.Default
                     Case ".DOCX", ".DOC", ".RTF"
-                        Dim strDOCPDf As String = Temp_Path() & "\" & Path.GetFileNameWithoutExtension(filePath) & ".pdf"
+                        Dim strDocPDF As String = Temp_Path() & "\" & Path.GetFileNameWithoutExtension(filePath) & ".pdf"
                         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
-                        IRServices.ConvertRTFDocxtoPDF(filePath, strDOCPDf)
-                        filePath = strDOCPDf
+                        IRServices.ConvertRTFDocxtoPDF(filePath, strDocPDF)
+                        filePath = strDocPDF
                         Me.Cursor = System.Windows.Forms.Cursors.Default
                 End Select
 
@@ -479,7 +479,7 @@ Partial Public Class frmMain
                             intCurrentPage += 1
                             ' Tag format is name|size KB|MM/dd/yyyy|document index|type. "/" in a
                             ' custom format is replaced by the culture's date separator.
-                            strPdfHotTags = docName & "|" & dblFileSize.ToString & "|" & dtModified.ToString("MM/dd/yyyy") & "|" & DocIndex.ToString & "|" & DOcType
+                            strPdfHotTags = docName & "|" & dblFileSize.ToString & "|" & dtModified.ToString("MM/dd/yyyy") & "|" & DocIndex.ToString & "|" & DocType
                             WriteDebug(icx.ToString & "|" & GDcurrentPDF.GetPageCount & "|" & strPdfHotTags, 3)
                             ' The tag goes into the slot for the working PDF's current page count,
                             ' so slot N describes page N (1-based). The array must be longer than
@@ -510,7 +510,7 @@ Partial Public Class frmMain
                             ' Thumbnail items are zero-based, so ItemCount - 1 is the item just
                             ' added. The text has no space, for example "Page7".
                             Me.ThumbPages2.SetItemText(Me.ThumbPages2.ItemCount - 1, "Page" & intCurrentPage.ToString)
-                            Me.ThumbPages2.SetItemTag(Me.ThumbPages2.ItemCount - 1, docName & "|" & dblFileSize.ToString & "|" & dtModified.ToString("MM/dd/yyyy") & "|" & DocIndex.ToString & "|" & DOcType)
+                            Me.ThumbPages2.SetItemTag(Me.ThumbPages2.ItemCount - 1, docName & "|" & dblFileSize.ToString & "|" & dtModified.ToString("MM/dd/yyyy") & "|" & DocIndex.ToString & "|" & DocType)
                         Next
 
                         If docName <> strFromPage Then

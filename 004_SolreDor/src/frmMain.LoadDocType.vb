@@ -181,10 +181,10 @@ Partial Public Class frmMain
                                     Dim strocrFullpage As String
                                     Dim lyiAnchorX As Integer
                                     Dim lyiAnchorY As Integer
-                                    Dim strAllowableOCrChars As String
+                                    Dim strAllowableOCRChars As String
                                     ' Letters only. Digits and punctuation are left out of the
                                     ' anchor search.
-                                    strAllowableOCrChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
+                                    strAllowableOCRChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
                                     ' A width of 0 means no anchor region is stored, so the
                                     ' top-left corner is used: one third of the width and one
                                     ' fifth of the height. For 2550x3300 that is 850x660. The "/"
@@ -196,7 +196,7 @@ Partial Public Class frmMain
                                         MiningProps.AnchorROI.Height = imageHeight / 5
                                     End If
                                     IRServices.GDSetOCRROI(MiningProps.AnchorROI.X, MiningProps.AnchorROI.Y, MiningProps.AnchorROI.Width, MiningProps.AnchorROI.Height)
-                                    strocrFullpage = IRServices.GDOcrClipboard("", mvarrenderpage, lyiAnchorX, lyiAnchorY, strAllowableOCrChars)
+                                    strocrFullpage = IRServices.GDOcrClipboard("", mvarrenderpage, lyiAnchorX, lyiAnchorY, strAllowableOCRChars)
                                 End If
                             End If
                         Case ".PDF"
@@ -264,8 +264,8 @@ Partial Public Class frmMain
                                     Dim strocrFullpage As String
                                     Dim lyiAnchorX As Integer
                                     Dim lyiAnchorY As Integer
-                                    Dim strAllowableOCrChars As String
-                                    strAllowableOCrChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
+                                    Dim strAllowableOCRChars As String
+                                    strAllowableOCRChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
                                     ' Unlike the image path, a PDF always replaces the stored
                                     ' anchor region with a fixed band: left third, starting one
                                     ' fifth down, one quarter high. For a 2550x3300 render that is
@@ -275,7 +275,7 @@ Partial Public Class frmMain
                                     MiningProps.AnchorROI.Width = imageWidth / 3
                                     MiningProps.AnchorROI.Height = imageHeight / 4
                                     IRServices.GDSetOCRROI(MiningProps.AnchorROI.X, MiningProps.AnchorROI.Y, MiningProps.AnchorROI.Width, MiningProps.AnchorROI.Height)
-                                    strocrFullpage = IRServices.GDOcrClipboard("", mvarrenderpage, lyiAnchorX, lyiAnchorY, strAllowableOCrChars)
+                                    strocrFullpage = IRServices.GDOcrClipboard("", mvarrenderpage, lyiAnchorX, lyiAnchorY, strAllowableOCRChars)
                                 End If
                             End If
                     End Select

@@ -434,9 +434,9 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Any failure returns 0, so an error cannot be told apart from no hits.
     ''' </summary>
-    Private Function GetSearchResultCount(ByVal page As Integer, ByVal searchedTerm As String, ByVal caseSensitive As Boolean, WholeWOrd As Boolean) As Integer
+    Private Function GetSearchResultCount(ByVal page As Integer, ByVal searchedTerm As String, ByVal caseSensitive As Boolean, wholeWord As Boolean) As Integer
         Try
-            Return GdViewer1.GetTextOccurrenceCount(page, searchedTerm, caseSensitive, WholeWOrd)
+            Return GdViewer1.GetTextOccurrenceCount(page, searchedTerm, caseSensitive, wholeWord)
         Catch ex As Exception
             Return 0
         End Try

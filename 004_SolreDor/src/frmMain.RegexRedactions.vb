@@ -481,7 +481,7 @@ Partial Public Class frmMain
     ''' hit count, which includes hits already listed; returns 0 for a page with no text or after an
     ''' error.
     ''' </summary>
-    Private Function SearchRegex(intype As String, inpattern As String, inPage As Integer, ByRef SearchALlPages As Boolean) As Integer
+    Private Function SearchRegex(intype As String, inpattern As String, inPage As Integer, ByRef SearchAllPages As Boolean) As Integer
         Dim ResultsCount As Integer
         Dim IsWholeWord As Boolean
         Dim isNotUnique As Boolean
@@ -607,7 +607,7 @@ Partial Public Class frmMain
 
             ' In all-pages mode the "no matches" toast appears only after the last page, and only
             ' when the whole list is empty.
-            If SearchALlPages Then
+            If SearchAllPages Then
                 If inPage = GDcurrentPDF.GetPageCount Then
                     If lstSearchResults.Items.Count = 0 Then
                         ToastNotification.Show(Me, "No " & intype & " matches found", My.Resources._513_light_bulb, 3000, eToastGlowColor.Green, CType(4, eToastPosition))
