@@ -179,15 +179,15 @@ Partial Public Class frmMain
         ' DocTypeProps.Type is a bit mask with one bit per barcode family. For example, Type = 5
         ' (1 + 4) checks only BC39 and BC128. The bit values do not follow the order of the
         ' controls: UPC is 2.
-        BC39.Checked = (DocTypeProps.Type And 1L) <> 0L
-        BC128.Checked = (DocTypeProps.Type And 4L) <> 0L
+        BC39.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.Code39) <> 0L
+        BC128.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.Code128) <> 0L
         BC25Int.Checked = (DocTypeProps.Type And 8L) <> 0L
-        bcUPC.Checked = (DocTypeProps.Type And 2L) <> 0L
-        BCCodabar.Checked = (DocTypeProps.Type And 32L) <> 0L
-        BCPatch.Checked = (DocTypeProps.Type And 64L) <> 0L
-        bcQRCodes.Checked = (DocTypeProps.Type And 512L) <> 0L
-        BCPDF417.Checked = (DocTypeProps.Type And 128L) <> 0L
-        BCDataMatrix.Checked = (DocTypeProps.Type And 256L) <> 0L
+        bcUPC.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.UPC) <> 0L
+        BCCodabar.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.CODABAR) <> 0L
+        BCPatch.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.PatchCode) <> 0L
+        bcQRCodes.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.QRCode) <> 0L
+        BCPDF417.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.PDF417) <> 0L
+        BCDataMatrix.Checked = (DocTypeProps.Type And Classes.Enums.BarcodeType.DataMatrix) <> 0L
 
         ' This assignment raises txtBarDelimiter_TextChanged, which also fills txtDTBarSeparator
         ' and stores the delimiter again.

@@ -189,7 +189,7 @@ Partial Public Class frmMain
                 _gdPictureImaging.FxBitonalDilate8(m_thresholdedimage)
             End If
 
-            _gdPictureImaging.SaveAsTIFF(m_thresholdedimage, FileName, 4)
+            _gdPictureImaging.SaveAsTIFF(m_thresholdedimage, FileName, TiffCompression.TiffCompressionCCITT4)
             Dim k As Integer
             k = _gdPictureImaging.CountUniqueColors(m_thresholdedimage)
             If k > 1000 Then

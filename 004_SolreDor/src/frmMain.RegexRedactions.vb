@@ -304,7 +304,7 @@ Partial Public Class frmMain
                             _gdPictureImaging.ConvertTo1Bpp(myImgHeap)
                             ' The render is written to a fixed temp name, overwritten for each
                             ' page.
-                            Dim saveStatus As GdPictureStatus = _gdPictureImaging.SaveAsTIFF(myImgHeap, Temp_Path() & "\ocrClip.tif", 4)
+                            Dim saveStatus As GdPictureStatus = _gdPictureImaging.SaveAsTIFF(myImgHeap, Temp_Path() & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
                             _gdPictureImaging.ReleaseGdPictureImage(myImgHeap)
                             ' check settings of OCR here:
                             IRServices.OCRThickenCharacters = False
