@@ -709,7 +709,7 @@ Partial Public Class frmMain
         Dim intDocIndex As Integer = TreeGXDocs.SelectedNode.Index + 1
         strDocIndex = intDocIndex.ToString
         For l As Integer = 0 To ThumbPages2.ItemCount - 1
-            strTag = CStr(ThumbPages2.GetItemTag(l))
+            strTag = ThumbPages2.GetItemTag(l)
             ' The first thumbnail whose tag field 3 equals the node's 1-based position decides the
             ' page shown. Thumbnail items are 0-based and viewer pages are 1-based, hence l + 1.
             If GetDataKey(strTag, 3, "|") = strDocIndex Then
