@@ -172,8 +172,7 @@ Partial Public Class frmMain
 
                 If TreeGXQA.Nodes(0).Nodes.Count > 0 Then
                     TreeGXQA.SelectedNode = TreeGXQA.Nodes(0).Nodes(0)
-                    Dim strGuid As String = TreeGXQA.SelectedNode.Tag
-                    SelectQANode(strGuid)
+                    SelectQANode(TreeGXQA.SelectedNode.Tag)
                 End If
             Else
                 ' When the QC tree is already loaded, setup stops here. Tile counts and the

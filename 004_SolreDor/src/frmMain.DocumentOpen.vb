@@ -316,8 +316,7 @@ Partial Public Class frmMain
                 Cursor = Cursors.Default
                 refreshSizerLimit()
                 Me.btnDocumentsShowTree.Visible = True
-                Dim fn = System.IO.Path.GetFileName(strFile)
-                Me.tsFileName.Text = fn
+                Me.tsFileName.Text = System.IO.Path.GetFileName(strFile)
                 CurrentDoc.SplitNumber = 1
                 CurrentDoc.IsBarcodeExtracted = False
 

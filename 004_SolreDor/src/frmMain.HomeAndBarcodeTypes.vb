@@ -494,8 +494,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Function GetNewProject() As String
         Dim i = 1
-        Dim todaysdate As Date = Now
-        Dim ProjectName As String = "New" & todaysdate.ToString("MMddyy") & "-"
+        Dim ProjectName As String = "New" & Now.ToString("MMddyy") & "-"
         Dim ProposedName As String = ProjectName & "1"
         Dim testname As String = ProjectFolder & "\" & ProjectName & "1.pdf"
         While File.Exists(testname)

@@ -524,9 +524,8 @@ Partial Public Class frmMain
             Dim sNewFilename As String
             sNewFilename = ""
             sPage = "1"
-            Dim MyUniqueFilename As Guid = Guid.NewGuid()
             ' One GUID per click, shared by PrepareIndexData and IndexToDB.
-            Dim SessionID As String = MyUniqueFilename.ToString
+            Dim SessionID As String = Guid.NewGuid().ToString
 
             If Not IRSession.Authorized Then
                 popupWarning("This license is not activated, Indexing disabled")

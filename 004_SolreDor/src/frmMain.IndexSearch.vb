@@ -212,8 +212,7 @@ Partial Public Class frmMain
             Dim idxNameUnique As String = ""
             Dim idxIsPartOfDoc As String = "1"
 
-            Dim CaptureGuid As Guid = System.Guid.NewGuid()
-            Dim CaptureId As String = CaptureGuid.ToString
+            Dim CaptureId As String = System.Guid.NewGuid().ToString
 
             For Each ctr In PanelIndexFile.Controls
                 If TypeOf ctr Is TextBox Then

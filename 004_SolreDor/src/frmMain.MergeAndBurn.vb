@@ -370,8 +370,7 @@ Partial Public Class frmMain
             If TreeGXQA.Nodes(0).Nodes.Count > 0 Then TreeGXQA.SelectedNode = TreeGXQA.Nodes(0).Nodes(0)
             If TreeGXQA.Nodes(0).Nodes.Count > 0 Then
                 TreeGXQA.SelectedNode = TreeGXQA.Nodes(0).Nodes(0)
-                Dim strNodeID As String = CStr(TreeGXQA.SelectedNode.Tag)
-                SelectQANode(strNodeID)
+                SelectQANode(CStr(TreeGXQA.SelectedNode.Tag))
             End If
             ' The working file is deleted only when the copy exists at the destination, so a
             ' document is never left with no copy.

@@ -176,8 +176,7 @@ Partial Public Class frmMain
             If GdViewerOCROriginal.PageWidth > 0 Then
 
                 GdViewerOCROriginal.GetDisplayedArea(areaLeft, areaTop, areaRight, areaBottom)
-                Dim tmpStatus As GdPictureStatus = GdViewerOCRImageProcessed.GetStat()
-                If tmpStatus = GdPictureStatus.OK Then GdViewerOCRImageProcessed.ZoomArea(areaLeft, areaTop, areaRight, areaBottom)
+                If GdViewerOCRImageProcessed.GetStat() = GdPictureStatus.OK Then GdViewerOCRImageProcessed.ZoomArea(areaLeft, areaTop, areaRight, areaBottom)
             End If
 
         Catch ex As Exception

@@ -562,9 +562,7 @@ Partial Public Class frmMain
         Dim Variance As Double = SqDiff / datasize
 
         'Compute the StdDev
-        Dim StdDev As Double = Math.Sqrt(Variance)
-
-        Return StdDev
+        Return Math.Sqrt(Variance)
     End Function
 
 End Class

@@ -429,8 +429,7 @@ Partial Public Class frmMain
     Private Sub btnDocClose_Click(sender As Object, e As EventArgs) Handles btnDocClose.Click
         ClearProject()
         ' Downloaded files for the closed project are removed from the temp folder.
-        Dim strFolder As String = Path.Combine(Path.GetTempPath, "ComposerDownloads\")
-        DeleteDirectory(strFolder)
+        DeleteDirectory(Path.Combine(Path.GetTempPath, "ComposerDownloads\"))
         CurrentDoc.FileName = ""
         CurrentDoc.DocTitle = ""
     End Sub

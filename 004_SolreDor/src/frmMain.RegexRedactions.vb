@@ -364,8 +364,7 @@ Partial Public Class frmMain
                         thisOccurence = 1
                         ' First Search gets number of occurences and highlights them all:
                         Dim strThisResult As String = inPhrase
-                        Dim strthisPattern As String = inPattern
-                        redactionResultsCount = IRServices.PDFFindinPDF(inPhrase, strthisPattern, GDcurrentPDF, CurrentGDpage, myOutput)
+                        redactionResultsCount = IRServices.PDFFindinPDF(inPhrase, inPattern, GDcurrentPDF, CurrentGDpage, myOutput)
                         PageRedactions = redactionResultsCount
                         totalRedactions += redactionResultsCount
                         ' Forcing whole-word here affects only the count; SearchText below still

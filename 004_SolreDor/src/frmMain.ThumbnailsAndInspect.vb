@@ -122,8 +122,7 @@ Partial Public Class frmMain
                 btnPreviousPage.SymbolColor = Color.LightGray
             End If
 
-            Dim imageId As Integer = GdViewer1.GetPageThumbnail(400, 600, selectedPage, Color.White)
-            _gdPictureImaging.ReleaseGdPictureImage(imageId)
+            _gdPictureImaging.ReleaseGdPictureImage(GdViewer1.GetPageThumbnail(400, 600, selectedPage, Color.White))
 
             lblPageNumber.Text = "<font color=""#FFFFFF"">Page</font><br />" & "  <span>     </span>" & "<font color=""#FFFFFF"">" & selectedPage.ToString & "</font>"
             If IRServices(selectedPage) <> "" Then

@@ -454,8 +454,7 @@ Partial Public Class frmMain
                         AddNewTreeItem(strAnnotatedFile, strDocType)
                         GdViewer1.DisplayFromGdPicturePDF(GDcurrentPDF)
                         ThumbPages2.LoadFromGdPicturePDF(GDcurrentPDF)
-                        Dim startnumber = 1
-                        LoadPDFThumbTags(startnumber)
+                        LoadPDFThumbTags(1)
                         RenumberPages()
                         blnDocTypeChangesMade = True
                         TotalDocCOunt = 1
