@@ -471,9 +471,8 @@ Partial Public Class frmMain
             ' DocumentChanged.
             If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized = True Then
                 gdSaveToPDF(ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf", GDcurrentPDF, ThumbPages2, False, 0)
-                Dim myStr As String = "Auto Save Completed."
                 DesktopAlert.PlaySound = False
-                DesktopAlert.Show(myStr, ChrW(&HF005).ToString, eSymbolSet.Awesome, System.Drawing.Color.Empty, eDesktopAlertColor.Green, eAlertPosition.BottomRight, 7, _RunningAlertId, AddressOf AlertClicked)
+                DesktopAlert.Show("Auto Save Completed.", ChrW(&HF005).ToString, eSymbolSet.Awesome, System.Drawing.Color.Empty, eDesktopAlertColor.Green, eAlertPosition.BottomRight, 7, _RunningAlertId, AddressOf AlertClicked)
 
                 DocumentChanged = False
 

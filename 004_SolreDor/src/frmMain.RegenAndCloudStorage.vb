@@ -622,13 +622,11 @@ Partial Public Class frmMain
             'Auto save and cleanup tmp download file if successful
             If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized Then
                 'Autosave
-                Dim pfr As String = ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf"
                 ' Autosave goes to ProjectFolder\CurrentProject.pdf. DocumentChanged stays True
                 ' when no pages were loaded or the user is not authorized.
-                gdSaveToPDF(pfr, GDcurrentPDF, ThumbPages2, False, 0)
-                Dim d As String = "Auto Save Completed."
+                gdSaveToPDF(ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf", GDcurrentPDF, ThumbPages2, False, 0)
                 DevComponents.DotNetBar.Controls.DesktopAlert.PlaySound = False
-                DevComponents.DotNetBar.Controls.DesktopAlert.Show(d, ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, DevComponents.DotNetBar.Controls.eDesktopAlertColor.Green, DevComponents.DotNetBar.Controls.eAlertPosition.TopRight, 7, _RunningAlertId, AddressOf AlertClicked)
+                DevComponents.DotNetBar.Controls.DesktopAlert.Show("Auto Save Completed.", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, DevComponents.DotNetBar.Controls.eDesktopAlertColor.Green, DevComponents.DotNetBar.Controls.eAlertPosition.TopRight, 7, _RunningAlertId, AddressOf AlertClicked)
 
                 DocumentChanged = False
             End If

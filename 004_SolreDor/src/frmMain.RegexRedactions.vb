@@ -727,10 +727,8 @@ Partial Public Class frmMain
     ''' is "'text',count,page".
     ''' </summary>
     Private Sub btnPrivacyExport_Click(sender As Object, e As EventArgs) Handles btnPrivacyExport.Click
-        Dim popmsg As String = "Privacy Infractions Report copied to your clipboard."
         Dim FullMessage, ctItems, CurrentItem As String
-        Dim alertSymbol As Char = ChrW(&HF005)
-        DesktopAlert.Show(popmsg, alertSymbol.ToString, eSymbolSet.Awesome, Color.Empty, CType(8, eDesktopAlertColor), CType(2, eAlertPosition), 7, _RunningAlertId, AddressOf AlertClicked)
+        DesktopAlert.Show("Privacy Infractions Report copied to your clipboard.", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, CType(8, eDesktopAlertColor), CType(2, eAlertPosition), 7, _RunningAlertId, AddressOf AlertClicked)
 
         CurrentItem = ""
         FullMessage = Application.ProductName & " Privacy Analysis" & vbNewLine & vbNewLine
