@@ -73,7 +73,7 @@ Partial Public Class frmMain
             Dim minXbc, minYbc, MaxXbc, maxYbc As Single
             Dim barcolPosition, FindPage As String
             'prep for barcodes
-            Dim pageSType As String
+            Dim pagesType As String
             Dim minX, minY, MaxX, MaxY As Single
 
             ' Page numbers are 1-based. The single-page choice uses selectedPage for both ends.
@@ -112,7 +112,7 @@ Partial Public Class frmMain
                 PageType = ThumbPages2.GetItemTag((i - 1))
                 ' The page type is field 4 of the bar-separated thumbnail tag, and it decides
                 ' which redaction path the page takes.
-                pageSType = GetDataKey(PageType, 4, "|")
+                pagesType = GetDataKey(PageType, 4, "|")
 
                 ' The page width and height lookups in RedactBarcodeRegion rely on the page being
                 ' selected here.
@@ -121,13 +121,13 @@ Partial Public Class frmMain
 
                 WriteLog("   Approving Redactions on page " _
                                    & i.ToString _
-                                   & " pagetype=" & pageSType, 1)
+                                   & " pagetype=" & pagesType, 1)
 
                 ' An empty type is treated as a text PDF page.
-                If pageSType = "" Then
-                    pageSType = "pdftext"
+                If pagesType = "" Then
+                    pagesType = "pdftext"
                 End If
-                If pageSType = "ocr" Or pageSType = "redacted" Or pageSType = "redactedocr" Or pageSType = "pdfocr" Then
+                If pagesType = "ocr" Or pagesType = "redacted" Or pagesType = "redactedocr" Or pagesType = "pdfocr" Then
                     WriteLog("   Approving Redactions on page " _
                                    & i.ToString, 1)
 
@@ -234,7 +234,7 @@ Partial Public Class frmMain
                         End If
                         IRServices.PageBarcodePositions(i) = ""
                     End If
-                ElseIf pageSType = "pdftext" Or pageSType = "text" Or pageSType = "pdf" Then
+                ElseIf pagesType = "pdftext" Or pagesType = "text" Or pagesType = "pdf" Then
                     Dim repTex As String
                     ' A combo text that is not a valid regular expression is used as the
                     ' replacement as it stands; otherwise the combo's selected value is used.
@@ -267,7 +267,7 @@ Partial Public Class frmMain
 
                     IRServices.PDFFindAndReplaceGDPDFtoListView(comboRegex.Text, repTex, GDcurrentPDF, i, lstSearchResults, chkWholeWord.Checked)
 
-                ElseIf pageSType = "pdfimage" And comboRegex.Text.ToLower = "barcodes" Then
+                ElseIf pagesType = "pdfimage" And comboRegex.Text.ToLower = "barcodes" Then
                     'This is the process for redacting barcodes and QR images
                     If IRServices.PageBarcodePositions(i) <> "" Then
                         For j = 1 To lstSearchResults.Items.Count
@@ -546,12 +546,12 @@ Partial Public Class frmMain
             For i = start_Page To end_Page
 
                 PageType = ThumbPages2.GetItemTag((i - 1))
-                Dim pageSType As String = GetDataKey(PageType, 4, "|")
+                Dim pagesType As String = GetDataKey(PageType, 4, "|")
                 Dim matchingResults As Integer = 0
-                If pageSType = "" Then
-                    pageSType = "pdftext"
+                If pagesType = "" Then
+                    pagesType = "pdftext"
                 End If
-                If pageSType = "ocr" Or pageSType = "redacted" Or pageSType = "redactedocr" Or pageSType = "pdfocr" Then
+                If pagesType = "ocr" Or pagesType = "redacted" Or pagesType = "redactedocr" Or pagesType = "pdfocr" Then
 
                     For k = 0 To (lstSearchResults.Items.Count - 1)
 
@@ -579,7 +579,7 @@ Partial Public Class frmMain
                         CurrentDoc.CurrentPageTag = PageType
                     End If
 
-                ElseIf pageSType = "pdftext" Or pageSType = "text" Or pageSType = "pdf" Then
+                ElseIf pagesType = "pdftext" Or pagesType = "text" Or pagesType = "pdf" Then
                     Dim repTex As String
                     If IRServices.RegexIsValidPattern(comboRegex.Text) = False Then
                         repTex = comboRegex.Text
