@@ -12,12 +12,12 @@ namespace CloudStorage {
             W(fileName, "DestFileName must be specified when calling this method.", true);
             TextBuffer2 request = new TextBuffer2();
             W("b2_copy_file", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
-            await f("destinationBucketId", destinationBucketId, 2);
+            await WriteJsonPropertyAsync("destinationBucketId", destinationBucketId, 2);
             await WriteJsonStringAsync("fileName", fileName);
-            await f("range", icg.GetText(), 2);
+            await WriteJsonPropertyAsync("range", icg.GetText(), 2);
             // Metadata is replaced only when this flag is set and at least one of these three
             // sources holds something; otherwise the copy keeps the source file's metadata.
             if (cwx && (cwl.Length() > 0 || s.Length() > 0 || cwf.Count > 0)) {
@@ -43,12 +43,12 @@ namespace CloudStorage {
             W(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
             TextBuffer2 request = new TextBuffer2();
             W("b2_copy_part", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
             await WriteJsonStringAsync("largeFileId", multipartFileId);
-            await f("partNumber", partNumber);
-            await f("range", icg.GetText(), 2);
+            await WriteJsonPropertyAsync("partNumber", partNumber);
+            await WriteJsonPropertyAsync("range", icg.GetText(), 2);
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
         }
@@ -64,15 +64,15 @@ namespace CloudStorage {
             // The capabilities string is split on commas, so "readFiles,writeFiles" yields a
             // two-item list.
             this.a(capabilities, ",", capabilityList);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("accountId", cwb.e());
             await H("capabilities", capabilityList, 2);
             await WriteJsonStringAsync("keyName", keyName);
             // Zero or a negative duration leaves the field out of the request entirely.
-            if (validDurationInSeconds > 0) await m("validDurationInSeconds", validDurationInSeconds);
-            await f("bucketId", bucketId, 2);
-            await f("namePrefix", allowedPrefix, 2);
+            if (validDurationInSeconds > 0) await WriteJsonValueAsync("validDurationInSeconds", validDurationInSeconds);
+            await WriteJsonPropertyAsync("bucketId", bucketId, 2);
+            await WriteJsonPropertyAsync("namePrefix", allowedPrefix, 2);
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
             // The result is the key id, a newline, then the key itself, for example "id\nsecret";
@@ -91,7 +91,7 @@ namespace CloudStorage {
             if (GetLength(bucketType) == 0) bucketType = "allPrivate";
             TextBuffer2 request = new TextBuffer2();
             W("b2_create_bucket", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("accountId", cwb.e());
             await WriteJsonStringAsync("bucketName", bucketName);

@@ -144,12 +144,12 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         base.ResetState();
       }
 
-      base.ir("");
+      base.SetUser("");
       base.@in("");
-      base.GB("");
-      base.LX("");
+      base.SetAuthorizationValue("");
+      base.SetRequestContentType("");
       base.SetOtherHeaders("");
-      base.GN("");
+      base.SetBodyContentType("");
     }
 
     #endregion
@@ -173,11 +173,11 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("ClientModifiedTime")) {
         if (request.IsQuery()) {
-          return sessionHeaders.GetText();
+          return clientModifiedTime.GetText();
         }
 
         else {
-          sessionHeaders.Set(request.GetValue());
+          clientModifiedTime.Set(request.GetValue());
           return "";
         }
       }
@@ -208,18 +208,18 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("IfRevision")) {
         if (request.IsQuery()) {
-          return responseBody.GetText();
+          return ifRevision.GetText();
         }
-        responseBody.Set(request.GetValue());
+        ifRevision.Set(request.GetValue());
         return "";
       }
 
       if (request.Matches("ListWithMetadata")) {
         if (request.IsQuery()) {
           // Boolean settings read back as "True" or "False".
-          return isFinished == true ? "True" : "False" ;
+          return listWithMetadata == true ? "True" : "False" ;
         }
-        isFinished = request.GetBool();
+        listWithMetadata = request.GetBool();
         return "";
       }
 
@@ -257,9 +257,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("SendMetadataOnCopy")) {
         if (request.IsQuery()) {
-          return isDirty == true ? "True" : "False" ;
+          return sendMetadataOnCopy == true ? "True" : "False" ;
         }
-        isDirty = request.GetBool();
+        sendMetadataOnCopy = request.GetBool();
         return "";
       }
 
@@ -280,15 +280,15 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     private async Task AuthorizeAsync()
     {
       // Both values must be present before any request state is changed.
-      jy(bucketName.GetText(), "The ApplicationKeyId property must be set before calling this method.");
-      jy(bucketId.GetText(), "The ApplicationKey property must be set before calling this method.");
-      ig(0);
+      jy(applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+      jy(applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
+      SelectAuthScheme(0);
 
-      base.ir(bucketName.GetText());
-      base.@in(bucketId.GetText());
+      base.SetUser(applicationKeyId.GetText());
+      base.@in(applicationKey.GetText());
       authStage = -1;
       await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
-      await FlushBuffersAsync();
+      await RunReadAuthorizationAsync();
     }
 
 
@@ -302,7 +302,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       int partIndex;
       
       // Earlier work is waited for before the file id is checked.
-      await WaitForCompletionAsync();
+      await RunEnsureAuthorizedAsync();
 
       W(fileId, "MultipartFileId must be specified when calling this method.", true);
 
@@ -316,14 +316,14 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         // Parts are listed in pages of up to 1000 until ics comes back empty. The whole list must
         // be gathered first, because the SHA-1 array is written in listed order.
         do {
-          await ProcessPartAsync(fileId, 1000, false, parts, ics);
+          await RunListPartsAsync(fileId, 1000, false, parts, ics);
         }
         while (ics.Length() > 0);
 
         finishRequest = new global::CloudStorage.TextBuffer2();
         BuildApiUrl("b2_finish_large_file", finishRequest);
 
-        base.K();
+        base.StartNewRequest();
 
         await dud.Lq();
         await base.WriteJsonStringAsync("fileId", fileId);
@@ -358,7 +358,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     public async Task CancelLargeFileAsync(string fileId)
     {
       global::CloudStorage.TextBuffer2 request;
-      await WaitForCompletionAsync();
+      await RunEnsureAuthorizedAsync();
 
       W(fileId, "MultipartFileId must be specified when calling this method.", true);
 
@@ -379,7 +379,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       FileInfoEntry2 fileEntry = new FileInfoEntry2();
       fileEntry.J(name);
       fileEntry.p(value);
-      pendingParts.Add(fileEntry);
+      fileInfoFields.Add(fileEntry);
     }
 
     private async Task AddRequestHeaderAsync(string name, string value)

@@ -41,7 +41,7 @@ namespace CloudStorage
                 TextBuffer2 bodyBuilder = new TextBuffer2();
                 TextBuffer2 valueBuilder = new TextBuffer2();
 
-                await PrepareApiRequestAsync(BucketId, false, headerBuilder, bodyBuilder);
+                await FetchUploadUrlAsync(BucketId, false, headerBuilder, bodyBuilder);
 
                 // set special headers
                 valueBuilder.CatEncoded(FileName);
@@ -49,7 +49,7 @@ namespace CloudStorage
 
                 // Without an explicit content type "b2/x-auto" is sent, which asks the service to
                 // choose the type itself.
-                GN(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
+                SetBodyContentType(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
 
                 AddRequestHeaderIfNotEmpty("X-Bz-Info-src_last_modified_millis", srcLastModified_.Value);
 
@@ -84,7 +84,7 @@ namespace CloudStorage
                 ResetRequestState();
             }
 
-            ((ClientBase)this).SetJsonPath("/json/fileId");
+            this.SetJsonPath("/json/fileId");
             fileId = ReadStringValue();
 
             return fileId;
@@ -102,7 +102,7 @@ namespace CloudStorage
                 TextBuffer2 headerBuilder = new TextBuffer2();
                 TextBuffer2 bodyBuilder = new TextBuffer2();
 
-                await PrepareApiRequestAsync(MultipartFileId, true, headerBuilder, bodyBuilder);
+                await FetchUploadUrlAsync(MultipartFileId, true, headerBuilder, bodyBuilder);
 
                 AddRequestHeaderInt("X-Bz-Part-Number", PartNumber);
 
@@ -123,7 +123,7 @@ namespace CloudStorage
         {
             // The source modified time is written only into the "fileInfo" object, and only when a
             // value is set.
-            bool hasSrcModified = ((CharsetHolder)this).CompareNames("fileInfo", FileName) == 0 && srcLastModified_.Length > 0;
+            bool hasSrcModified = this.CompareNames("fileInfo", FileName) == 0 && srcLastModified_.Length > 0;
             // Nothing at all is written when there are no fields to emit, unless ForceSend asks
             // for an empty object.
             if (!ForceSend && nonCoreFields_.Count == 0 && !hasSrcModified) 
@@ -136,14 +136,14 @@ namespace CloudStorage
 
             if (hasSrcModified) 
             {
-                await ((ClientBase)this).WriteStringPropertyAsync("src_last_modified_millis", srcLastModified_.Value);
+                await this.WriteStringPropertyAsync("src_last_modified_millis", srcLastModified_.Value);
             }
 
             FileInfoEntry2 currentInfo = null;
             for (int infoIndex = 0; infoIndex < nonCoreFields_.Count; infoIndex++) 
             {
                 currentInfo = (FileInfoEntry2) nonCoreFields_[infoIndex];
-                await ((ClientBase)this).WriteStringPropertyAsync(currentInfo.GetName(), currentInfo.GetValue());
+                await this.WriteStringPropertyAsync(currentInfo.GetName(), currentInfo.GetValue());
             }
 
             await jsonWriter_.WriteEndObjectAsync();
@@ -156,11 +156,11 @@ namespace CloudStorage
             if (authorizationToken_.Length == 0) 
             {
                 await AuthorizeAccountAsync();
-                C();
+                GetChildCount();
             }
         }
 
-        public async Task DownloadFileAsync(String BucketId, String FileName) 
+        public async Task DownloadFileAsync(String url, String token) 
         {
             // The Range header is added only when a byte range has been set; without it the whole
             // file is requested.
@@ -171,8 +171,8 @@ namespace CloudStorage
             {
                 ResumeIfNeeded(true);
                 BeginTransfer(true);
-                SetRemoteFileName(FileName);
-                await SendRequestAsync2(BucketId, 1, "", false);
+                SetDownloadAuthorization(token);
+                await SendRequestAsync2(url, 1, "", false);
             }
             finally 
             {
@@ -218,7 +218,7 @@ namespace CloudStorage
             AddHeader("fileId", FileId);
             await SendCommandAsync(requestBuilder.Value(), 1, "");
 
-            await FetchApiResult("/json", RequestBody);
+            await ReadFileEntryAsync("/json", RequestBody);
 
             requestBuilder = null;
         }
@@ -234,7 +234,7 @@ namespace CloudStorage
 
             // A remote path stands in as the prefix only when no prefix was given explicitly, and
             // once copied it stays in prefix_ for later calls.
-            if (((CharsetHolder)this).GetLength(remotePath_.GetValue()) > 0 && prefix_.Length == 0) 
+            if (this.GetLength(remotePath_.GetValue()) > 0 && prefix_.Length == 0) 
             {
                 prefix_.Set(remotePath_.GetValue());
             }
@@ -291,7 +291,7 @@ namespace CloudStorage
                 fileVersionObjects_.Clear();
             }
 
-            await ReceiveHttpResponse();
+            await ReadFileListAsync();
 
             int listKind = ListMode;
             switch (listKind) 

@@ -712,7 +712,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketState : IAsyncStateMachine {
+		private sealed class ListNamesState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -722,10 +722,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListNamesAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketState machine = this;
+							ListNamesState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -746,7 +746,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketPageState : IAsyncStateMachine {
+		private sealed class ListVersionsState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -756,10 +756,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketPageAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListVersionsAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketPageState machine = this;
+							ListVersionsState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -780,7 +780,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class LookupBucketListState : IAsyncStateMachine {
+		private sealed class ListUnfinishedFilesState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -790,10 +790,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.LookupBucketListAsync(bucketId).GetAwaiter();
+						awaiter = Client.ListUnfinishedFilesAsync(bucketId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							LookupBucketListState machine = this;
+							ListUnfinishedFilesState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -814,7 +814,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class UploadPartState : IAsyncStateMachine {
+		private sealed class ListLargeFilePartsState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Client;
@@ -824,10 +824,10 @@ namespace CloudStorage {
 			public void MoveNext() {
 				try {
 					if (State != 0) {
-						awaiter = Client.UploadPartAsync(multipartFileId).GetAwaiter();
+						awaiter = Client.ListLargeFilePartsAsync(multipartFileId).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							UploadPartState machine = this;
+							ListLargeFilePartsState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -956,7 +956,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class GetFileIdState : IAsyncStateMachine {
+		private sealed class UploadFileState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder<string> Builder;
 			public B2Api Owner;
@@ -971,7 +971,7 @@ namespace CloudStorage {
 						awaiter = Owner.UploadFileAsync(BucketId, FileName).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							GetFileIdState machine = this;
+							UploadFileState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -1095,7 +1095,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class SetRangeState : IAsyncStateMachine {
+		private sealed class DownloadFileState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Owner;
@@ -1109,7 +1109,7 @@ namespace CloudStorage {
 						awaiter = Owner.DownloadFileAsync(BucketId, FileName).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							SetRangeState machine = this;
+							DownloadFileState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -1287,9 +1287,9 @@ namespace CloudStorage {
 					await c.SendCommandAsync(url.GetText(), 1, "");
 					string path = "/json/files";
 					int count = 0;
-					if (c.ResponseJson.cU(path)) {
+					if (c.ResponseJson.HasXPath(path)) {
 						c.SelectPath(path);
-						count = c.C();
+						count = c.GetChildCount();
 					}
 					for (int index = 1; index <= count; index++) {
 						string item = path + "/[" + index + "]";
@@ -1352,7 +1352,7 @@ namespace CloudStorage {
 				c.AddHeaderIfInt(MaxPartCount > 0, "maxPartCount", MaxPartCount);
 				c.AddHeaderIfValue("startPartNumber", StartPartNumber.GetText());
 				await c.SendCommandAsync(url.GetText(), 1, "");
-				await c.ProcessListAsync(IncludeStart, Parts);
+				await c.RunReadPartListAsync(IncludeStart, Parts);
 				if (!await c.a("/json/nextPartNumber", true, StartPartNumber)) StartPartNumber.Clear();
 			}
 
@@ -1398,7 +1398,7 @@ namespace CloudStorage {
 				c.accountState.SetAccountId(c.Text("/json/accountId"));
 				c.accountState.SetAllowedBucketId(c.Text("/json/allowed/bucketId"));
 				c.accountState.SetRecommendedPartSize(c.Number("/json/recommendedPartSize"));
-				c.lastError.Set(c.Text("/json/authorizationToken"));
+				c.authorizationToken.Set(c.Text("/json/authorizationToken"));
 				c.apiUrl.Set(c.Text("/json/apiUrl"));
 				c.downloadUrl.Set(c.Text("/json/downloadUrl"));
 				c.authStage = 0;
@@ -1479,14 +1479,14 @@ namespace CloudStorage {
 				// MetadataList, and with FilterByType (a single bucket asked for) they are also kept in the file info list.
 				B2Api c = Client;
 				string path = "/json/buckets";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					BucketEntry bucket = new BucketEntry(c.Text(item + "/bucketId"), c.Text(item + "/bucketName"), c.Text(item + "/bucketType"), c.Number(item + "/revision"));
 					c.cwd.Add(bucket);
 					c.FireBucketList(bucket.p(), bucket.b(), bucket.GetBucketType(), bucket.GetRevision());
-					if (IncludeBucketInfo && c.ResponseJson.cU(item + "/bucketInfo")) c.AddMetadataList(item + "/bucketInfo", bucket.b(), bucket.p(), FilterByType ? c.cwf : null);
+					if (IncludeBucketInfo && c.ResponseJson.HasXPath(item + "/bucketInfo")) c.AddMetadataList(item + "/bucketInfo", bucket.b(), bucket.p(), FilterByType ? c.cwf : null);
 				}
 				await Task.FromResult(0);
 			}
@@ -1530,15 +1530,15 @@ namespace CloudStorage {
 				// fileInfo fields go to MetadataList (the events as GetFileInfo raises them).
 				B2Api c = Client;
 				string path = "/json/files";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					UploadEvents file = new UploadEvents();
-					await c.FetchApiResult(item, file);
+					await c.ReadFileEntryAsync(item, file);
 					c.cwe.Add(file);
 					c.FireFileList(file.l(), file.F(), file.v(), file.e(), file.a(), file.q(), file.o(), file.D(), file.T());
-					if (c.cws && c.ResponseJson.cU(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
+					if (c.cws && c.ResponseJson.HasXPath(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
 				}
 			}
 
@@ -1631,9 +1631,9 @@ namespace CloudStorage {
 			private async Task RunAsync() {
 				B2Api c = Owner;
 				string path = "/json/parts";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					PartInfo2 part = new PartInfo2((int)c.Number(item + "/partNumber"), c.Text(item + "/contentSha1"), c.Number(item + "/contentLength"),
 						c.Number(item + "/uploadTimestamp"), c.Text(item + "/contentMd5"));
@@ -1751,7 +1751,7 @@ namespace CloudStorage {
 					long recommended = c.accountState.GetRecommendedPartSize();
 					c.FragmentBufferSize = (int)Math.Min(int.MaxValue, Math.Max(5242880L, recommended > 0 ? recommended : 104857600L));
 				}
-				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.BuildRequestAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
+				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.RunFetchUploadUrlAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
 				c.StartByte = (long)(c.resumablePartNumber - 1) * c.FragmentBufferSize;
 				await c.TransferFileAsync(partOffset, c.bufferedData, "");
 				await c.FinishLargeFileAsync(fileId);
@@ -1806,7 +1806,7 @@ namespace CloudStorage {
 				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.GetBytes();
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
 					c.AddRequestHeader("X-Bz-Content-Sha1", RequestSigner.Hex(sha1.ComputeHash(data)));
-				c.SetUploadUrl(contentType);
+				c.SetUploadAuthorization(contentType);
 				await c.WriteBytesAsync(fileName, 2, data, data.Length, preserveTimestamp);
 			}
 
@@ -1860,7 +1860,7 @@ namespace CloudStorage {
 					} catch (ApiException error) {
 						if (error.GetCode() != 702 || attempt >= 3) throw;
 					}
-					await c.BuildRequestAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
+					await c.RunFetchUploadUrlAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
 				}
 			}
 

@@ -5,12 +5,12 @@ namespace CloudStorage {
 	/// <summary>
 	/// B2Api's other half: the second names under which its other files and BucketClient reach its
 	/// fields, settings and steps. The B2 settings behind them: cwk/cwj the ApplicationKeyId and ApplicationKey
-	/// (bucketName, bucketId), cxf the account's authorization token (lastError, cleared on a bad token), cwn/cwo the
-	/// DownloadAuthToken and DownloadURL, cwl the ContentType, s the ClientModifiedTime (sessionHeaders), cwf the
-	/// file info fields (pendingParts), cwr IfRevision (responseBody), cws ListWithMetadata (isFinished), cwx
-	/// SendMetadataOnCopy (isDirty), icq the flag that keeps the request state between the requests of one call
-	/// (isCancelled), intOperation the authorization stage (authStage). Lists: cwd the buckets (headers), cwe the
-	/// files (files), cwc the application keys (metadata), E the parts (partList).
+	/// (applicationKeyId, applicationKey), cxf the account's authorization token (authorizationToken, cleared on a bad token), cwn/cwo the
+	/// DownloadAuthToken and DownloadURL, cwl the ContentType, s the ClientModifiedTime (clientModifiedTime), cwf the
+	/// file info fields (fileInfoFields), cwr IfRevision (ifRevision), cws ListWithMetadata (listWithMetadata), cwx
+	/// SendMetadataOnCopy (sendMetadataOnCopy), icq the flag that keeps the request state between the requests of one call
+	/// (isCancelled), intOperation the authorization stage (authStage). Lists: cwd the buckets (buckets), cwe the
+	/// files (files), cwc the application keys (appKeys), E the parts (partList).
 	/// </summary>
 	internal partial class B2Api {
 		private readonly TextBuffer2 downloadAuthToken = new TextBuffer2();
@@ -32,21 +32,21 @@ namespace CloudStorage {
 		private TextBuffer2 cwn { get { return downloadAuthToken; } }
 		private TextBuffer2 cwo { get { return downloadUrl; } }
 		private TextView bucketUrl_ { get { return new TextView(downloadUrl); } }
-		private TextBuffer2 cxf { get { return lastError; } }
-		private TextView authorizationToken_ { get { return new TextView(lastError); } }
-		private TextBuffer2 cwk { get { return bucketName; } }
-		private TextBuffer2 cwj { get { return bucketId; } }
+		private TextBuffer2 cxf { get { return authorizationToken; } }
+		private TextView authorizationToken_ { get { return new TextView(authorizationToken); } }
+		private TextBuffer2 cwk { get { return applicationKeyId; } }
+		private TextBuffer2 cwj { get { return applicationKey; } }
 		private TextBuffer2 cwl { get { return contentType; } }
 		private TextView contentType_ { get { return new TextView(contentType); } }
-		private bool cwx { get { return isDirty; } }
-		private new TextBuffer2 s { get { return sessionHeaders; } }
-		private TextView srcLastModified_ { get { return new TextView(sessionHeaders); } }
-		private ObjectList2 cwf { get { return pendingParts; } }
-		private ObjectList2 nonCoreFields_ { get { return pendingParts; } }
-		private ObjectList2 cwd { get { return GetHeaders(); } }
+		private bool cwx { get { return sendMetadataOnCopy; } }
+		private new TextBuffer2 s { get { return clientModifiedTime; } }
+		private TextView srcLastModified_ { get { return new TextView(clientModifiedTime); } }
+		private ObjectList2 cwf { get { return fileInfoFields; } }
+		private ObjectList2 nonCoreFields_ { get { return fileInfoFields; } }
+		private ObjectList2 cwd { get { return GetBuckets(); } }
 		private ObjectList2 cwe { get { return files; } }
 		private ObjectList2 fileVersionObjects_ { get { return files; } }
-		private ObjectList2 cwc { get { return this.metadata; } }
+		private ObjectList2 cwc { get { return this.appKeys; } }
 		private new ObjectList2 E { get { return partList; } }
 		private TextBuffer2 cwi { get { return keyCursor; } }
 		private TextBuffer2 cwv { get { return partCursor; } }
@@ -54,8 +54,8 @@ namespace CloudStorage {
 		private int cwu { get { return maxPartResults; } }
 		private int maxFileCount_ { get { return this.maxResults; } }
 		private bool iby { get { return AccumulatePages; } }
-		private bool cws { get { return isFinished; } }
-		private TextBuffer2 cwr { get { return responseBody; } }
+		private bool cws { get { return listWithMetadata; } }
+		private TextBuffer2 cwr { get { return ifRevision; } }
 		private bool icq { get { return isCancelled; } set { isCancelled = value; } }
 		private TextBuffer2 ics { get { return scratch; } }
 		private ObjectList2 icp { get { return AdditionalHeaders; } }
@@ -80,11 +80,11 @@ namespace CloudStorage {
 
 		// Requests and their parts.
 		/// <summary>Every call first waits for the account to be authorized.</summary>
-		private Task pd() { return WaitForCompletionAsync(); }
-		private Task CheckValid() { return WaitForCompletionAsync(); }
+		private Task pd() { return RunEnsureAuthorizedAsync(); }
+		private Task CheckValid() { return RunEnsureAuthorizedAsync(); }
 		/// <summary>Authorize: b2_authorize_account with the application key.</summary>
-		private Task pW() { return DeleteBucketAsync(); }
-		public new Task AuthorizeAccountAsync() { return DeleteBucketAsync(); }
+		private Task pW() { return RunAuthorizeAsync(); }
+		public new Task AuthorizeAccountAsync() { return RunAuthorizeAsync(); }
 		private void jy(string value, string message) { CheckNotEmpty(value, message); }
 		private void W(string value, string message, bool invalidConfig) { ThrowIfEmpty(value, message, invalidConfig); }
 		private void W(string operation, TextBuffer2 url) { BuildApiUrl(operation, url); }
@@ -95,7 +95,7 @@ namespace CloudStorage {
 		private void jI(string name, int value) { AddHeaderInt(name, value); }
 		private void r(bool condition, string name, int value) { AddHeaderIfInt(condition, name, value); }
 		private void a(string value, string separator, StringList2 values) { ParseValues(value, separator, values); }
-		private Task a(string url, string authorization) { return ValidateUploadAsync(url, authorization); }
+		private Task a(string url, string authorization) { return RunDownloadFileAsync(url, authorization); }
 		private int x(string method, int defaultMethod) { return ParseHttpMethod(method, defaultMethod); }
 		private new void eh() { ResetRequestState(); }
 		/// <summary>Ends a request: its headers and parameters are dropped.</summary>
@@ -107,7 +107,7 @@ namespace CloudStorage {
 
 		/// <summary>Reads the value at a JSON path into value when it is there (and, with skipNull, not null).</summary>
 		private async Task<bool> a(string path, bool skipNull, TextBuffer2 value) {
-			if (!await TrySelectAsync(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
+			if (!await TrySelectAsync(path) || (skipNull && ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5)) return false;
 			value.Set(GetResponseText());
 			return true;
 		}
@@ -125,28 +125,28 @@ namespace CloudStorage {
 			return Task.FromResult(0);
 		}
 
-		private Task g(string name, bool force) { return RetryRequestAsync(name, force); }
-		private new Task j(string fileId, UploadEvents file) { return WriteChunkAsync(fileId, file); }
+		private Task g(string name, bool force) { return RunWriteFileInfoAsync(name, force); }
+		private new Task j(string fileId, UploadEvents file) { return RunRequestFileInfoAsync(fileId, file); }
 		private new void j(string path, string fileName, string fileId, ObjectList2 entries) { AddMetadataList(path, fileName, fileId, entries); }
-		private Task R(string bucketId, string fileName, StringList2 fileIds) { return ReadResponseAsync(bucketId, fileName, fileIds); }
-		private Task Q(bool includeBucketInfo, bool collectBucketInfo) { return SetUploadFlagsAsync(includeBucketInfo, collectBucketInfo); }
-		private Task L(int listMode, string bucketId) { return SendPartAsync(listMode, bucketId); }
+		private Task R(string bucketId, string fileName, StringList2 fileIds) { return RunCollectFileVersionsAsync(bucketId, fileName, fileIds); }
+		private Task Q(bool includeBucketInfo, bool collectBucketInfo) { return RunReadBucketListAsync(includeBucketInfo, collectBucketInfo); }
+		private Task L(int listMode, string bucketId) { return RunListFileNamesAsync(listMode, bucketId); }
 		private Task p(string fileId, int maxPartCount, bool fireEvents, ObjectList2 parts, TextBuffer2 startPartNumber) {
-			return ProcessPartAsync(fileId, maxPartCount, fireEvents, parts, startPartNumber);
+			return RunListPartsAsync(fileId, maxPartCount, fireEvents, parts, startPartNumber);
 		}
-		private Task PrepareApiRequestAsync(string id, bool isPartUpload, TextBuffer2 url, TextBuffer2 token) { return BuildRequestAsync(id, isPartUpload, url, token); }
-		private Task PerformRequestAsync(string url, string token, bool readBody) { return SendChunkAsync(url, token, readBody); }
-		private Task<string> UploadLargeFileAsync(string bucketId, string fileName, long totalSize) { return ReadRangeAsync(bucketId, fileName, totalSize); }
-		private Task FetchApiResult(string path, UploadEvents file) { return WriteStreamAsync(path, file); }
-		private Task ReceiveHttpResponse() { return ResetUploadAsync(); }
+		private Task FetchUploadUrlAsync(string id, bool isPartUpload, TextBuffer2 url, TextBuffer2 token) { return RunFetchUploadUrlAsync(id, isPartUpload, url, token); }
+		private Task PerformRequestAsync(string url, string token, bool readBody) { return RunPostUploadDataAsync(url, token, readBody); }
+		private Task<string> UploadLargeFileAsync(string bucketId, string fileName, long totalSize) { return RunUploadLargeFileAsync(bucketId, fileName, totalSize); }
+		private Task ReadFileEntryAsync(string path, UploadEvents file) { return RunReadFileEntryAsync(path, file); }
+		private Task ReadFileListAsync() { return RunReadFileListAsync(); }
 		/// <summary>The Authorization value of an upload (the upload URL's token) or a download.</summary>
-		private void SetUploadUrl(string token) { GB(token); }
-		private void SetRemoteFileName(string token) { GB(token); }
+		private void SetUploadAuthorization(string token) { SetAuthorizationValue(token); }
+		private void SetDownloadAuthorization(string token) { SetAuthorizationValue(token); }
 
 		/// <summary>A custom request (SendRequest) with the caller's authorization token: stage 1, so a bad token is error 701.</summary>
 		private async Task p(string url, int method, string token, bool readBody) {
 			authStage = 1;
-			GB(token);
+			SetAuthorizationValue(token);
 			await SendRequestAsync2(url, method, "", readBody);
 		}
 		/// <summary>Request logging, the start byte (-1: left) and the data limit of the next request.</summary>
@@ -167,17 +167,17 @@ namespace CloudStorage {
 		/// <summary>The application keys of a b2_list_keys answer: each one kept and given to the AppKeyList event.</summary>
 		private Task pY() {
 			string path = "/json/keys";
-			if (!ResponseJson.cU(path)) return Task.FromResult(0);
+			if (!ResponseJson.HasXPath(path)) return Task.FromResult(0);
 			SelectPath(path);
-			for (int count = C(), index = 1; index <= count; index++) {
+			for (int count = GetChildCount(), index = 1; index <= count; index++) {
 				string item = path + "/[" + index + "]";
 				KeyInfo key = new KeyInfo();
 				key.e(Text(item + "/applicationKeyId"));
 				key.W(Text(item + "/keyName"));
 				StringList2 capabilities = new StringList2();
-				if (ResponseJson.cU(item + "/capabilities")) {
+				if (ResponseJson.HasXPath(item + "/capabilities")) {
 					SelectPath(item + "/capabilities");
-					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
+					for (int c = GetChildCount(), i = 1; i <= c; i++) { SelectChild(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
 				}
 				TextBuffer2 joined = new TextBuffer2();
 				WriteJoinedValues(capabilities, ",", joined);
@@ -194,9 +194,9 @@ namespace CloudStorage {
 		}
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
-			if (!ResponseJson.cU(path)) return "";
+			if (!ResponseJson.HasXPath(path)) return "";
 			SelectPath(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
+			return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5 ? "" : GetResponseText();
 		}
 		/// <summary>The number at a JSON path (0 when absent or null).</summary>
 		private long Number(string path) {

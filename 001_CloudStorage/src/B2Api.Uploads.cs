@@ -12,7 +12,7 @@ namespace CloudStorage
         {
             // Stage 3 makes an auth-token error clear the resumable name and hash and raise 702.
             authStage = 3;
-            SetUploadUrl(resumableFileName.GetText());
+            SetUploadAuthorization(resumableFileName.GetText());
             AddRequestHeaderInt("X-Bz-Part-Number", resumablePartNumber);
             AddRequestHeader("X-Bz-Content-Sha1", fileName);
             await UploadPartAsync(
@@ -43,13 +43,13 @@ namespace CloudStorage
             {
                 if (authStage == 0)
                 {
-                    GB(lastError.GetText());
+                    SetAuthorizationValue(authorizationToken.GetText());
                 }
                 BuildRequestUrl(fileName, response);
                 ParseHeaders();
                 SerializeHeaders();
-                LW(response.GetText());
-                x(data, 0, length);
+                SetTargetUrl(response.GetText());
+                SetBodyBytes(data, 0, length);
                 await SendWithRetryAsync(partIndex, isFinal);
             }
             finally
@@ -66,7 +66,7 @@ namespace CloudStorage
         private async Task ProcessErrorResponseAsync(TextBuffer2 response)
         {
             TextBuffer2 log = new TextBuffer2();
-            r();
+            ClearResponse();
             try
             {
                 JsonDocument.Load(response.GetText());
@@ -82,7 +82,7 @@ namespace CloudStorage
                     if (!pJ())
                         log.AppendFormat(": %s", new object[1]
                         {
-                            (object) GetResponseText()
+                            GetResponseText()
                         });
                 }
             }
@@ -96,11 +96,11 @@ namespace CloudStorage
                 int errorCode = 700;
                 int authState = authStage;
                 // Stages 2 and 3 give 702, stage 1 gives 701, and stage 0 or any other stage keeps
-                // 700. Only stage 0 clears lastError.
+                // 700. Only stage 0 clears authorizationToken.
                 switch (authState)
                 {
                 case 0:
-                    lastError.Clear();
+                    authorizationToken.Clear();
                     break;
                 case 1:
                     errorCode = 701;

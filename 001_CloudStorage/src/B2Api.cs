@@ -6,13 +6,13 @@ namespace CloudStorage {
 internal partial class B2Api : 
 ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private AccountState accountState = new AccountState();
-	private ObjectList2 headers = new ObjectList2();
+	private ObjectList2 buckets = new ObjectList2();
 	private TextBuffer2 apiUrl = new TextBuffer2();
 	private TextBuffer2 sessionToken = new TextBuffer2();
-	private TextBuffer2 bucketId = new TextBuffer2();
-	private TextBuffer2 bucketName = new TextBuffer2();
+	private TextBuffer2 applicationKey = new TextBuffer2();
+	private TextBuffer2 applicationKeyId = new TextBuffer2();
 	private ObjectList2 files = new ObjectList2();
-	private TextBuffer2 sessionHeaders = new TextBuffer2();
+	private TextBuffer2 clientModifiedTime = new TextBuffer2();
 	private TextBuffer2 uploadUrl = new TextBuffer2();
 	private TextBuffer2 uploadAuthToken = new TextBuffer2();
 	private TextBuffer2 auxiliaryValue = new TextBuffer2();
@@ -20,10 +20,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private ByteBuffer2 bufferedData = new ByteBuffer2();
 	private TextBuffer2 fileName = new TextBuffer2();
 	private ObjectList2 partList = new ObjectList2();
-	private TextBuffer2 responseBody = new TextBuffer2();
-	private ObjectList2 pendingParts = new ObjectList2();
+	private TextBuffer2 ifRevision = new TextBuffer2();
+	private ObjectList2 fileInfoFields = new ObjectList2();
 	private TextBuffer2 fileId = new TextBuffer2();
-	private ObjectList2 metadata = new ObjectList2();
+	private ObjectList2 appKeys = new ObjectList2();
 	private TextBuffer2 contentType = new TextBuffer2();
 	private ObjectList2 headers2 = new ObjectList2();
 	private TextBuffer2 remoteFileId = new TextBuffer2();
@@ -31,7 +31,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private TextBuffer2 resumableFileName = new TextBuffer2();
 	private TextBuffer2 resumableUploadId = new TextBuffer2();
 	private TextBuffer2 resumableUploadHash = new TextBuffer2();
-	private bool isFinished;
+	private bool listWithMetadata;
 	/// <summary>
 	/// Here and in the next two fields, -1 is the value Reset gives. The setters accept -1 next to
 	/// their positive ranges.
@@ -39,7 +39,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private int maxAppKeyResults;
 	private int maxPartResults;
 	private int maxResults;
-	private bool isDirty;
+	private bool sendMetadataOnCopy;
 	/// <summary>
 	/// Holds -1 after Reset; SetSimpleUploadLimit refuses anything lower.
 	/// </summary>
@@ -54,7 +54,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// stays null.
 	/// </summary>
 	private IUploadSource listener = null;
-	private TextBuffer2 lastError = new TextBuffer2();
+	private TextBuffer2 authorizationToken = new TextBuffer2();
 	private int authStage;
 	/// <summary>
 	/// Raised by the bucket id and bucket name setters when an already stored value changes. Only
@@ -81,28 +81,28 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		authStage = 0;
 		FragmentBufferSize = -1;
 		currentStep = -1;
-		isFinished = false;
+		listWithMetadata = false;
 		maxAppKeyResults = -1;
 		maxPartResults = -1;
 		this.maxResults = -1;
 		resumablePartNumber = 0;
 		// Resume stays off after every Reset until a caller turns it on.
 		DisableResume = true;
-		isDirty = false;
+		sendMetadataOnCopy = false;
 		simpleUploadLimit = -1L;
 		isCancelled = false;
 		accountState.v();
 		apiUrl.Clear();
 		sessionToken.Clear();
-		headers.Clear();
-		bucketId.Clear();
-		bucketName.Clear();
-		lastError.Clear();
+		buckets.Clear();
+		applicationKey.Clear();
+		applicationKeyId.Clear();
+		authorizationToken.Clear();
 		resumableFileName.Clear();
 		resumableUploadId.Clear();
 		resumableUploadHash.Clear();
 		files.Clear();
-		sessionHeaders.Clear();
+		clientModifiedTime.Clear();
 		uploadUrl.Clear();
 		uploadAuthToken.Clear();
 		auxiliaryValue.Clear();
@@ -110,10 +110,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		bufferedData.Reset();
 		fileName.Clear();
 		partList.Clear();
-		responseBody.Clear();
-		pendingParts.Clear();
+		ifRevision.Clear();
+		fileInfoFields.Clear();
 		fileId.Clear();
-		this.metadata.Clear();
+		this.appKeys.Clear();
 		contentType.Clear();
 		headers2.Clear();
 		remoteFileId.Clear();
@@ -128,26 +128,26 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetSessionToken(String value) {
 		sessionToken.Set(value);
 	}
-	public ObjectList2 GetHeaders() {
-		return headers;
+	public ObjectList2 GetBuckets() {
+		return buckets;
 	}
-	public String GetBucketId() {
-		return bucketId.GetText();
+	public String GetApplicationKey() {
+		return applicationKey.GetText();
 	}
-	public void SetBucketId(String value) {
+	public void SetApplicationKey(String value) {
 		// The comparison runs against the stored id before it is overwritten. Once raised,
 		// isInconsistent stays true until Reset, the only place in this class that lowers it.
-		if (bucketId.Length() > 0 && !bucketId.EqualsIgnoreCase(value)) isInconsistent = true;
-		bucketId.Set(value);
+		if (applicationKey.Length() > 0 && !applicationKey.EqualsIgnoreCase(value)) isInconsistent = true;
+		applicationKey.Set(value);
 	}
-	public String GetBucketName() {
-		return bucketName.GetText();
+	public String GetApplicationKeyId() {
+		return applicationKeyId.GetText();
 	}
-	public void SetBucketName(String value) {
+	public void SetApplicationKeyId(String value) {
 		// Same rule as SetBucketId, applied to the bucket name. Both setters share the one
 		// isInconsistent flag.
-		if (bucketName.Length() > 0 && !bucketName.EqualsIgnoreCase(value)) isInconsistent = true;
-		bucketName.Set(value);
+		if (applicationKeyId.Length() > 0 && !applicationKeyId.EqualsIgnoreCase(value)) isInconsistent = true;
+		applicationKeyId.Set(value);
 	}
 	public ObjectList2 GetFiles() {
 		return files;
@@ -213,8 +213,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		if (!(value == -1 || value >= 1) || value > 10000) throw new ApiException(202, "Valid values for MaxResults are -1 or 1-10000 (inclusive).");
 		this.maxResults = value;
 	}
-	public ObjectList2 GetPendingParts() {
-		return pendingParts;
+	public ObjectList2 GetFileInfoFields() {
+		return fileInfoFields;
 	}
 	public String GetRemoteFileId() {
 		return remoteFileId.GetText();
@@ -228,8 +228,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetFileId(String value) {
 		fileId.Set(value);
 	}
-	public ObjectList2 GetFileSizes() {
-		return this.metadata;
+	public ObjectList2 GetAppKeys() {
+		return this.appKeys;
 	}
 	public String GetContentType() {
 		return contentType.GetText();
@@ -336,7 +336,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task GetBucketAsync(String id) {
+	public System.Threading.Tasks.Task RunCancelLargeFileAsync(String id) {
 		CancelLargeFileStateMachine machine = new CancelLargeFileStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -345,7 +345,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task ListFileNamesAsync(String name, String value) {
+	public System.Threading.Tasks.Task RunAddFileEntryAsync(String name, String value) {
 		AddFileEntryStateMachine machine = new AddFileEntryStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -355,7 +355,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task ListFileVersionsAsync(String primaryValue, String secondaryValue) {
+	public System.Threading.Tasks.Task RunAddRequestHeaderAsync(String primaryValue, String secondaryValue) {
 		SendWithHeadersStateMachine machine = new SendWithHeadersStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -365,7 +365,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task DeleteBucketAsync() {
+	public System.Threading.Tasks.Task RunAuthorizeAsync() {
 		AuthorizeAccountStateMachine2 machine = new AuthorizeAccountStateMachine2();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -373,7 +373,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task CreateBucketAsync(String id) {
+	public System.Threading.Tasks.Task RunFinishLargeFileAsync(String id) {
 		FinishLargeFileStateMachine machine = new FinishLargeFileStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -382,7 +382,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> StartLargeFileAsync(String sourceFileId, String destinationBucketId, String name) {
+	public System.Threading.Tasks.Task<string> RunCopyFileAsync(String sourceFileId, String destinationBucketId, String name) {
 		CopyFileStateMachine machine = new CopyFileStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -393,7 +393,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadPartAsync(String sourceFileId, String multipartFileId, int partNumber) {
+	public System.Threading.Tasks.Task RunCopyPartAsync(String sourceFileId, String multipartFileId, int partNumber) {
 		CopyPartStateMachine machine = new CopyPartStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -404,7 +404,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> UploadFileAsync(String keyName, String capabilities, String bucket, String allowedPrefix, long validDurationInSeconds) {
+	public System.Threading.Tasks.Task<string> RunCreateKeyAsync(String keyName, String capabilities, String bucket, String allowedPrefix, long validDurationInSeconds) {
 		CreateKeyStateMachine machine = new CreateKeyStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -417,7 +417,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetUploadUrlAsync(String name, String type) {
+	public System.Threading.Tasks.Task<string> RunCreateBucketAsync(String name, String type) {
 		CreateBucketStateMachine machine = new CreateBucketStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -427,7 +427,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task DeleteFileAsync(String keyId) {
+	public System.Threading.Tasks.Task RunDeleteKeyAsync(String keyId) {
 		DeleteKeyOperation machine = new DeleteKeyOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -436,7 +436,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task HideFileAsync(String id) {
+	public System.Threading.Tasks.Task RunDeleteBucketAsync(String id) {
 		DeleteBucketOperation machine = new DeleteBucketOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -445,7 +445,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task GetFileInfoAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task RunDeleteAllFileVersionsAsync(String bucket, String name) {
 		DeleteAllFileVersionsOperation machine = new DeleteAllFileVersionsOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -455,7 +455,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task CopyFileAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task RunDownloadFileByNameAsync(String bucket, String name) {
 		DownloadFileByNameOperation machine = new DownloadFileByNameOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -465,7 +465,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ListPartsAsync(String id) {
+	public System.Threading.Tasks.Task RunDownloadFileByIdAsync(String id) {
 		DownloadFileByIdOperation machine = new DownloadFileByIdOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -474,7 +474,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetDownloadUrlAsync(String allowedBucketId, String allowedPrefix, int validityDuration) {
+	public System.Threading.Tasks.Task<string> RunGetDownloadAuthorizationAsync(String allowedBucketId, String allowedPrefix, int validityDuration) {
 		GetDownloadAuthorizationOperation machine = new GetDownloadAuthorizationOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -485,7 +485,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task DownloadByNameAsync(String id) {
+	public System.Threading.Tasks.Task RunGetFileInfoAsync(String id) {
 		GetFileInfoOperation machine = new GetFileInfoOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -494,7 +494,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetAuthTokenAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task<string> RunHideFileAsync(String bucket, String name) {
 		HideFileOperation machine = new HideFileOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -504,7 +504,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UpdateBucketAsync() {
+	public System.Threading.Tasks.Task RunListBucketsAsync() {
 		ListBucketsState machine = new ListBucketsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -512,8 +512,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task GetPartUploadUrlAsync(String id) {
-		LookupBucketState machine = new LookupBucketState();
+	public System.Threading.Tasks.Task RunListNamesAsync(String id) {
+		ListNamesState machine = new ListNamesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -521,8 +521,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ReadStreamAsync(String id) {
-		LookupBucketPageState machine = new LookupBucketPageState();
+	public System.Threading.Tasks.Task RunListVersionsAsync(String id) {
+		ListVersionsState machine = new ListVersionsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -530,8 +530,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task SendRequestAsync(String id) {
-		LookupBucketListState machine = new LookupBucketListState();
+	public System.Threading.Tasks.Task RunListUnfinishedFilesAsync(String id) {
+		ListUnfinishedFilesState machine = new ListUnfinishedFilesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.bucketId = id;
@@ -539,8 +539,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadSmallFileAsync(String id) {
-		UploadPartState machine = new UploadPartState();
+	public System.Threading.Tasks.Task RunListLargeFilePartsAsync(String id) {
+		ListLargeFilePartsState machine = new ListLargeFilePartsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.multipartFileId = id;
@@ -548,7 +548,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadChunkAsync(String methodName, String operation, String authToken) {
+	public System.Threading.Tasks.Task RunSendRequestAsync(String methodName, String operation, String authToken) {
 		SendRequestState machine = new SendRequestState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -559,7 +559,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> ComputeSha1Async(String bucket, String name) {
+	public System.Threading.Tasks.Task<string> RunStartLargeFileAsync(String bucket, String name) {
 		StartLargeFileState machine = new StartLargeFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -569,7 +569,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task StreamUploadAsync(String id, String type, bool includeBucketInfo) {
+	public System.Threading.Tasks.Task RunUpdateBucketAsync(String id, String type, bool includeBucketInfo) {
 		UpdateBucketState machine = new UpdateBucketState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -580,8 +580,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> ResolveUrlAsync(String bucket, String name) {
-		GetFileIdState machine = new GetFileIdState();
+	public System.Threading.Tasks.Task<string> RunUploadFileAsync(String bucket, String name) {
+		UploadFileState machine = new UploadFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Owner = this;
 		machine.BucketId = bucket;
@@ -590,7 +590,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ReadPartAsync(String id, int partNumber) {
+	public System.Threading.Tasks.Task RunUploadPartAsync(String id, int partNumber) {
 		UploadPartState2 machine = new UploadPartState2();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -600,7 +600,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task RetryRequestAsync(String name, bool forceSend) {
+	private System.Threading.Tasks.Task RunWriteFileInfoAsync(String name, bool forceSend) {
 		SendFileInfoState machine = new SendFileInfoState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -610,7 +610,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task WaitForCompletionAsync() {
+	private System.Threading.Tasks.Task RunEnsureAuthorizedAsync() {
 		WaitForAuthState machine = new WaitForAuthState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -629,8 +629,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		url.Append('/');
 		url.Append(operation);
 	}
-	private System.Threading.Tasks.Task ValidateUploadAsync(String bucket, String name) {
-		SetRangeState machine = new SetRangeState();
+	private System.Threading.Tasks.Task RunDownloadFileAsync(String bucket, String name) {
+		DownloadFileState machine = new DownloadFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
 		machine.BucketId = bucket;
@@ -643,7 +643,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// Returns Task&lt;bool&gt;, unlike the other private entries, which return Task or
 	/// Task&lt;string&gt;.
 	/// </summary>
-	protected internal System.Threading.Tasks.Task<bool> TryAuthorizeAsync(string id, string name) {
+	protected internal System.Threading.Tasks.Task<bool> RunFileExistsAsync(string id, string name) {
 		FileExistsState machine = new FileExistsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<bool>.Create();
 		machine.Owner = this;
@@ -660,7 +660,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private void ComputeHashInto(String filePath, ByteBuffer2 data, TextBuffer2 result) {
 		ComputeFileHash("sha1", filePath, data, bufferedData, false, false, result);
 	}
-	private System.Threading.Tasks.Task WriteChunkAsync(String id, UploadEvents requestBody) {
+	private System.Threading.Tasks.Task RunRequestFileInfoAsync(String id, UploadEvents requestBody) {
 		GetFileInfoState machine = new GetFileInfoState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -670,7 +670,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SendPartAsync(int listMode, String bucket) {
+	private System.Threading.Tasks.Task RunListFileNamesAsync(int listMode, String bucket) {
 		ListFileNamesState machine = new ListFileNamesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -680,7 +680,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ReadResponseAsync(string secondBucket, string bucket, StringList2 fileIds) {
+	private System.Threading.Tasks.Task RunCollectFileVersionsAsync(string secondBucket, string bucket, StringList2 fileIds) {
 		ListFileVersionsStateMachine machine = new ListFileVersionsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -691,7 +691,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ProcessPartAsync(string id, int maxPartCount, bool includeStart, ObjectList2 parts, TextBuffer2 startPartNumber) {
+	private System.Threading.Tasks.Task RunListPartsAsync(string id, int maxPartCount, bool includeStart, ObjectList2 parts, TextBuffer2 startPartNumber) {
 		ListPartsStateMachine machine = new ListPartsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -704,7 +704,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task FlushBuffersAsync() {
+	private System.Threading.Tasks.Task RunReadAuthorizationAsync() {
 		AuthorizeAccountStateMachine machine = new AuthorizeAccountStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -712,7 +712,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task CloseStreamAsync() {
+	private System.Threading.Tasks.Task RunListKeysAsync() {
 		ListKeysStateMachine machine = new ListKeysStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -720,7 +720,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SetUploadFlagsAsync(bool includeBucketInfo, bool filterByType) {
+	private System.Threading.Tasks.Task RunReadBucketListAsync(bool includeBucketInfo, bool filterByType) {
 		ListBucketsStateMachine machine = new ListBucketsStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -730,7 +730,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task ResetUploadAsync() {
+	private System.Threading.Tasks.Task RunReadFileListAsync() {
 		ListFilesStateMachine machine = new ListFilesStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -738,7 +738,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task WriteStreamAsync(String json, UploadEvents handler) {
+	private System.Threading.Tasks.Task RunReadFileEntryAsync(String json, UploadEvents handler) {
 		FileInfoReader machine = new FileInfoReader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -756,25 +756,25 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		base.SelectPath(path);
 		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
 		// from 1 to count inclusive, and a count of 0 runs no passes.
-		for (int count = base.C(), index = 1; !(index > count); index++) {
+		for (int count = base.GetChildCount(), index = 1; !(index > count); index++) {
 			// X(path, index) comes first in each pass. The entry and the event both use q() and
 			// I() as read after that call.
-			this.X(path, index);
+			this.SelectChild(path, index);
 			// A null entries list only skips collecting; events still fire when shouldFire is
 			// true.
 			if (entries != null) {
 				FileInfoEntry2 entry = new FileInfoEntry2();
-				entry.J(this.q());
+				entry.J(this.GetSelectedName());
 				entry.p(this.GetResponseText());
 				entries.Add(entry);
 			}
 			if (shouldFire) {
 				// The event gets the same two values as the collected entry for this index.
-				FireMetadataList(eventTarget,eventContext,this.q(),this.GetResponseText());
+				FireMetadataList(eventTarget,eventContext,this.GetSelectedName(),this.GetResponseText());
 			}
 		}
 	}
-	private System.Threading.Tasks.Task ProcessListAsync(bool isFirstPage, ObjectList2 parts) {
+	private System.Threading.Tasks.Task RunReadPartListAsync(bool isFirstPage, ObjectList2 parts) {
 		PartListLoader machine = new PartListLoader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -784,7 +784,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task BuildRequestAsync(String id, bool isPartUpload, TextBuffer2 urlRequest, TextBuffer2 tokenRequest) {
+	private System.Threading.Tasks.Task RunFetchUploadUrlAsync(String id, bool isPartUpload, TextBuffer2 urlRequest, TextBuffer2 tokenRequest) {
 		UploadUrlFetcher machine = new UploadUrlFetcher();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -796,7 +796,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task<string> ReadRangeAsync(string remoteName, string type, long offset) {
+	private System.Threading.Tasks.Task<string> RunUploadLargeFileAsync(string remoteName, string type, long offset) {
 		LargeFileUploader machine = new LargeFileUploader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Owner = this;
@@ -809,7 +809,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SendChunkAsync(string name, string type, bool preserveTimestamp) {
+	private System.Threading.Tasks.Task RunPostUploadDataAsync(string name, string type, bool preserveTimestamp) {
 		SmallFileUploader machine = new SmallFileUploader();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;

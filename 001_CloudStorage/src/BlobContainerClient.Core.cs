@@ -55,19 +55,19 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // Clearing first keeps ranges from an earlier response out of the list.
     pageRanges.Clear();
 
-    base.U("/PageList");
+    base.SelectPath("/PageList");
     // Element positions are one-based here, so i runs from 1 to the element count j inclusive.
     for (int j = base.C(), i = 1; i <= j; i++) {
       ByteRange pr = new ByteRange();
-      H("/PageList", i);
+      SelectChild("/PageList", i);
       // A range is marked cleared only when its element name compares equal to "ClearRange".
       pr.W(CompareNames("ClearRange", base.q()) == 0);
 
       U("/PageList", i, "/Start");
-      pr.l(base.Z());
+      pr.l(base.GetNodeNumber());
 
       U("/PageList", i, "/End");
-      pr.p(base.Z());
+      pr.p(base.GetNodeNumber());
       pageRanges.Add(pr);
     }
   }
@@ -90,9 +90,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   {
     if (request.Matches("APIVersion")) {
       if (request.IsQuery()) {
-        return GetContainerName();
+        return GetApiVersion();
       }
-      SetContainerName(request.GetValue());
+      SetApiVersion(request.GetValue());
       return "";
     }
     // Read-only properties match only on reads. A write to one of them is not rejected here; it
@@ -102,9 +102,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("AutoAddBlocks")) {
       if (request.IsQuery()) {
-        return retryEnabled ? "True" : "False";
+        return autoAddBlocks ? "True" : "False";
       }
-      retryEnabled = request.GetBool();
+      autoAddBlocks = request.GetBool();
       return "";
     }
     if (request.Matches("BlobAccessTier") && request.IsQuery()) {
@@ -189,9 +189,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("EncodeBlockIds")) {
       if (request.IsQuery()) {
-        return readOnlyMode ? "True" : "False";
+        return encodeBlockIds ? "True" : "False";
       }
-      readOnlyMode = request.GetBool();
+      encodeBlockIds = request.GetBool();
       return "";
     }
     if (request.Matches("Endpoint")) {
@@ -210,36 +210,36 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("IncludeSnapshots")) {
       if (request.IsQuery()) {
-        return sharedKeyAuth ? "True" : "False";
+        return includeSnapshots ? "True" : "False";
       }
-      sharedKeyAuth = request.GetBool();
+      includeSnapshots = request.GetBool();
       return "";
     }
     if (request.Matches("IncludeSoftDeleted")) {
       if (request.IsQuery()) {
-        return allowAnonymous ? "True" : "False";
+        return includeSoftDeleted ? "True" : "False";
       }
-      allowAnonymous = request.GetBool();
+      includeSoftDeleted = request.GetBool();
       return "";
     }
     if (request.Matches("IncludeUncommittedBlobs")) {
       if (request.IsQuery()) {
-        return writeThrough ? "True" : "False";
+        return includeUncommittedBlobs ? "True" : "False";
       }
-      writeThrough = request.GetBool();
+      includeUncommittedBlobs = request.GetBool();
       return "";
     }
     if (request.Matches("LastStringToSign") && request.IsQuery()) {
       return requestSigner.r();
     }
     if (request.Matches("LeaseBreakPeriod") && request.IsQuery()) {
-      return resultCount.ToString();
+      return leaseBreakPeriod.ToString();
     }
     if (request.Matches("ListWithMetadata")) {
       if (request.IsQuery()) {
-        return includeDeleted ? "True" : "False";
+        return listWithMetadata ? "True" : "False";
       }
-      includeDeleted = request.GetBool();
+      listWithMetadata = request.GetBool();
       return "";
     }
     if (request.Matches("MaxResults")) {
@@ -265,44 +265,44 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("PreviousSnapshot")) {
       if (request.IsQuery()) {
-        return continuationToken.GetText();
+        return previousSnapshot.GetText();
       }
-      continuationToken.Set(request.GetValue());
+      previousSnapshot.Set(request.GetValue());
       return "";
     }
     if (request.Matches("SendMetadata")) {
       if (request.IsQuery()) {
-        return copyOverwrite ? "True" : "False";
+        return sendMetadata ? "True" : "False";
       }
-      copyOverwrite = request.GetBool();
+      sendMetadata = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnCopy")) {
       if (request.IsQuery()) {
-        return deleteSnapshots ? "True" : "False";
+        return sendMetadataOnCopy ? "True" : "False";
       }
-      deleteSnapshots = request.GetBool();
+      sendMetadataOnCopy = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnPutBlockList")) {
       if (request.IsQuery()) {
-        return allowBlobOverwrite ? "True" : "False";
+        return sendMetadataOnPutBlockList ? "True" : "False";
       }
-      allowBlobOverwrite = request.GetBool();
+      sendMetadataOnPutBlockList = request.GetBool();
       return "";
     }
     if (request.Matches("SendMetadataOnSnapshot")) {
       if (request.IsQuery()) {
-        return isSnapshot ? "True" : "False";
+        return sendMetadataOnSnapshot ? "True" : "False";
       }
-      isSnapshot = request.GetBool();
+      sendMetadataOnSnapshot = request.GetBool();
       return "";
     }
     if (request.Matches("SharedAccessSignature")) {
       if (request.IsQuery()) {
-        return etagCondition.GetText();
+        return sharedAccessSignature.GetText();
       }
-      etagCondition.Set(request.GetValue());
+      sharedAccessSignature.Set(request.GetValue());
       return "";
     }
     if (request.Matches("SimpleUploadLimit")) {
@@ -314,9 +314,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.Matches("StorePrefixList")) {
       if (request.IsQuery()) {
-        return GetUseSharedAccess() ? "True" : "False";
+        return GetStorePrefixList() ? "True" : "False";
       }
-      SetUseSharedAccess(request.GetBool());
+      SetStorePrefixList(request.GetBool());
       return "";
     }
     if (request.Matches("DateFormat")) {
@@ -349,15 +349,15 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.GetText(), destBlob, uri);
+    BuildBlobUri(containerName.GetText(), destBlob, uri);
 
     AddHeader("comp", "copy");
     AddHeader("copyid", copyId);
-    ((TransferBase)this).AddRequestHeader("x-ms-copy-action", "abort");
+    this.AddRequestHeader("x-ms-copy-action", "abort");
     // The lease header is sent only when a lease id is set.
     AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
 
-    await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
+    await this.SendCommandAsync(uri.GetText(), 5, "");
   }
 
   public async Task AddBlockListEntryAsync(string id, int blockListType)
@@ -377,9 +377,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   public async Task AddBlockEntryAsync(string name, string value)
   {
     HeaderEntry entry = new HeaderEntry();
-    entry.K(name);
-    entry.r(value);
-    requestHeaders.Add(entry);
+    entry.SetName(name);
+    entry.SetValue(value);
+    metadataList.Add(entry);
   }
 
   public async Task SetParamsAsync(string name, string value)
@@ -394,7 +394,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     ThrowIfEmpty(blobName, "AppendBlob must be specified when calling this method.", true);
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.GetText(), blobName, uri);
+    BuildBlobUri(containerName.GetText(), blobName, uri);
 
     AddHeader("comp", "appendblock");
     AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
@@ -406,13 +406,13 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   public async Task RefreshCredentialsAsync()
   {
     await credentials.v(true);
-    base.GB(credentials.M());
+    base.SetAuthorizationValue(credentials.M());
   }
 
   private void EnsureContainerSet()
   {
     // An empty container path raises 604. Every blob operation here depends on it.
-    if (blobPath.Length() == 0)
+    if (containerName.Length() == 0)
       throw new ApiException(604, "The Container property must be set before calling this method.");
   }
 
@@ -498,18 +498,18 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   }
 
   /// <summary>
-  /// Splits the delimiter text on CRLF into headers. A line holding ':' starts a new header. A line
+  /// Splits the otherHeaders text on CRLF into headers. A line holding ':' starts a new header. A line
   /// without one is joined to the previous header with a space, and lines before the first header
   /// are dropped.
   /// </summary>
-  private void ParseResponseHeaders()
+  private void BuildRequestHeaders()
   {
     TextBuffer2 line = new TextBuffer2();
-    ((TransferBase)this).AddRequestHeader("x-ms-version", apiVersion.GetText());
+    this.AddRequestHeader("x-ms-version", apiVersion.GetText());
 
     HeaderParser2 parser = new HeaderParser2();
     Header header = null;
-    parser.C(delimiter.GetText(), "\r\n");
+    parser.C(otherHeaders.GetText(), "\r\n");
     parser.M(true);
     while (parser.o()) {
       line.Set(parser.e());
@@ -531,22 +531,22 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
   private void SignAndSend(int cod, string cne)
   {
-    // The signing value is chosen in this order: a set copySource, then a value from the
+    // The signing value is chosen in this order: a set authorizationValue, then a value from the
     // credentials object, then a shared-key signature built from the method, the headers and the
     // account key.
-    if (copySource.Length() == 0) {
+    if (authorizationValue.Length() == 0) {
       if (base.GetLength(credentials.M()) > 0) {
-        base.GB(credentials.M());
+        base.SetAuthorizationValue(credentials.M());
       } else {
         TextBuffer2 cns = new TextBuffer2();
         TextBuffer2 cnf = new TextBuffer2();
         this.WriteHttpMethod(cod, cns);
         requestSigner.R(accountHost.GetText(), accountKey.GetText());
         requestSigner.W(cns.GetText(), cne, AdditionalHeaders, ico, cnf);
-        base.GB(cnf.GetText());
+        base.SetAuthorizationValue(cnf.GetText());
       }
     } else {
-      base.GB(copySource.GetText());
+      base.SetAuthorizationValue(authorizationValue.GetText());
     }
   }
 
@@ -567,8 +567,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   {
     base.ResetRequestState();
 
-    base.GB("");
-    base.LX("");
+    base.SetAuthorizationValue("");
+    base.SetRequestContentType("");
     base.SetOtherHeaders("");
     base.GN("");
   }
@@ -586,7 +586,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // A formatting failure is ignored, so the message may hold only part of the text.
     try {
       message.Format("Server Error [%s]: ", new object[]{errorCode});
-      message.Append(this.LO(te()));
+      message.Append(this.LO(ReadStatusLine()));
     } catch (Exception) {
     }
 

@@ -12,7 +12,7 @@ namespace CloudStorage {
           if (state < 0) {
             // Positions the reader on the container list so C() returns how many containers the
             // reply holds.
-            Owner.U("/EnumerationResults/Containers");
+            Owner.SelectPath("/EnumerationResults/Containers");
             containerCount = Owner.C();
             this.buffer = new TextBuffer2();
             containerIndex = 1;
@@ -21,7 +21,7 @@ namespace CloudStorage {
           // walks containers 1..containerCount, so an empty listing raises no events.
           while (state >= 0 || containerIndex <= containerCount) {
             if (state < 0) {
-              Owner.H("/EnumerationResults/Containers", containerIndex);
+              Owner.SelectChild("/EnumerationResults/Containers", containerIndex);
               this.buffer.Set(Owner.W());
               container = new ResponseDetails();
               // Each property probe is awaited in turn; the numeric argument to Suspend is the
@@ -97,7 +97,7 @@ namespace CloudStorage {
               }
               // The container is stored and announced before its metadata is read, so metadata
               // events always follow the container event for the same name.
-              Owner.O.Add((object) container);
+              Owner.O.Add(container);
               Owner.FireContainerList(container.GetSummary(), container.GetDetail(), container.GetBody(), container.IsLocked(), container.GetPriority());
               hasContentInfo = Owner.cmj;
               this.hasMetadata = hasContentInfo;
@@ -115,9 +115,9 @@ namespace CloudStorage {
               this.buffer.Set(Owner.W());
               listingLimit = Owner.C();
               for (listingIndex = 1; listingIndex <= listingLimit; listingIndex++) {
-                Owner.H(this.buffer.GetText(), listingIndex);
+                Owner.SelectChild(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
-                if (((CharsetHolder)Owner).CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
+                if (Owner.CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
                   Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.GetNodeText());
                 }
               }
@@ -175,8 +175,8 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blockId;
-      public string blockData;
+      public string blobName;
+      public string id;
       public TextBuffer2 blockList;
       public ByteBuffer2 source;
       public BlobContainerClient owner;
@@ -189,15 +189,15 @@ namespace CloudStorage {
         try {
           if (state < 0) {
             requestContext = new TextBuffer2();
-            owner.U(owner.clw.GetText(), blockId, requestContext);
+            owner.U(owner.clw.GetText(), blobName, requestContext);
             owner.AddHeader("comp", "block");
             blockList.Clear();
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
-              blockList.Z(blockData, ((CharsetHolder)owner).GetLength(blockData));
+              blockList.Z(id, owner.GetLength(id));
             } else {
-              blockList.Set(blockData);
+              blockList.Set(id);
             }
             owner.AddHeader("blockid", blockList.GetText());
             // The lease header is added only when a lease id is held.
@@ -216,7 +216,7 @@ namespace CloudStorage {
           if (state < 2) {
             TakeResult();
             committing = owner.clr;
-            if (committing && Suspend(owner.f(blockData, 1), 2)) return;
+            if (committing && Suspend(owner.f(id, 1), 2)) return;
           }
           if (committing) {
             TakeResult();
@@ -264,7 +264,7 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blobName;
+      public string url;
       public bool forceWrite;
       public BlobContainerClient owner;
       // Awaiters.
@@ -311,13 +311,13 @@ namespace CloudStorage {
               // When CanSkipUploadAsync reports true the data is sent as a chunk; otherwise an
               // empty command is sent with the length recorded first.
               if (hasContent) {
-                if (Suspend(owner.SendChunkAsync(blobName, 5, owner.cls.GetBytes(), owner.cls.GetLength(), false), 2)) {
+                if (Suspend(owner.SendChunkAsync(url, 5, owner.cls.GetBytes(), owner.cls.GetLength(), false), 2)) {
                   suspended = true;
                   return;
                 }
               } else {
                 owner.cna.n(length);
-                if (Suspend(((TransferBase)owner).SendCommandAsync(blobName, 5, ""), 3)) {
+                if (Suspend(owner.SendCommandAsync(url, 5, ""), 3)) {
                   suspended = true;
                   return;
                 }
@@ -411,10 +411,10 @@ namespace CloudStorage {
               owner.ClearLogs();
               // Nothing is transferred when StartByte has already reached offset; only the
               // finishing call runs then.
-              transferring = ((TransferBase)owner).StartByte < offset;
+              transferring = owner.StartByte < offset;
               if (transferring) {
                 // A transfer starting at byte 0 drops any earlier entries in clm.
-                if (((TransferBase)owner).StartByte == 0) {
+                if (owner.StartByte == 0) {
                   owner.clm.Clear();
                 }
                 if (((offset > 0) || owner.UploadStream != null) && owner.IsEncryptionConfigured()) {
@@ -453,7 +453,7 @@ namespace CloudStorage {
               }
             }
             TakeResult();
-            ((TransferBase)owner).StartByte = 0;
+            owner.StartByte = 0;
           } finally {
             if (!suspended) {
               owner.cmr = savedRetrying;
@@ -530,7 +530,7 @@ namespace CloudStorage {
               }
             }
             TakeResult();
-            ((TransferBase)owner).StartByte = (((TransferBase)owner).StartByte + source.GetLength());
+            owner.StartByte = (owner.StartByte + source.GetLength());
             requestContext = null;
           } finally {
             if (!suspended) {
@@ -575,11 +575,11 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blobName;
-      public int partNumber;
+      public string url;
+      public int method;
       public byte[] buffer;
       public int bufferLength;
-      public bool isFinal;
+      public bool readBody;
       public BlobContainerClient owner;
       // Awaiters.
       private TaskAwaiter pendingAwaiter;
@@ -607,16 +607,16 @@ namespace CloudStorage {
             if (state != 1) {
               requestContext = new TextBuffer2();
               owner.pv(false);
-              owner.z(blobName, requestContext);
+              owner.z(url, requestContext);
               owner.fj();
               if (bufferLength > 0) {
-                owner.cna.n((long)bufferLength);
+                owner.cna.n(bufferLength);
               }
-              owner.fC(partNumber, requestContext.GetText());
+              owner.fC(method, requestContext.GetText());
               owner.fd();
               owner.pZ(requestContext.GetText());
               owner.x(buffer, 0, bufferLength);
-              if (Suspend(owner.SendWithRetryAsync(partNumber, isFinal), 1)) {
+              if (Suspend(owner.SendWithRetryAsync(method, readBody), 1)) {
                 suspended = true;
                 return;
               }

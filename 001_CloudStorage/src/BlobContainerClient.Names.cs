@@ -16,26 +16,26 @@ namespace CloudStorage {
     private readonly TextBuffer2 F = new TextBuffer2();
 
     // Fields under their second names.
-    private TextBuffer2 clw { get { return blobPath; } }
-    private TextBuffer2 container { get { return blobPath; } }
+    private TextBuffer2 clw { get { return containerName; } }
+    private TextBuffer2 container { get { return containerName; } }
     private TextBuffer2 cmi { get { return leaseId; } }
     private TextBuffer2 cmv { get { return snapshotId; } }
     private TextBuffer2 snapshot { get { return snapshotId; } }
-    private TextBuffer2 cmo { get { return continuationToken; } }
-    private TextBuffer2 clx { get { return resourceName; } }
-    private TextBuffer2 clu { get { return sourceName; } }
-    private TextBuffer2 cmm { get { return destinationPath; } }
-    private TextBuffer2 clt { get { return sourceUrl; } }
-    private TextBuffer2 cmy { get { return delimiter; } }
-    private TextBuffer2 cmx { get { return copySource; } }
-    private TextBuffer2 clo { get { return etagCondition; } }
+    private TextBuffer2 cmo { get { return previousSnapshot; } }
+    private TextBuffer2 clx { get { return containerMarker; } }
+    private TextBuffer2 clu { get { return blobMarker; } }
+    private TextBuffer2 cmm { get { return prefix; } }
+    private TextBuffer2 clt { get { return blobDelimiter; } }
+    private TextBuffer2 cmy { get { return otherHeaders; } }
+    private TextBuffer2 cmx { get { return authorizationValue; } }
+    private TextBuffer2 clo { get { return sharedAccessSignature; } }
     private TextBuffer2 cml { get { return dateFormat; } }
     private new TextBuffer2 a { get { return ifMatch; } }
     private new RequestXmlWriter X { get { return xmlWriter; } }
     private ObjectList2 m { get { return blobs; } }
-    private ObjectList2 O { get { return tags; } }
-    private new ObjectList2 k { get { return requestHeaders; } }
-    private ObjectList2 metadata { get { return requestHeaders; } }
+    private ObjectList2 O { get { return containers; } }
+    private new ObjectList2 k { get { return metadataList; } }
+    private ObjectList2 metadata { get { return metadataList; } }
     private ObjectList2 clm { get { return blockList; } }
     private StringList2 cmn { get { return valueList; } }
     private StringList2 prefixes { get { return valueList; } }
@@ -44,16 +44,16 @@ namespace CloudStorage {
     private SharedKeySigner cna { get { return requestSigner; } }
     private OAuthAuthorizer cnb { get { return credentials; } }
     private int cmk { get { return maxResults; } }
-    private bool cmj { get { return includeDeleted; } }
-    private bool cmf { get { return allowAnonymous; } }
-    private bool cme { get { return sharedKeyAuth; } }
-    private bool cmg { get { return writeThrough; } }
-    private bool cmw { get { return useSharedAccess; } }
-    private bool cmc { get { return readOnlyMode; } set { readOnlyMode = value; } }
-    private bool clr { get { return retryEnabled; } set { retryEnabled = value; } }
-    private bool cmr { get { return allowBlobOverwrite; } set { allowBlobOverwrite = value; } }
-    private bool cmp { get { return copyOverwrite; } }
-    private int cmh { get { return resultCount; } set { resultCount = value; } }
+    private bool cmj { get { return listWithMetadata; } }
+    private bool cmf { get { return includeSoftDeleted; } }
+    private bool cme { get { return includeSnapshots; } }
+    private bool cmg { get { return includeUncommittedBlobs; } }
+    private bool cmw { get { return storePrefixList; } }
+    private bool cmc { get { return encodeBlockIds; } set { encodeBlockIds = value; } }
+    private bool clr { get { return autoAddBlocks; } set { autoAddBlocks = value; } }
+    private bool cmr { get { return sendMetadataOnPutBlockList; } set { sendMetadataOnPutBlockList = value; } }
+    private bool cmp { get { return sendMetadata; } }
+    private int cmh { get { return leaseBreakPeriod; } set { leaseBreakPeriod = value; } }
 
     // Methods under their second names.
     private void fk() { EnsureContainerSet(); }
@@ -71,15 +71,15 @@ namespace CloudStorage {
     private string Y(string value, string format, TextBuffer2 targetFormat) { return ResolveRelativeUri(value, format, targetFormat); }
     private int pr(string value) { return ParseLeaseState(value); }
     private int pt(string value) { return ParsePublicAccess(value); }
-    private int P(string value) { return (int)((CharsetHolder)this).n(value); }
+    private int P(string value) { return (int)this.n(value); }
     private void fO() { LoadPageRanges(); }
     private void pv(bool skipExisting) { SendParameters(skipExisting); }
     private void z(string url, TextBuffer2 result) { BuildQueryString(url, result); }
-    private void fj() { ParseResponseHeaders(); }
+    private void fj() { BuildRequestHeaders(); }
     private void fC(int method, string url) { SignAndSend(method, url); }
     private void fd() { WriteMetadataHeaders(); }
-    private void pZ(string url) { base.LW(url); }
-    private void pN(string authorization) { base.GB(authorization); }
+    private void pZ(string url) { base.SetTargetUrl(url); }
+    private void pN(string authorization) { base.SetAuthorizationValue(authorization); }
     private new Task h(string blobName, string snapshotId, RequestContext blob) { return GetBlobPropertiesAsync(blobName, snapshotId, blob); }
     private new Task p(string blobName, string sourceName) { return UploadBlockBlobAsync(blobName, sourceName); }
     private Task f(string id, int blockListType) { return AddBlockListEntryAsync(id, blockListType); }
@@ -105,10 +105,10 @@ namespace CloudStorage {
     }
 
     /// <summary>Uploads the blob data or the local file to a URL in one request (FileUploadMachine).</summary>
-    private Task D(string blobName, bool forceWrite) {
+    private Task D(string url, bool forceWrite) {
       FileUploadMachine machine = new FileUploadMachine();
       machine.owner = this;
-      machine.blobName = blobName;
+      machine.url = url;
       machine.forceWrite = forceWrite;
       machine.Builder = AsyncTaskMethodBuilder.Create();
       machine.State = -1;
@@ -120,8 +120,8 @@ namespace CloudStorage {
     private Task q(string blobName, string blockId, TextBuffer2 blockList, ByteBuffer2 source) {
       BlockListCommitMachine machine = new BlockListCommitMachine();
       machine.owner = this;
-      machine.blockId = blobName;
-      machine.blockData = blockId;
+      machine.blobName = blobName;
+      machine.id = blockId;
       machine.blockList = blockList;
       machine.source = source;
       machine.Builder = AsyncTaskMethodBuilder.Create();
@@ -133,11 +133,11 @@ namespace CloudStorage {
     protected internal override Task SendChunkAsync(string url, int method, byte[] data, int length, bool readBody) {
       BlockWriteMachine machine = new BlockWriteMachine();
       machine.owner = this;
-      machine.blobName = url;
-      machine.partNumber = method;
+      machine.url = url;
+      machine.method = method;
       machine.buffer = data;
       machine.bufferLength = length;
-      machine.isFinal = readBody;
+      machine.readBody = readBody;
       machine.Builder = AsyncTaskMethodBuilder.Create();
       machine.State = -1;
       return Run(machine, ref machine.Builder);
@@ -176,11 +176,11 @@ namespace CloudStorage {
     /// <summary>Reads the blobs and prefixes of a list answer into m and cmn, raising BlobList, PrefixList and
     /// MetadataList.</summary>
     private async Task mZ() {
-      base.U("/EnumerationResults/Blobs");
+      base.SelectPath("/EnumerationResults/Blobs");
       int count = base.C();
       for (int index = 1; index <= count; index++) {
         string item = "/EnumerationResults/Blobs/[" + index + "]";
-        H("/EnumerationResults/Blobs", index);
+        SelectChild("/EnumerationResults/Blobs", index);
         if (CompareNames("BlobPrefix", base.q()) == 0) {
           if (await n(item, "/Name")) {
             cmn.Add(GetNodeText());
@@ -189,7 +189,7 @@ namespace CloudStorage {
           continue;
         }
         RequestContext blob = new RequestContext();
-        blob.SetEndpoint(blobPath.GetText());
+        blob.SetEndpoint(containerName.GetText());
         if (await n(item, "/Name")) blob.SetTag(GetNodeText());
         if (await n(item, "/Snapshot")) blob.SetPrefix(GetNodeText());
         bool deleted = await n(item, "/Deleted") && v();
@@ -220,8 +220,8 @@ namespace CloudStorage {
         if (cmj && await n(item, "/Metadata")) {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
-            H(item + "/Metadata", entry);
-            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
+            SelectChild(item + "/Metadata", entry);
+            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(containerName.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
           }
         }
       }
@@ -263,8 +263,8 @@ namespace CloudStorage {
     }
 
     // The calls and settings of the public Azureblob component that its other files do not hold.
-    internal string GetContainerMarker() { return resourceName.GetText(); }
-    internal void SetContainerMarker(string value) { resourceName.Set(value); }
+    internal string GetContainerMarker() { return containerMarker.GetText(); }
+    internal void SetContainerMarker(string value) { containerMarker.Set(value); }
     internal string GetLeaseId() { return leaseId.GetText(); }
     internal void SetLeaseId(string value) { leaseId.Set(value); }
     /// <summary>One page of the account's containers (ContainerMarker continues a listing).</summary>
@@ -276,8 +276,8 @@ namespace CloudStorage {
       TextBuffer2 uri = new TextBuffer2();
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
-      WriteMetadataHeaders(requestHeaders);
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
+      WriteMetadataHeaders(metadataList);
+      await this.SendCommandAsync(uri.GetText(), 5, "");
     }
 
     /// <summary>Deletes a container (DELETE ?restype=container).</summary>
@@ -287,7 +287,7 @@ namespace CloudStorage {
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
+      await this.SendCommandAsync(uri.GetText(), 6, "");
     }
 
     /// <summary>Uploads a block blob in one request: the local file when one is set, else the blob data.</summary>
@@ -295,12 +295,12 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
-      ((TransferBase)this).AddRequestHeader("x-ms-blob-type", "BlockBlob");
+      BuildBlobUri(containerName.GetText(), blobName, uri);
+      this.AddRequestHeader("x-ms-blob-type", "BlockBlob");
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      WriteMetadataHeaders(requestHeaders);
+      WriteMetadataHeaders(metadataList);
       await D(uri.GetText(), true);
     }
 
@@ -310,13 +310,13 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      BuildBlobUri(containerName.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
       contentBytes.Reset();
       BeginTransfer(true);
       try {
-        await ((TransferBase)this).SendRequestAsync2(uri.GetText(), 1, "", false);
+        await this.SendRequestAsync2(uri.GetText(), 1, "", false);
         await StartUploadAsync(contentBytes, true);
       } finally {
         FinishTransfer();
@@ -332,10 +332,10 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      BuildBlobUri(containerName.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
+      await this.SendCommandAsync(uri.GetText(), 6, "");
     }
 
     private sealed partial class ContainerListMachine {
@@ -375,7 +375,7 @@ namespace CloudStorage {
             }
             if (state < 1) {
               if (state == 0) TakeResult();
-              Owner.U("/Error/Code");
+              Owner.SelectPath("/Error/Code");
               innerContext.Format("Server Error [%s]", new object[] { Owner.GetNodeText() });
               if (Suspend(Owner.T("/Error/Message"), 1)) return;
             }

@@ -1,31 +1,31 @@
 namespace CloudStorage {
   internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent, ICertificateHolder, ICloudClient {
     /// <summary>
-    /// lastOffset, resultCount and maxResults start at -1 in ResetDefaults, and -1 is one of the
+    /// lastOffset, leaseBreakPeriod and maxResults start at -1 in ResetDefaults, and -1 is one of the
     /// values ValidateMaxResults accepts.
     /// </summary>
     private long lastOffset;
-    private bool retryEnabled;
-    private bool readOnlyMode;
-    private bool sharedKeyAuth;
-    private bool allowAnonymous;
-    private bool writeThrough;
-    private int resultCount;
-    private bool includeDeleted;
+    private bool autoAddBlocks;
+    private bool encodeBlockIds;
+    private bool includeSnapshots;
+    private bool includeSoftDeleted;
+    private bool includeUncommittedBlobs;
+    private int leaseBreakPeriod;
+    private bool listWithMetadata;
     private int maxResults;
-    private bool copyOverwrite;
-    private bool deleteSnapshots;
-    private bool allowBlobOverwrite;
-    private bool isSnapshot;
+    private bool sendMetadata;
+    private bool sendMetadataOnCopy;
+    private bool sendMetadataOnPutBlockList;
+    private bool sendMetadataOnSnapshot;
     private long simpleUploadLimit;
-    private bool useSharedAccess;
+    private bool storePrefixList;
     private bool useHttps;
     private SharedKeySigner requestSigner;
     private OAuthAuthorizer credentials;
-    private ObjectList2 requestHeaders = new ObjectList2();
+    private ObjectList2 metadataList = new ObjectList2();
     private ObjectList2 blobs = new ObjectList2();
     private ObjectList2 blockList = new ObjectList2();
-    private ObjectList2 tags = new ObjectList2();
+    private ObjectList2 containers = new ObjectList2();
     private ObjectList2 signedIdentifiers = new ObjectList2();
     private ObjectList2 pageRanges = new ObjectList2();
     private ObjectList2 rangeHeaders = new ObjectList2();
@@ -36,24 +36,24 @@ namespace CloudStorage {
     private TextBuffer2 contentType = new TextBuffer2();
     private TextBuffer2 contentEncoding = new TextBuffer2();
     private TextBuffer2 blockListSeparator = new TextBuffer2();
-    private TextBuffer2 blobPath = new TextBuffer2();
-    private TextBuffer2 sourceName = new TextBuffer2();
+    private TextBuffer2 containerName = new TextBuffer2();
+    private TextBuffer2 blobMarker = new TextBuffer2();
     private TextBuffer2 copyId = new TextBuffer2();
     private TextBuffer2 copyProgress = new TextBuffer2();
-    private TextBuffer2 resourceName = new TextBuffer2();
+    private TextBuffer2 containerMarker = new TextBuffer2();
     private TextBuffer2 copyStatus = new TextBuffer2();
     private TextBuffer2 copyStatusDescription = new TextBuffer2();
     private TextBuffer2 endpointSuffix = new TextBuffer2();
     private TextBuffer2 ifMatch = new TextBuffer2();
     private TextBuffer2 snapshotId = new TextBuffer2();
     private TextBuffer2 dateFormat = new TextBuffer2();
-    private TextBuffer2 sourceUrl = new TextBuffer2();
+    private TextBuffer2 blobDelimiter = new TextBuffer2();
     private StringList2 valueList = new StringList2();
-    private TextBuffer2 continuationToken = new TextBuffer2();
-    private TextBuffer2 etagCondition = new TextBuffer2();
-    private TextBuffer2 destinationPath = new TextBuffer2();
-    private TextBuffer2 copySource = new TextBuffer2();
-    private TextBuffer2 delimiter = new TextBuffer2();
+    private TextBuffer2 previousSnapshot = new TextBuffer2();
+    private TextBuffer2 sharedAccessSignature = new TextBuffer2();
+    private TextBuffer2 prefix = new TextBuffer2();
+    private TextBuffer2 authorizationValue = new TextBuffer2();
+    private TextBuffer2 otherHeaders = new TextBuffer2();
     private IStorageComponent fallbackClient = null;
     private TextBuffer2 leaseId = new TextBuffer2();
     /// <summary>
@@ -70,28 +70,28 @@ namespace CloudStorage {
     }
     private void ResetDefaults() {
       lastOffset = -1L;
-      retryEnabled = true;
-      readOnlyMode = true;
+      autoAddBlocks = true;
+      encodeBlockIds = true;
       // 104857600 bytes is 100 MiB (100 * 1024 * 1024).
       FragmentBufferSize = 104857600;
-      sharedKeyAuth = false;
-      allowAnonymous = false;
-      writeThrough = false;
-      resultCount = -1;
-      includeDeleted = false;
+      includeSnapshots = false;
+      includeSoftDeleted = false;
+      includeUncommittedBlobs = false;
+      leaseBreakPeriod = -1;
+      listWithMetadata = false;
       maxResults = -1;
       valueList.Clear();
       DisableResume = true;
-      copyOverwrite = false;
-      deleteSnapshots = false;
-      allowBlobOverwrite = false;
-      isSnapshot = false;
+      sendMetadata = false;
+      sendMetadataOnCopy = false;
+      sendMetadataOnPutBlockList = false;
+      sendMetadataOnSnapshot = false;
       // 268435456 bytes is 256 MiB, well inside the range SetSimpleUploadLimit allows.
       simpleUploadLimit = 268435456L;
-      useSharedAccess = false;
+      storePrefixList = false;
       this.useHttps = true;
       accountKey.Clear();
-      requestHeaders.Clear();
+      metadataList.Clear();
       accountHost.Clear();
       apiVersion.Set("2019-12-12");
       this.blobs.Clear();
@@ -101,12 +101,12 @@ namespace CloudStorage {
       blockList.Clear();
       // The comma is the separator ApplyBlockList splits on unless it is changed.
       blockListSeparator.Set(",");
-      blobPath.Clear();
-      this.tags.Clear();
-      sourceName.Clear();
+      containerName.Clear();
+      this.containers.Clear();
+      blobMarker.Clear();
       copyId.Clear();
       copyProgress.Clear();
-      resourceName.Clear();
+      containerMarker.Clear();
       copyStatus.Clear();
       copyStatusDescription.Clear();
       dateFormat.Clear();
@@ -115,24 +115,24 @@ namespace CloudStorage {
       snapshotId.Clear();
       signedIdentifiers.Clear();
       leaseId.Clear();
-      sourceUrl.Clear();
-      continuationToken.Clear();
+      blobDelimiter.Clear();
+      previousSnapshot.Clear();
       pageRanges.Clear();
       rangeHeaders.Clear();
-      etagCondition.Clear();
-      destinationPath.Clear();
-      copySource.Clear();
-      delimiter.Clear();
+      sharedAccessSignature.Clear();
+      prefix.Clear();
+      authorizationValue.Clear();
+      otherHeaders.Clear();
       credentials.g("", "", "");
     }
-    public string GetAccountName() {
+    public string GetAccessKey() {
       return accountKey.GetText();
     }
-    public void SetAccountName(string value) {
+    public void SetAccessKey(string value) {
       accountKey.Set(value);
     }
-    public ObjectList2 GetRequestHeaders() {
-      return requestHeaders;
+    public ObjectList2 GetMetadataList() {
+      return metadataList;
     }
     public string GetAccountHost() {
       return accountHost.GetText();
@@ -140,19 +140,19 @@ namespace CloudStorage {
     public void SetAccountHost(string value) {
       accountHost.Set(value);
     }
-    public string GetContainerName() {
+    public string GetApiVersion() {
       return apiVersion.GetText();
     }
-    public void SetContainerName(string value) {
+    public void SetApiVersion(string value) {
       apiVersion.Set(value);
     }
-    public string GetCopySource() {
-      return copySource.GetText();
+    public string GetAuthorizationProperty() {
+      return authorizationValue.GetText();
     }
-    public void SetCopySource(string value) {
-      copySource.Set(value);
+    public void SetAuthorizationProperty(string value) {
+      authorizationValue.Set(value);
     }
-    public ObjectList2 GetMetadata() {
+    public ObjectList2 GetBlobs() {
       return this.blobs;
     }
     public byte[] GetContentBytes() {
@@ -176,22 +176,22 @@ namespace CloudStorage {
     public ObjectList2 GetBlockList() {
       return blockList;
     }
-    public string GetBlobPath() {
-      return blobPath.GetText();
+    public string GetSelectedContainer() {
+      return containerName.GetText();
     }
-    public void SetBlobPath(string value) {
-      blobPath.Set(value);
-      blobPath.Replace("/", "");
-      blobPath.Trim();
+    public void SetSelectedContainer(string value) {
+      containerName.Set(value);
+      containerName.Replace("/", "");
+      containerName.Trim();
     }
-    public ObjectList2 GetTags() {
-      return this.tags;
+    public ObjectList2 GetContainers() {
+      return this.containers;
     }
-    public string GetSourceName() {
-      return sourceName.GetText();
+    public string GetBlobMarker() {
+      return blobMarker.GetText();
     }
-    public void SetSourceName(string value) {
-      sourceName.Set(value);
+    public void SetBlobMarker(string value) {
+      blobMarker.Set(value);
     }
     public string GetEndpointSuffix() {
       return endpointSuffix.GetText();
@@ -222,20 +222,20 @@ namespace CloudStorage {
     public ObjectList2 GetSignedIdentifiers() {
       return signedIdentifiers;
     }
-    public string GetDelimiter() {
-      return delimiter.GetText();
+    public string GetOtherHeaderText() {
+      return otherHeaders.GetText();
     }
-    public void SetDelimiter(string value) {
-      delimiter.Set(value);
+    public void SetOtherHeaderText(string value) {
+      otherHeaders.Set(value);
     }
     public ObjectList2 GetResponseHeaders() {
       return pageRanges;
     }
-    public string GetDestinationPath() {
-      return sourceUrl.GetText();
+    public string GetBlobDelimiter() {
+      return blobDelimiter.GetText();
     }
-    public void SetDestinationPath(string value) {
-      sourceUrl.Set(value);
+    public void SetBlobDelimiter(string value) {
+      blobDelimiter.Set(value);
     }
     public ObjectList2 GetRangeHeaders() {
       return rangeHeaders;
@@ -247,7 +247,7 @@ namespace CloudStorage {
       RangeHeader.Set(value);
     }
     public string GetEtagCondition() {
-      return etagCondition.GetText();
+      return sharedAccessSignature.GetText();
     }
     public long GetSimpleUploadLimit() {
       return simpleUploadLimit;
@@ -258,17 +258,17 @@ namespace CloudStorage {
       if (value < -1L || value > 5368709120L) throw new ApiException(202, "Invalid SimpleUploadLimit value.");
       simpleUploadLimit = value;
     }
-    public string GetDestinationName() {
-      return destinationPath.GetText();
+    public string GetListPrefix() {
+      return prefix.GetText();
     }
-    public void SetDestinationName(string value) {
-      destinationPath.Set(value);
+    public void SetListPrefix(string value) {
+      prefix.Set(value);
     }
-    public bool GetUseSharedAccess() {
-      return useSharedAccess;
+    public bool GetStorePrefixList() {
+      return storePrefixList;
     }
-    public void SetUseSharedAccess(bool value) {
-      useSharedAccess = value;
+    public void SetStorePrefixList(bool value) {
+      storePrefixList = value;
     }
     public bool GetUseHttps() {
       return this.useHttps;
@@ -294,12 +294,12 @@ namespace CloudStorage {
       TextBuffer2 name = new TextBuffer2();
       for (int index = 0; index < metadata.Count; index++) {
         item = (HeaderEntry)metadata[index];
-        name.Set(item.v());
+        name.Set(item.GetName());
         if (!name.StartsWith("x-ms-meta-")) {
           name.Set("x-ms-meta-");
-          name.Append(item.v());
+          name.Append(item.GetName());
         }
-        ((TransferBase)this).AddRequestHeader(name.GetText(), item.D());
+        this.AddRequestHeader(name.GetText(), item.GetValue());
       }
     }
     private void BuildBlobUri(string container, string blob, TextBuffer2 uri) {
@@ -359,7 +359,7 @@ namespace CloudStorage {
       // ResetDefaults leaves dateFormat in.
       if (targetFormat.Length() == 0 || value.Length == 0) return value; else {
         PollEngine converter = new PollEngine(value, format);
-        return converter.n(targetFormat.GetText());
+        return converter.Format(targetFormat.GetText());
       }
     }
     private int ParseBlobType(string value) {
@@ -447,21 +447,21 @@ namespace CloudStorage {
       properties.Reset();
       properties.SetTitle(GetHeaderValue("x-ms-access-tier"));
       properties.SetDescription(GetHeaderValue("x-ms-access-tier-change-time"));
-      properties.SetActive(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
+      properties.SetActive(this.CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
-      properties.SetEndpoint(blobPath.GetText());
+      properties.SetEndpoint(containerName.GetText());
       properties.SetVersion(GetHeaderValue("Content-Disposition"));
       properties.SetSource(GetHeaderValue("Content-Encoding"));
       properties.SetLocale(GetHeaderValue("Content-Language"));
-      properties.SetTimestamp(((CharsetHolder)this).n(GetHeaderValue("Content-Length")));
+      properties.SetTimestamp(this.n(GetHeaderValue("Content-Length")));
       properties.SetToken(GetHeaderValue("Content-MD5"));
       properties.SetCulture(GetHeaderValue("Content-Type"));
       properties.SetSubject(GetHeaderValue("x-ms-creation-time"));
       properties.SetNote(GetHeaderValue("ETag"));
-      properties.SetReady(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      properties.SetClosed(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      properties.SetReady(this.CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      properties.SetClosed(this.CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       properties.SetRetries(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       // Last-Modified is read in the HTTP date form and only converted when dateFormat is set.
       properties.SetAlias(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
@@ -471,17 +471,17 @@ namespace CloudStorage {
       // The sequence number is read only when the blob type parsed as 1, the value used for
       // PageBlob.
       if (properties.GetLevel() == 1) {
-        properties.SetOffset(((CharsetHolder)this).n(GetHeaderValue("x-ms-blob-sequence-number")));
+        properties.SetOffset(this.n(GetHeaderValue("x-ms-blob-sequence-number")));
       }
     }
     private void ReadContainerProperties(string summary, ResponseDetails details) {
       // Resetting first keeps values from a previously read container out of this one.
       details.Reset();
       details.SetBody(GetHeaderValue("ETag"));
-      details.SetEnabled(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
-      details.SetVisible(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
-      details.SetLocked(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      details.SetDirty(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      details.SetEnabled(this.CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
+      details.SetVisible(this.CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
+      details.SetLocked(this.CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      details.SetDirty(this.CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       details.SetPriority(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       details.SetDetail(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
       details.SetSummary(summary);
@@ -505,8 +505,8 @@ namespace CloudStorage {
           // 10 is the length of "x-ms-meta-", the prefix tested on the line above.
           name.RemoveStart(10);
           HeaderEntry item = new HeaderEntry();
-          item.K(name.GetText());
-          item.r(header.p());
+          item.SetName(name.GetText());
+          item.SetValue(header.p());
           metadata.Add(item);
         }
       }

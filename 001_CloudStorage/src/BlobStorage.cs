@@ -278,11 +278,11 @@ namespace CloudStorage {
 		}
 
 		public string GetRange () {
-			return R.GetText ();
+			return byteRange.GetText ();
 		}
 
 		public void SetRange (string value) {
-			R.Set (value);
+			byteRange.Set (value);
 		}
 
 		public string GetSharedAccessSignature () {
@@ -348,39 +348,39 @@ namespace CloudStorage {
 			} else if (setting.Is ("BlobAccessTier") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).r ();
+				return ((BlobItem) blobs [index]).GetAccessTier ();
 			} else if (setting.Is ("BlobAccessTierChanged") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).n ();
+				return ((BlobItem) blobs [index]).GetAccessTierChangeTime ();
 			} else if (setting.Is ("BlobAccessTierInferred") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).g () ? "True" : "False";
+				return ((BlobItem) blobs [index]).GetAccessTierInferred () ? "True" : "False";
 			} else if (setting.Is ("BlobArchiveStatus") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).U ();
+				return ((BlobItem) blobs [index]).GetArchiveStatus ();
 			} else if (setting.Is ("BlobCacheControl")) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.IsGet ()) return item.M ();
-				item.K (setting.GetValue ());
+				if (setting.IsGet ()) return item.GetCacheControl ();
+				item.SetCacheControl (setting.GetValue ());
 			} else if (setting.Is ("BlobContentLanguage")) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.IsGet ()) return item.Y ();
-				item.D (setting.GetValue ());
+				if (setting.IsGet ()) return item.GetContentLanguage ();
+				item.SetContentLanguage (setting.GetValue ());
 			} else if (setting.Is ("BlobRetentionDaysLeft") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).LE ().ToString () ?? "";
+				return ((BlobItem) blobs [index]).GetRetentionDays ().ToString () ?? "";
 			} else if (setting.Is ("BlobSoftDeleteTime") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).LV ();
+				return ((BlobItem) blobs [index]).GetDeletedTime ();
 			} else if (setting.Is ("BlockListStringSeparator")) {
 				if (setting.IsGet ()) return blockListSeparator.GetText ();
 				blockListSeparator.Set (setting.GetValue ());
@@ -426,7 +426,7 @@ namespace CloudStorage {
 			} else if (setting.Is ("PageRangeCleared") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < pageRanges.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
+				return ((PageRange) pageRanges [index]).GetCleared () ? "True" : "False";
 			} else if (setting.Is ("Prefix") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < this.prefixList.GetCount ())) throw new ServiceException (605, "Invalid index.");
@@ -476,10 +476,10 @@ namespace CloudStorage {
 			RequireValue (copyIdValue, "CopyId must be specified when calling this method.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), destBlob, url);
-			Jm ("comp", "copy");
-			Jm ("copyid", copyIdValue);
-			this.q ("x-ms-copy-action", "abort");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("comp", "copy");
+			AddParam ("copyid", copyIdValue);
+			this.AddHeader ("x-ms-copy-action", "abort");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 5, "");
 		}
 
@@ -487,20 +487,20 @@ namespace CloudStorage {
 			RequireValue (id, "Id must be specified when calling this method.");
 			if (blockListType < 0 || blockListType > 2) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			BlockEntry entry = new BlockEntry ();
-			entry.p (id);
-			entry.b (blockListType);
-			blocks.Add ((object) entry);
+			entry.SetId (id);
+			entry.SetListType (blockListType);
+			blocks.Add (entry);
 		}
 
 		public void AddMetadata (string name, string value) {
 			MetadataEntry2 entry = new MetadataEntry2 ();
-			entry.v (name);
-			entry.e (value);
-			metadata.Add ((object) entry);
+			entry.SetName (name);
+			entry.SetValue (value);
+			metadata.Add (entry);
 		}
 
 		public void AddQueryParameter (string name, string value) {
-			this.Aj (this.queryParameters, name, value, false);
+			this.SetNameValue (this.queryParameters, name, value, false);
 		}
 
 		public void AppendBlock (string appendBlob) {
@@ -508,15 +508,15 @@ namespace CloudStorage {
 			this.RequireValue (appendBlob, "AppendBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), appendBlob, url);
-			Jm ("comp", "appendblock");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "appendblock");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			UploadData (url.GetText (), false);
 		}
 
 		public void FlushLogs () {
 			oauth.FetchAccessToken (true);
-			base.Nj (oauth.GetAccessToken ());
+			base.SetAuthToken (oauth.GetAccessToken ());
 		}
 
 		/// <summary>
@@ -531,12 +531,12 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			long end = byteOffset + pageCount * 512 - 1;
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "page");
-			this.q ("x-ms-page-write", "clear");
-			rdf.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
-			this.q ("x-ms-range", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "page");
+			this.AddHeader ("x-ms-page-write", "clear");
+			scratchText.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
+			this.AddHeader ("x-ms-range", scratchText.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
 			SendTextRequest (url.GetText (), 5, "");
 		}
@@ -556,7 +556,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 
 			if (copySourceUrl.Length () > 0) {
-				this.q ("x-ms-copy-source", copySourceUrl.GetText ());
+				this.AddHeader ("x-ms-copy-source", copySourceUrl.GetText ());
 			} else {
 				// The source URL is always built with https, whatever UseHttps is set to. The
 				// setting is restored in finally, so a failure in BuildUrl cannot leave it
@@ -573,24 +573,24 @@ namespace CloudStorage {
 					url.AppendUrlEncoded (this.snapshot.GetText ());
 				}
 
-				this.q ("x-ms-copy-source", url.GetText ());
+				this.AddHeader ("x-ms-copy-source", url.GetText ());
 			}
 
 			// DestContainer, when given, overrides the Container property for the destination
 			// only. The source still uses Container.
-			rdf.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
-			rdf.Trim ();
-			this.BuildUrl (rdf.GetText (), destBlob, url);
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			scratchText.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
+			scratchText.Trim ();
+			this.BuildUrl (scratchText.GetText (), destBlob, url);
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (sendMetadataOnCopy) {
 				this.AddMetadataHeaders (metadata);
 			}
-			// Same overwrite rule as CreateBlob: without rcr, an existing destination makes the
+			// Same overwrite rule as CreateBlob: without overwriteAllowed, an existing destination makes the
 			// copy fail.
-			if (! rcr) {
-				this.q ("If-None-Match", "*");
+			if (! overwriteAllowed) {
+				this.AddHeader ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 5, "");
@@ -610,8 +610,8 @@ namespace CloudStorage {
 			if (blobType == 1 && (pageBlobSize < 0 || pageBlobSize % 512 != 0)) throw new ServiceException (202, "When creating a page blob, PageBlobSize must be greater than or equal to 0, and a multiple of 512.");
 			long dataSize = 0L;
 			if (blobType == 0) {
-				this.my ();
-				dataSize = eI (blobData);
+				this.ForgetUploadFile ();
+				dataSize = GetUploadSize (blobData);
 				// When SimpleUploadLimit is -1, block upload is disabled. Everything then goes in
 				// one request, so anything above 5368709120 bytes (5 GB) is refused before any
 				// request is made.
@@ -632,22 +632,22 @@ namespace CloudStorage {
 			}
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			BlobTypeToString (blobType, rdf);
-			this.q ("x-ms-blob-type", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			BlobTypeToString (blobType, scratchText);
+			this.AddHeader ("x-ms-blob-type", scratchText.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (blobType == 1) {
-				base.Z ("x-ms-blob-content-length", pageBlobSize);
+				base.AddHeaderLong ("x-ms-blob-content-length", pageBlobSize);
 			}
 
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
-			// Without rcr, If-None-Match "*" makes the create fail when the blob already exists.
-			// With rcr, overwriting is allowed, conditioned on IfMatch when it is set.
-			if (! rcr) {
-				this.q ("If-None-Match", "*");
+			// Without overwriteAllowed, If-None-Match "*" makes the create fail when the blob already exists.
+			// With overwriteAllowed, overwriting is allowed, conditioned on IfMatch when it is set.
+			if (! overwriteAllowed) {
+				this.AddHeader ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			if (blobType == 0) {
@@ -671,7 +671,7 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
+			AddParam ("restype", "container");
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
@@ -683,9 +683,9 @@ namespace CloudStorage {
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "snapshot");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "snapshot");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (sendMetadataOnSnapshot) {
 				this.AddMetadataHeaders (metadata);
 			}
@@ -705,12 +705,12 @@ namespace CloudStorage {
 			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.GetText ());
+				AddParam ("snapshot", this.snapshot.GetText ());
 			} else if (! (deleteAction < 1)) {
-				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
+				this.AddHeader ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
 			}
 
 			SendTextRequest (url.GetText (), 6, "");
@@ -720,9 +720,9 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("restype", "container");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			SendTextRequest (url.GetText (), 6, "");
 		}
 
@@ -732,11 +732,11 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			TextBuffer range = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JV ("snapshot", this.snapshot.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
-			eG (range);
-			JY ("x-ms-range", range.GetText ());
+			AddParamIfSet ("snapshot", this.snapshot.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
+			FormatRangeHeader (range);
+			AddHeaderIfSet ("x-ms-range", range.GetText ());
 
 			try {
 				SetDownloadMode (true);
@@ -756,23 +756,23 @@ namespace CloudStorage {
 		public void FetchBlobProperties (string blob) {
 			CheckContainer ();
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
-			JY ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () == 0) {
-				JY ("x-ms-lease-id", leaseId.GetText ());
+				AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			}
 			BlobItem item = new BlobItem ();
 			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
 			ReadCopyHeaders ();
-			appendedBlockCount = o (GetResponseHeader ("x-ms-blob-committed-block-count"));
+			appendedBlockCount = ParseLong (GetResponseHeader ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
-			blobs.Add ((object) item);
+			blobs.Add (item);
 			metadata.Clear ();
 			this.ReadMetadataHeaders (metadata);
-			FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+			FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
 			MetadataEntry2 entry = null;
 			for (int i = 0; i < metadata.Count; i ++) {
 				entry = (MetadataEntry2) metadata [i];
-				FireMetadataList (container.GetText (), item.Ln (), item.LU (), entry.v (), entry.e ());
+				FireMetadataList (container.GetText (), item.GetName (), item.GetSnapshot (), entry.GetName (), entry.GetValue ());
 			}
 
 		}
@@ -781,9 +781,9 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddParam ("comp", "acl");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 1, "");
 			signedIdentifiers.Clear ();
 			ParseSignedIdentifiers ();
@@ -794,20 +794,20 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 3, "");
 			ContainerItem item = new ContainerItem ();
 			ReadContainerHeaders (container.GetText (), item);
 			containers.Clear ();
 			metadata.Clear ();
-			containers.Add ((object) item);
+			containers.Add (item);
 			this.ReadMetadataHeaders (metadata);
-			FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
+			FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
 			MetadataEntry2 entry = null;
 			for (int i = 0; i < metadata.Count; i ++) {
 				entry = (MetadataEntry2) metadata [i];
-				FireMetadataList (item.S (), "", "", entry.v (), entry.e ());
+				FireMetadataList (item.GetName (), "", "", entry.GetName (), entry.GetValue ());
 			}
 
 		}
@@ -821,28 +821,28 @@ namespace CloudStorage {
 			CheckContainer ();
 			RequireValue (account.GetText (), "The Account property must be set before calling this method.");
 			RequireValue (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
-			int identifierIndex = Jg (this.queryParameters, "si");
+			int identifierIndex = IndexOfParam (this.queryParameters, "si");
 			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).GetValue ()) == 0) {
 				RequireValue (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
 
-			rdf.Clear ();
+			scratchText.Clear ();
 			try {
 				TextBuffer resource = new TextBuffer ();
-				Jm ("sv", apiVersion.GetText ());
-				JV ("sp", permissions);
-				JV ("st", startTime);
-				JV ("se", expiryTime);
+				AddParam ("sv", apiVersion.GetText ());
+				AddParamIfSet ("sp", permissions);
+				AddParamIfSet ("st", startTime);
+				AddParamIfSet ("se", expiryTime);
 				if (GetLength (blob) > 0) {
 					if (this.snapshot.Length () > 0) {
-						Jm ("snapshot", this.snapshot.GetText ());
-						Jm ("sr", "bs");
+						AddParam ("snapshot", this.snapshot.GetText ());
+						AddParam ("sr", "bs");
 					} else {
-						Jm ("sr", "b");
+						AddParam ("sr", "b");
 					}
 				} else {
-					Jm ("sr", "c");
+					AddParam ("sr", "c");
 				}
 
 				resource.Set (container.GetText ());
@@ -855,17 +855,17 @@ namespace CloudStorage {
 				// se and the others set above cannot be overridden before signing.
 				this.AddCustomQueryParameters (true);
 				signer.W (account.GetText (), accessKey.GetText ());
-				signer.AB ("blob", resource.GetText (), rda, rdf);
-				Jm ("sig", rdf.GetText ());
+				signer.AB ("blob", resource.GetText (), pendingParams, scratchText);
+				AddParam ("sig", scratchText.GetText ());
 				this.BuildUrl (container.GetText (), blob, resource);
-				BuildRequestUrl (resource.GetText (), rdf);
+				BuildRequestUrl (resource.GetText (), scratchText);
 			} finally {
 				// Reset runs even when signing fails, so the parameters added here do not carry
 				// into the next request.
 				ResetRequest ();
 			}
 
-			return rdf.GetText ();
+			return scratchText.GetText ();
 		}
 
 		public void ReservedOperation (string name, string value) {
@@ -885,29 +885,29 @@ namespace CloudStorage {
 			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "lease");
-			LeaseActionToString (leaseAction, rdf);
-			this.q ("x-ms-lease-action", rdf.GetText ());
+			AddParam ("comp", "lease");
+			LeaseActionToString (leaseAction, scratchText);
+			this.AddHeader ("x-ms-lease-action", scratchText.GetText ());
 			if (GetLength (blob) == 0) {
-				Jm ("restype", "container");
+				AddParam ("restype", "container");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			if (leaseAction >= 1 && ! (leaseAction > 3)) {
-				this.q ("x-ms-lease-id", leaseId.GetText ());
+				this.AddHeader ("x-ms-lease-id", leaseId.GetText ());
 			}
 
 			if (leaseAction == 0 || leaseAction == 2) {
-				JY ("x-ms-proposed-lease-id", newLeaseId);
+				AddHeaderIfSet ("x-ms-proposed-lease-id", newLeaseId);
 			}
 
 			if (leaseAction == 0) {
-				this.S ("x-ms-lease-duration", duration);
+				this.AddHeaderInt ("x-ms-lease-duration", duration);
 			}
 
 			if (leaseAction == 4 && ! (duration == - 1)) {
-				this.S ("x-ms-lease-break-period", duration);
+				this.AddHeaderInt ("x-ms-lease-break-period", duration);
 			}
 
 			SendTextRequest (url.GetText (), 5, "");
@@ -923,7 +923,7 @@ namespace CloudStorage {
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
 			// action.
-			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (GetResponseHeader ("x-ms-lease-time")) : - 1;
+			leaseBreakPeriod = leaseAction == 4 ? this.ToInt (GetResponseHeader ("x-ms-lease-time")) : - 1;
 		}
 
 		/// <summary>
@@ -935,12 +935,12 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "list");
-			JV ("marker", blobMarker.GetText ());
-			JV ("prefix", prefix.GetText ());
-			JV ("delimiter", delimiter.GetText ());
-			U ((this.maxResults > 0), "maxresults", this.maxResults);
+			AddParam ("restype", "container");
+			AddParam ("comp", "list");
+			AddParamIfSet ("marker", blobMarker.GetText ());
+			AddParamIfSet ("prefix", prefix.GetText ());
+			AddParamIfSet ("delimiter", delimiter.GetText ());
+			AddParamIntIf ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
 				include.Add ("deleted");
@@ -955,17 +955,17 @@ namespace CloudStorage {
 				include.Add ("uncommittedblobs");
 			}
 
-			this.T (include, ",", rdf);
-			JV ("include", rdf.GetText ());
+			this.T (include, ",", scratchText);
+			AddParamIfSet ("include", scratchText.GetText ());
 			SendTextRequest (url.GetText (), 1, "");
-			if (! base.m || blobMarker.Length () == 0) {
+			if (! base.AccumulatePages || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
 			// The prefix list gathers across pages only when StorePrefixList is set and a marker
 			// is present. Otherwise it restarts on every call.
 			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.Clear ();
 			ParseBlobList ();
-			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
+			if (! TryRead ("/EnumerationResults/NextMarker", blobMarker)) {
 				blobMarker.Clear ();
 			}
 		}
@@ -979,13 +979,13 @@ namespace CloudStorage {
 			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blockBlob, url);
-			Jm ("comp", "blocklist");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("comp", "blocklist");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.GetText ());
+				AddParam ("snapshot", this.snapshot.GetText ());
 			} else {
-				BlockListTypeToString (blockListType, true, rdf);
-				Jm ("blocklisttype", rdf.GetText ());
+				BlockListTypeToString (blockListType, true, scratchText);
+				AddParam ("blocklisttype", scratchText.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -995,19 +995,19 @@ namespace CloudStorage {
 		public void ListContainers () {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl ("", "", url);
-			Jm ("comp", "list");
-			JV ("marker", containerMarker.GetText ());
-			JV ("prefix", prefix.GetText ());
-			U ((this.maxResults > 0), "maxresults", this.maxResults);
-			e (listWithMetadata, "include", "metadata");
+			AddParam ("comp", "list");
+			AddParamIfSet ("marker", containerMarker.GetText ());
+			AddParamIfSet ("prefix", prefix.GetText ());
+			AddParamIntIf ((this.maxResults > 0), "maxresults", this.maxResults);
+			AddParamIf (listWithMetadata, "include", "metadata");
 			SendTextRequest (url.GetText (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
-			if (! base.m || containerMarker.Length () == 0) {
+			if (! base.AccumulatePages || containerMarker.Length () == 0) {
 				containers.Clear ();
 			}
 
 			ParseContainerList ();
-			if (! x ("/EnumerationResults/NextMarker", containerMarker)) {
+			if (! TryRead ("/EnumerationResults/NextMarker", containerMarker)) {
 				containerMarker.Clear ();
 			}
 
@@ -1018,15 +1018,15 @@ namespace CloudStorage {
 			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "pagelist");
-			JV ("snapshot", this.snapshot.GetText ());
-			JV ("prevsnapshot", previousSnapshot.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
-			if (R.Length () > 0) {
-				rdf.Set ("bytes=");
-				rdf.Append (R.GetText ());
-				JY ("x-ms-range", rdf.GetText ());
+			AddParam ("comp", "pagelist");
+			AddParamIfSet ("snapshot", this.snapshot.GetText ());
+			AddParamIfSet ("prevsnapshot", previousSnapshot.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
+			if (byteRange.Length () > 0) {
+				scratchText.Set ("bytes=");
+				scratchText.Append (byteRange.GetText ());
+				AddHeaderIfSet ("x-ms-range", scratchText.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -1037,8 +1037,8 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			RequireValue (blockId, "BlockId must be specified when calling this method.");
-			PutBlock (blockBlob, blockId, rdf, null);
-			return rdf.GetText ();
+			PutBlock (blockBlob, blockId, scratchText, null);
+			return scratchText.GetText ();
 		}
 
 		/// <summary>
@@ -1056,12 +1056,12 @@ namespace CloudStorage {
 				// UploadInBlocks clears it right after anyway.
 				if (! base.N) {
 					base.N = true;
-					this.mR ();
+					this.ClearParams ();
 				}
 				TextBuffer savedHeaders = new TextBuffer ();
 				BlobItem item = new BlobItem ();
 				ObjectList existingMetadata = new ObjectList ();
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 				// The caller's extra headers are set aside for the probe request and put back
 				// afterwards. This way the probe does not send them, and they do not leak into it.
 				savedHeaders.CopyFrom (this.otherHeaders);
@@ -1077,61 +1077,61 @@ namespace CloudStorage {
 				this.otherHeaders.CopyFrom (savedHeaders);
 				// If the probe found an existing blob whose type is not 0 (block), the call stops
 				// here. Committing blocks to a page or append blob would fail anyway.
-				if (GetLength (item.Ln ()) > 0 && item.Lh () != 0) {
+				if (GetLength (item.GetName ()) > 0 && item.GetBlobType () != 0) {
 					throw new ServiceException (604, "The specified blob is not a block blob.");
 				}
 
 				this.ParseBlockListString (blockListString);
 				TextBuffer url = new TextBuffer ();
 				this.BuildUrl (container.GetText (), blockBlob, url);
-				Jm ("comp", "blocklist");
+				AddParam ("comp", "blocklist");
 				// The probe's ETag takes precedence over the IfMatch property. The commit then
 				// succeeds only if the blob has not changed since the probe, for example ETag
 				// "0x8D1" from the probe overrides IfMatch "0x8D0".
-				JY ("If-Match", GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", GetLength (item.GetETag ()) > 0 ? item.GetETag () : ifMatch.GetText ());
 				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
 				// back. Omitting it would make the commit drop the existing metadata.
 				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
 				// The lease Id is sent only when the probe reports the blob as leased. An unleased
 				// blob is committed without one.
-				if (item.LL ()) {
-					JY ("x-ms-lease-id", leaseId.GetText ());
+				if (item.GetLeased ()) {
+					AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 				}
 
 				// The stored content headers are copied only when the caller supplied no
 				// x-ms-blob- header of their own. If the caller set any of them, the caller's
 				// values win and none are carried over.
 				if (! this.otherHeaders.Contains ("x-ms-blob-")) {
-					JY ("x-ms-blob-cache-control", item.M ());
-					JY ("x-ms-blob-content-disposition", item.S ());
-					JY ("x-ms-blob-content-encoding", item.K ());
-					JY ("x-ms-blob-content-language", item.Y ());
-					JY ("x-ms-blob-content-md5", item.W ());
-					JY ("x-ms-blob-content-type", item.T ());
+					AddHeaderIfSet ("x-ms-blob-cache-control", item.GetCacheControl ());
+					AddHeaderIfSet ("x-ms-blob-content-disposition", item.GetContentDisposition ());
+					AddHeaderIfSet ("x-ms-blob-content-encoding", item.GetContentEncoding ());
+					AddHeaderIfSet ("x-ms-blob-content-language", item.GetContentLanguage ());
+					AddHeaderIfSet ("x-ms-blob-content-md5", item.GetContentMD5 ());
+					AddHeaderIfSet ("x-ms-blob-content-type", item.GetContentType ());
 				}
 
-				this.b ();
-				rdo.J ("BlockList", "");
+				this.StartXmlBody ();
+				xmlBody.Open ("BlockList", "");
 				TextBuffer elementName = new TextBuffer ();
 				for (int i = 0; i < blocks.Count; i ++) {
 					BlockEntry block = (BlockEntry) blocks [i];
 					// Each block becomes a Committed, Uncommitted or Latest element. The element
 					// name comes from the block's list type, not the type used when querying.
-					BlockListTypeToString (block.q (), false, elementName);
+					BlockListTypeToString (block.GetListType (), false, elementName);
 					// With encoding on, the stored raw Id is converted (via block.C) before being
 					// written. PutBlock and ParseBlocks use the same setting, so Ids match in both
 					// directions.
 					if (this.encodeBlockIds) {
-						block.C (rdf);
-						base.v (elementName.GetText (), rdf.GetText ());
+						block.CopyEncodedId (scratchText);
+						base.WriteElement (elementName.GetText (), scratchText.GetText ());
 					} else {
-						base.v (elementName.GetText (), block.p ());
+						base.WriteElement (elementName.GetText (), block.GetId ());
 					}
 				}
 
-				rdo.K ();
-				rdo.o ();
-				SendTextRequest (url.GetText (), 5, rdo.C ());
+				xmlBody.Close ();
+				xmlBody.CloseAll ();
+				SendTextRequest (url.GetText (), 5, xmlBody.GetText ());
 			} finally {
 				base.N = false;
 				ResetRequest ();
@@ -1142,17 +1142,17 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (writeOffset < 0 || writeOffset % 512 != 0) throw new ServiceException (202, "WriteOffset must be greater than or equal to 0, and a multiple of 512.");
-			this.my ();
-			long dataSize = eI (blobData);
+			this.ForgetUploadFile ();
+			long dataSize = GetUploadSize (blobData);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "page");
-			this.q ("x-ms-page-write", "update");
+			AddParam ("comp", "page");
+			this.AddHeader ("x-ms-page-write", "update");
 			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
-			rdf.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
-			this.q ("x-ms-range", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			scratchText.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
+			this.AddHeader ("x-ms-range", scratchText.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
 			UploadData (url.GetText (), false);
 		}
@@ -1163,24 +1163,24 @@ namespace CloudStorage {
 		/// </summary>
 		public void SendRequest (string httpMethod, string blob, string body) {
 			if (container.Length () == 0 && GetLength (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
-			int method = Y (httpMethod, 1);
+			int method = GetMethodCode (httpMethod, 1);
 			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			if (GetLength (blob) > 0) {
-				JV ("snapshot", this.snapshot.GetText ());
+				AddParamIfSet ("snapshot", this.snapshot.GetText ());
 			}
 
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
-			H (false, - 1L, false);
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
+			PrepareRequest (false, - 1L, false);
 
 			this.SendTextRequest (url.GetText (), method, body, false);
 			this.StoreResponseBody (blobData, false);
-			if (base.n ()) {
+			if (base.IsXmlResponse ()) {
 				TextBuffer response = new TextBuffer ();
-				eb (response);
-				PV (response);
+				ReadBodyText (response);
+				OnResponseText (response);
 			}
 		}
 
@@ -1193,30 +1193,30 @@ namespace CloudStorage {
 			if (publicAccess < 0 || publicAccess > 2) throw new ServiceException (202, "PublicAccess must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddParam ("comp", "acl");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (publicAccess > 0) {
-				this.q ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
+				this.AddHeader ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
 			}
 
-			this.b ();
-			rdo.J ("SignedIdentifiers", "");
+			this.StartXmlBody ();
+			xmlBody.Open ("SignedIdentifiers", "");
 			for (int i = 0; i < signedIdentifiers.Count; i ++) {
 				ConnectionInfo identifier = (ConnectionInfo) signedIdentifiers [i];
-				rdo.J ("SignedIdentifier", "");
-				base.v ("Id", identifier.GetServer ());
-				rdo.J ("AccessPolicy", "");
-				base.v ("Start", identifier.GetUser ());
-				base.v ("Expiry", identifier.GetPassword ());
-				base.v ("Permission", identifier.GetDatabase ());
-				rdo.K ();
-				rdo.K ();
+				xmlBody.Open ("SignedIdentifier", "");
+				base.WriteElement ("Id", identifier.GetServer ());
+				xmlBody.Open ("AccessPolicy", "");
+				base.WriteElement ("Start", identifier.GetUser ());
+				base.WriteElement ("Expiry", identifier.GetPassword ());
+				base.WriteElement ("Permission", identifier.GetDatabase ());
+				xmlBody.Close ();
+				xmlBody.Close ();
 			}
 
-			rdo.K ();
-			rdo.o ();
-			SendTextRequest (url.GetText (), 5, rdo.C ());
+			xmlBody.Close ();
+			xmlBody.CloseAll ();
+			SendTextRequest (url.GetText (), 5, xmlBody.GetText ());
 		}
 
 		public void UndeleteBlob (string blob) {
@@ -1224,7 +1224,7 @@ namespace CloudStorage {
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "undelete");
+			AddParam ("comp", "undelete");
 			SendTextRequest (url.GetText (), 5, "");
 		}
 
@@ -1246,15 +1246,15 @@ namespace CloudStorage {
 
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
-			JY ("x-ms-blob-cache-control", item.M ());
-			JY ("x-ms-blob-content-disposition", item.S ());
-			JY ("x-ms-blob-content-encoding", item.K ());
-			JY ("x-ms-blob-content-language", item.Y ());
-			JY ("x-ms-blob-content-md5", item.W ());
-			JY ("x-ms-blob-content-type", item.T ());
+			AddParam ("comp", "properties");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("x-ms-blob-cache-control", item.GetCacheControl ());
+			AddHeaderIfSet ("x-ms-blob-content-disposition", item.GetContentDisposition ());
+			AddHeaderIfSet ("x-ms-blob-content-encoding", item.GetContentEncoding ());
+			AddHeaderIfSet ("x-ms-blob-content-language", item.GetContentLanguage ());
+			AddHeaderIfSet ("x-ms-blob-content-md5", item.GetContentMD5 ());
+			AddHeaderIfSet ("x-ms-blob-content-type", item.GetContentType ());
 
 			SendTextRequest (url.GetText (), 5, "");
 		}
@@ -1264,9 +1264,9 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			// An empty blob name targets the container's metadata instead of a blob's.
-			e (GetLength (blob) == 0, "restype", "container");
-			Jm ("comp", "metadata");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParamIf (GetLength (blob) == 0, "restype", "container");
+			AddParam ("comp", "metadata");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 
 			this.AddMetadataHeaders (metadata);
 
@@ -1285,18 +1285,18 @@ namespace CloudStorage {
 			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "properties");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (! (newSize == - 1)) {
-				base.Z ("x-ms-blob-content-length", newSize);
+				base.AddHeaderLong ("x-ms-blob-content-length", newSize);
 			}
 
 			if (sequenceNumAction != 0) {
-				this.SequenceNumActionToString (sequenceNumAction, rdf);
-				this.q ("x-ms-sequence-number-action", rdf.GetText ());
+				this.SequenceNumActionToString (sequenceNumAction, scratchText);
+				this.AddHeader ("x-ms-sequence-number-action", scratchText.GetText ());
 				if (! (sequenceNumAction < 2)) {
-					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
+					base.AddHeaderLong ("x-ms-blob-sequence-number", newSequenceNum);
 				}
 			}
 
@@ -1311,13 +1311,13 @@ namespace CloudStorage {
 			TextBuffer headerName = new TextBuffer ();
 			for (int i = 0; i < entries.Count; i ++) {
 				MetadataEntry2 entry = (MetadataEntry2) entries [i];
-				headerName.Set (entry.v ());
+				headerName.Set (entry.GetName ());
 				if (! headerName.StartsWith ("x-ms-meta-")) {
 					headerName.Set ("x-ms-meta-");
-					headerName.Append (entry.v ());
+					headerName.Append (entry.GetName ());
 				}
 
-				this.q (headerName.GetText (), entry.e ());
+				this.AddHeader (headerName.GetText (), entry.GetValue ());
 			}
 		}
 
@@ -1349,18 +1349,18 @@ namespace CloudStorage {
 		private void ParseBlockListString (string blockListString) {
 			if (GetLength (blockListString) == 0) return;
 			StringList items = new StringList ();
-			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
+			SplitText (blockListString, blockListSeparator.GetText (), items, false, false, true);
 			if (items.GetCount () == 0) throw new ServiceException (202, "Malformed block list string.");
 			blocks.Clear ();
 			for (int i = 0; i < items.GetCount (); i ++) {
 				string item = items.Get (i);
 				int blockListType;
-				if (Y ("C:", item, 2) == 0) blockListType = 0;
-				else if (Y ("U:", item, 2) == 0) blockListType = 1;
-				else if (Y ("L:", item, 2) == 0) blockListType = 2;
+				if (CompareStart ("C:", item, 2) == 0) blockListType = 0;
+				else if (CompareStart ("U:", item, 2) == 0) blockListType = 1;
+				else if (CompareStart ("L:", item, 2) == 0) blockListType = 2;
 				else throw new ServiceException (202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
 				if (! (GetLength (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
-				AddBlockToList (ByteArrayHelper.eM (item, 2), blockListType);
+				AddBlockToList (ByteArrayHelper.SubstringFrom (item, 2), blockListType);
 			}
 
 		}
@@ -1372,7 +1372,7 @@ namespace CloudStorage {
 		private BlobItem FindBlob (string name) {
 			for (int i = 0; i < blobs.Count; i ++) {
 				BlobItem item = (BlobItem) blobs [i];
-				if (GetLength (item.LU ()) == 0 && Compare (name, item.Ln ()) == 0) return item;
+				if (GetLength (item.GetSnapshot ()) == 0 && Compare (name, item.GetName ()) == 0) return item;
 			}
 
 			return null;
@@ -1393,7 +1393,7 @@ namespace CloudStorage {
 		protected internal void FetchBlobHeaders (string blob, string snapshotTime, BlobItem item) {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JV ("snapshot", snapshotTime);
+			AddParamIfSet ("snapshot", snapshotTime);
 			SendTextRequest (url.GetText (), 3, "");
 			ReadBlobHeaders (blob, snapshotTime, item);
 		}
@@ -1490,24 +1490,24 @@ namespace CloudStorage {
 		}
 
 		private void ParseSignedIdentifiers () {
-			if (base.H ("/SignedIdentifiers")) {
-				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+			if (base.TryMoveTo ("/SignedIdentifiers")) {
+				for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 					ConnectionInfo identifier = new ConnectionInfo ();
-					e ("/SignedIdentifiers", i, "/Id");
+					MoveToChildPath ("/SignedIdentifiers", i, "/Id");
 					identifier.SetServer (this.S ());
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Expiry")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Expiry")) {
 						identifier.SetPassword (this.S ());
 					}
 
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Permission")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Permission")) {
 						identifier.SetDatabase (this.S ());
 					}
 
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Start")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Start")) {
 						identifier.SetUser (this.S ());
 					}
 
-					signedIdentifiers.Add ((object) identifier);
+					signedIdentifiers.Add (identifier);
 				}
 
 			}
@@ -1515,30 +1515,30 @@ namespace CloudStorage {
 		}
 
 		private void ReadBlobHeaders (string blob, string snapshotTime, BlobItem item) {
-			item.q ();
-			item.Y (GetResponseHeader ("x-ms-access-tier"));
-			item.J (GetResponseHeader ("x-ms-access-tier-change-time"));
-			item.o (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
-			item.g (GetResponseHeader ("x-ms-archive-status"));
-			item.K (GetResponseHeader ("Cache-Control"));
-			item.T (container.GetText ());
-			item.W (GetResponseHeader ("Content-Disposition"));
-			item.r (GetResponseHeader ("Content-Encoding"));
-			item.D (GetResponseHeader ("Content-Language"));
-			item.q (o (GetResponseHeader ("Content-Length")));
-			item.S (GetResponseHeader ("Content-MD5"));
-			item.Z (GetResponseHeader ("Content-Type"));
-			item.JY (GetResponseHeader ("x-ms-creation-time"));
-			item.JJ (GetResponseHeader ("ETag"));
-			item.Jo (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
-			item.Jm (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
-			item.JV (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
-			item.Jg (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
-			item.JK (blob);
-			item.Jf (snapshotTime);
-			item.JW (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
-			if (item.Lh () == 1) {
-				item.JB (o (GetResponseHeader ("x-ms-blob-sequence-number")));
+			item.Clear ();
+			item.SetAccessTier (GetResponseHeader ("x-ms-access-tier"));
+			item.SetAccessTierChangeTime (GetResponseHeader ("x-ms-access-tier-change-time"));
+			item.SetAccessTierInferred (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
+			item.SetArchiveStatus (GetResponseHeader ("x-ms-archive-status"));
+			item.SetCacheControl (GetResponseHeader ("Cache-Control"));
+			item.SetContainerName (container.GetText ());
+			item.SetContentDisposition (GetResponseHeader ("Content-Disposition"));
+			item.SetContentEncoding (GetResponseHeader ("Content-Encoding"));
+			item.SetContentLanguage (GetResponseHeader ("Content-Language"));
+			item.SetContentLength (ParseLong (GetResponseHeader ("Content-Length")));
+			item.SetContentMD5 (GetResponseHeader ("Content-MD5"));
+			item.SetContentType (GetResponseHeader ("Content-Type"));
+			item.SetCreationTime (GetResponseHeader ("x-ms-creation-time"));
+			item.SetETag (GetResponseHeader ("ETag"));
+			item.SetLeased (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.SetInfiniteLease (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.SetLeaseState (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.SetLastModified (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.SetName (blob);
+			item.SetSnapshot (snapshotTime);
+			item.SetBlobType (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
+			if (item.GetBlobType () == 1) {
+				item.SetSequenceNumber (ParseLong (GetResponseHeader ("x-ms-blob-sequence-number")));
 			}
 
 		}
@@ -1549,134 +1549,134 @@ namespace CloudStorage {
 		/// </summary>
 		private void ParseBlobList () {
 			TextBuffer containerName = new TextBuffer ();
-			if (! K ("/EnumerationResults", "ContainerName", containerName)) {
+			if (! TryReadChild ("/EnumerationResults", "ContainerName", containerName)) {
 				containerName.CopyFrom (container);
 			}
 
-			base.b ("/EnumerationResults/Blobs");
-			int count = base.M ();
+			base.MoveTo ("/EnumerationResults/Blobs");
+			int count = base.CountChildren ();
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
-				D ("/EnumerationResults/Blobs", i);
-				if (Compare ("Blob", a ()) == 0) {
+				MoveToChild ("/EnumerationResults/Blobs", i);
+				if (Compare ("Blob", GetElementName ()) == 0) {
 					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
-					item.T (containerName.GetText ());
-					if (K (path.GetText (), "/Properties/AccessTier")) {
-						item.Y (this.S ());
+					item.SetContainerName (containerName.GetText ());
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTier")) {
+						item.SetAccessTier (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/AccessTierChangeTime")) {
-						item.J (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTierChangeTime")) {
+						item.SetAccessTierChangeTime (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/AccessTierInferred")) {
-						item.o (p ());
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTierInferred")) {
+						item.SetAccessTierInferred (ReadBool ());
 					}
 
-					if (K (path.GetText (), "/Properties/ArchiveStatus")) {
-						item.g (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/ArchiveStatus")) {
+						item.SetArchiveStatus (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Cache-Control")) {
-						item.K (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Cache-Control")) {
+						item.SetCacheControl (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Disposition")) {
-						item.W (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Disposition")) {
+						item.SetContentDisposition (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Encoding")) {
-						item.r (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Encoding")) {
+						item.SetContentEncoding (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Language")) {
-						item.D (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Language")) {
+						item.SetContentLanguage (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Length")) {
-						item.q (this.Z ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Length")) {
+						item.SetContentLength (this.ReadLong ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-MD5")) {
-						item.S (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-MD5")) {
+						item.SetContentMD5 (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Type")) {
-						item.Z (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Type")) {
+						item.SetContentType (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Creation-Time")) {
-						item.JY (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Creation-Time")) {
+						item.SetCreationTime (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Etag")) {
-						item.JJ (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
+						item.SetETag (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseStatus")) {
-						item.Jo (Compare ("locked", this.S ()) == 0);
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
+						item.SetLeased (Compare ("locked", this.S ()) == 0);
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseDuration")) {
-						item.Jm (Compare ("infinite", this.S ()) == 0);
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
+						item.SetInfiniteLease (Compare ("infinite", this.S ()) == 0);
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseState")) {
-						item.JV (this.ParseLeaseState (this.S ()));
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
+						item.SetLeaseState (this.ParseLeaseState (this.S ()));
 					}
 
-					if (K (path.GetText (), "/Properties/RemainingRetentionDays")) {
-						item.JX (base.C ());
+					if (TryMoveTo (path.GetText (), "/Properties/RemainingRetentionDays")) {
+						item.SetRetentionDays (base.C ());
 					}
 
-					if (K (path.GetText (), "/Properties/Last-Modified")) {
-						item.Jg (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+					if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
+						item.SetLastModified (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 					}
 
-					if (K (path.GetText (), "/Name")) {
-						item.JK (this.S ());
+					if (TryMoveTo (path.GetText (), "/Name")) {
+						item.SetName (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
-						item.JB (this.Z ());
+					if (TryMoveTo (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
+						item.SetSequenceNumber (this.ReadLong ());
 					}
 
-					if (K (path.GetText (), "/Snapshot")) {
-						item.Jf (this.S ());
+					if (TryMoveTo (path.GetText (), "/Snapshot")) {
+						item.SetSnapshot (this.S ());
 					}
 
-					if (K (path.GetText (), "/Deleted")) {
-						item.Jc (p ());
+					if (TryMoveTo (path.GetText (), "/Deleted")) {
+						item.SetDeleted (ReadBool ());
 					}
 
-					if (K (path.GetText (), "/Properties/DeletedTime")) {
-						item.JT (this.S ());
+					if (TryMoveTo (path.GetText (), "/Properties/DeletedTime")) {
+						item.SetDeletedTime (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/BlobType")) {
-						item.JW (this.ParseBlobType (this.S ()));
+					if (TryMoveTo (path.GetText (), "/Properties/BlobType")) {
+						item.SetBlobType (this.ParseBlobType (this.S ()));
 					}
 
-					blobs.Add ((object) item);
-					FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+					blobs.Add (item);
+					FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
-					if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
+					if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 						path.Set (base.I ());
-						int metadataCount = base.M ();
+						int metadataCount = base.CountChildren ();
 						for (int j = 1; ! (j > metadataCount); j ++) {
-							D (path.GetText (), j);
-							if (Compare ("x-ms-invalid-name", a ()) != 0) {
-								FireMetadataList (item.a (), item.Ln (), item.LU (), a (), this.S ());
+							MoveToChild (path.GetText (), j);
+							if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
+								FireMetadataList (item.GetContainerName (), item.GetName (), item.GetSnapshot (), GetElementName (), this.S ());
 							}
 
 						}
 
 					}
 
-				} else if (Compare ("BlobPrefix", a ()) == 0) {
-					e ("/EnumerationResults/Blobs", i, "/Name");
+				} else if (Compare ("BlobPrefix", GetElementName ()) == 0) {
+					MoveToChildPath ("/EnumerationResults/Blobs", i, "/Name");
 					if (storePrefixList) {
 						this.prefixList.Add (this.S ());
 					}
@@ -1698,24 +1698,24 @@ namespace CloudStorage {
 		}
 
 		private void ParseBlocks (string path, int blockListType) {
-			if (base.H (path)) {
+			if (base.TryMoveTo (path)) {
 				// XML element indexes here start at 1.
-				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+				for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 					BlockEntry block = new BlockEntry ();
-					e (path, i, "/Name");
+					MoveToChildPath (path, i, "/Name");
 					if (this.encodeBlockIds) {
-						rdf.Set (this.S ());
-						rdf.Base64Decode ();
-						block.p (rdf.GetText ());
+						scratchText.Set (this.S ());
+						scratchText.Base64Decode ();
+						block.SetId (scratchText.GetText ());
 					} else {
-						block.p (this.S ());
+						block.SetId (this.S ());
 					}
 
-					e (path, i, "/Size");
-					block.U (base.C ());
-					block.b (blockListType);
-					blocks.Add ((object) block);
-					FireBlockList (block.p (), block.q (), block.C ());
+					MoveToChildPath (path, i, "/Size");
+					block.SetSize (base.C ());
+					block.SetListType (blockListType);
+					blocks.Add (block);
+					FireBlockList (block.GetId (), block.GetListType (), block.GetSize ());
 				}
 
 			}
@@ -1723,73 +1723,73 @@ namespace CloudStorage {
 		}
 
 		private void ReadContainerHeaders (string name, ContainerItem item) {
-			item.J ();
-			item.x (GetResponseHeader ("ETag"));
-			item.I (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
-			item.M (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
-			item.H (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.Clear ();
+			item.SetETag (GetResponseHeader ("ETag"));
+			item.SetImmutability (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
+			item.SetLegalHold (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
+			item.SetLeased (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
 			// The lease and boolean flags compare header text exactly: only "locked", "infinite"
 			// and "true" count. Any other value, or a missing header, gives false.
-			item.C (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
-			item.K (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
-			item.a (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
-			item.p (name);
-			item.T (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
+			item.SetInfiniteLease (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.SetLeaseState (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.SetLastModified (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.SetName (name);
+			item.SetPublicAccess (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
 		}
 
 		private void ParseContainerList () {
-			base.b ("/EnumerationResults/Containers");
-			int count = base.M ();
+			base.MoveTo ("/EnumerationResults/Containers");
+			int count = base.CountChildren ();
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
-				D ("/EnumerationResults/Containers", i);
+				MoveToChild ("/EnumerationResults/Containers", i);
 				path.Set (base.I ());
 				ContainerItem item = new ContainerItem ();
-				if (K (path.GetText (), "/Properties/Etag")) {
-					item.x (this.S ());
+				if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
+					item.SetETag (this.S ());
 				}
 
-				if (K (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
-					item.I (p ());
+				if (TryMoveTo (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
+					item.SetImmutability (ReadBool ());
 				}
 
-				if (K (path.GetText (), "/Properties/HasLegalHold")) {
-					item.M (p ());
+				if (TryMoveTo (path.GetText (), "/Properties/HasLegalHold")) {
+					item.SetLegalHold (ReadBool ());
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseStatus")) {
-					item.H (Compare ("locked", this.S ()) == 0);
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
+					item.SetLeased (Compare ("locked", this.S ()) == 0);
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseDuration")) {
-					item.C (Compare ("infinite", this.S ()) == 0);
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
+					item.SetInfiniteLease (Compare ("infinite", this.S ()) == 0);
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseState")) {
-					item.K (this.ParseLeaseState (this.S ()));
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
+					item.SetLeaseState (this.ParseLeaseState (this.S ()));
 				}
 
-				if (K (path.GetText (), "/Properties/Last-Modified")) {
-					item.a (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+				if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
+					item.SetLastModified (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 				}
 
-				if (K (path.GetText (), "/Name")) {
-					item.p (this.S ());
+				if (TryMoveTo (path.GetText (), "/Name")) {
+					item.SetName (this.S ());
 				}
 
-				if (K (path.GetText (), "/Properties/PublicAccess")) {
-					item.T (this.ParsePublicAccess (this.S ()));
+				if (TryMoveTo (path.GetText (), "/Properties/PublicAccess")) {
+					item.SetPublicAccess (this.ParsePublicAccess (this.S ()));
 				}
 
-				containers.Add ((object) item);
-				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
-				if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
+				containers.Add (item);
+				FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
+				if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 					path.Set (base.I ());
-					int metadataCount = base.M ();
+					int metadataCount = base.CountChildren ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
-						D (path.GetText (), j);
-						if (Compare ("x-ms-invalid-name", a ()) != 0) {
-							FireMetadataList (item.S (), "", "", a (), this.S ());
+						MoveToChild (path.GetText (), j);
+						if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
+							FireMetadataList (item.GetName (), "", "", GetElementName (), this.S ());
 						}
 
 					}
@@ -1813,7 +1813,7 @@ namespace CloudStorage {
 		/// </summary>
 		private void ReadMetadataHeaders (ObjectList entries) {
 			TextBuffer headerName = new TextBuffer ();
-			ObjectList headers = ts ();
+			ObjectList headers = GetResponseHeaderList ();
 			for (int i = 0; i < headers.Count; i ++) {
 				ResponseHeader header = (ResponseHeader) headers [i];
 				headerName.Set (header.GetName ());
@@ -1821,9 +1821,9 @@ namespace CloudStorage {
 					headerName.RemoveStart (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
-					entry.v (headerName.GetText ());
-					entry.e (header.GetValue ());
-					entries.Add ((object) entry);
+					entry.SetName (headerName.GetText ());
+					entry.SetValue (header.GetValue ());
+					entries.Add (entry);
 				}
 
 			}
@@ -1832,16 +1832,16 @@ namespace CloudStorage {
 
 		private void ParsePageList () {
 			pageRanges.Clear ();
-			base.b ("/PageList");
-			for (int count = base.M (), i = 1; ! (i > count); i ++) {
+			base.MoveTo ("/PageList");
+			for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 				PageRange range = new PageRange ();
-				D ("/PageList", i);
-				range.x (Compare ("ClearRange", a ()) == 0);
-				e ("/PageList", i, "/Start");
-				range.I (this.Z ());
-				e ("/PageList", i, "/End");
-				range.M (this.Z ());
-				pageRanges.Add ((object) range);
+				MoveToChild ("/PageList", i);
+				range.SetCleared (Compare ("ClearRange", GetElementName ()) == 0);
+				MoveToChildPath ("/PageList", i, "/Start");
+				range.SetStart (this.ReadLong ());
+				MoveToChildPath ("/PageList", i, "/End");
+				range.SetEnd (this.ReadLong ());
+				pageRanges.Add (range);
 			}
 
 		}
@@ -1854,7 +1854,7 @@ namespace CloudStorage {
 		private void PutBlock (string blob, string blockId, TextBuffer encodedId, ByteBuffer data) {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "block");
+			AddParam ("comp", "block");
 			encodedId.Clear ();
 			if (this.encodeBlockIds) {
 				encodedId.Set (blockId, GetLength (blockId));
@@ -1862,8 +1862,8 @@ namespace CloudStorage {
 				encodedId.Set (blockId);
 			}
 
-			Jm ("blockid", encodedId.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("blockid", encodedId.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (data != null) {
 				SendRequestBody (url.GetText (), 5, data.ToArray (), data.Length (), false);
 			} else {
@@ -1879,25 +1879,25 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// Sends blobData, or the source behind rcy, as the body. With allowTempFile and mk() true,
+		/// Sends blobData, or the source behind CurrentUploadStream, as the body. With allowTempFile and EncryptionEnabled() true,
 		/// the data is first staged to a temp file and the size is re-read from it. The temp file
 		/// is deleted in finally even if sending fails.
 		/// </summary>
 		private void UploadData (string url, bool allowTempFile) {
-			this.my ();
+			this.ForgetUploadFile ();
 			TextBuffer tempFile = new TextBuffer ();
 			bool tempFileCreated = false;
-			long dataSize = eI (blobData);
-			if (allowTempFile && (dataSize > 0 || rcy != null) && this.mk ()) {
-				ea (tempFile);
-				AB (tempFile.GetText (), true, blobData, rcy);
+			long dataSize = GetUploadSize (blobData);
+			if (allowTempFile && (dataSize > 0 || CurrentUploadStream != null) && this.EncryptionEnabled ()) {
+				MakeTempFile (tempFile);
+				ApplyEncryption (tempFile.GetText (), true, blobData, CurrentUploadStream);
 				tempFileCreated = true;
-				dataSize = el (tempFile.GetText ());
+				dataSize = GetFileSize (tempFile.GetText ());
 			}
 
-			bool sendBuffer = eh (tempFile.GetText ());
+			bool sendBuffer = SendsBufferedData (tempFile.GetText ());
 			try {
-				eS (dataSize);
+				SetUploadLength (dataSize);
 				if (sendBuffer) {
 					SendRequestBody (url, 5, blobData.ToArray (), blobData.Length (), false);
 				} else {
@@ -1908,8 +1908,8 @@ namespace CloudStorage {
 				}
 
 			} finally {
-				this.mH ();
-				if (tempFileCreated) eM (tempFile.GetText ());
+				this.ClearUploadFile ();
+				if (tempFileCreated) RemoveTempFile (tempFile.GetText ());
 			}
 		}
 
@@ -1927,21 +1927,21 @@ namespace CloudStorage {
 				// N marks that a multi-request upload is in progress. SendRequestBody checks it
 				// and keeps shared state between the block requests.
 				base.N = true;
-				this.mR ();
+				this.ClearParams ();
 				if (transferOffset < dataSize) {
 					if (transferOffset == 0) {
 						blocks.Clear ();
 					}
 
-					if ((dataSize > 0 || rcy != null) && this.mk ()) {
-						ea (tempFile);
-						AB (tempFile.GetText (), true, blobData, rcy);
+					if ((dataSize > 0 || CurrentUploadStream != null) && this.EncryptionEnabled ()) {
+						MakeTempFile (tempFile);
+						ApplyEncryption (tempFile.GetText (), true, blobData, CurrentUploadStream);
 						tempFileCreated = true;
-						dataSize = el (tempFile.GetText ());
+						dataSize = GetFileSize (tempFile.GetText ());
 					}
 
 					uploadBlobName.Set (blob);
-					this.q (dataSize, blobData, tempFile.GetText ());
+					this.UploadInFragments (dataSize, blobData, tempFile.GetText ());
 				}
 
 				// The commit inside this upload sends metadata only when SendMetadata is set, the
@@ -1958,7 +1958,7 @@ namespace CloudStorage {
 				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
 				base.N = false;
 				uploadBlobName.Clear ();
-				if (tempFileCreated) eM (tempFile.GetText ());
+				if (tempFileCreated) RemoveTempFile (tempFile.GetText ());
 				ResetRequest ();
 			}
 		}
@@ -1969,7 +1969,7 @@ namespace CloudStorage {
 
 		/// <summary>
 		/// Called once per buffered chunk of a block upload. Each chunk becomes a block with an Id
-		/// from er. Auto-add and Id encoding are forced on, so every block lands in the list that
+		/// from NewBlockId. Auto-add and Id encoding are forced on, so every block lands in the list that
 		/// CommitBlockList later writes, whatever the caller configured.
 		/// </summary>
 		protected internal override void SendBufferedContent (ByteBuffer buffer, long offset) {
@@ -1978,8 +1978,8 @@ namespace CloudStorage {
 			autoAddBlocks = this.encodeBlockIds = true;
 			try {
 				TextBuffer blockId = new TextBuffer ();
-				er (blockId);
-				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
+				NewBlockId (blockId);
+				PutBlock (uploadBlobName.GetText (), blockId.GetText (), scratchText, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
 				transferOffset += buffer.Length ();
@@ -1995,8 +1995,8 @@ namespace CloudStorage {
 		private void AddCustomQueryParameters (bool skipExisting) {
 			for (int i = 0; i < this.queryParameters.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) this.queryParameters [i];
-				if (!(skipExisting && JX (rda, parameter.GetName ()))) {
-					Jm (parameter.GetName (), parameter.GetValue ());
+				if (!(skipExisting && HasParam (pendingParams, parameter.GetName ()))) {
+					AddParam (parameter.GetName (), parameter.GetValue ());
 				}
 			}
 
@@ -2028,7 +2028,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// Moves any query in url into the request parameters (rda) and rebuilds the query from
+		/// Moves any query in url into the request parameters (pendingParams) and rebuilds the query from
 		/// them. A pair without a value, or with an empty value, keeps an empty value. A pair with
 		/// an empty name is dropped.
 		/// </summary>
@@ -2053,15 +2053,15 @@ namespace CloudStorage {
 						name.KeepRange (0, separator);
 					} else continue;
 
-					Jm (name.GetText (), value.GetText ());
+					AddParam (name.GetText (), value.GetText ());
 				}
 
 			}
 
-			// The rebuilt query follows the order of rda, so parameters added earlier appear
+			// The rebuilt query follows the order of pendingParams, so parameters added earlier appear
 			// first.
-			for (int i = 0; i < rda.Count; i ++) {
-				NameValuePair parameter = (NameValuePair) rda [i];
+			for (int i = 0; i < pendingParams.Count; i ++) {
+				NameValuePair parameter = (NameValuePair) pendingParams [i];
 				result.Append (i > 0 ? '&' : '?');
 				result.AppendUrlEncoded (parameter.GetName ());
 				result.Append ('=');
@@ -2077,7 +2077,7 @@ namespace CloudStorage {
 		/// </summary>
 		private void AddRequestHeaders () {
 			TextBuffer line = new TextBuffer ();
-			this.q ("x-ms-version", apiVersion.GetText ());
+			this.AddHeader ("x-ms-version", apiVersion.GetText ());
 			HeaderParser parser = new HeaderParser ();
 			HeaderEntry2 header = null;
 			parser.C (this.otherHeaders.GetText (), "\r\n");
@@ -2091,7 +2091,7 @@ namespace CloudStorage {
 					line.RemoveStart (colon + 1);
 					line.Trim ();
 					header.SetValue (line.GetText ());
-					rcz.Add ((object) header);
+					pendingHeaders.Add (header);
 				} else if (header != null) {
 					line.Trim ();
 					header.AppendValue (" " );
@@ -2109,18 +2109,18 @@ namespace CloudStorage {
 		private void SetAuthorizationHeader (int method, string url) {
 			if (authorization.Length () == 0) {
 				if (GetLength (oauth.GetAccessToken ()) > 0) {
-					base.Nj (oauth.GetAccessToken ());
+					base.SetAuthToken (oauth.GetAccessToken ());
 				} else {
 					TextBuffer methodName = new TextBuffer ();
 					TextBuffer signature = new TextBuffer ();
-					J (method, methodName);
+					GetMethodName (method, methodName);
 					signer.W (account.GetText (), accessKey.GetText ());
-					signer.J (methodName.GetText (), url, rda, rcz, signature);
-					base.Nj (signature.GetText ());
+					signer.J (methodName.GetText (), url, pendingParams, pendingHeaders, signature);
+					base.SetAuthToken (signature.GetText ());
 				}
 
 			} else {
-				base.Nj (authorization.GetText ());
+				base.SetAuthToken (authorization.GetText ());
 			}
 
 		}
@@ -2128,8 +2128,8 @@ namespace CloudStorage {
 		private void BuildHeaderString () {
 			TextBuffer headers = new TextBuffer ();
 			NameValuePair header = null;
-			for (int i = 0; i < rcz.Count; i ++) {
-				header = (NameValuePair) rcz [i];
+			for (int i = 0; i < pendingHeaders.Count; i ++) {
+				header = (NameValuePair) pendingHeaders [i];
 				headers.Append (header.GetName ());
 				headers.Append (": ");
 				headers.Append (header.GetValue ());
@@ -2151,7 +2151,7 @@ namespace CloudStorage {
 			if (length < 0) length = data.Length;
 			if (oauth.HasAccessToken () && oauth.IsAutomaticRefresh () && authorization.Length () == 0 && accessKey.Length () == 0) {
 				oauth.FetchAccessToken (false);
-				base.Nj (oauth.GetAccessToken ());
+				base.SetAuthToken (oauth.GetAccessToken ());
 			}
 
 			try {
@@ -2173,25 +2173,25 @@ namespace CloudStorage {
 				// incomplete request.
 				SetAuthorizationHeader (method, requestUrl.GetText ());
 				BuildHeaderString ();
-				base.et (requestUrl.GetText ());
-				this.C (data, 0, length);
-				D (method, flag);
+				base.SetRequestUrl (requestUrl.GetText ());
+				this.SetPostData (data, 0, length);
+				PerformRequest (method, flag);
 			} finally {
 				// During a block upload the base N flag is true, so this reset is skipped and
 				// state survives between blocks. UploadInBlocks and CommitBlockList clear N and
 				// reset the request themselves in their own finally blocks.
-				if (!base.N) this.mR ();
-				this.mS ();
+				if (!base.N) this.ClearParams ();
+				this.ClearPostData ();
 				ResetRequest ();
 			}
 		}
 
 		protected internal override void ResetRequest () {
 			base.ResetRequest ();
-			base.Nj ("");
-			base.er ("");
+			base.SetAuthToken ("");
+			base.SetRequestContentType ("");
 			base.SetOtherHeaders ("");
-			base.NB ("");
+			base.SetAuthorizationValue ("");
 		}
 
 		/// <summary>
@@ -2205,7 +2205,7 @@ namespace CloudStorage {
 			try {
 				message.Format ("Server Error [%s]: ", new object[] {
 					errorCode});
-				message.Append (eu (iz ()));
+				message.Append (GetReasonPhrase (GetStatusText ()));
 			} catch (Exception) {
 			}
 
@@ -2226,31 +2226,31 @@ namespace CloudStorage {
 		/// </summary>
 		protected internal override void ThrowXmlError (TextBuffer response) {
 			TextBuffer message = new TextBuffer ();
-			base.r ();
+			base.ResetResponseTree ();
 			try {
-				base.f.b (response.GetText ());
-				base.f.S ();
-				base.b ("/Error/Code");
+				base.f.AppendText (response.GetText ());
+				base.f.Finish ();
+				base.MoveTo ("/Error/Code");
 				message.Format ("Server Error [%s]", new object[] {
 					this.S ()});
-				if (base.H ("/Error/Message")) {
+				if (base.TryMoveTo ("/Error/Message")) {
 					message.Append (": ");
 					message.Append (this.S ());
 				}
 
-				if (base.H ("/Error/Reason")) {
+				if (base.TryMoveTo ("/Error/Reason")) {
 					message.Append (" (Reason: ");
 					message.Append (this.S ());
 					message.Append (')');
 				}
 
-				if (base.H ("/Error/HeaderName")) {
+				if (base.TryMoveTo ("/Error/HeaderName")) {
 					message.Append (" (HeaderName: ");
 					message.Append (this.S ());
 					message.Append (')');
 				}
 
-				if (base.H ("/Error/QueryParameterName")) {
+				if (base.TryMoveTo ("/Error/QueryParameterName")) {
 					message.Append (" (QueryParameterName: ");
 					message.Append (this.S ());
 					message.Append (')');

@@ -20,7 +20,7 @@ namespace CloudStorage {
 		}
 		public void Dispose() {
 			if (certStore != null) {
-				certStore.wj();
+				certStore.Close();
 				certStore.Dispose();
 				certStore = null;
 			}
@@ -29,8 +29,8 @@ namespace CloudStorage {
 
 		internal static int[] KeyUsageBits = new int[] { 128, 64, 32, 16, 8, 4, 2, 1 };
 		internal static string[] KeyUsageNames = new string[] { "Digital Signatures" , "Key Authentication", "Key Encryption", "Data Encryption", "Key Agreement", "Certificate Signing", "Key Signing", "Encryption Only" };
-		private byte[] encodedCert = Constants.j;
-		private byte[] storeBytes = ByteArrayHelper.pM("MY");
+		private byte[] encodedCert = Constants.NoBytes;
+		private byte[] storeBytes = ByteArrayHelper.GetBytes("MY");
 		private string lastStoreName = "";
 		private string loadedSubject = "";
 		private string storeName = "";
@@ -46,7 +46,7 @@ namespace CloudStorage {
 		private bool editable = false;
 		private bool loaded = false;
 		private int dnFormat = 0;
-		private bool useInternalApi = !StringUtil.X;
+		private bool useInternalApi = !StringUtil.IsWindows;
 		private bool persistPfxKey = true;
 		private bool loadAnyPfxKey = false;
 		private string thumbprint = "";
@@ -79,10 +79,10 @@ namespace CloudStorage {
 				try
 				{
 					Pkcs12Container container = new Pkcs12Container();
-					container.M(storeData, name);
-					type = container.D();
+					container.Load(storeData, name);
+					type = container.StoreType();
 					
-					if (container.o() && (container.ks().S() || container.ks().o()))
+					if (container.HasKey() && (container.Key().IsEc() || container.Key().IsEdDsa()))
 					{
 						useInternalApi = true;
 					}
@@ -94,43 +94,43 @@ namespace CloudStorage {
 			LoadConfig(config, false);
 			Load(type, storeData, name, subjectName, certData);
 		}
-		public Certificate2(int type, byte[] storeData, string name, string subjectName) : this(type, storeData, name, subjectName, Constants.j)
+		public Certificate2(int type, byte[] storeData, string name, string subjectName) : this(type, storeData, name, subjectName, Constants.NoBytes)
 		{
 		}
-		public Certificate2(int type, byte[] storeData, string name, string subjectName, string config) : this(type, storeData, name, subjectName, Constants.j, config)
-		{
-
-		}
-		public Certificate2(int type, string storeData, string name, string subjectName) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j)
-		{
-		}
-
-		public Certificate2(int type, string storeData, string name, string subjectName, string config) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j, config)
+		public Certificate2(int type, byte[] storeData, string name, string subjectName, string config) : this(type, storeData, name, subjectName, Constants.NoBytes, config)
 		{
 
 		}
-		public Certificate2(int type, string storeData, string name, byte[] certData) : this(type, ByteArrayHelper.pS(storeData), name, "", certData)
+		public Certificate2(int type, string storeData, string name, string subjectName) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, subjectName, Constants.NoBytes)
+		{
+		}
+
+		public Certificate2(int type, string storeData, string name, string subjectName, string config) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, subjectName, Constants.NoBytes, config)
+		{
+
+		}
+		public Certificate2(int type, string storeData, string name, byte[] certData) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, "", certData)
 		{
 		}
 		public Certificate2(int type, byte[] storeData, string name, byte[] certData) : this(type, storeData, name, "", certData)
 		{
 		}
-		public Certificate2(byte[] certData) : this(9, certData, "", "*", Constants.j)
+		public Certificate2(byte[] certData) : this(9, certData, "", "*", Constants.NoBytes)
 		{
 		}
-		public Certificate2(string certData) : this(8, ByteArrayHelper.pS(certData), "", "*", Constants.j)
+		public Certificate2(string certData) : this(8, ByteArrayHelper.GetUtf8Bytes(certData), "", "*", Constants.NoBytes)
 		{
 		}
 
 		private void LoadConfig(string config, bool reload)
 		{
 			configText = config;
-			if (ByteArrayHelper.pR(config)) return;
-			string[] lines = ByteArrayHelper.J(config, "\n", true, false);
+			if (ByteArrayHelper.IsNullOrEmpty(config)) return;
+			string[] lines = ByteArrayHelper.SplitBy(config, "\n", true, false);
 			for (int index = 0; index < lines.Length; index++)
 			{
 				string line = lines[index];
-				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.jx(line, 0, line.Length - 1);
+				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.Substring(line, 0, line.Length - 1);
 				ConfigLine setting = new ConfigLine(line);
 				if (setting.Is("PersistPFXKey"))
 				{
@@ -167,26 +167,26 @@ namespace CloudStorage {
 		private void Load(int type, byte[] storeData, string name, string subjectName, byte[] certData)
 		{
 			this.storeType = type;
-			storeBytes = ByteArrayHelper.b(storeData);
+			storeBytes = ByteArrayHelper.CopyOf(storeData);
 			storeName = name;
 			subject = subjectName;
-			encodedCert = ByteArrayHelper.b(certData);
+			encodedCert = ByteArrayHelper.CopyOf(certData);
 			this.lastStoreName = name;
 			this.CreateStore();
 			if ((Object)thumbprint != null && thumbprint.Length > 0)
 			{
-				this.entry = certStore.sz(thumbprint);
+				this.entry = certStore.FindByThumbprint(thumbprint);
 			}
 			else
 			{
-				this.entry = certStore.yy(subjectName, certData);
+				this.entry = certStore.FindEntry(subjectName, certData);
 			}
 			if (initMyCertStore && type != 0 && !(type == 1))
 			{
 				pfx = new Pkcs12Container();
-				pfx.M(storeData, name);
-				pfx.S(subjectName);
-				if (loadAnyPfxKey) pfx.kR();
+				pfx.Load(storeData, name);
+				pfx.Select(subjectName);
+				if (loadAnyPfxKey) pfx.UseAnyKey();
 			}
 			loadedSubject = subjectName;
 			loaded = true;
@@ -200,13 +200,13 @@ namespace CloudStorage {
 			else if (!UseInternalApi())
 			{
 				certStore = new FileCertStore();
-				((FileCertStore)certStore).J(persistPfxKey);
-				if (StringUtil.pki)
+				((FileCertStore)certStore).SetPersistKey(persistPfxKey);
+				if (StringUtil.HasCngKeyStorage)
 				{
 					if (this.storeType == 3 || this.storeType == 2)
 					{
 						SmartCardStore smartCard = new SmartCardStore(loadAnyPfxKey);
-						smartCard.Aj(this.storeType, storeBytes, storeName);
+						smartCard.Open(this.storeType, storeBytes, storeName);
 					}
 				}
 			}
@@ -229,7 +229,7 @@ namespace CloudStorage {
 					throw new ServiceException(271, "Store type not supported.");
 				}
 			}
-			certStore.Aj(this.storeType, storeBytes, storeName);
+			certStore.Open(this.storeType, storeBytes, storeName);
 		}
 		#endregion
 		#region Instance Methods
@@ -242,7 +242,7 @@ namespace CloudStorage {
 		{
 			if (this.entry != null)
 			{
-				certStore.wk(this.entry.n());
+				certStore.KeepKey(this.entry.Handle());
 			}
 		}
 		public ICertStore GetStore()
@@ -253,7 +253,7 @@ namespace CloudStorage {
 		/// <summary>Returns a list of certificate store values.</summary>
 		public Hashtable GetStoreAttributes()
 		{
-			return certStore == null ? new Hashtable() : certStore.wh();
+			return certStore == null ? new Hashtable() : certStore.Attributes();
 		}
 
 		public bool CanEdit()
@@ -291,7 +291,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			storeBytes = ByteArrayHelper.b(data);
+			storeBytes = ByteArrayHelper.CopyOf(data);
 		}
 		public void SetStoreBytesRange(byte[] data, int offset, int length)
 		{
@@ -299,7 +299,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			storeBytes = ByteArrayHelper.x(data, offset, length);
+			storeBytes = ByteArrayHelper.Copy(data, offset, length);
 		}
 		public void SetStoreName(string name)
 		{
@@ -323,7 +323,7 @@ namespace CloudStorage {
 			{
 				this.CreateStore();
 			}
-			this.entry = certStore.yy(value, encodedCert);
+			this.entry = certStore.FindEntry(value, encodedCert);
 			loaded = true;
 		}
 
@@ -333,8 +333,8 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			encodedCert = ByteArrayHelper.b(data);
-			this.entry = certStore.yy(subject, data);
+			encodedCert = ByteArrayHelper.CopyOf(data);
+			this.entry = certStore.FindEntry(subject, data);
 			loaded = true;
 		}
 
@@ -344,8 +344,8 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			encodedCert = ByteArrayHelper.x(data, offset, length);
-			this.entry = certStore.yy(subject, encodedCert);
+			encodedCert = ByteArrayHelper.Copy(data, offset, length);
+			this.entry = certStore.FindEntry(subject, encodedCert);
 			loaded = true;
 		}
 		public Pkcs12Container ExportPfx()
@@ -358,9 +358,9 @@ namespace CloudStorage {
 					FileCertStore fileStore = (FileCertStore)certStore;
 					try
 					{
-						byte[] data = fileStore.wO(storeName);
-						pfx.M(data, storeName);
-						pfx.S(subject);
+						byte[] data = fileStore.ToPfx(storeName);
+						pfx.Load(data, storeName);
+						pfx.Select(subject);
 						return pfx;
 					}
 					catch (Exception)
@@ -374,9 +374,9 @@ namespace CloudStorage {
 					MemoryCertStore memoryStore = (MemoryCertStore)certStore;
 					try
 					{
-						byte[] data = memoryStore.wO(storeName);
-						pfx.M(data, storeName);
-						pfx.S(subject);
+						byte[] data = memoryStore.ToPfx(storeName);
+						pfx.Load(data, storeName);
+						pfx.Select(subject);
 						return pfx;
 					}
 					catch (Exception)
@@ -408,27 +408,27 @@ namespace CloudStorage {
 				{
 					string pem = "";
 					ObjectList chain = new ObjectList();
-					ObjectList items = pfx.kD();
+					ObjectList items = pfx.Items();
 					for (int index = 0; index < items.Count; index++)
 					{
-						pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)items[index]).X.X.p(), "CERTIFICATE"));
+						pem += ByteArrayHelper.GetUtf8String(ByteArrayHelper.PemEncode(((ChainItem)items[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 					}
-					if (!ByteArrayHelper.pR(file))
+					if (!ByteArrayHelper.IsNullOrEmpty(file))
 					{
 						Pkcs12Container extra = new Pkcs12Container();
-						extra.n(file);
-						ObjectList extraItems = extra.kD();
+						extra.LoadFile(file);
+						ObjectList extraItems = extra.Items();
 						for (int index = 0; index < extraItems.Count; index++)
 						{
-							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).X.X.p(), "CERTIFICATE"));
+							pem += ByteArrayHelper.GetUtf8String(ByteArrayHelper.PemEncode(((ChainItem)extraItems[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 						}
 					}
-					CertHelper.H(this, pem, chain);
+					CertHelper.AddPemChain(this, pem, chain);
 					return (Certificate2[])chain.ToArray(typeof(Certificate2));
 				}
 				catch (Exception ex)
 				{
-					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.ErrorMessage(ex));
 				}
 			}
 		}
@@ -448,17 +448,17 @@ namespace CloudStorage {
 			{
 				try
 				{
-					return certStore.wu(this.entry.n());
+					return certStore.Chain(this.entry.Handle());
 				}
 				catch (Exception ex)
 				{
-					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.ErrorMessage(ex));
 				}
 			}
 		}
 		public byte[] GetExportBytes()
 		{
-			if (CertHelper.pui != 1) return GetCertBytes(); else return GetPemBytes();
+			if (CertHelper.ExportFormat != 1) return GetCertBytes(); else return GetPemBytes();
 		}
 		public byte[] GetCertBytes()
 		{
@@ -471,7 +471,7 @@ namespace CloudStorage {
 				}
 				else if (raw.Length != 0)
 				{
-					encodedCert = ByteArrayHelper.b(raw, "CERTIFICATE");
+					encodedCert = ByteArrayHelper.PemEncode(raw, "CERTIFICATE");
 				}
 			}
 			return encodedCert;
@@ -479,12 +479,12 @@ namespace CloudStorage {
 		public byte[] ExportChainBytes()
 		{
 			Certificate2[] chain = GetChain();
-			ByteStream stream = StoreHelper.v();
+			ByteStream stream = StoreHelper.NewChainStream();
 			for (int index = 0; index < chain.Length; index++)
 			{
 				Certificate2 cert = chain[index];
 				byte[] raw = cert.GetRawBytes();
-				StoreHelper.M(stream, raw);
+				StoreHelper.WriteCertificate(stream, raw);
 			}
 			return stream.p();
 		}
@@ -497,25 +497,25 @@ namespace CloudStorage {
 		{
 			if (this.entry == null)
 			{
-				return Constants.j;
+				return Constants.NoBytes;
 			}
 			else
 			{
 				byte[] raw = GetRawBytes();
 
 				string xml = "";
-				if (this.entry.fJ() || GetSubjectName() == "")
+				if (this.entry.IsKeyOnly() || GetSubjectName() == "")
 				{
 					if (includePrivateKey) xml = GetPrivateKeyXml();
-					if (ByteArrayHelper.pR(xml)) xml = GetPublicKeyXml();
+					if (ByteArrayHelper.IsNullOrEmpty(xml)) xml = GetPublicKeyXml();
 				}
 				else
 				{
 					xml = "<X509Data><X509Certificate>";
-					xml += ByteArrayHelper.pl(ByteArrayHelper.C(raw, 0, raw.Length, true, 72));
+					xml += ByteArrayHelper.GetString(ByteArrayHelper.EncodeBase64(raw, 0, raw.Length, true, 72));
 					xml += "</X509Certificate></X509Data>";
 				}
-				return ByteArrayHelper.pM(xml);
+				return ByteArrayHelper.GetBytes(xml);
 			}
 		}
 
@@ -523,11 +523,11 @@ namespace CloudStorage {
 		{
 			if (this.entry == null)
 			{
-				return Constants.j;
+				return Constants.NoBytes;
 			}
 			else
 			{
-				return this.entry.q();
+				return this.entry.Encoded();
 			}
 		}
 
@@ -539,18 +539,18 @@ namespace CloudStorage {
 			if (value != null && value.Length != 0)
 			{
 				AltNameList altNames = new AltNameList();
-				altNames.H(value);
-				for (int index = 0; index < altNames.v(); index++)
+				altNames.Parse(value);
+				for (int index = 0; index < altNames.Count(); index++)
 				{
-					GeneralName name = (GeneralName)altNames.e(index);
-					if ((object)name.x != null)
+					GeneralName name = altNames.At(index);
+					if ((object)name.Text != null)
 					{
 						if (names.Length > 0)
 						{
 							names += ", ";
 						}
 
-						names += name.x;
+						names += name.Text;
 					}
 				}
 			}
@@ -561,19 +561,19 @@ namespace CloudStorage {
 			byte[] value = this.GetExtension("2.5.29.17");
 			if (value != null && value.Length != 0)
 			{
-				return CertHelper.eu(value);
+				return CertHelper.AltNamesText(value);
 			}
 			else return "";
 		}
 
 		public void SetSubjectAltNames(string names)
 		{
-			AltNameList altNames = CertHelper.ea(names);
-			this.SetExtension("2.5.29.17", altNames.p());
+			AltNameList altNames = CertHelper.ParseAltNames(names);
+			this.SetExtension("2.5.29.17", altNames.Encode());
 		}
 		public byte[] GetExtension(string oid)
 		{
-			byte[] value = Constants.j;
+			byte[] value = Constants.NoBytes;
 			if (extensions == null)
 			{
 				this.GetExtensions();
@@ -613,7 +613,7 @@ namespace CloudStorage {
 						return;
 					}
 				}
-				extensions.Add(new CertExtension(oid, ByteArrayHelper.b(value), false));
+				extensions.Add(new CertExtension(oid, ByteArrayHelper.CopyOf(value), false));
 			}
 		}
 
@@ -621,7 +621,7 @@ namespace CloudStorage {
 		{
 			if (extensions == null && this.entry != null)
 			{
-				extensions = this.entry.e();
+				extensions = this.entry.Extensions();
 			}
 			return extensions;
 		}
@@ -646,7 +646,7 @@ namespace CloudStorage {
 							Asn1Node fullName = name;
 							for (int nameIndex = 0; nameIndex < fullName.ChildCount(); nameIndex++)
 							{
-								urls.Add(ByteArrayHelper.pl(fullName.Child(nameIndex).ContentFrom(0)));
+								urls.Add(ByteArrayHelper.GetString(fullName.Child(nameIndex).ContentFrom(0)));
 							}
 						}
 					}
@@ -667,7 +667,7 @@ namespace CloudStorage {
 					Asn1Node description = root.Child(index);
 					string method = description.Child(0).DottedOid();
 					GeneralName location = new GeneralName();
-					location.H(description.Child(1).Der);
+					location.Parse(description.Child(1).Der);
 					access.Add(method);
 					access.Add(location);
 				}
@@ -678,7 +678,7 @@ namespace CloudStorage {
 		public string GetExtendedKeyUsage()
 		{
 			byte[] value = this.GetExtension("2.5.29.37");
-			return CertHelper.tQ(value);
+			return CertHelper.ExtendedKeyUsageText(value);
 		}
 
 		public void SetExtendedKeyUsage(string usage)
@@ -687,7 +687,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
 			}
-			this.SetExtension("2.5.29.37", CertHelper.tX(usage));
+			this.SetExtension("2.5.29.37", CertHelper.EncodeExtendedKeyUsage(usage));
 		}
 
 		public string GetIssuer()
@@ -698,7 +698,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.Y();
+				return this.entry.IssuerText();
 			}
 		}
 		public string GetNotBefore()
@@ -709,7 +709,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.D();
+				return this.entry.NotBeforeText();
 			}
 		}
 		public string GetNotAfter()
@@ -720,7 +720,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.r();
+				return this.entry.NotAfterText();
 			}
 		}
 
@@ -752,9 +752,9 @@ namespace CloudStorage {
 			{
 				if (dnFormat == 1)
 				{
-					return this.entry.J();
+					return this.entry.SubjectInOrder();
 				}
-				return this.entry.U();
+				return this.entry.SubjectName();
 			}
 		}
 		public string GetIssuerName()
@@ -767,9 +767,9 @@ namespace CloudStorage {
 			{
 				if (dnFormat == 1)
 				{
-					return this.entry.C();
+					return this.entry.IssuerInOrder();
 				}
-				return this.entry.T();
+				return this.entry.IssuerName();
 			}
 		}
 		public string GetContainerName()
@@ -780,7 +780,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wd(this.entry.n());
+				return certStore.KeyContainerName(this.entry.Handle());
 			}
 		}
 		public bool HasPrivateKey()
@@ -791,17 +791,17 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wG(this.entry.n());
+				return certStore.HasPrivateKey(this.entry.Handle());
 			}
 		}
 
 		public string GetPrivateKeyString()
 		{
-			if (CertHelper.pui != 1) return GetPrivateKeyBlob(); else return GetPrivateKeyXml();
+			if (CertHelper.ExportFormat != 1) return GetPrivateKeyBlob(); else return GetPrivateKeyXml();
 		}
 		public string GetPublicKeyString()
 		{
-			if (CertHelper.pui != 1) return GetPublicKeyBlob(); else return GetPublicKeyXml();
+			if (CertHelper.ExportFormat != 1) return GetPublicKeyBlob(); else return GetPublicKeyXml();
 		}
 
 		public string GetPrivateKeyBlob()
@@ -812,7 +812,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wy(this.entry.n());
+				return certStore.PrivateKeyPem(this.entry.Handle());
 			}
 		}
 		public string GetPublicKeyBlob()
@@ -823,7 +823,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.yd(subject, encodedCert);
+				return certStore.PublicKeyPem(subject, encodedCert);
 			}
 		}
 
@@ -835,7 +835,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return CertHelper.F(this, true);
+				return CertHelper.KeyXml(this, true);
 			}
 		}
 		public string GetPublicKeyXml()
@@ -846,7 +846,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return CertHelper.F(this, false);
+				return CertHelper.KeyXml(this, false);
 			}
 		}
 
@@ -860,7 +860,7 @@ namespace CloudStorage {
 			{
 				if (keyAlgorithm == -1)
 				{
-					keyAlgorithm = certStore.wi();
+					keyAlgorithm = certStore.StoreKeyAlgorithm();
 					if (keyAlgorithm == -1)
 					{
 						string name = GetKeyAlgorithmName();
@@ -904,7 +904,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.W();
+				return this.entry.KeyAlgorithm();
 			}
 		}
 
@@ -916,7 +916,7 @@ namespace CloudStorage {
 			}
 			if (this.entry != null)
 			{
-				this.entry.M(name);
+				this.entry.SetFriendlyName(name);
 			}
 		}
 
@@ -928,7 +928,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.I();
+				return this.entry.KeySize();
 			}
 		}
 		public string GetSignatureAlgorithm()
@@ -939,7 +939,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.x();
+				return this.entry.SignatureAlgorithm();
 			}
 		}
 		public string GetHashAlgorithm()
@@ -950,26 +950,26 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.a();
+				return this.entry.SignatureHash();
 			}
 		}
 
 		public string GetSerialHex()
 		{
-			return this.entry.H();
+			return this.entry.SerialHex();
 		}
 		public string GetVersionText()
 		{
-			return this.entry.o();
+			return this.entry.VersionText();
 		}
 		public string GetKeyUsageText()
 		{
-			return this.entry.v();
+			return this.entry.KeyUsageText();
 		}
 
 		public string GetKeyUsageNames()
 		{
-			return CertHelper.tb(this.GetKeyUsageBits());
+			return CertHelper.KeyUsageText(this.GetKeyUsageBits());
 		}
 
 		public void SetKeyUsageNames(string names)
@@ -978,7 +978,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
 			}
-			this.SetKeyUsageBits(CertHelper.tw(names));
+			this.SetKeyUsageBits(CertHelper.KeyUsageFlags(names));
 		}
 		public int GetKeyUsageBits()
 		{
@@ -990,8 +990,8 @@ namespace CloudStorage {
 			else
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
-				usage.H(value);
-				int bits = ByteArrayHelper.K(usage.g, 0, usage.g.Length);
+				usage.Parse(value);
+				int bits = ByteArrayHelper.ReadBigEndian(usage.Bytes, 0, usage.Bytes.Length);
 				return bits & 255;
 			}
 		}
@@ -1004,8 +1004,8 @@ namespace CloudStorage {
 			if (bits > 0)
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
-				usage.g = ByteArrayHelper.S(bits, 2);
-				this.SetExtension("2.5.29.15", usage.p());
+				usage.Bytes = ByteArrayHelper.ToBigEndian(bits, 2);
+				this.SetExtension("2.5.29.15", usage.Encode());
 			}
 			else
 			{
@@ -1020,7 +1020,7 @@ namespace CloudStorage {
 						CertExtension extension = (CertExtension)extensions[index];
 						if ("2.5.29.15".Equals(extension.GetName()))
 						{
-							extensions.J(index);
+							extensions.RemoveItemAt(index);
 							break;
 						}
 					}
@@ -1036,7 +1036,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.Z();
+				return this.entry.IssuerNameHash();
 			}
 		}
 
@@ -1048,7 +1048,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wA(this.entry.n());
+				return certStore.PrivateKeyOf(this.entry.Handle());
 			}
 		}
 		public PublicKeyInfo GetPublicKey()
@@ -1059,7 +1059,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.yG(subject, encodedCert);
+				return certStore.PublicKeyOf(subject, encodedCert);
 			}
 		}
 		public System.IntPtr GetNativeHandle()
@@ -1070,7 +1070,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wR();
+				return certStore.NativeHandle();
 			}
 		}
 
@@ -1101,7 +1101,7 @@ namespace CloudStorage {
 				PublicKeyInfo publicKey = this.GetPublicKey();
 				if (publicKey == null && GetPublicKeyBlob().Length > 0)
 				{
-					Certificate2 blobCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+					Certificate2 blobCert = new Certificate2(ByteArrayHelper.EncodeText(GetPublicKeyBlob()));
 					publicKey = blobCert.GetPublicKey();
 				}
 				if (publicKey != null)
@@ -1111,14 +1111,14 @@ namespace CloudStorage {
 						RsaPublicKey rsaKey = (RsaPublicKey)publicKey;
 						if (rsaKey == null && GetPublicKeyBlob().Length > 0)
 						{
-							Certificate2 rsaCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+							Certificate2 rsaCert = new Certificate2(ByteArrayHelper.EncodeText(GetPublicKeyBlob()));
 							rsaKey = (RsaPublicKey)(rsaCert.GetPublicKey());
 						}
 						if (rsaKey != null)
 						{
 							writer.fG("ssh-rsa");
-							writer.fv(rsaKey.Nu().C());
-							writer.fv(rsaKey.Nd().C());
+							writer.fv(rsaKey.Exponent().Mpint());
+							writer.fv(rsaKey.Modulus().Mpint());
 						}
 					}
 					else if (GetKeyAlgorithm() == 2)
@@ -1127,10 +1127,10 @@ namespace CloudStorage {
 						if (dsaKey != null)
 						{
 							writer.fG("");
-							writer.fv(dsaKey.Ni().NL().C());
-							writer.fv(dsaKey.Ni().Nj().C());
-							writer.fv(dsaKey.Ni().Nh().C());
-							writer.fv(dsaKey.Nf().C());
+							writer.fv(dsaKey.Parameters().P().Mpint());
+							writer.fv(dsaKey.Parameters().Q().Mpint());
+							writer.fv(dsaKey.Parameters().G().Mpint());
+							writer.fv(dsaKey.Y().Mpint());
 						}
 					}
 					else if (GetKeyAlgorithm() == 3)
@@ -1139,13 +1139,13 @@ namespace CloudStorage {
 						if (ecKey != null)
 						{
 							SshKeyBlob ecBlob = new SshKeyBlob();
-							ecBlob.pfw = EcCurveHelper.v(ecKey.wB());
-							ecBlob.u = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().C()), ecBlob.r());
-							ecBlob.D = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().l()), ecBlob.r());
-							string curveName = EcCurveHelper.r(ecBlob.pfw);
+							ecBlob.CurveId = EcCurveHelper.CurveId(ecKey.CurveOid());
+							ecBlob.X = SshKeyBlob.PadLeft(EcCurveHelper.TrimLeadingZeros(ecKey.Point().X()), ecBlob.CoordinateSize());
+							ecBlob.Y = SshKeyBlob.PadLeft(EcCurveHelper.TrimLeadingZeros(ecKey.Point().Y()), ecBlob.CoordinateSize());
+							string curveName = EcCurveHelper.SshName(ecBlob.CurveId);
 							writer.fG("ecdsa-sha2-" + curveName);
 							writer.fG(curveName);
-							writer.fv(ecBlob.W(false));
+							writer.fv(ecBlob.EncodePoint(false));
 						}
 					}
 					else if (GetKeyAlgorithm() == 4)
@@ -1154,9 +1154,9 @@ namespace CloudStorage {
 						if (edKey != null)
 						{
 							SshKeyBlob edBlob = new SshKeyBlob();
-							edBlob.pfw = edKey.C().x();
-							edBlob.s = edKey.q();
-							if (edBlob.pfw == 3)
+							edBlob.CurveId = edKey.Curve().Id();
+							edBlob.EdKey = edKey.Key();
+							if (edBlob.CurveId == 3)
 							{
 								writer.fG("ssh-ed25519");
 							}
@@ -1164,7 +1164,7 @@ namespace CloudStorage {
 							{
 								writer.fG("ssh-ed448");
 							}
-							writer.fv(edBlob.s);
+							writer.fv(edBlob.EdKey);
 						}
 					}
 				}
@@ -1174,10 +1174,10 @@ namespace CloudStorage {
 
 					int hashType;
 					// hash alg
-					if (ByteArrayHelper.ea(algorithm, "SHA1")) hashType = 7;
-					else if (ByteArrayHelper.ea(algorithm, "SHA256")) hashType = 15;
+					if (ByteArrayHelper.AreEqual(algorithm, "SHA1")) hashType = 7;
+					else if (ByteArrayHelper.AreEqual(algorithm, "SHA256")) hashType = 15;
 					else hashType = 6;
-					byte[] hex = ByteArrayHelper.J(8, ByteArrayHelper.J(hashType, blob));
+					byte[] hex = ByteArrayHelper.Encode(8, ByteArrayHelper.Encode(hashType, blob));
 					int position = 0;
 					while (position < hex.Length)
 					{
@@ -1199,31 +1199,31 @@ namespace CloudStorage {
 
 		public bool HasKeyMaterial()
 		{
-			return this.entry != null && this.entry.fJ();
+			return this.entry != null && this.entry.IsKeyOnly();
 		}
 
 		public string GetSubjectCommonName()
 		{
 			Pkcs12Container container = new Pkcs12Container();
-			container.M(storeBytes, storeName);
-			container.S(subject);
+			container.Load(storeBytes, storeName);
+			container.Select(subject);
 
-			if (container.q() != null) return container.q().X.X.n.M.R.v.H;
+			if (container.SelectedItem() != null) return container.SelectedItem().Bag.Record.Signed.Subject.Name.CommonName.Text;
 			return "";
 		}
 
 		public string GetIssuerCommonName()
 		{
 			Pkcs12Container container = new Pkcs12Container();
-			container.M(storeBytes, storeName);
-			container.S(subject);
+			container.Load(storeBytes, storeName);
+			container.Select(subject);
 
-			if (container.q() != null) return container.q().X.X.n.R.v.H;
+			if (container.SelectedItem() != null) return container.SelectedItem().Bag.Record.Signed.Issuer.CommonName.Text;
 			return "";
 		}
 		public bool UseInternalApi()
 		{
-			return useInternalApi || !StringUtil.X;
+			return useInternalApi || !StringUtil.IsWindows;
 		}
 
 		public bool IsSmartCard()

@@ -32,7 +32,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	private string password = "";
 	private string csp = "Microsoft Base Cryptographic Provider v1.0";
 	private bool replaceKey = false;
-	private byte[] storeContent = StringUtil2.Vo("MY");
+	private byte[] storeContent = StringUtil2.ToRawBytes("MY");
 	private byte[] exportedContent = CharsetHolder.awa;
 	private bool encodeExportedCert = false;
 	private string caCertFilePaths = "/etc/ssl/ca-bundle.pem;/etc/pki/tls/certs/ca-bundle.crt;/etc/ssl/certs/ca-certificates.crt;/etc/pki/tls/cacert.pem";
@@ -83,7 +83,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	internal void SetCertificate(CertificateHandle v) {
 		certificate = v;
 		if (v != null)
-			certExtensions = v.pq();
+			certExtensions = v.Extensions();
 	}
 	internal void SetStoreType(int v) {
 		storeType = v;
@@ -136,7 +136,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (v == null)
 			v = "";
 
-		hashedPassword = StringUtil2.S(8, v);
+		hashedPassword = StringUtil2.EncodeToText(8, v);
 	}
 	internal void SetSignatureAlgorithm(string v) {
 		signatureAlgorithm = v != null ? v : "";
@@ -192,7 +192,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return GetKeyType().ToString();
 			SetKeyType(coll.GetInt());
 		} else if (coll.Matches("CertFriendlyName")) {
-			if (coll.IsQuery()) return (certificate != null) ? certificate.pU() : "";
+			if (coll.IsQuery()) return (certificate != null) ? certificate.FriendlyName() : "";
 		} else if (coll.Matches("CertificateOutputFormat")) {
 			if (coll.IsQuery()) return outputFormat;
 			outputFormat = coll.GetValue();
@@ -217,9 +217,9 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return replaceKey.ToString();
 			replaceKey = coll.GetBool();
 		} else if (coll.Matches("KeyFormat")) {
-			if (coll.IsQuery()) return ChainValidator.fkx.ToString();
+			if (coll.IsQuery()) return ChainValidator.PrivateKeyFormat.ToString();
 			// KeyFormat is stored in a static field, so setting it affects every instance.
-			ChainValidator.fkx = coll.GetInt();
+			ChainValidator.PrivateKeyFormat = coll.GetInt();
 		} else if (coll.Matches("RequestSubjectAltNames")) {
 			if (coll.IsQuery()) return requestSubjectAltNames;
 			requestSubjectAltNames = coll.GetValue();
@@ -234,19 +234,19 @@ internal sealed class CertificateManager: CharsetHolder {
 				// With a certificate loaded, usage is read from and written to it. Without one,
 				// the value lives in the pending custom extension list under the key-usage OID
 				// 2.5.29.15.
-				var usage_bytes = certificate != null ? certificate.S("2.5.29.15") : GetExtension("2.5.29.15");
-				return ChainValidator.QQ(usage_bytes).ToString();
+				var usage_bytes = certificate != null ? certificate.ExtensionValue("2.5.29.15") : GetExtension("2.5.29.15");
+				return ChainValidator.KeyUsageFlagsOf(usage_bytes).ToString();
 			}
 
 			if (certificate != null) {
-				var state = certificate.o();
+				var state = certificate.IsWritable();
 				try {
 					// The certificate's writable state is switched on only for this edit and
 					// restored in finally, so a failed setter does not leave it editable.
-					certificate.C(true);
-					certificate.g(coll.GetInt());
+					certificate.SetWritable(true);
+					certificate.SetKeyUsage(coll.GetInt());
 				} finally {
-					certificate.C(state);
+					certificate.SetWritable(state);
 				}
 			} else {
 				byte[] smime;
@@ -257,24 +257,24 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					var writer = new DerEncoder();
 					// The flags are encoded into a DER value two bytes wide.
-					writer.j = StringUtil2.C(coll.GetInt(), 2);
-					smime = writer.b();
+					writer.Flags = StringUtil2.ToBigEndian(coll.GetInt(), 2);
+					smime = writer.Encode();
 				}
 				SetExtension("2.5.29.15", smime);
 			}
 		} else if (coll.Matches("CertUsage")) {
 			if (coll.IsQuery()) {
-				var usage_bytes = this.certificate != null ? this.certificate.S("2.5.29.15") : this.GetExtension("2.5.29.15");
-				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
+				var usage_bytes = this.certificate != null ? this.certificate.ExtensionValue("2.5.29.15") : this.GetExtension("2.5.29.15");
+				return ChainValidator.KeyUsageNamesOf(ChainValidator.KeyUsageFlagsOf(usage_bytes));
 			}
 
 			if (this.certificate != null) {
-				var state = this.certificate.o();
+				var state = this.certificate.IsWritable();
 				try {
-					this.certificate.C(true);
-					this.certificate.T(coll.GetValue());
+					this.certificate.SetWritable(true);
+					this.certificate.SetKeyUsageNames(coll.GetValue());
 				} finally {
-					this.certificate.C(state);
+					this.certificate.SetWritable(state);
 				}
 			} else {
 				byte[] smime;
@@ -285,84 +285,84 @@ internal sealed class CertificateManager: CharsetHolder {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
-					writer.j = StringUtil2.C(coll.GetInt(), 2);
-					smime = writer.b();
+					writer.Flags = StringUtil2.ToBigEndian(coll.GetInt(), 2);
+					smime = writer.Encode();
 				}
 				this.SetExtension("2.5.29.15", smime);
 			}
 		} else if (coll.Matches("SubjectAltNames") || coll.Matches("CertSubjectAltNames")) {
 			if (coll.IsQuery()) {
-				byte[] v = certificate != null ? certificate.S("2.5.29.17") : GetExtension("2.5.29.17");
-				return (v == null) ? "" : ChainValidator.et(v);
+				byte[] v = certificate != null ? certificate.ExtensionValue("2.5.29.17") : GetExtension("2.5.29.17");
+				return (v == null) ? "" : ChainValidator.SubjectAltNameText(v);
 			}
 			else {
 				if (certificate != null) {
-					var state = certificate.o();
+					var state = certificate.IsWritable();
 					try {
-						certificate.C(true);
-						certificate.Y(coll.GetValue());
+						certificate.SetWritable(true);
+						certificate.SetSubjectAltNames(coll.GetValue());
 					} finally {
-						certificate.C(state);
+						certificate.SetWritable(state);
 					}
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
+					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.SubjectAltNameExtension(coll.GetValue()).Value();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
 		} else if (coll.Matches("CertExtendedKeyUsage")) {
 			if (coll.IsQuery()) {
-				byte[] data = certificate != null ? certificate.S("2.5.29.37") : GetExtension("2.5.29.37");
-				return ChainValidator.Qv(data);
+				byte[] data = certificate != null ? certificate.ExtensionValue("2.5.29.37") : GetExtension("2.5.29.37");
+				return ChainValidator.ExtendedKeyUsageText(data);
 			}
 
 			if (certificate != null) {
-				var state = certificate.o();
+				var state = certificate.IsWritable();
 				try {
-					certificate.C(true);
-					certificate.o(coll.GetValue());
+					certificate.SetWritable(true);
+					certificate.SetExtendedKeyUsage(coll.GetValue());
 				} finally {
-					certificate.C(state);
+					certificate.SetWritable(state);
 				}
 			} else {
-				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
+				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.EncodeExtendedKeyUsage(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
-			return ((certificate != null) && (certificate.vh())).ToString();
+			return ((certificate != null) && (certificate.HasPrivateKey())).ToString();
 		} else if (coll.Matches("ExportedCert")) {
-			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.HasBinary(exportedContent) ? StringUtil2.Encode(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
-			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.HasBinary(exportedContent) ? StringUtil2.Encode(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("JWKAlgorithm")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_alg");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_alg", coll.GetValue());
 		} else if (coll.Matches("JWKKeyId")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_kid");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_kid", coll.GetValue());
 		} else if (coll.Matches("JWKKeyOps")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_1_key_ops");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_1_key_ops", coll.GetValue());
 		} else if (coll.Matches("JWKUse")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_use");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_use", coll.GetValue());
 		} else if (coll.Matches("JWKExportX5C")) {
 			if (coll.IsQuery()) return Convert.ToString(jwkExportX5c);
 			this.jwkExportX5c = coll.GetBool();
@@ -373,30 +373,30 @@ internal sealed class CertificateManager: CharsetHolder {
 			return "";
 		} else if (coll.Matches("CSRKey")) {
 			if (coll.IsQuery()) {
-				var key = keys.S("CSRKey");
-				return (key == null) ? "" : ChainValidator.Qh(key);
+				var key = keys.KeyNamed("CSRKey");
+				return (key == null) ? "" : ChainValidator.KeyText(key);
 			}
 
 			var pk = new PrivateKeyInfo();
 			try {
 				// Parse errors are rethrown as code 202 with the reason attached. A key that
 				// parses but holds only the public part is rejected afterward.
-				ChainValidator.et(pk, coll.GetValue());
+				ChainValidator.ReadPemKey(pk, coll.GetValue());
 			} catch (Exception ex) {
 				throw new ApiException(202, "Invalid key: " + ApiException.ErrorMessage(ex));
 			}
 
-			if (!pk.dE())
+			if (!pk.HasPrivatePart())
 				throw new ApiException(202, "Invalid key. Private key is required.");
 
 			// Any earlier CSRKey entry is removed first so that the container never holds two keys
 			// under that name.
-			keys.I("CSRKey");
-			pk.D("CSRKey");
-			keys.b(pk);
+			keys.RemoveKeys("CSRKey");
+			pk.SetName("CSRKey");
+			keys.AddKey(pk);
 		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
-			if (!keys.fE()) return "";
-			return ChainValidator.eS(keys.fI(), "") + "\r\n" + ChainValidator.Qy(keys.fI());
+			if (!keys.HasKeys()) return "";
+			return ChainValidator.PrivateKeyPem(keys.LastKey(), "") + "\r\n" + ChainValidator.PublicKeyPem(keys.LastKey());
 		} else if (coll.Matches("LogLevel")) {
 			if (coll.IsQuery()) return logLevel.ToString();
 			this.logLevel = coll.GetInt();
@@ -407,7 +407,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return importCertStoreType.ToString();
 			importCertStoreType = coll.GetInt();
 		} else if (coll.Matches("CertCustomExtensionCount")) {
-			if (coll.IsQuery()) return customExtensions.C().ToString();
+			if (coll.IsQuery()) return customExtensions.GetCount().ToString();
 			int count;
 			customExtensions.Clear();
 			// Setting the count throws away every existing custom extension and replaces them with
@@ -416,32 +416,32 @@ internal sealed class CertificateManager: CharsetHolder {
 				customExtensions.Add(new CustomExtension());
 		} else if (coll.Matches("CertCustomExtensionCritical")) {
 			// Only the upper bound is checked here; a negative index is left to the list itself.
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return wE.p().ToString();
-			wE.D(coll.GetBool());
+			var wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
+			if (coll.IsQuery()) return wE.Critical().ToString();
+			wE.ChangeCritical(coll.GetBool());
 		} else if (coll.Matches("CertCustomExtensionOID")) {
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return wE.W();
-			wE.M(coll.GetValue());
+			var wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
+			if (coll.IsQuery()) return wE.Oid();
+			wE.SetOid(coll.GetValue());
 		} else if (coll.Matches("CertCustomExtensionValue")) {
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			CustomExtension wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return StringUtil2.VW(wE.l());
-			wE.v(StringUtil2.Vx(coll.GetValue()));
+			CustomExtension wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
+			if (coll.IsQuery()) return StringUtil2.HexString(wE.Value());
+			wE.ChangeValue(StringUtil2.FromHex(coll.GetValue()));
 		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
-				return certificate.vB();
+				return certificate.KeyThumbprint();
 		} else if (coll.Matches("X509SignatureAlgorithm") && coll.IsQuery()) {
 			if (certificate != null)
-				return certificate.vG();
+				return certificate.KeyAlgorithm();
 		} else if (coll.Matches("SearchMachineStore")) {
 			if (coll.IsQuery()) return Convert.ToString(searchMachineStore);
 			searchMachineStore = coll.GetBool();
@@ -449,17 +449,17 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (pkcs11 == null)
 				pkcs11 = new Pkcs11Provider(null, this.awr);
 
-			if (coll.IsQuery()) return pkcs11.J();
-			pkcs11.E(coll.GetValue());
+			if (coll.IsQuery()) return pkcs11.LibraryPath();
+			pkcs11.SetLibraryPath(coll.GetValue());
 		} else if (coll.Matches("PKCS11CheckSlotEvent")) {
 			if (pkcs11 == null) return "";
-			return pkcs11.K().ToString();
+			return pkcs11.SlotEventOccurred().ToString();
 		} else if (coll.Matches("PKCS11ListSlots")) {
 			if (pkcs11 == null) return "";
-			pkcs11.I();
+			pkcs11.ReadSlots();
 			string result = "";
 			{
-				List<Equipment> _items = pkcs11.q();
+				List<Equipment> _items = pkcs11.Slots();
 				var _len = _items.Count;
 				for (var _idx = 0; _idx < _len; _idx++)
 				{ Equipment item = _items[_idx];
@@ -472,9 +472,9 @@ internal sealed class CertificateManager: CharsetHolder {
 			var parts = StringUtil2.Split(input, ";");
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
-			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
-			string resultPath = (string)CollectionUtil.D(certs.U(), "PKCS11_DLL_PATH");
-			int resultId = (int)CollectionUtil.D(certs.U(), "PKCS11_SLOT_ID");
+			var certs = new CertificateHandle(20, StringUtil2.FromHex(parts[0]), parts[1], "*");
+			string resultPath = (string)CollectionUtil.Lookup(certs.Attributes(), "PKCS11_DLL_PATH");
+			int resultId = (int)CollectionUtil.Lookup(certs.Attributes(), "PKCS11_SLOT_ID");
 			return resultPath + ";" + resultId;
 		} else {
 			string resval = await base.ProcessCommandAsync(coll);
@@ -495,16 +495,16 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		Hashtable ht = new Hashtable();
 		if (StringUtil2.EqualsIgnoreCase("JWK", ext))
-			ht.Add("CertAttrs", certificate.U());
+			ht.Add("CertAttrs", certificate.Attributes());
 
 		if (certComment.Length > 0)
 			ht.Add("Comment", certComment);
 
 		try {
 			if (StringUtil2.EqualsIgnoreCase("P7B", ext))
-				exportedContent = certificate.pc();
+				exportedContent = certificate.Pkcs7();
 			else
-				exportedContent = ChainValidator.E(certificate.Z(), ext, false, "", ht);
+				exportedContent = ChainValidator.Export(certificate.Container(), ext, false, "", ht);
 
 		}
 		catch (ApiException ex) {
@@ -571,21 +571,21 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Creating PFX certificate and setting it to the Certificate property.");
 				// Custom extensions, when any are defined, take priority over the extensions read
 				// from the currently loaded certificate.
-				byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+				byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.GetCount() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 				if (storeType == 1 || storeType == 0) {
 					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
 					var pfx = new CertificateContainer();
-					pfx.p(certData, password);
+					pfx.Load(certData, password);
 					ImportCertificate(pfx, password, sa);
 				}
 				else if (storeType == 2) {
-					var pem = new CertFileStream(StringUtil2.Vm(storeContent));
+					var pem = new CertFileStream(StringUtil2.RawString(storeContent));
 					pem.Write(certData);
 					pem.CloseStream();
 				}
 				else
-					storeContent = StringUtil2.W(certData);
+					storeContent = StringUtil2.CopyAll(certData);
 			}
 			else
 				throw new ApiException(702, "Functionality not available");
@@ -604,7 +604,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	/// <summary>
 	/// Issues a certificate signed by the currently loaded certificate, which must already be set
-	/// before this is called; it reads certificate.po() while logging. Only the Windows user (0)
+	/// before this is called; it reads certificate.SubjectName() while logging. Only the Windows user (0)
 	/// and machine (1) stores are supported.
 	/// </summary>
 	internal async Task IssueCertificateAsync(string sa, int j) {
@@ -613,18 +613,18 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tSerial Number: " + j +
 					"\n\tValidity Offset: " + validityOffset +
 					"\n\tValidity Time: " + validityTime +
-					"\n\tIssuer Subject: " + certificate.po() +
+					"\n\tIssuer Subject: " + certificate.SubjectName() +
 					"\n\tCSP: " + csp +
 					"\n\tKey Length: " + keyLength +
 					"\n\tSignature Algorithm: " + signatureAlgorithm);
 		if (storeType == 0 || storeType == 1) {
 			LogInfo("Issuing certificate and setting it to the Certificate property.");
-			byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, certificate, certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+			byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.GetCount() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 
 			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
 			var pfx = new CertificateContainer();
-			pfx.p(certData, password);
+			pfx.Load(certData, password);
 			ImportCertificate(pfx, password, sa);
 		}
 		else
@@ -640,7 +640,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (certificate == null)
 			throw new ApiException(272, "A certificate must be specified prior to this operation.");
 
-		certificate.l();
+		certificate.CloseStore();
 		SetCertificate(null);
 	}
 
@@ -651,17 +651,17 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogStoreContent(StringUtil2.GetBytes(sa), "Input certificate");
 		CertificateContainer pfx = new CertificateContainer();
 		try {
-			pfx.p(StringUtil2.GetBytes(sa), sb);
-			pfx.T(sc);
+			pfx.Load(StringUtil2.GetBytes(sa), sb);
+			pfx.Select(sc);
 		} finally {
-			LogInfo(pfx.fs());
+			LogInfo(pfx.Describe());
 		}
 
 		// The value 99 turns off the store-type check. Types 0 and 1 always pass, 6/8/13 and
 		// 7/9/10 each accept any type from their own group, and the remaining listed types must
 		// match exactly.
 		if (importCertStoreType != 99)
-			ValidateImportStoreType(importCertStoreType, pfx.W());
+			ValidateImportStoreType(importCertStoreType, pfx.StoreType());
 
 		ImportCertificate(pfx, sb, sc);
 	}
@@ -670,7 +670,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (expected == 0 || expected == 1)
 			return;
 
-		ApiException error = new ApiException(271, "Cannot open certificate store: invalid CertStoreType(expected: " + ChainValidator.QC(expected) + ", actual: " + ChainValidator.QC(actual) + ")");
+		ApiException error = new ApiException(271, "Cannot open certificate store: invalid CertStoreType(expected: " + ChainValidator.StoreTypeName(expected) + ", actual: " + ChainValidator.StoreTypeName(actual) + ")");
 		switch (expected) {
 		case 2:
 		case 3:
@@ -706,7 +706,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// </summary>
 	private void ImportCertificate(CertificateContainer container, string certPassword, string subject) {
 		if (storeType != 1 && storeType != 0) {
-			string msg = "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.";
+			string msg = "Cannot import certificates into a " + ChainValidator.StoreTypeName(storeType) + " store.";
 			throw new ApiException(282, msg);
 		}
 
@@ -716,32 +716,32 @@ internal sealed class CertificateManager: CharsetHolder {
 			WindowsCertStore store = new WindowsCertStore();
 			// The target store is opened with the manager's store password, while the container is
 			// imported with certPassword.
-			store.G(storeType, storeContent, password);
+			store.OpenStore(storeType, storeContent, password);
 			try {
-				if (container.Y())
-					store.f(container.v(), subject, certPassword, importCertAction);
-				else if (container.M())
-					store.L(container.T(), subject, importCertAction);
-				else if (container.n())
-					store.m(container.I(), importCertAction);
+				if (container.IsPfx())
+					store.ImportPfx(container.PfxData(), subject, certPassword, importCertAction);
+				else if (container.IsPemWithKey())
+					store.ImportPem(container.DataWithKey(), subject, importCertAction);
+				else if (container.IsCertificateOnly())
+					store.ImportEncoded(container.Encoded(), importCertAction);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.StoreTypeName(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
-				store.AP();
+				store.CloseStore();
 			}
 		}
 		else {
 			FileCertStore store = new FileCertStore();
-			store.G(storeType, storeContent, password);
+			store.OpenStore(storeType, storeContent, password);
 			try {
-				if (container.Y())
-					store.j(container.T(), certPassword, subject);
-				else if (container.M() || container.n())
-					store.j(container.I(), certPassword, subject);
+				if (container.IsPfx())
+					store.Import(container.DataWithKey(), certPassword, subject);
+				else if (container.IsPemWithKey() || container.IsCertificateOnly())
+					store.Import(container.Encoded(), certPassword, subject);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.StoreTypeName(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
-				store.AP();
+				store.CloseStore();
 			}
 		}
 	}
@@ -753,23 +753,23 @@ internal sealed class CertificateManager: CharsetHolder {
 		var _exportFormat = exportFormat;
 
 		var exportKey = exportPrivateKey;
-		var exportCertificate = certificate.Z();
+		var exportCertificate = certificate.Container();
 
 		LogInfo("Exporting certificate: " +
 					"\n\tExport Format: " + _exportFormat +
 					"\n\tExport Private Key: " + exportKey.ToString() +
 					"\n\tPFXFile: " + sa +
 					"\n\tPassword: " + (string.IsNullOrEmpty(sb) ? "" : "********") +
-					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.W()));
+					"\n\tCurrent Certificate Type: " + ChainValidator.StoreTypeName(exportCertificate.StoreType()));
 		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
 		// combination is encoded here.
-		if (exportCertificate.Y() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
+		if (exportCertificate.IsPfx() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
 			exportedContent = ExportToPfx(sb);
 		else {
 			Hashtable ht = new Hashtable();
 			if (StringUtil2.EqualsIgnoreCase("JWK", _exportFormat)) {
 				if (jwkExportX5c == true) {
-					CertificateHandle[] certChain = certificate.pm();
+					CertificateHandle[] certChain = certificate.StoreCertificates();
 					if (certChain != null && certChain.Length > 0) {
 						string json_x5c = "[";
 						for (int cc_indx = 0; cc_indx < certChain.Length; cc_indx++) {
@@ -778,37 +778,37 @@ internal sealed class CertificateManager: CharsetHolder {
 							if (cc_indx > 0)
 								json_x5c += ", ";
 
-							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].pj(), false));
+							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.Base64Lines(certChain[cc_indx].Encoded(), false));
 
 							json_x5c += "\"" + base64EncodedCertificate + "\"";
 						}
 						json_x5c += "]";
 
-						CollectionUtil.j(certificate.U(), "JWK_6_x5c", json_x5c);
+						CollectionUtil.Store(certificate.Attributes(), "JWK_6_x5c", json_x5c);
 					}
 				}
 
 				String result = "";
-				IEnumerator _items = CollectionUtil.p(certificate.U());
+				IEnumerator _items = CollectionUtil.KeysOrItems(certificate.Attributes());
 				while (_items.MoveNext()) {
 					// Attribute keys carry a 6-character prefix such as "JWK_2_", which is
 					// stripped for the log.
 					String txt = ((string)_items.Current).Substring(6);
-					result += "\n\t" + txt + ": " + CollectionUtil.D(certificate.U(), _items.Current)?.ToString();
+					result += "\n\t" + txt + ": " + CollectionUtil.Lookup(certificate.Attributes(), _items.Current)?.ToString();
 				}
 				if (result.Length > 0)
 					LogInfo(result);
 
-				CollectionUtil.j(ht, "CertAttrs", certificate.U());
+				CollectionUtil.Store(ht, "CertAttrs", certificate.Attributes());
 			}
 			if (certComment.Length > 0) {
 				LogInfo("\n\tComment: " + certComment);
-				CollectionUtil.j(ht, "Comment", certComment);
+				CollectionUtil.Store(ht, "Comment", certComment);
 			}
 			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
-				CollectionUtil.j(ht, "FakeCertSubject", certificate.po());
+				CollectionUtil.Store(ht, "FakeCertSubject", certificate.SubjectName());
 
-			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
+			exportedContent = ChainValidator.Export(exportCertificate, _exportFormat, exportKey, sb, ht);
 		}
 		LogInfo("Successfully exported certificate.");
 		LogStoreContent(exportedContent, "Exported certificate content");
@@ -817,9 +817,9 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Encoding the exported certificate data in Base64 format.");
 
 			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B"))
-				exportedContent = StringUtil2.b(exportedContent, "PKCS7");
+				exportedContent = StringUtil2.DerToPem(exportedContent, "PKCS7");
 			else if (StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12"))
-				exportedContent = StringUtil2.Y(exportedContent);
+				exportedContent = StringUtil2.Base64Bytes(exportedContent);
 		}
 
 		try {
@@ -840,24 +840,24 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// The previously created key is cleared before generating, so CreatedKey never reports a
 		// key from an earlier call.
-		keys.fT();
+		keys.ClearKeys();
 
 		try {
 			string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
 			// to.
-			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
-			if (!pk.uy()) {
-				string blob = ChainValidator.eS(pk, "");
+			PrivateKeyInfo pk = ChainValidator.NewKey(csp.Contains("DSS") ? "DSA" : type, keyLength);
+			if (!pk.IsRsa()) {
+				string blob = ChainValidator.PrivateKeyPem(pk, "");
 
 				// Flag 128 allows an existing key to be overwritten when ReplaceKey is set; flag
 				// 32 selects the machine key store for store type 1.
 				uint dwflags = (uint)((replaceKey ? 128 : 0) | (storeType == 1 ? 32 : 0));
-				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.Qv(blob, "PRIVATE KEY"), dwflags, keyType);
+				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.PemDecode(blob, "PRIVATE KEY"), dwflags, keyType);
 			}
 
-			pk.D(sa);
-			keys.b(pk);
+			pk.SetName(sa);
+			keys.AddKey(pk);
 		}
 		catch (Exception ex) {
 			throw new ApiException(202, "Key creation failed: " + ApiException.ErrorMessage(ex));
@@ -866,7 +866,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	internal async Task DeleteKeysetAsync(string sa) {
 		string curve_name = csp;
-		uint dwFlags = CryptoProviderHandle.g(ref curve_name);
+		uint dwFlags = CryptoProviderHandle.ProviderType(ref curve_name);
 
 		if (IsSystemStoreAvailable()) {
 			IntPtr hProv = IntPtr.Zero;
@@ -902,68 +902,68 @@ internal sealed class CertificateManager: CharsetHolder {
 			// Every extension becomes one entry, and they are all gathered into a single
 			// extension-request attribute (PKCS#9 OID 1.2.840.113549.1.9.14). When there are none,
 			// the attribute is left out completely.
-			for (int i = 0; i < certExtensions.C(); i++) {
+			for (int i = 0; i < certExtensions.GetCount(); i++) {
 				CustomExtension extension = (CustomExtension)certExtensions[i];
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU(extension.W());
-				entry.cj(extension.l());
+				entry.OpenEntry();
+				entry.WriteOid(extension.Oid());
+				entry.WriteOctetString(extension.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (!StringUtil2.IsNullOrEmpty(requestSubjectAltNames)) {
-				CertificateExtension altNames = ChainValidator.eb(requestSubjectAltNames);
+				CertificateExtension altNames = ChainValidator.SubjectAltNameExtension(requestSubjectAltNames);
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.17");
-				entry.cj(altNames.b());
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.17");
+				entry.WriteOctetString(altNames.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (requestUsageFlags > 0) {
 				DerEncoder writer = new DerEncoder();
-				writer.j = StringUtil2.C(requestUsageFlags, 2);
+				writer.Flags = StringUtil2.ToBigEndian(requestUsageFlags, 2);
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.15");
-				entry.cj(writer.b());
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.15");
+				entry.WriteOctetString(writer.Encode());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (!StringUtil2.IsNullOrEmpty(requestExtendedKeyUsage)) {
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.37");
-				entry.cj(ChainValidator.Qe(requestExtendedKeyUsage));
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.37");
+				entry.WriteOctetString(ChainValidator.EncodeExtendedKeyUsage(requestExtendedKeyUsage));
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (extensions != null) {
 				CsrRequestAttribute attribute = new CsrRequestAttribute();
 				CsrAttributeSet attributeSet = new CsrAttributeSet();
-				attributeSet.D(extensions.eL());
-				attribute.R.U = "1.2.840.113549.1.9.14";
-				attribute.isv.v(attributeSet);
+				attributeSet.SetValue(extensions.ToArray());
+				attribute.Type.Oid = "1.2.840.113549.1.9.14";
+				attribute.Values.Add(attributeSet);
 				attributes.Add(attribute);
 			}
 
-			PrivateKeyInfo key = keys.S("CSRKey");
+			PrivateKeyInfo key = keys.KeyNamed("CSRKey");
 			if (key != null)
 				LogInfo("Using private key specified by the CSRKey setting.");
 
@@ -973,16 +973,16 @@ internal sealed class CertificateManager: CharsetHolder {
 				if (nsoftware.Sys.Internal.Public.CertLib.CngKeyExists(keyName)) {
 					key = new PrivateKeyInfo();
 					byte[] keyBlob = nsoftware.Sys.Internal.Public.CertLib.CngExportKey(keyName);
-					ChainValidator.H(key, keyBlob, false, false, "");
+					ChainValidator.ReadKey(key, keyBlob, false, false, "");
 				}
 				else {
 					string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
-					key = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
+					key = ChainValidator.NewKey(csp.Contains("DSS") ? "DSA" : type, keyLength);
 				}
 			}
 
-			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
-			return StringUtil2.GetString(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
+			CertificateSubject request = ChainValidator.CreateRequest(key, subject, signatureAlgorithm, attributes);
+			return StringUtil2.GetString(StringUtil2.DerToPem(request.Der(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
 			throw new ApiException(ex, 285, ex.Message);
@@ -995,9 +995,9 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// </summary>
 	internal async Task<string> SignCsrAsync(byte[] sa, int j) {
 		string result = "";
-		CertificateStoreHandler store = certificate.D();
+		CertificateStoreHandler store = certificate.Store();
 		try {
-			result = store.A(sa, j, validityOffset, validityTime, signatureAlgorithm);
+			result = store.SignRequest(sa, j, validityOffset, validityTime, signatureAlgorithm);
 			if (!StringUtil2.IsNullOrEmpty(result))
 				return result;
 		} catch (Exception ex) {
@@ -1005,7 +1005,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		}
 
 		try {
-			result = ChainValidator.g(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
+			result = ChainValidator.SignRequest(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
 		} catch (Exception ex) {
 			throw new ApiException(202, "CSR signing failed: " + ApiException.ErrorMessage(ex));
 		}
@@ -1015,7 +1015,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	internal async Task<string> FindCertificateAsync(string sa) {
 		string[] veg;
 		veg = new string[1];
-		certificate = ChainValidator.eG(sa, veg);
+		certificate = ChainValidator.FindInSystemStores(sa, veg);
 		return veg[0];
 	}
 
@@ -1024,19 +1024,19 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// PEM PKCS#7 input is unpacked to its certificate before the import into the current
 		// store.
-		if (ByteBuffer3.StartsWith(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
+		if (ByteBuffer3.StartsWith(sa, StringUtil2.RawBytes("-----BEGIN PKCS7-----"))) {
 			LogInfo("Decoding signed CSR from PKCS#7 format.");
 
 			Pkcs7CertStore store7 = new Pkcs7CertStore();
-			store7.G(12, sa, "");
-			sa = store7.n();
+			store7.OpenStore(12, sa, "");
+			sa = store7.FirstEncoded();
 		}
 
 		try {
 			LogInfo("Importing signed CSR into current certificate store.");
-			store.y(sa, sb, csp, keyType);
+			store.ImportSigned(sa, sb, csp, keyType);
 		} finally {
-			store.AP();
+			store.CloseStore();
 		}
 
 		LogInfo("Successfully imported signed CSR into current certificate store.");
@@ -1051,19 +1051,19 @@ internal sealed class CertificateManager: CharsetHolder {
 			int szNameLen = szName.Length - 1;
 			listOutput = new StringWriter();
 			CryptoProviderHandle provInfo = new CryptoProviderHandle();
-			provInfo.j(csp, null, dwType);
+			provInfo.Open(csp, null, dwType);
 			string provName = "";
 			// Flag 1 on the first call starts the enumeration; after that, 0 continues it.
 			// szNameLen starts one byte short of the buffer, which leaves space for a terminating
 			// zero.
-			while (nsoftware.Sys.Internal.Public.WinSSL.CryptGetProvParam(provInfo.K(), 2u, szName, ref szNameLen, dwFlags)) {
+			while (nsoftware.Sys.Internal.Public.WinSSL.CryptGetProvParam(provInfo.Handle(), 2u, szName, ref szNameLen, dwFlags)) {
 				v();
 				dwFlags = 0;
 				provName = GetNullTerminatedString(szName);
 				szNameLen = szName.Length - 1;
 				CryptoProviderHandle keyContInfo = new CryptoProviderHandle();
 				try {
-					keyContInfo.j(csp, provName, 0u);
+					keyContInfo.Open(csp, provName, 0u);
 					AddKeyContainerInfo(keyContInfo, 1, provName);
 					AddKeyContainerInfo(keyContInfo, 2, provName);
 				} catch {
@@ -1084,7 +1084,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	private string GetNullTerminatedString(byte[] buffer) {
 		// The string stops at the first zero byte in the buffer.
 		int length = ByteBuffer3.IndexOf(buffer, new byte[1]);
-		return StringUtil2.Y(buffer, 0, length);
+		return StringUtil2.RawChars(buffer, 0, length);
 	}
 
 	internal void EnumerateCngKeys() {
@@ -1106,17 +1106,17 @@ internal sealed class CertificateManager: CharsetHolder {
 	}
 
 	internal void AddKeyContainerInfo(CryptoProviderHandle provider, int keySpec, string containerName) {
-		if (provider.m(keySpec) && provider.r() != IntPtr.Zero) {
+		if (provider.GetUserKey(keySpec) && provider.KeyHandle() != IntPtr.Zero) {
 			int keyLen = 0;
 			byte[] buffer = new byte[1000];
 			int bufferLength = buffer.Length;
 			string algorithm = "";
-			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 7u, buffer, ref bufferLength, 0u))
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.KeyHandle(), 7u, buffer, ref bufferLength, 0u))
 				algorithm = nsoftware.Sys.Internal.Public.CertLib.TransAlg(nsoftware.Sys.Internal.Public.WinSSL.CryptFindOIDInfoReturnString(3u, buffer, 0));
 
 			// bufferLength is not reset after the algorithm query, so this call reuses whatever
 			// length that query left behind.
-			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 9u, buffer, ref bufferLength, 0u))
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.KeyHandle(), 9u, buffer, ref bufferLength, 0u))
 				keyLen = BitConverter.ToInt32(buffer, 0);
 
 			WriteKeyListEntry(containerName, keySpec, algorithm, keyLen);
@@ -1132,14 +1132,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		keyType = 1;
 		SetCertificate(null);
 		storeType = 0;
-		storeContent = StringUtil2.Vo("MY");
+		storeContent = StringUtil2.ToRawBytes("MY");
 		password = "";
 		auxiliaryName = "";
 		// Uses the current tick count as a placeholder hashed password, so it is different every
 		// time defaults are reset.
 		SetHashedPassword(DateTime.Now.Ticks.ToString());
 		if (pkcs11 != null)
-			pkcs11.W();
+			pkcs11.Close();
 	}
 
 	internal async Task<string> ListCurrentUserStoresAsync()
@@ -1185,7 +1185,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (key != null) {
 			string[] names = key.GetSubKeyNames();
 			for (int i = 0; i < names.Length; i++)
-				WriteStoreListEntry(StringUtil2.Vr(names[i]));
+				WriteStoreListEntry(StringUtil2.TrimName(names[i]));
 		}
 	}
 
@@ -1196,29 +1196,29 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (storeType == 20) {
 			Pkcs11Provider provider = new Pkcs11Provider(null, new object());
 			try {
-				provider.N(StringUtil2.Vm(storeContent), password);
-				ObjectList2 certs = provider.e();
-				for (int i = 0; i < certs.C(); i++) {
-					CertificateHandle cert = (CertificateHandle)certs.C(i);
-					WriteCertListEntry(cert.F(), cert.po(), cert.ph(), cert.vc(), cert.pG());
+				provider.Login(StringUtil2.RawString(storeContent), password);
+				ObjectList2 certs = provider.Certificates();
+				for (int i = 0; i < certs.GetCount(); i++) {
+					CertificateHandle cert = (CertificateHandle)certs.ItemAt(i);
+					WriteCertListEntry(cert.StoreData(), cert.SubjectName(), cert.IssuerName(), cert.SerialNumber(), cert.PrivateKeyAvailable());
 				}
 			} finally {
-				provider.W();
+				provider.Close();
 			}
 			return listOutput.ToString();
 		}
 
 		CertificateStoreHandler store = OpenStore();
 		try {
-			store.Q(this);
+			store.ListCertificates(this);
 		} finally {
-			store.AP();
+			store.CloseStore();
 		}
 		return listOutput.ToString();
 	}
 
 	private CertificateStoreHandler OpenStore() {
-		LogInfo("Opening certificate store: \nStore Type: " + ChainValidator.QC(storeType) + "\nPassword: " + (string.IsNullOrEmpty(password) ? "" : "********"));
+		LogInfo("Opening certificate store: \nStore Type: " + ChainValidator.StoreTypeName(storeType) + "\nPassword: " + (string.IsNullOrEmpty(password) ? "" : "********"));
 		LogStoreContent(storeContent, "Store content");
 		CertificateStoreHandler store = null;
 		// Types 11 and 12 always use the PKCS#7 store, even when the system store is available.
@@ -1236,14 +1236,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		else
 			throw new ApiException(271, "Store type not supported.");
 
-		store.G(storeType, storeContent, password);
+		store.OpenStore(storeType, storeContent, password);
 		LogInfo("Successfully opened certificate store.");
 		return store;
 	}
 
 	internal void GetChainStatus(ref int errorStatus, ref int infoStatus) {
 		IntPtr chainContext = IntPtr.Zero;
-		IntPtr certContext = certificate.vi();
+		IntPtr certContext = certificate.ContextHandle();
 		if (certContext != IntPtr.Zero) {
 			try {
 				try {
@@ -1280,7 +1280,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		listOutput = new StringWriter();
 		int errorStatus = 0;
 		int infoStatus = 0;
-		CertificateHandle[] chain = certificate.pm();
+		CertificateHandle[] chain = certificate.StoreCertificates();
 		if (IsSystemStoreAvailable()) {
 			GetChainStatus(ref errorStatus, ref infoStatus);
 		}
@@ -1292,7 +1292,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				if (IsTrustApiAvailable()) {
 					byte[][] encoded = new byte[chain.Length][];
 					for (int i = 0; i < chain.Length; i++)
-						encoded[i] = chain[i].pj();
+						encoded[i] = chain[i].Encoded();
 
 					int trust = EvaluateClientTrust(encoded);
 					// Trust results 1 and 4 both count as trusted and become 0; any other result
@@ -1322,7 +1322,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								if (store == null) {
 									store = new SystemCertStore();
-									store.G(6, StringUtil2.GetBytes(path), (string)null);
+									store.OpenStore(6, StringUtil2.GetBytes(path), null);
 									KeyCacheEntry entry = new KeyCacheEntry();
 									entry.Store = store;
 									entry.Timestamp = fileInfo.I();
@@ -1342,22 +1342,22 @@ internal sealed class CertificateManager: CharsetHolder {
 								try {
 									// A lookup that throws is treated the same as no match, so a
 									// bundle without this subject does not end validation.
-									trusted = store.A(cert.po(), CharsetHolder.awa);
+									trusted = store.FindCertificate(cert.SubjectName(), CharsetHolder.awa);
 								} catch {
 								}
 
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(cert.Encoded(), trusted.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
 
 								CertificateChainEntry issuer = null;
 								try {
-									issuer = store.A(cert.ph(), CharsetHolder.awa);
+									issuer = store.FindCertificate(cert.IssuerName(), CharsetHolder.awa);
 								} catch {
 								}
 
-								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(cert.pj(), issuer.U())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.IsSignedBy(cert.Encoded(), issuer.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1377,7 +1377,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				FileCertStore fileStore = new FileCertStore();
 				string[] storeNames = new string[] { "Root", "CA" };
 				for (int i = 0; i < chain.Length; i++) {
-					if (chain[i].py() != 0)
+					if (chain[i].ValidityStatus() != 0)
 						errorStatus |= 1;
 				}
 
@@ -1391,11 +1391,11 @@ internal sealed class CertificateManager: CharsetHolder {
 				for (int s = 0; s < storeTypes.Length; s++) {
 					bool found = false;
 					for (int n = 0; n < storeNames.Length; n++) {
-						fileStore.G(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
+						fileStore.OpenStore(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
 						try {
 							try {
-								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(root.pj(), trusted.U())) {
+								CertificateChainEntry trusted = fileStore.FindCertificate(root.SubjectName(), CharsetHolder.awa);
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(root.Encoded(), trusted.Encoded())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
 									errorStatus &= ~32;
@@ -1403,8 +1403,8 @@ internal sealed class CertificateManager: CharsetHolder {
 									break;
 								}
 
-								CertificateChainEntry issuer = fileStore.A(root.ph(), CharsetHolder.awa);
-								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(root.pj(), issuer.U())) {
+								CertificateChainEntry issuer = fileStore.FindCertificate(root.IssuerName(), CharsetHolder.awa);
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.IsSignedBy(root.Encoded(), issuer.Encoded())) {
 									errorStatus &= ~32;
 									found = true;
 									break;
@@ -1414,7 +1414,7 @@ internal sealed class CertificateManager: CharsetHolder {
 						} finally {
 							// The same FileCertStore is reopened for each store and name, so it is
 							// closed after every attempt whether or not the lookup threw.
-							fileStore.AP();
+							fileStore.CloseStore();
 						}
 					}
 
@@ -1426,16 +1426,16 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		for (int i = 0; i < chain.Length; i++) {
 			CertificateHandle cert = chain[i];
-			WriteCertChainEntry(cert.pv(), cert.po(), cert.ph(), cert.vc(), errorStatus, infoStatus);
+			WriteCertChainEntry(cert.EncodedBytes(), cert.SubjectName(), cert.IssuerName(), cert.SerialNumber(), errorStatus, infoStatus);
 		}
 
 		return listOutput.ToString();
 	}
 
 	private byte[] ExportToPfx(string pfxPassword) {
-		CertificateStoreHandler store = certificate.D();
+		CertificateStoreHandler store = certificate.Store();
 		if (store is WindowsCertStore || store is FileCertStore)
-			return store.X(pfxPassword);
+			return store.Export(pfxPassword);
 
 		throw new ApiException(288, "Cannot export certificate to PFX.");
 	}
@@ -1490,11 +1490,11 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (logLevel < 3)
 			return;
 
-		if (File.Exists(StringUtil2.Vm(content)))
-			content = ChainValidator.Qa(StringUtil2.Vm(content));
+		if (File.Exists(StringUtil2.RawString(content)))
+			content = ChainValidator.ReadFile(StringUtil2.RawString(content));
 
-		if (StringUtil2.VK(content))
-			content = StringUtil2.p(1, content);
+		if (StringUtil2.HasBinary(content))
+			content = StringUtil2.Encode(1, content);
 
 		LogMessage(3, label + ": \n" + StringUtil2.GetString(content), "Certificate Store");
 	}
@@ -1540,13 +1540,13 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// unknown OIDs are appended, as non-critical extensions.
 	/// </summary>
 	private void SetExtension(string oid, byte[] value) {
-		for (int i = 0; i < customExtensions.C(); i++) {
-			CustomExtension extension = (CustomExtension)customExtensions.H(i);
-			if (oid.Equals(extension.W())) {
+		for (int i = 0; i < customExtensions.GetCount(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.GetAt(i);
+			if (oid.Equals(extension.Oid())) {
 				if (value == null || value.Length == 0)
-					customExtensions.a(i);
+					customExtensions.RemoveAt(i);
 				else
-					((CustomExtension)customExtensions.C(i)).v(value);
+					((CustomExtension)customExtensions.ItemAt(i)).ChangeValue(value);
 				return;
 			}
 		}
@@ -1555,10 +1555,10 @@ internal sealed class CertificateManager: CharsetHolder {
 	}
 
 	private byte[] GetExtension(string oid) {
-		for (int i = 0; i < customExtensions.C(); i++) {
-			CustomExtension extension = (CustomExtension)customExtensions.C(i);
-			if (oid.Equals(extension.W()))
-				return extension.l();
+		for (int i = 0; i < customExtensions.GetCount(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.ItemAt(i);
+			if (oid.Equals(extension.Oid()))
+				return extension.Value();
 		}
 		return null;
 	}

@@ -12,13 +12,13 @@ using System.Text;
 namespace CloudStorage {
 	internal sealed partial class ChainValidator {
 		/// <summary>The private key format of PEM output (KeyFormat): 0 PKCS#8 ("PRIVATE KEY"), 1 PKCS#1 ("RSA PRIVATE KEY").</summary>
-		public static int fkx = 0;
+		public static int PrivateKeyFormat = 0;
 
 		private static readonly string[] StoreTypeNames = { "User", "Machine", "PFXFile", "PFXBlob", "JKSFile", "JKSBlob", "PEMKeyFile", "PEMKeyBlob",
 			"PublicKeyFile", "PublicKeyBlob", "SSHPublicKeyBlob", "P7BFile", "P7BBlob", "SSHPublicKeyFile", "PPKFile", "PPKBlob", "XMLFile", "XMLBlob",
 			"JWKFile", "JWKBlob", "PKCS11" };
 		/// <summary>The name of a store type.</summary>
-		public static string QC(int storeType) {
+		public static string StoreTypeName(int storeType) {
 			if (storeType == 99) return "Auto";
 			return storeType >= 0 && storeType < StoreTypeNames.Length ? StoreTypeNames[storeType] : "Unknown (" + storeType + ")";
 		}
@@ -27,14 +27,14 @@ namespace CloudStorage {
 			"keyAgreement", "keyCertSign", "cRLSign", "encipherOnly", "decipherOnly" };
 		private static int UsageFlag(int index) { return index < 8 ? 0x80 >> index : 0x8000; }
 		/// <summary>The flags of a keyUsage value (first byte, then decipherOnly as 0x8000).</summary>
-		public static int QQ(byte[] keyUsage) {
+		public static int KeyUsageFlagsOf(byte[] keyUsage) {
 			if (keyUsage == null || keyUsage.Length == 0) return 0;
 			var bits = new KeyUsageBitString();
-			bits.H(keyUsage);
-			return (bits.g.Length > 0 ? bits.g[0] : 0) | (bits.g.Length > 1 ? bits.g[1] << 8 : 0);
+			bits.Parse(keyUsage);
+			return (bits.Bytes.Length > 0 ? bits.Bytes[0] : 0) | (bits.Bytes.Length > 1 ? bits.Bytes[1] << 8 : 0);
 		}
 		/// <summary>The usage names of flags ("digitalSignature, keyEncipherment").</summary>
-		public static string QM(int flags) {
+		public static string KeyUsageNamesOf(int flags) {
 			var names = new List<string>();
 			for (int i = 0; i < UsageNames.Length; i++) if ((flags & UsageFlag(i)) != 0) names.Add(UsageNames[i]);
 			return string.Join(", ", names.ToArray());
@@ -52,20 +52,20 @@ namespace CloudStorage {
 		/// <summary>A keyUsage value of flags.</summary>
 		public static byte[] KeyUsageValue(int flags) {
 			var writer = new DerEncoder();
-			writer.j = StringUtil2.C(flags, 2);
-			return writer.b();
+			writer.Flags = StringUtil2.ToBigEndian(flags, 2);
+			return writer.Encode();
 		}
 
 		/// <summary>The subjectAltName value as text ("a, b").</summary>
-		public static string et(byte[] altNames) {
+		public static string SubjectAltNameText(byte[] altNames) {
 			var list = new AltNameList();
-			list.H(altNames);
+			list.Parse(altNames);
 			var names = new List<string>();
-			for (int i = 0; i < list.v(); i++) if (list.e(i).x != null) names.Add(list.e(i).x);
+			for (int i = 0; i < list.Count(); i++) if (list.At(i).Text != null) names.Add(list.At(i).Text);
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>A subjectAltName extension of names ("host, a@b.c, 10.0.0.1, https://x"; "DNS:", "IP:", "EMAIL:", "URI:" prefixes taken too).</summary>
-		public static CertificateExtension eb(string names) {
+		public static CertificateExtension SubjectAltNameExtension(string names) {
 			var list = new AltNameList();
 			foreach (string raw in (names ?? "").Split(new[] { ',', ';' }, StringSplitOptions.RemoveEmptyEntries)) {
 				string n = raw.Trim();
@@ -78,18 +78,18 @@ namespace CloudStorage {
 				else if (prefix == "EMAIL" || n.IndexOf('@') > 0) name.Kind = 1;
 				else if (prefix == "URI" || n.IndexOf("://", StringComparison.Ordinal) > 0) name.Kind = 6;
 				else name.Kind = 2;
-				name.x = n;
+				name.Text = n;
 				list.Add(name);
 			}
-			return new CertificateExtension(list.p());
+			return new CertificateExtension(list.Encode());
 		}
 
 		/// <summary>The content of a file.</summary>
-		public static byte[] Qa(string path) { return File.ReadAllBytes(path); }
+		public static byte[] ReadFile(string path) { return File.ReadAllBytes(path); }
 
 		// ---- keys ----
 		/// <summary>A new key of an algorithm ("RSA") and size.</summary>
-		public static PrivateKeyInfo ep(string algorithm, int bits) {
+		public static PrivateKeyInfo NewKey(string algorithm, int bits) {
 			string a = (algorithm ?? "").ToUpperInvariant();
 			if (a.StartsWith("ECDSA", StringComparison.Ordinal)) return EcKey(a.Contains("384") ? 24 : a.Contains("521") ? 25 : 23);
 			if (a.Length > 0 && a != "RSA" && a != "RSA_RSA" && a != "RSAENCRYPTION")
@@ -124,10 +124,10 @@ namespace CloudStorage {
 			if (key == null || !key.Rsa.HasValue) throw new ApiException(202, "An RSA private key is required.");
 			return key.Rsa.Value;
 		}
-		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).C(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
+		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).Mpint(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
 		/// <summary>The SubjectPublicKeyInfo of a key.</summary>
 		public static byte[] PublicKeyDer(PrivateKeyInfo key) {
-			if (key != null && key.S()) {
+			if (key != null && key.IsEc()) {
 				System.Numerics.BigInteger d;
 				byte[] point;
 				EcCurve curve = EcParts(key, out d, out point);
@@ -145,24 +145,24 @@ namespace CloudStorage {
 				Asn1Node.Encode(4, ICertStore.PrivateKeyDer(Rsa(key))));
 		}
 		/// <summary>The private key as PEM text (KeyFormat picks PKCS#8 or PKCS#1); a password is not supported.</summary>
-		public static string eS(PrivateKeyInfo key, string password) {
+		public static string PrivateKeyPem(PrivateKeyInfo key, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private key output is not supported.");
-			if (fkx == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
-			return StringUtil2.GetString(StringUtil2.b(Pkcs8Der(key), "PRIVATE KEY"));
+			if (PrivateKeyFormat == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.DerToPem(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
+			return StringUtil2.GetString(StringUtil2.DerToPem(Pkcs8Der(key), "PRIVATE KEY"));
 		}
 		/// <summary>The public key as PEM text.</summary>
-		public static string Qy(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
+		public static string PublicKeyPem(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.DerToPem(PublicKeyDer(key), "PUBLIC KEY")); }
 		/// <summary>The key as text (the CSRKey setting).</summary>
-		public static string Qh(PrivateKeyInfo key) { return eS(key, ""); }
+		public static string KeyText(PrivateKeyInfo key) { return PrivateKeyPem(key, ""); }
 		/// <summary>Reads a PEM (or base64 DER) private key into key.</summary>
-		public static void et(PrivateKeyInfo key, string text) {
+		public static void ReadPemKey(PrivateKeyInfo key, string text) {
 			text = text ?? "";
 			bool pkcs1 = text.IndexOf("-----BEGIN RSA PRIVATE KEY-----", StringComparison.Ordinal) >= 0;
-			byte[] der = Qv(text, pkcs1 ? "RSA PRIVATE KEY" : "PRIVATE KEY");
-			H(key, der, !pkcs1, false, "");
+			byte[] der = PemDecode(text, pkcs1 ? "RSA PRIVATE KEY" : "PRIVATE KEY");
+			ReadKey(key, der, !pkcs1, false, "");
 		}
 		/// <summary>Reads an encoded key (PKCS#8, or PKCS#1 when pkcs8 is false) into key.</summary>
-		public static void H(PrivateKeyInfo key, byte[] der, bool pkcs8, bool publicOnly, string password) {
+		public static void ReadKey(PrivateKeyInfo key, byte[] der, bool pkcs8, bool publicOnly, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private keys are not supported.");
 			PrivateKeyInfo parsed;
 			try { parsed = PrivateKeyInfo.Parse(der, pkcs8); } catch (ApiException) when (pkcs8) { parsed = PrivateKeyInfo.Parse(der, false); }
@@ -208,7 +208,7 @@ namespace CloudStorage {
 			throw new ApiException(202, "Unsupported signature algorithm: " + signatureAlgorithm);
 		}
 		private static byte[] SignatureAlgorithmDer(string hash, PrivateKeyInfo key) {
-			if (key == null || !key.S()) return SignatureAlgorithmDer(hash);
+			if (key == null || !key.IsEc()) return SignatureAlgorithmDer(hash);
 			return Asn1Node.Sequence(Asn1Node.Oid(hash == "SHA1" ? "1.2.840.10045.4.1" : hash == "SHA384" ? "1.2.840.10045.4.3.3" : hash == "SHA512" ? "1.2.840.10045.4.3.4" : "1.2.840.10045.4.3.2"));
 		}
 		private static byte[] SignatureAlgorithmDer(string hash) {
@@ -217,7 +217,7 @@ namespace CloudStorage {
 		}
 		/// <summary>data signed (SEQUENCE of data, algorithm, BIT STRING signature) with an RSA key.</summary>
 		private static byte[] Signed(byte[] data, PrivateKeyInfo key, string hash) {
-			if (key != null && key.S()) {
+			if (key != null && key.IsEc()) {
 				System.Numerics.BigInteger d;
 				byte[] point;
 				EcCurve curve = EcParts(key, out d, out point);
@@ -242,7 +242,7 @@ namespace CloudStorage {
 		private static byte[] Certificate(byte[] subjectName, byte[] publicKey, int serial, int validityOffset, int validityDays, byte[] issuerName, PrivateKeyInfo signingKey, List<byte[]> extensions, string signatureAlgorithm) {
 			string hash = HashName(signatureAlgorithm);
 			DateTime from = DateTime.UtcNow.Date.AddDays(validityOffset);
-			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.C(serial, 4)), SignatureAlgorithmDer(hash, signingKey),
+			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.ToBigEndian(serial, 4)), SignatureAlgorithmDer(hash, signingKey),
 				issuerName ?? subjectName, Asn1Node.Sequence(Time(from), Time(from.AddDays(validityDays))), subjectName, publicKey };
 			if (extensions != null && extensions.Count > 0) tbs.Add(Asn1Node.Encode(0xa3, Asn1Node.Sequence(extensions.ToArray())));
 			return Signed(Asn1Node.Sequence(tbs.ToArray()), signingKey, hash);
@@ -252,7 +252,7 @@ namespace CloudStorage {
 		public static byte[] Pfx(byte[] certificate, PrivateKeyInfo key, string password) {
 			const int iterations = 2048;
 			byte[] pw = Asn1Node.Concat(Encoding.BigEndianUnicode.GetBytes(password ?? ""), new byte[2]);
-			byte[] keyId = StringUtil2.p(7, certificate);
+			byte[] keyId = StringUtil2.Encode(7, certificate);
 			byte[] attrs = Asn1Node.Encode(0x31, Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.9.21"), Asn1Node.Encode(0x31, Asn1Node.Encode(4, keyId))));
 			Func<byte[], byte[]> data = content => Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1"), Asn1Node.Encode(0xa0, Asn1Node.Encode(4, content)));
 			byte[] certBag = Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.3"),
@@ -270,7 +270,7 @@ namespace CloudStorage {
 						encrypted = t.TransformFinalBlock(plain, 0, plain.Length);
 					}
 				}
-				byte[] shrouded = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.1.3"), Asn1Node.Sequence(Asn1Node.Encode(4, salt), Int(StringUtil2.C(iterations, 4)))),
+				byte[] shrouded = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.1.3"), Asn1Node.Sequence(Asn1Node.Encode(4, salt), Int(StringUtil2.ToBigEndian(iterations, 4)))),
 					Asn1Node.Encode(4, encrypted));
 				safes.Add(data(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.2"), Asn1Node.Encode(0xa0, shrouded), attrs))));
 			}
@@ -280,7 +280,7 @@ namespace CloudStorage {
 			byte[] mac;
 			using (var hmac = new HMACSHA1(Pkcs12Kdf(3, pw, macSalt, iterations, 20))) mac = hmac.ComputeHash(authSafe);
 			byte[] macData = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }), Asn1Node.Encode(4, mac)),
-				Asn1Node.Encode(4, macSalt), Int(StringUtil2.C(iterations, 4)));
+				Asn1Node.Encode(4, macSalt), Int(StringUtil2.ToBigEndian(iterations, 4)));
 			return Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 3 }), data(authSafe), macData);
 		}
 		/// <summary>The PKCS#12 key derivation (RFC 7292 B.2) with SHA-1: purpose 1 key, 2 IV, 3 MAC key.</summary>
@@ -315,31 +315,31 @@ namespace CloudStorage {
 		}
 		/// <summary>Creates a certificate and its key as PFX data: self-signed when issuer is null, else signed by the issuer's key;
 		/// key is the key to sign with (and, self-signed, the certificate's own key); a new one of keyLength bits when null.</summary>
-		public static byte[] J(string subject, int serial, string password, int validityOffset, int validityDays, CertificateHandle issuer, PrivateKeyInfo key, ObjectList2 extensions, int keyLength, string signatureAlgorithm, string publicKeyAlgorithm) {
+		public static byte[] CreateCertificate(string subject, int serial, string password, int validityOffset, int validityDays, CertificateHandle issuer, PrivateKeyInfo key, ObjectList2 extensions, int keyLength, string signatureAlgorithm, string publicKeyAlgorithm) {
 			var list = new List<byte[]>();
 			if (extensions != null)
-				for (int i = 0; i < extensions.C(); i++) {
-					CustomExtension e = (CustomExtension)extensions.C(i);
-					if (!string.IsNullOrEmpty(e.W()) && e.l() != null && e.l().Length > 0) list.Add(ExtensionDer(e.W(), e.l(), e.p()));
+				for (int i = 0; i < extensions.GetCount(); i++) {
+					CustomExtension e = (CustomExtension)extensions.ItemAt(i);
+					if (!string.IsNullOrEmpty(e.Oid()) && e.Value() != null && e.Value().Length > 0) list.Add(ExtensionDer(e.Oid(), e.Value(), e.Critical()));
 				}
-			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : ep(publicKeyAlgorithm, keyLength);
-			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.q();
+			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : NewKey(publicKeyAlgorithm, keyLength);
+			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.PrivateKey();
 			if (signingKey == null) throw new ApiException(202, "The issuer certificate has no private key.");
 			byte[] cert = Certificate(NameDer(subject), PublicKeyDer(subjectKey), serial, validityOffset, validityDays, issuer == null ? null : issuer.Entry().SubjectDer(), signingKey, list, signatureAlgorithm);
 			return Pfx(cert, subjectKey, password);
 		}
 		/// <summary>A certificate request (PKCS#10) of a key and subject, with attributes (CsrRequestAttribute).</summary>
-		public static CertificateSubject f(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
+		public static CertificateSubject CreateRequest(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
 			var attrs = new List<byte[]>();
-			for (int i = 0; attributes != null && i < attributes.C(); i++) attrs.Add(((CsrRequestAttribute)attributes.C(i)).b());
+			for (int i = 0; attributes != null && i < attributes.GetCount(); i++) attrs.Add(((CsrRequestAttribute)attributes.ItemAt(i)).Encode());
 			byte[] info = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), NameDer(subject), PublicKeyDer(key), Asn1Node.Encode(0xa0, Asn1Node.Concat(attrs.ToArray())));
 			return new CertificateSubject(Signed(info, key, HashName(signatureAlgorithm)));
 		}
 		/// <summary>Signs a certificate request (PEM or DER) with the issuer's key: the certificate as PEM text.</summary>
-		public static string g(byte[] request, int serial, int validityOffset, int validityDays, CertificateHandle issuer, string signatureAlgorithm) {
-			if (issuer == null || issuer.q() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
+		public static string SignRequest(byte[] request, int serial, int validityOffset, int validityDays, CertificateHandle issuer, string signatureAlgorithm) {
+			if (issuer == null || issuer.PrivateKey() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
 			string text = Encoding.ASCII.GetString(request);
-			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? Qv(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
+			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? PemDecode(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
 			Asn1Node info = new Asn1Node(der).Child(0);
 			var extensions = new List<byte[]>();
 			if (info.ChildCount() > 3)
@@ -349,13 +349,13 @@ namespace CloudStorage {
 					Asn1Node exts = attribute.Child(1).Child(0);
 					for (int e = 0; e < exts.ChildCount(); e++) extensions.Add(exts.Child(e).Der);
 				}
-			byte[] cert = Certificate(info.Child(1).Der, info.Child(2).Der, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.q(), extensions, signatureAlgorithm);
+			byte[] cert = Certificate(info.Child(1).Der, info.Child(2).Der, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.PrivateKey(), extensions, signatureAlgorithm);
 			return CertificatePem(cert);
 		}
 
 		// ---- export ----
 		/// <summary>A certificate (with its key when asked) in a format: PEM, DER/CER, P7B, PFX/PKCS12, JWK, OpenSSH/SSH (error 292 for others).</summary>
-		public static byte[] E(CertificateContainer container, string format, bool exportKey, string password, Hashtable attributes) {
+		public static byte[] Export(CertificateContainer container, string format, bool exportKey, string password, Hashtable attributes) {
 			CertEntry entry = container.Selected();
 			if (entry == null) throw new ApiException(272, "No certificate to export.");
 			PrivateKeyInfo key = exportKey ? entry.PrivateKey : null;
@@ -365,14 +365,14 @@ namespace CloudStorage {
 			case "PEM": {
 				var pem = new StringBuilder();
 				if (comment.Length > 0) pem.Append(comment).Append("\r\n");
-				pem.Append(CertificatePem(entry.q()));
-				if (key != null) pem.Append(eS(key, ""));
+				pem.Append(CertificatePem(entry.Encoded()));
+				if (key != null) pem.Append(PrivateKeyPem(key, ""));
 				return StringUtil2.GetBytes(pem.ToString());
 			}
-			case "DER": case "CER": return StringUtil2.W(entry.q());
-			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.q() });
+			case "DER": case "CER": return StringUtil2.CopyAll(entry.Encoded());
+			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.Encoded() });
 			case "PFX": case "PKCS12":
-				return Pfx(entry.q(), key, password);
+				return Pfx(entry.Encoded(), key, password);
 			case "JWK": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
 				if (rsa == null) throw new ApiException(292, "JWK export needs an RSA key.");
@@ -401,7 +401,7 @@ namespace CloudStorage {
 				if (rsa == null) throw new ApiException(292, "SSH export needs an RSA key.");
 				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Child(1).ContentFrom(1));
 				var w = new SshWriter();
-				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Child(1).ContentFrom(0)).C()); w.fv(new KeyNumber(spki.Child(0).ContentFrom(0)).C());
+				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Child(1).ContentFrom(0)).Mpint()); w.fv(new KeyNumber(spki.Child(0).ContentFrom(0)).Mpint());
 				return StringUtil2.GetBytes("ssh-rsa " + Convert.ToBase64String(w.K()) + (comment.Length > 0 ? " " + comment : ""));
 			}
 			default: throw new ApiException(292, "Unsupported format: " + format);
@@ -409,26 +409,26 @@ namespace CloudStorage {
 		}
 		/// <summary>A PKCS#7 (P7B) of certificates: a SignedData with no content and no signers.</summary>
 		public static byte[] Pkcs7(IList<byte[]> certificates) {
-			byte[] signedData = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(0x31, Constants.j), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1")),
-				Asn1Node.Encode(0xa0, Asn1Node.Concat(new List<byte[]>(certificates).ToArray())), Asn1Node.Encode(0x31, Constants.j));
+			byte[] signedData = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(0x31, Constants.NoBytes), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1")),
+				Asn1Node.Encode(0xa0, Asn1Node.Concat(new List<byte[]>(certificates).ToArray())), Asn1Node.Encode(0x31, Constants.NoBytes));
 			return Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.2"), Asn1Node.Encode(0xa0, signedData));
 		}
 		private static string B64Url(byte[] data) { return Convert.ToBase64String(new KeyNumber(data).Bytes()).TrimEnd('=').Replace('+', '-').Replace('/', '_'); }
 
 		/// <summary>Finds a certificate by subject or SHA-1 thumbprint in the user's and machine's stores (MY, ROOT, CA);
 		/// location[0] gets "store type/store name" of the match.</summary>
-		public static CertificateHandle eG(string search, string[] location) {
+		public static CertificateHandle FindInSystemStores(string search, string[] location) {
 			foreach (int type in new[] { 0, 1 })
 				foreach (string name in new[] { "MY", "ROOT", "CA" }) {
 					var store = new FileCertStore();
 					try {
-						store.G(type, StringUtil2.GetBytes(name), "");
-						CertEntry hit = store.sz(search) ?? store.yy(search, null);
+						store.OpenStore(type, StringUtil2.GetBytes(name), "");
+						CertEntry hit = store.FindByThumbprint(search) ?? store.FindEntry(search, null);
 						if (hit == null) continue;
-						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;
-						return new CertificateHandle(type, name, "", hit.U());
+						if (location != null && location.Length > 0) location[0] = StoreTypeName(type) + "/" + name;
+						return new CertificateHandle(type, name, "", hit.SubjectName());
 					} catch (ApiException) {
-					} finally { store.AP(); }
+					} finally { store.CloseStore(); }
 				}
 			throw new ApiException(271, "Certificate not found: " + search);
 		}

@@ -16,7 +16,7 @@ namespace CloudStorage
 
             // Find last cert related to server cert
             ChainElement currCert = (ChainElement)certs[0];
-            certs.a(0);
+            certs.RemoveAt(0);
             newCerts.Add(currCert);
 
             while (true)
@@ -25,7 +25,7 @@ namespace CloudStorage
                 if (nextCert != null)
                 {
                     currCert = nextCert;
-                    newCerts.C(currCert, 0);
+                    newCerts.Insert(currCert, 0);
                     certs.Remove(nextCert);
                 }
                 else
@@ -57,18 +57,18 @@ namespace CloudStorage
 
         private static ChainElement FindAdjacentCert(ChainElement curr, ObjectList2 certs, bool findIssuer)
         {
-            string currSubject = M(curr.U.C.p.v);
-            string currIssuerName = M(curr.U.C.itc.v);
+            string currSubject = NameHex(curr.Record.Tbs.Subject.Der);
+            string currIssuerName = NameHex(curr.Record.Tbs.Issuer.Der);
 
             if (findIssuer)
             {
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertSubject = M(currCert.U.C.p.v);
+                    string currCertSubject = NameHex(currCert.Record.Tbs.Subject.Der);
                     if (currIssuerName.Equals(currCertSubject))
                     {
-                        certs.a(i);
+                        certs.RemoveAt(i);
                         return currCert;
                     }
                 }
@@ -78,10 +78,10 @@ namespace CloudStorage
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertIssuerName = M(currCert.U.C.itc.v);
+                    string currCertIssuerName = NameHex(currCert.Record.Tbs.Issuer.Der);
                     if (currSubject.Equals(currCertIssuerName))
                     {
-                        certs.a(i);
+                        certs.RemoveAt(i);
                         return currCert;
                     }
                 }
@@ -90,7 +90,7 @@ namespace CloudStorage
             return null;
         }
 
-        public static async Task<byte[]> C(string Url, ObjectList2 Headers, byte[] Body)
+        public static async Task<byte[]> DownloadAsync(string Url, ObjectList2 Headers, byte[] Body)
         {
             HttpWebRequest req = null;
             HttpWebResponse resp = null;
@@ -105,13 +105,13 @@ namespace CloudStorage
 
                 if (Headers != null)
                 {
-                    for (int i = 0; i < Headers.C(); i += 2)
+                    for (int i = 0; i < Headers.GetCount(); i += 2)
                     {
-                        string currHeader = (string)Headers.C(i);
+                        string currHeader = (string)Headers.ItemAt(i);
                         if (StringUtil2.EqualsIgnoreCase(currHeader, "Content-Type"))
-                            req.ContentType = (string)Headers.C(i + 1);
+                            req.ContentType = (string)Headers.ItemAt(i + 1);
                         else
-                            req.Headers.Add((string)Headers.C(i), (string)Headers.C(i + 1));
+                            req.Headers.Add((string)Headers.ItemAt(i), (string)Headers.ItemAt(i + 1));
                     }
                 }
 
@@ -151,20 +151,20 @@ namespace CloudStorage
             return ret;
         }
 
-        public static async System.Threading.Tasks.Task<uint> X(CertificateHandle Context, ObjectList2 Chain, string Subject, string Policy, int Flags, string Purpose, string Usage, string[] Roots, string[] Trusted, int Mode)
+        public static async System.Threading.Tasks.Task<uint> VerifyStrictAsync(CertificateHandle Context, ObjectList2 Chain, string Subject, string Policy, int Flags, string Purpose, string Usage, string[] Roots, string[] Trusted, int Mode)
         {
-            return await ChainValidator.C(Context, Chain, Subject, Policy, Flags, Purpose, Usage, Roots, Trusted, Mode, true);
+            return await ChainValidator.VerifyChainAsync(Context, Chain, Subject, Policy, Flags, Purpose, Usage, Roots, Trusted, Mode, true);
         }
 
-        public static async System.Threading.Tasks.Task<uint> C(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
+        public static async System.Threading.Tasks.Task<uint> VerifyChainAsync(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
         {
-            uint retval = HostNameMatcher.iie;
+            uint retval = HostNameMatcher.ChainOk;
             Errors[0] = "OK";
 
-            if ((Flags & 1) == 0 && Certificate.py() != 0)
+            if ((Flags & 1) == 0 && Certificate.ValidityStatus() != 0)
             {
                 Errors[0] = "A required certificate is not within its validity period.";
-                retval = HostNameMatcher.iif;
+                retval = HostNameMatcher.ChainExpired;
             }
 
             string strChain = "";
@@ -180,19 +180,19 @@ namespace CloudStorage
             try
             {
                 ChainVerifier verifier = new ChainVerifier();
-                verifier.J(IsStrict);
+                verifier.SetStrict(IsStrict);
 
                 CertificateHandle certIssuer = Certificate;
                 if (Chain.Count > 1 && strChain.Length > 0)
                 {
-                    certIssuer = new CertificateHandle(9, strChain, "", Certificate.po());
+                    certIssuer = new CertificateHandle(9, strChain, "", Certificate.SubjectName());
                 }
 
-                if (retval == HostNameMatcher.iie)
+                if (retval == HostNameMatcher.ChainOk)
                 {
                     if (!StringUtil2.IsNullOrEmpty(Host))
                     {
-                        string[] arr = ChainValidator.Qw(Host);
+                        string[] arr = ChainValidator.PemCertificates(Host);
                         ObjectList2 al = new ObjectList2();
                         for (int i = 0; i < arr.Length; i++)
                         {
@@ -200,13 +200,13 @@ namespace CloudStorage
                             al.Add(currCert);
                         }
 
-                        verifier.p(al);
+                        verifier.AddRoots(al);
                         arr = null;
                         al = null;
                     }
-                    if (verifier.v(certIssuer, Usage, Flags) != 0)
+                    if (verifier.Verify(certIssuer, Usage, Flags) != 0)
                     {
-                        retval = HostNameMatcher.Q;
+                        retval = HostNameMatcher.ChainUntrustedRoot;
                         Errors[0] = "A certification chain processed correctly but terminated in a root certificate not trusted by the trust provider.";
                     }
 
@@ -215,30 +215,30 @@ namespace CloudStorage
                         if ((Options & 4) != 0 || (Options & 8) != 0)
                         {
                             bool throw_errors = (Options & 8) != 0;
-                            await ChainValidator.C(Certificate, certIssuer, Chain, Host, throw_errors);
+                            await ChainValidator.CheckOcspAsync(Certificate, certIssuer, Chain, Host, throw_errors);
                         }
 
                         if ((Options & 1) != 0 || (Options & 2) != 0)
                         {
                             bool throw_errors = (Options & 2) != 0;
                             // verify server cert
-                            await ChainValidator.X(Certificate, 0, certIssuer, Chain, Host, throw_errors);
+                            await ChainValidator.CheckCrlAsync(Certificate, 0, certIssuer, Chain, Host, throw_errors);
 
                             // verify the other certificates of the chain
                             for (int i = 1; i < Chain.Count; i++)
                             {
                                 CertificateHandle currChainCert = new CertificateHandle(9, (string)Chain[i], "", "*");
-                                await ChainValidator.X(currChainCert, i, certIssuer, Chain, Host, false);
+                                await ChainValidator.CheckCrlAsync(currChainCert, i, certIssuer, Chain, Host, false);
                                 currChainCert = null;
                             }
 
                             if (!StringUtil2.IsNullOrEmpty(Host))
                             {
-                                string[] arrHost = ChainValidator.Qw(Host);
+                                string[] arrHost = ChainValidator.PemCertificates(Host);
                                 for (int i = 1; i < arrHost.Length; i++)
                                 {
                                     CertificateHandle currHostCert = new CertificateHandle(9, arrHost[i], "", "*");
-                                    await ChainValidator.X(currHostCert, i, certIssuer, Chain, Host, false);
+                                    await ChainValidator.CheckCrlAsync(currHostCert, i, certIssuer, Chain, Host, false);
                                     currHostCert = null;
                                 }
                                 arrHost = null;
@@ -261,34 +261,34 @@ namespace CloudStorage
                 retval = 275u;
             }
 
-            if (retval == HostNameMatcher.iie)
+            if (retval == HostNameMatcher.ChainOk)
             {
-                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.v(Certificate.po(), ExpectedHost) && !HostNameMatcher.I(Certificate.pR(), ExpectedHost))
+                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.MatchesCommonName(Certificate.SubjectName(), ExpectedHost) && !HostNameMatcher.MatchesAltName(Certificate.SubjectAltNames(), ExpectedHost))
                 {
                     retval = 275u;
                     Errors[0] = "Server name does not match server certificate";
                 }
             }
 
-            if (!StringUtil2.IsNullOrEmpty(AllowedAlgorithms) && Certificate != null && Certificate.va() != null)
+            if (!StringUtil2.IsNullOrEmpty(AllowedAlgorithms) && Certificate != null && Certificate.SignatureAlgorithm() != null)
             {
-                string sigAlg = Certificate.va().Trim();
+                string sigAlg = Certificate.SignatureAlgorithm().Trim();
                 bool supported = true;
-                if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "dsa-with-sha256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "dsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "ecdsa");
+                if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "dsa-with-sha256")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha384", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha512", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha224", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha224", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha384", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha512", "ecdsa");
                 else
                 {
                     Errors[0] = "Unrecognized server certificate signature algorithm (" + sigAlg + ").";
@@ -306,10 +306,10 @@ namespace CloudStorage
             return retval;
         }
 
-        private static async System.Threading.Tasks.Task<bool> X(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
+        private static async System.Threading.Tasks.Task<bool> CheckCrlAsync(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
         {
 
-            ObjectList2 cdps = Certificate.pl();
+            ObjectList2 cdps = Certificate.CrlDistributionPoints();
 
             if (cdps.Count == 0)
             {
@@ -327,7 +327,7 @@ namespace CloudStorage
 
                 // Download CRL
                 CrlInfo crl = new CrlInfo();
-                byte[] crlBuf = await ChainValidator.C(url, null, null);
+                byte[] crlBuf = await ChainValidator.DownloadAsync(url, null, null);
                 if (crlBuf == null || crlBuf.Length == 0)
                 {
                     if (ThrowOnError)
@@ -336,19 +336,19 @@ namespace CloudStorage
                         return false;
                 }
 
-                crl.K(crlBuf);
+                crl.Parse(crlBuf);
                 crlBuf = null;
 
                 // Find cert which issues CRL
                 CertificateHandle certIssuer = null;
                 if (Endpoints.Count > 1)
                 {
-                    CertificateHandle[] arrCerts = Issuer.pm();
+                    CertificateHandle[] arrCerts = Issuer.StoreCertificates();
                     for (int j = StartIndex; j < arrCerts.Length; j++)
                     {
                         CertificateHandle currCert = arrCerts[j];
-                        string currHash = eG(currCert.po());
-                        if (crl.e.Equals(currHash))
+                        string currHash = NameHash(currCert.SubjectName());
+                        if (crl.IssuerNameHash.Equals(currHash))
                         {
                             certIssuer = currCert;
                             break;
@@ -363,12 +363,12 @@ namespace CloudStorage
                     // assume it is the targetHost cert
                     if (!StringUtil2.IsNullOrEmpty(CrlHostname))
                     {
-                        string[] hostArr = ChainValidator.Qw(CrlHostname);
+                        string[] hostArr = ChainValidator.PemCertificates(CrlHostname);
                         for (int j = 0; j < hostArr.Length; j++)
                         {
                             CertificateHandle currCert = new CertificateHandle(7, hostArr[j], "", "*");
-                            string currHash = eG(currCert.po());
-                            if (crl.e.Equals(currHash))
+                            string currHash = NameHash(currCert.SubjectName());
+                            if (crl.IssuerNameHash.Equals(currHash))
                             {
                                 certIssuer = currCert;
                                 break;
@@ -386,19 +386,19 @@ namespace CloudStorage
                         return false;
                 }
 
-                bool sucess = ChainValidator.R(crl.m, crl.g, crl.v, certIssuer);
+                bool sucess = ChainValidator.IssuerVerifies(crl.Tbs, crl.SignatureAlgorithm, crl.Signature, certIssuer);
                 if (!sucess)
                     throw new ApiException(280, "Server CRL cert signature mismatched.");
 
-                if (crl.fnj.Count > 0)
+                if (crl.RevokedSerials.Count > 0)
                 {
                     // check CRL from each
-                    byte[] certSn = StringUtil2.Vx(Certificate.vc());
-                    for (int j = 0; j < crl.fnj.Count; j++)
+                    byte[] certSn = StringUtil2.FromHex(Certificate.SerialNumber());
+                    for (int j = 0; j < crl.RevokedSerials.Count; j++)
                     {
-                        if (ChainValidator.eC((byte[])crl.fnj[j], certSn))
+                        if (ChainValidator.SameSerial((byte[])crl.RevokedSerials[j], certSn))
                         {
-                            throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.p[j]?.ToString());
+                            throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.RevocationDates[j]?.ToString());
                         }
                     }
                     certSn = null;
@@ -408,9 +408,9 @@ namespace CloudStorage
             return true;
         }
 
-        private static async System.Threading.Tasks.Task<bool> C(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
+        private static async System.Threading.Tasks.Task<bool> CheckOcspAsync(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
         {
-            ObjectList2 aiaLocations = Certificate.pD();
+            ObjectList2 aiaLocations = Certificate.AuthorityInfoAccess();
             if (aiaLocations.Count == 0)
             {
                 if (ThrowOnError)
@@ -426,13 +426,13 @@ namespace CloudStorage
             {
                 string currAuthInfo = (string)aiaLocations[j];
                 AccessDescription currAuthLoc = (AccessDescription)aiaLocations[j + 1];
-                if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.1") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.1") && (currAuthLoc.Uri.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.Uri.StartsWith("https://", StringComparison.Ordinal)))
                 {
-                    origOCSPUrl = currAuthLoc.W;
+                    origOCSPUrl = currAuthLoc.Uri;
                 }
-                else if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.2") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                else if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.2") && (currAuthLoc.Uri.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.Uri.StartsWith("https://", StringComparison.Ordinal)))
                 {
-                    origIssuerUrl = currAuthLoc.W;
+                    origIssuerUrl = currAuthLoc.Uri;
                 }
 
                 if (origOCSPUrl.Length > 0 && origIssuerUrl.Length > 0) break;
@@ -447,16 +447,16 @@ namespace CloudStorage
             }
 
             // Find Issuer
-            string certIssuerName = ChainValidator.eG(Certificate.ph());
+            string certIssuerName = ChainValidator.NameHash(Certificate.IssuerName());
 
             CertificateHandle certIssuer = null;
             if (Chain.Count > 1)
             {
-                CertificateHandle[] arrCerts = Issuer.pm();
+                CertificateHandle[] arrCerts = Issuer.StoreCertificates();
                 for (int i = 0; i < arrCerts.Length; i++)
                 {
                     CertificateHandle currCert = arrCerts[i];
-                    string currName = ChainValidator.eG(currCert.po());
+                    string currName = ChainValidator.NameHash(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -470,11 +470,11 @@ namespace CloudStorage
             {
                 // if we have not find the issuer cert in the certificate chain.
                 // It may be the targetHost cert
-                string[] arrHost = ChainValidator.Qw(Host);
+                string[] arrHost = ChainValidator.PemCertificates(Host);
                 for (int i = 0; i < arrHost.Length; i++)
                 {
                     CertificateHandle currCert = new CertificateHandle(7, arrHost[i], "", "*");
-                    string currName = ChainValidator.eG(currCert.po());
+                    string currName = ChainValidator.NameHash(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -487,7 +487,7 @@ namespace CloudStorage
             // If we cannot find the issuer of target cert, download the issuer cert from the issuer url
             if (certIssuer == null && origIssuerUrl.Length > 0)
             {
-                byte[] issuerBuf = await ChainValidator.C(origIssuerUrl, null, null);
+                byte[] issuerBuf = await ChainValidator.DownloadAsync(origIssuerUrl, null, null);
                 if (issuerBuf == null || issuerBuf.Length == 0)
                 {
                     if (ThrowOnError)
@@ -503,19 +503,19 @@ namespace CloudStorage
             // all the revocation check requires CAs certificate for certificate signature verification. 
             if (certIssuer == null)
             {
-                throw new ApiException(280, "Failed to find the Issuer of the certificate: " + Certificate.po());
+                throw new ApiException(280, "Failed to find the Issuer of the certificate: " + Certificate.SubjectName());
             }
 
             OcspRequest ocspReq = new OcspRequest();
-            ocspReq.U(certIssuer.pj());
-            ocspReq.Y(Certificate.pj());
-            byte[] reqBuf = ocspReq.H();
+            ocspReq.SetIssuer(certIssuer.Encoded());
+            ocspReq.SetCertificate(Certificate.Encoded());
+            byte[] reqBuf = ocspReq.Encode();
 
             ObjectList2 headers = new ObjectList2();
             headers.Add("Content-Type");
             headers.Add("application/ocsp-request");
 
-            byte[] retBuf = await ChainValidator.C(origOCSPUrl, headers, reqBuf);
+            byte[] retBuf = await ChainValidator.DownloadAsync(origOCSPUrl, headers, reqBuf);
             if (retBuf == null || retBuf.Length == 0)
             {
                 if (ThrowOnError)
@@ -524,17 +524,17 @@ namespace CloudStorage
                     return false;
             }
 
-            ocspReq.M(retBuf);
-            ObjectList2 respSigs = ocspReq.g();
+            ocspReq.ParseResponse(retBuf);
+            ObjectList2 respSigs = ocspReq.Responses();
             if (respSigs.Count != 1)
                 throw new ApiException(280, "OCSP response doesn't match request");
 
             OcspSingleResponse firstSig = (OcspSingleResponse)respSigs[0];
-            if (firstSig.m != 0)
+            if (firstSig.Status != 0)
             {
-                if (firstSig.m == 1)
-                    throw new ApiException(280, "The certificate was revoked. The revocation date is: " + firstSig.K + ". Reason: " + firstSig.p.ToString());
-                else if (firstSig.m == 2)
+                if (firstSig.Status == 1)
+                    throw new ApiException(280, "The certificate was revoked. The revocation date is: " + firstSig.RevocationTime + ". Reason: " + firstSig.Reason.ToString());
+                else if (firstSig.Status == 2)
                     throw new ApiException(280, "Unknown certificate");
             }
 

@@ -62,26 +62,26 @@ namespace CloudStorage {
 		private FirewallView firewallView;
 		private Exception lastError;
 		private readonly SemaphoreSlim events = new SemaphoreSlim(0);
-		private readonly IListener bje;
+		private readonly IListener sessionListener;
 		/// <summary>The synchronization context that connected; events from another one are posted to it.</summary>
-		private object asz;
-		private readonly EventPoster bhe;
+		private object syncContext;
+		private readonly EventPoster eventPoster;
 		/// <summary>The firewall (proxy tunnel) settings; HttpRequestSender sets them from its proxy.</summary>
-		internal FirewallData bgs = new FirewallData();
+		internal FirewallData firewallData = new FirewallData();
 		/// <summary>The state after the last connection event.</summary>
 		internal int biq;
 
 		// The short names of the connection state, the stream flag, the connect timeout and the last reply.
 		internal int U { get { return connectionState; } set { connectionState = value; } }
-		internal bool X { get { return autoCloseStreams; } set { autoCloseStreams = value; } }
+		internal bool AutoCloseStreams { get { return autoCloseStreams; } set { autoCloseStreams = value; } }
 		public int n() { return connectTimeout; }
 		public void g(string reply) { lastReply = reply ?? ""; }
 		public string GetLastReply() { return lastReply; }
 
 		private FirewallView firewall {
 			get {
-				if (bgs == null) return null;
-				if (firewallView == null || firewallView.Data != bgs) firewallView = new FirewallView(bgs, this);
+				if (firewallData == null) return null;
+				if (firewallView == null || firewallView.Data != firewallData) firewallView = new FirewallView(firewallData, this);
 				return firewallView;
 			}
 		}
@@ -114,7 +114,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Sends text (in the session's charset) or bytes.</summary>
-		public Task SendTextAsync(string text) { return SendDataAsync(awn.o(text), 0, awn.o(text).Length, 1); }
+		public Task SendTextAsync(string text) { return SendDataAsync(awn.Encode(text), 0, awn.Encode(text).Length, 1); }
 		public Task SendBytesAsync(byte[] data) { return SendDataAsync(data, 0, data.Length, 2); }
 		/// <summary>Sends part of data; option 1 is protocol text, 2 body data.</summary>
 		public Task J(byte[] data, int offset, int count, int option) { return SendDataAsync(data, offset, count, option); }
@@ -124,7 +124,7 @@ namespace CloudStorage {
 		}
 
 		public virtual void FireLog(int level, string message, string logType) {
-			if (bje != null) bje.Log(level, message, logType);
+			if (sessionListener != null) sessionListener.Log(level, message, logType);
 		}
 
 		// Events of the connection (on its threads): they change the state and wake the waiting pump.
@@ -146,9 +146,9 @@ namespace CloudStorage {
 			events.Release();
 		}
 
-		/// <summary>Data in of which count bytes are valid (bji); the buffer may be longer when mO is set.</summary>
+		/// <summary>Data in of which count bytes are valid (validByteCount); the buffer may be longer when dataInBuffer is set.</summary>
 		internal void DeliverData(byte[] data, int count) {
-			bji = count;
+			validByteCount = count;
 			DeliverData(data);
 			events.Release();
 		}
@@ -224,7 +224,7 @@ namespace CloudStorage {
 		private void PrepareConnection() {
 			if (remoteHost.Length == 0) throw new ApiException(1100, "No remote host is specified.");
 			if (remotePort <= 0 || remotePort > 65535) throw new ApiException(1101, "The remote port is not valid.");
-			firewallState = bgs != null && bgs.U() != 0 ? 0 : 6;
+			firewallState = firewallData != null && firewallData.GetFirewallKind() != 0 ? 0 : 6;
 			lastError = null;
 			bytesReceived = 0;
 		}
@@ -288,9 +288,9 @@ namespace CloudStorage {
 		private Task WriteAsync(byte[] data) { return connection.WriteAsync(data, 0, data.Length); }
 
 		// The firewall: its use, its detection from the environment and the tunnel request.
-		private bool UsesDirectConnection() { return bgs == null || (bgs.U() == 0 && !bgs.IsAutoDetect()); }
+		private bool UsesDirectConnection() { return firewallData == null || (firewallData.GetFirewallKind() == 0 && !firewallData.IsAutoDetect()); }
 
-		private bool UseFirewall() { return firewall != null && firewall.Enabled && bgs.U() != 0 && bgs.GetHost().Length > 0; }
+		private bool UseFirewall() { return firewall != null && firewall.Enabled && firewallData.GetFirewallKind() != 0 && firewallData.GetHost().Length > 0; }
 
 		/// <summary>The hosts reached without the firewall (no_proxy).</summary>
 		private string GetProxySettings() { return Environment.GetEnvironmentVariable("no_proxy") ?? Environment.GetEnvironmentVariable("NO_PROXY") ?? ""; }
@@ -302,12 +302,12 @@ namespace CloudStorage {
 			int port = -1;
 			ParseProxyUrl(proxy, ref host, ref port);
 			if (host.Length == 0) {
-				bgs.l(0);
+				firewallData.SetFirewallType(0);
 				return;
 			}
-			bgs.l(1);
-			bgs.v(host);
-			bgs.q(port > 0 ? port : 80);
+			firewallData.SetFirewallType(1);
+			firewallData.SetHost(host);
+			firewallData.SetPort(port > 0 ? port : 80);
 		}
 
 		/// <summary>True when a proxy can be taken from the environment.</summary>
@@ -333,7 +333,7 @@ namespace CloudStorage {
 		/// Basic credentials) and reads its status line in line mode; a digest challenge is answered.
 		/// </summary>
 		private async Task BeginFirewallAsync(byte[] data, int offset, int count, bool start) {
-			if (!start || bgs == null) return;
+			if (!start || firewallData == null) return;
 			savedLineMode = connection.GetLineMode();
 			savedLineTerminator = connection.GetLineTerminator();
 			connection.SetLineMode(true);
@@ -357,7 +357,7 @@ namespace CloudStorage {
 			connection.SetLineMode(savedLineMode);
 			connection.SetLineTerminator(savedLineTerminator);
 			await OnConnectedAsync(null);
-			NotifyConnectionStatus("Connected", 0, "OK", remoteHost + ":" + remotePort + " through " + bgs.GetHost());
+			NotifyConnectionStatus("Connected", 0, "OK", remoteHost + ":" + remotePort + " through " + firewallData.GetHost());
 		}
 
 		private Task OpenConnectionAsync(int index) {
@@ -368,7 +368,7 @@ namespace CloudStorage {
 		/// <summary>The firewall's authorization scheme: Digest once a digest challenge was read, else Basic.</summary>
 		private string GetAuthScheme() { return digestAuth.HasChallenge ? "Digest" : "Basic"; }
 
-		private string GetAuthInfo() { return "Authenticating with " + GetAuthScheme() + (bgs == null || bgs.GetUser().Length == 0 ? "." : " as " + bgs.GetUser() + "."); }
+		private string GetAuthInfo() { return "Authenticating with " + GetAuthScheme() + (firewallData == null || firewallData.GetUser().Length == 0 ? "." : " as " + firewallData.GetUser() + "."); }
 
 		/// <summary>The Proxy-Authorization value (without the scheme) for a CONNECT to the target.</summary>
 		private string BuildAuthorization(string scheme, string user, string password, string target, string body) {
@@ -394,10 +394,10 @@ namespace CloudStorage {
 
 			public bool IsAutoDetect() { return Data.IsAutoDetect(); }
 			public bool HasHost() { return Data.GetHost().Length > 0; }
-			public void SetType(int type) { Data.l(type); }
+			public void SetType(int type) { Data.SetFirewallType(type); }
 			public void SetEnabled(bool value) {
 				Enabled = value;
-				Data.e(value);
+				Data.SetEnabled(value);
 			}
 			public string GetHost() { return Data.GetHost(); }
 			public int GetPort() { return Data.GetPort(); }
@@ -415,19 +415,19 @@ namespace CloudStorage {
 			public bool HasChallenge;
 
 			public void ParseChallenge(string header) {
-				digest.C(header);
+				digest.ReadChallenge(header);
 				HasChallenge = true;
 			}
-			public void SetCredentials(string user, string password) { digest.K(user, password); }
-			public void Compute(string method, string uri, byte[] body) { digest.g(method, uri, body); }
-			public string GetAuthorization() { return digest.C(); }
+			public void SetCredentials(string user, string password) { digest.SetCredentials(user, password); }
+			public void Compute(string method, string uri, byte[] body) { digest.BuildAuthorization(method, uri, body); }
+			public string GetAuthorization() { return digest.GetAuthorization(); }
 		}
 
 		/// <summary>Bytes collected from the connection: status lines, headers and data.</summary>
 		private sealed class ByteQueue {
 			private readonly ByteBuffer3 data = new ByteBuffer3();
 
-			public void Add(byte[] bytes) { data.J(bytes); }
+			public void Add(byte[] bytes) { data.Put(bytes); }
 			public void Append(byte[] bytes, int offset, int count) { data.Append(bytes, offset, count); }
 			public int GetLength() { return data.GetCount(); }
 			public byte ByteAt(int index) { return data.GetByteAt(index); }
@@ -451,7 +451,7 @@ namespace CloudStorage {
 			public void b(ApiException error) { Post(() => session.OnDisconnectedAsync(error)); }
 
 			private void Post(Func<Task> step) {
-				SynchronizationContext context = session.asz as SynchronizationContext;
+				SynchronizationContext context = session.syncContext as SynchronizationContext;
 				if (context == null) AsyncHelper.RunSync(step());
 				else context.Post(state => AsyncHelper.RunSync(step()), null);
 			}
@@ -517,7 +517,7 @@ namespace CloudStorage {
 		/// <summary>The streams handed to a transfer are closed when it ends.</summary>
 		internal bool eo() { return autoCloseStreams; }
 		/// <summary>The connection uses TLS (SSLStartMode is not "none").</summary>
-		internal bool en() { return sslStartMode != 3; }
+		internal bool UsesTls() { return sslStartMode != 3; }
 		/// <summary>The protocols that the TLS handshake agreed on (ALPN), comma-separated.</summary>
 		internal string b() { return alpnProtocols; }
 		internal void SetAlpnProtocols(string value) { alpnProtocols = value ?? ""; }
@@ -525,7 +525,7 @@ namespace CloudStorage {
 		internal string eG() { return servicePrincipalName; }
 		internal void SetServicePrincipalName(string value) { servicePrincipalName = value ?? ""; }
 		/// <summary>What the session authenticates with, for the log.</summary>
-		internal new string S() { return GetAuthInfo(); }
+		internal string DescribeAuthentication() { return GetAuthInfo(); }
 		/// <summary>Sends what waits and reports the session ready (a kept-alive connection between requests).</summary>
 		internal Task eh() { return WaitReadyAsync(); }
 	}

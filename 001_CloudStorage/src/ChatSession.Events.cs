@@ -8,20 +8,20 @@ namespace CloudStorage
         private async Task OnConnectedAsync(ApiException error)
         {
             // When a current-session marker is set and differs from the one CollectionUtil.i()
-            // returns, this callback belongs to a superseded session; the error goes to bhe and no
+            // returns, this callback belongs to a superseded session; the error goes to eventPoster and no
             // state or handler is touched.
-            if (this.asz != null && CollectionUtil.i() != this.asz)
+            if (this.syncContext != null && CollectionUtil.CurrentContext() != this.syncContext)
             {
-                this.bhe.U(error);
+                this.eventPoster.U(error);
                 this.Xo();
                 return;
             }
 
-            // U is 2 only after a connect with no error, and 0 otherwise; bgs is told true exactly
+            // U is 2 only after a connect with no error, and 0 otherwise; firewallData is told true exactly
             // when U is 2.
             this.U = (error == null) ? 2 : 0;
-            if (this.bgs != null)
-                this.bgs.Z(this.U == 2);
+            if (this.firewallData != null)
+                this.firewallData.SetConnected(this.U == 2);
 
             if (error != null)
                 await this.NotifyMessageAsync(error.GetCode(), error.GetMessage());
@@ -37,21 +37,21 @@ namespace CloudStorage
 
         private async Task NotifyMessageAsync(int code, string text)
         {
-            if (this.bje != null)
-                this.bje.n(code, text);
+            if (this.sessionListener != null)
+                this.sessionListener.n(code, text);
         }
 
         private async Task NotifyStatusAsync(int code, string text)
         {
-            if (this.bje != null)
-                this.bje.C(code, text);
+            if (this.sessionListener != null)
+                this.sessionListener.C(code, text);
         }
 
         private async Task OnDisconnectedAsync(ApiException error)
         {
-            if (this.asz != null && CollectionUtil.i() != this.asz)
+            if (this.syncContext != null && CollectionUtil.CurrentContext() != this.syncContext)
             {
-                this.bhe.b(error);
+                this.eventPoster.b(error);
                 this.Xo();
                 return;
             }
@@ -61,8 +61,8 @@ namespace CloudStorage
             this.biq = 0;
 
             this.U = 0;
-            if (this.bgs != null)
-                this.bgs.Z(false);
+            if (this.firewallData != null)
+                this.firewallData.SetConnected(false);
 
             this.T("Remote host disconnected.", error);
 
@@ -76,14 +76,14 @@ namespace CloudStorage
 
         private async Task NotifyUpdateAsync()
         {
-            if (this.bje != null)
-                this.bje.u();
+            if (this.sessionListener != null)
+                this.sessionListener.u();
         }
 
         private async Task SendBytesAsync(byte[] data, bool isReliable)
         {
-            if (this.bje != null)
-                this.bje.q(data, isReliable);
+            if (this.sessionListener != null)
+                this.sessionListener.q(data, isReliable);
         }
 
 

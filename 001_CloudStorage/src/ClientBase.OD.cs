@@ -15,42 +15,42 @@ namespace CloudStorage {
 
 		/// <summary>True when the response JSON has a value at path; it is then selected.</summary>
 		public Task<bool> TrySelectAsync(string path) {
-			bool found = ResponseJson.cU(path);
-			if (found) ResponseJson.cY(path);
+			bool found = ResponseJson.HasXPath(path);
+			if (found) ResponseJson.SelectXPath(path);
 			return Task.FromResult(found);
 		}
 		/// <summary>TrySelectAsync() of a path under a prefix (an element such as "/json/value/[2]").</summary>
 		public Task<bool> TrySelectAsync(string prefix, string path) { return TrySelectAsync(prefix + path); }
 		/// <summary>Reads the value at path into target; false (target untouched) when absent.</summary>
-		public async Task<bool> c(string path, TextBuffer2 target) {
+		public async Task<bool> TryReadValueAsync(string path, TextBuffer2 target) {
 			if (!await TrySelectAsync(path)) return false;
 			target.Set(GetResponseText());
 			return true;
 		}
 		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>
-		public int l(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
+		public int CompareStart(string a, string b, int count) { return this.W(a, b, count); }
 		/// <summary>The selected JSON value as a number.</summary>
 		public int GetResponseInt() { return (int)GetResponseLong(); }
 		/// <summary>Drops the parsed response.</summary>
-		public void r() { ResponseJson.r(); }
+		public void ClearResponse() { ResponseJson.Reset(); }
 		/// <summary>The selected JSON value is null.</summary>
-		public bool pJ() { return ResponseJson.v != null && ResponseJson.v.e() == 5; }
+		public bool IsSelectedNull() { return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5; }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool v() { return S(); }
+		public bool IsSelectedTrue() { return IsResponseTrue(); }
 
 		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
-		public void ce(string value) { ((HttpRequestSender)this).GB(value); }
+		public void SetRawAuthorization(string value) { ((HttpRequestSender)this).SetAuthorizationValue(value); }
 		/// <summary>The request body: count bytes of data from offset.</summary>
-		public void x(byte[] data, int offset, int count) {
+		public void SetBodyBytes(byte[] data, int offset, int count) {
 			byte[] body = new byte[count];
 			Buffer.BlockCopy(data, offset, body, 0, count);
-			LF(body);
+			SetPostData(body);
 		}
 	}
 
 	internal partial class HttpRequestSender {
-		/// <summary>The Content-Type of the request body (as LX sets it).</summary>
-		protected internal string eV() { return contentType2; }
+		/// <summary>The Content-Type of the request body (as SetRequestContentType sets it).</summary>
+		protected internal string GetRequestContentType() { return contentType2; }
 	}
 
 	/// <summary>Writes a JSON request body step by step: WriteNameAsync names the next object or array, BeginObjectAsync/EndObjectAsync open and
@@ -113,11 +113,11 @@ namespace CloudStorage {
 		public JsonBodyReader(XmlReader reader) { this.reader = reader; }
 
 		public void Load(string value) { text = value ?? ""; }
-		public Task ParseAsync() { return reader.cM(text); }
-		public void SelectPath(string path) { reader.cY(path); }
+		public Task ParseAsync() { return reader.ParseAsync(text); }
+		public void SelectPath(string path) { reader.SelectXPath(path); }
 		public string GetText() { return reader.GetXText(); }
-		public JsonNode GetNode() { return reader.v; }
+		public JsonNode GetNode() { return reader.Current; }
 		/// <summary>Reads JSON (true).</summary>
-		public void e(bool json) { reader.b(json); }
+		public void e(bool json) { reader.SetJsonMode(json); }
 	}
 }

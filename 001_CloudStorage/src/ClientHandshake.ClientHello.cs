@@ -13,16 +13,16 @@ namespace CloudStorage {
 				await IV("ClientHello");
 			}
 			ReportSslStatus(Cf());
-			if (bvp && bun != null && bun.iiw) {
+			if (bvp && bun != null && bun.HelloRetried) {
 			} else {
 				bun = Cd();
 			}
 			short SelectedId = Reader.ReadInt16();
-			bun.iik = SelectedId;
+			bun.OfferedVersion = SelectedId;
 			short KeyShareResult = await Ip(SelectedId);
 			SelectedId = KeyShareResult;
-			bun.iij = SelectedId;
-			bun.C = Reader.ReadBytes(32);
+			bun.Version = SelectedId;
+			bun.ClientRandom = Reader.ReadBytes(32);
 			byte[] SessionId = Reader.ReadBytes(Reader.ReadUInt8());
 			SessionTicket ResumedSession = IL(SessionId);
 			if (ResumedSession != null)
@@ -80,12 +80,12 @@ namespace CloudStorage {
 							int GroupCode = (int)SupportedGroupList[GroupIndex];
 							SelectedId = (short)(GroupCode & 0xFFFF);
 							try {
-								if (!(CryptoUtils.a(SelectedId) && U())) {
+								if (!(CryptoUtils.IsTls13Version(SelectedId) && U())) {
 									short NegotiatedVersion = await Ip(SelectedId);
 									SelectedId = NegotiatedVersion;
 								}
-								bvp = CryptoUtils.a(SelectedId);
-								bun.iij = SelectedId;
+								bvp = CryptoUtils.IsTls13Version(SelectedId);
+								bun.Version = SelectedId;
 								break;
 							}
 							catch (Exception ex) {
@@ -103,19 +103,19 @@ namespace CloudStorage {
 						// A client group is matched separately against the bvs list and the B
 						// list. MatchedGroups is used when bvp is set and MatchedPeerGroups
 						// otherwise, so a group can land in one, both or neither.
-						string[] ConfiguredGroupNames = StringUtil2.J(bvs, ",", true, false);
-						string[] ConfiguredCipherNames = StringUtil2.J(B, ",", true, false);
+						string[] ConfiguredGroupNames = StringUtil2.SplitBy(bvs, ",", true, false);
+						string[] ConfiguredCipherNames = StringUtil2.SplitBy(B, ",", true, false);
 						for (int GroupLoopIndex = 0; GroupLoopIndex < SupportedGroups.Count; GroupLoopIndex++) {
 							int ClientGroup = (int)SupportedGroups[GroupLoopIndex];
 							for (int ConfiguredGroupIndex = 0; ConfiguredGroupIndex < ConfiguredGroupNames.Length; ConfiguredGroupIndex++) {
-								int ConfiguredGroupCode = HostNameMatcher.a(ConfiguredGroupNames[ConfiguredGroupIndex]);
+								int ConfiguredGroupCode = HostNameMatcher.GroupCode(ConfiguredGroupNames[ConfiguredGroupIndex]);
 								if (ConfiguredGroupCode == ClientGroup) {
 									MatchedGroups.Add(ClientGroup);
 									break;
 								}
 							}
 							for (int CipherLoopIndex = 0; CipherLoopIndex < ConfiguredCipherNames.Length; CipherLoopIndex++) {
-								int ConfiguredCode = HostNameMatcher.a(ConfiguredCipherNames[CipherLoopIndex]);
+								int ConfiguredCode = HostNameMatcher.GroupCode(ConfiguredCipherNames[CipherLoopIndex]);
 								if (ConfiguredCode == ClientGroup) {
 									MatchedPeerGroups.Add(ClientGroup);
 									break;
@@ -164,7 +164,7 @@ namespace CloudStorage {
 			string SupportedCipherNames = "";
 			string SignatureNames = "";
 			for (int NameIndex = 0; NameIndex < OfferedCipherSuites.Length; NameIndex++) {
-				string CipherName = CipherSuiteNames.K(OfferedCipherSuites[NameIndex]);
+				string CipherName = CipherSuiteNames.GetNameOrCode(OfferedCipherSuites[NameIndex]);
 				// Unrecognised suites are left out, so the names passed to v hold only suites that
 				// CipherSuiteNames can name.
 				if (!CipherName.StartsWith("Unknown", StringComparison.Ordinal)) {
@@ -175,7 +175,7 @@ namespace CloudStorage {
 				}
 			}
 			for (int SignatureIndex = 0; SignatureIndex < SignatureAlgorithms.Count; SignatureIndex++) {
-				string SignatureName = HostNameMatcher.q((int)SignatureAlgorithms[SignatureIndex]);
+				string SignatureName = HostNameMatcher.SchemeName((int)SignatureAlgorithms[SignatureIndex]);
 				// HostNameMatcher.q returns the bare number when it has no name for a scheme.
 				// Those schemes are skipped.
 				if (!SignatureName.Equals((int)SignatureAlgorithms[SignatureIndex] + "")) {
@@ -188,10 +188,10 @@ namespace CloudStorage {
 			// The current certificate is passed in single-element arrays so that v can replace any
 			// of its fields. A replacement is applied only when all of hash, subject and key are
 			// non-null and at least one field differs.
-			string CertificateHash = StringUtil2.Vb(bur.F());
+			string CertificateHash = StringUtil2.GetUtf8String(bur.StoreData());
 			int[] CertificateTypes = new int[]
 			{
-				bur.e()
+				bur.StoreType()
 			};
 			string[] CertificateNames = new string[]
 			{
@@ -199,16 +199,16 @@ namespace CloudStorage {
 			};
 			string[] CertificateSubjects = new string[]
 			{
-				bur.T()
+				bur.StorePassword()
 			};
 			string[] CertificateKeys = new string[]
 			{
-				bur.po()
+				bur.SubjectName()
 			};
 			v(SupportedCipherNames, SignatureNames, CertificateTypes, CertificateNames, CertificateSubjects, CertificateKeys);
-			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.e() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.T()) || !CertificateKeys[0].Equals(bur.po()))) {
+			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.StoreType() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.StorePassword()) || !CertificateKeys[0].Equals(bur.SubjectName()))) {
 				bur = new CertificateHandle(CertificateTypes[0], CertificateNames[0], CertificateSubjects[0], CertificateKeys[0]);
-				bun.iip = bur;
+				bun.LocalCertificate = bur;
 				ReportSslStatus("The certificate is changed in the event SSLConnectionRequest.");
 			}
 			int ServerSignatureScheme = 0;
@@ -220,19 +220,19 @@ namespace CloudStorage {
 					int ClientSignatureScheme = (int)SignatureAlgorithms[ServerSignatureIndex];
 					for (int ServerSignatureInnerIndex = 0; ServerSignatureInnerIndex < ServerSignatureList.Count; ServerSignatureInnerIndex++) {
 						if (ClientSignatureScheme == (int)ServerSignatureList[ServerSignatureInnerIndex]) {
-							bun.iiu = ClientSignatureScheme;
+							bun.PeerSignatureScheme = ClientSignatureScheme;
 							ServerSignatureScheme = ClientSignatureScheme;
 							break;
 						}
 					}
 					if (ServerSignatureScheme != 0) {
-						bun.Q = ServerSignatureScheme;
+						bun.LocalSignatureScheme = ServerSignatureScheme;
 						break;
 					}
 				}
 				if (bvj) {
-					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.q(bun.iiu));
-					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(bun.Q));
+					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.SchemeName(bun.PeerSignatureScheme));
+					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(bun.LocalSignatureScheme));
 				}
 				ServerSignatureList = null;
 			}
@@ -245,34 +245,34 @@ namespace CloudStorage {
 			if (bvp && ServerSignatureScheme == 0) {
 				await c(40, "Cannot find a matching signature scheme.");
 			}
-			CipherSuiteNames CipherSuite = CipherSuiteNames.k(OfferedCipherSuites, bur, bvp ? MatchedGroups : MatchedPeerGroups, buz, buq, bvg, bvp, CO());
+			CipherSuiteNames CipherSuite = CipherSuiteNames.ChooseServerSuite(OfferedCipherSuites, bur, bvp ? MatchedGroups : MatchedPeerGroups, buz, buq, bvg, bvp, CO());
 			if (CipherSuite == null) {
 				await cM(2, 40);
 				throw new ApiException(278, "Could not agree on a cipher suite");
 			}
 			// The chosen suite can force a fallback. If it does not report 772, bvp is dropped and
 			// the suite's version becomes the selected one.
-			if (bvp && CipherSuite.fT() != 772) {
+			if (bvp && CipherSuite.GetMinVersion() != 772) {
 				bvp = false;
-				SelectedId = (short)(CipherSuite.fT() & 0xFFFF);
-				bun.iij = SelectedId;
+				SelectedId = (short)(CipherSuite.GetMinVersion() & 0xFFFF);
+				bun.Version = SelectedId;
 			}
 			ReportSslStatus(IS(SelectedId));
 			ReportSslStatus("Selected Cipher Suite: " + CipherSuite);
 			// For the older versions 771 and 770, a fixed marker is copied into the last bytes of
-			// bun.iim. This happens only when U() holds and the selected version is not one
-			// CryptoUtils.a accepts.
-			if (U() && !CryptoUtils.a(SelectedId) && !bvp) {
+			// bun.ServerRandom. This happens only when U() holds and the selected version is not one
+			// CryptoUtils.IsTls13Version accepts.
+			if (U() && !CryptoUtils.IsTls13Version(SelectedId) && !bvp) {
 				byte[] CipherKeyMaterial = null;
 				if (SelectedId == 771) {
-					CipherKeyMaterial = HostNameMatcher.Z;
+					CipherKeyMaterial = HostNameMatcher.DowngradeToTls12;
 				} else if (SelectedId == 770) {
-					CipherKeyMaterial = HostNameMatcher.ol;
+					CipherKeyMaterial = HostNameMatcher.DowngradeToTls11;
 				}
 				if (CipherKeyMaterial != null) {
-					// The marker is right-aligned. For example, with a 32-byte iim and an 8-byte
+					// The marker is right-aligned. For example, with a 32-byte ServerRandom and an 8-byte
 					// marker, bytes 24 to 31 are overwritten.
-					Array.Copy(CipherKeyMaterial, 0, bun.iim, bun.iim.Length - CipherKeyMaterial.Length, CipherKeyMaterial.Length);
+					Array.Copy(CipherKeyMaterial, 0, bun.ServerRandom, bun.ServerRandom.Length - CipherKeyMaterial.Length, CipherKeyMaterial.Length);
 				}
 				CipherKeyMaterial = null;
 			}
@@ -297,20 +297,20 @@ namespace CloudStorage {
 					if (SelectedKeyShare != null)
 						break;
 				}
-				ReportSslStatus("Selected Group: " + HostNameMatcher.l(SelectedGroup));
+				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(SelectedGroup));
 				if (SelectedKeyShare == null) {
 					// If no share matches but a common group exists, a single retry is allowed.
 					// bun.iiw records that a retry was already sent, so a second miss ends in an
 					// alert instead of another retry.
-					if (MatchedGroups.Count > 0 && !bun.iiw) {
-						bun.J = SessionId;
-						bun.iir.H(CipherSuite);
-						bun.iir.S(CompressionMethod);
-						bun.Vy();
+					if (MatchedGroups.Count > 0 && !bun.HelloRetried) {
+						bun.SessionId = SessionId;
+						bun.ReadState.SelectSuiteOf(CipherSuite);
+						bun.ReadState.SetCompression(CompressionMethod);
+						bun.SetPrfHashId();
 						// Replaces the transcript with a synthetic message of type 254. It has a
 						// zero 24-bit length prefix followed by the transcript hash, so the
 						// retried ClientHello hashes onto it.
-						byte[] KeyShareBytes = bun.q(bup.GetArray());
+						byte[] KeyShareBytes = bun.HashTranscript(bup.GetArray());
 						bup.ResetBuffer();
 						bup.WriteUInt8(254);
 						bup.Write(new byte[2]);
@@ -318,33 +318,33 @@ namespace CloudStorage {
 						bup.Write(KeyShareBytes);
 						// The retry always asks for the first entry of MatchedGroups, which
 						// follows the client's supported-groups order.
-						await SendHelloRetryRequest(bun, CipherSuite.fW(), (int)MatchedGroups[0]);
+						await SendHelloRetryRequest(bun, CipherSuite.GetCode(), (int)MatchedGroups[0]);
 						return;
 					}
 					await c(50, "Invalid key share for DHE group.");
 				}
 				HandshakeHashContext KeyShareState;
 				if (ClientHandshake.fx(SelectedGroup)) {
-					KeyShareState = HandshakeHashContext.W();
+					KeyShareState = HandshakeHashContext.CreateEcdh();
 					EcdhKeyExchange KeyExchange = (EcdhKeyExchange)KeyShareState;
-					KeyExchange.C(SelectedGroup, true);
-					KeyExchange.n();
+					KeyExchange.SelectGroup(SelectedGroup, true);
+					KeyExchange.NewKeyPair();
 					KeyExchange = null;
 				} else {
-					KeyShareState = HandshakeHashContext.g();
-					KeyShareState.l(false, SelectedGroup, true);
+					KeyShareState = HandshakeHashContext.CreateDh();
+					KeyShareState.UseNamedGroup(false, SelectedGroup, true);
 				}
-				bun.j = KeyShareState;
+				bun.KeyAgreement = KeyShareState;
 				cQ("selectedKeyShare", SelectedKeyShare);
-				bun.j.uj(SelectedKeyShare);
+				bun.KeyAgreement.SetPeerKey(SelectedKeyShare);
 				SelectedKeyShare = null;
 				KeyShareState = null;
-			} else if (CipherSuite.fM()) {
+			} else if (CipherSuite.IsEllipticCurve()) {
 				int ServerGroup;
-				// Suites for which fn() holds take the group from the certificate's own key. Other
+				// Suites for which IsFixedEllipticCurve() holds take the group from the certificate's own key. Other
 				// suites use the first group shared with the client.
-				if (CipherSuite.fn()) {
-					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.S(bur)).fco);
+				if (CipherSuite.IsFixedEllipticCurve()) {
+					ServerGroup = EcdhKeyExchange.GroupOfCurve(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).CurveCode);
 				} else if (MatchedPeerGroups.Count == 0) {
 					await cM(2, 40);
 					throw new ApiException(278, "Could not agree on a group");
@@ -352,10 +352,10 @@ namespace CloudStorage {
 				else {
 					ServerGroup = (int)MatchedPeerGroups[0];
 				}
-				ReportSslStatus("Selected Group: " + HostNameMatcher.l(ServerGroup));
-				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.W();
-				((EcdhKeyExchange)ServerKeyExchange).C(ServerGroup, false);
-				bun.j = ServerKeyExchange;
+				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(ServerGroup));
+				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.CreateEcdh();
+				((EcdhKeyExchange)ServerKeyExchange).SelectGroup(ServerGroup, false);
+				bun.KeyAgreement = ServerKeyExchange;
 				ServerKeyExchange = null;
 			}
 			// A fresh session id is issued only for a new session under the older protocol. A
@@ -363,12 +363,12 @@ namespace CloudStorage {
 			if (!bvp && ResumedSession == null) {
 				SessionId = CB();
 			}
-			bun.J = SessionId;
-			bun.iir.H(CipherSuite);
-			bun.iir.S(CompressionMethod);
-			bun.c.H(CipherSuite);
-			bun.c.S(CompressionMethod);
-			bun.Vy();
+			bun.SessionId = SessionId;
+			bun.ReadState.SelectSuiteOf(CipherSuite);
+			bun.ReadState.SetCompression(CompressionMethod);
+			bun.WriteState.SelectSuiteOf(CipherSuite);
+			bun.WriteState.SetCompression(CompressionMethod);
+			bun.SetPrfHashId();
 			await If(ResumedSession);
 		}
 		/// <summary>
@@ -380,25 +380,25 @@ namespace CloudStorage {
 			ByteReader Request = null;
 			Request = ja(2);
 			Request.WriteUInt16(771);
-			Request.Write(HostNameMatcher.oo);
-			Request.WriteUInt8(Handshake.J.Length);
-			Request.Write(Handshake.J);
+			Request.Write(HostNameMatcher.HelloRetryRequestRandom);
+			Request.WriteUInt8(Handshake.SessionId.Length);
+			Request.Write(Handshake.SessionId);
 			Request.WriteUInt16(GroupCode);
-			Request.WriteUInt8(Handshake.iir.g());
+			Request.WriteUInt8(Handshake.ReadState.GetCompression());
 			ByteReader Extensions = new ByteReader();
 			Extensions.WriteUInt16(51);
 			Extensions.WriteUInt16(2);
 			Extensions.WriteUInt16(KeyShareGroup);
 			Extensions.WriteUInt16(43);
 			Extensions.WriteUInt16(2);
-			Extensions.WriteInt16(Handshake.iij);
+			Extensions.WriteInt16(Handshake.Version);
 			Request.WriteUInt16(Extensions.GetLength());
 			Request.Write(Extensions.ToArray());
 			await jQ(Request);
 			ReportSslStatus("HelloRetryRequest message sent");
 			// Set after sending, so the next ClientHello keeps this bun state and cannot trigger
 			// another retry.
-			Handshake.iiw = true;
+			Handshake.HelloRetried = true;
 		}
 	}
 }

@@ -65,12 +65,12 @@ namespace CloudStorage
                 // A fresh session object is created here, so the requested version is recorded on
                 // it before the engine picks the version to use.
                 Engine.bun = Engine.Cd();
-                Engine.bun.iik = ClientVersion;
+                Engine.bun.OfferedVersion = ClientVersion;
                 KeyVersion = await Engine.Ip(ClientVersion);
                 // From here on the version chosen by the engine replaces the one the client asked
                 // for.
                 ClientVersion = KeyVersion;
-                Engine.bun.iij = ClientVersion;
+                Engine.bun.Version = ClientVersion;
                 // Each cipher entry in this hello form takes 3 bytes, so the byte length is
                 // divided by 3; for example 30 bytes gives 10 entries. A length that is not a
                 // multiple of 3 drops the remainder.
@@ -83,7 +83,7 @@ namespace CloudStorage
                     CipherList[CipherIndex] = Input.ReadUInt24();
                 }
                 Engine.ReportSslStatus(ClientHandshake.In(CipherList));
-                CipherSuiteInfo = CipherSuiteNames.k(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
+                CipherSuiteInfo = CipherSuiteNames.ChooseServerSuite(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
                 if (CipherSuiteInfo == null)
                 {
                     // The alert goes out before the exception so the peer learns why the
@@ -125,13 +125,13 @@ namespace CloudStorage
                 }
                 // The session takes its first secret and the 32-byte challenge only after the
                 // challenge has been normalised above.
-                Engine.bun.J = SecretA;
-                Engine.bun.C = Challenge;
-                Engine.bun.iir.H(CipherSuiteInfo);
-                Engine.bun.c.H(CipherSuiteInfo);
-                Engine.bun.iir.S(0);
-                Engine.bun.c.S(0);
-                Engine.bun.Vy();
+                Engine.bun.SessionId = SecretA;
+                Engine.bun.ClientRandom = Challenge;
+                Engine.bun.ReadState.SelectSuiteOf(CipherSuiteInfo);
+                Engine.bun.WriteState.SelectSuiteOf(CipherSuiteInfo);
+                Engine.bun.ReadState.SetCompression(0);
+                Engine.bun.WriteState.SetCompression(0);
+                Engine.bun.SetPrfHashId();
                 await Engine.If(null);
             }
 
@@ -258,7 +258,7 @@ namespace CloudStorage
                 {
                     Engine.pf();
                     await Engine.II(Engine.bun);
-                    if (Engine.buq && !Engine.bun.iir.J.fp())
+                    if (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pK();
                     }
@@ -268,7 +268,7 @@ namespace CloudStorage
                     Engine.Ix(true);
                     // The next expected state depends on the same condition that decided whether
                     // the extra step at 236 ran.
-                    Engine.buo = (Engine.buq && !Engine.bun.iir.J.fp()) ? 3 : 8;
+                    Engine.buo = (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous()) ? 3 : 8;
                     return;
                 }
                 Engine.buo = 8;
@@ -279,7 +279,7 @@ namespace CloudStorage
                 // With a ticket the resumed flow is taken and the full exchange below is skipped.
                 if (Ticket != null)
                 {
-                    Engine.bun.iil = Ticket.q();
+                    Engine.bun.MasterSecret = Ticket.GetMasterSecret();
                     Engine.l = true;
                     Engine.IC(Engine.bun);
                     await Engine.pr();
@@ -291,12 +291,12 @@ namespace CloudStorage
                 // its exception would replace the earlier one.
                 try
                 {
-                    if (Engine.bur != null && !Engine.bun.iir.J.fp())
+                    if (Engine.bur != null && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pX();
                     }
                     await Engine.pv();
-                    if (Engine.buq && !Engine.bun.iir.J.fp())
+                    if (Engine.buq && !Engine.bun.ReadState.Suite.IsAnonymous())
                     {
                         await Engine.pS();
                     }
@@ -411,21 +411,21 @@ namespace CloudStorage
                 // RemainingLength tracks the bytes of this message still unread; each field read
                 // subtracts its size so a positive value at the end means extensions follow.
                 RemainingLength -= 2;
-                Engine.bun.iim = Input.ReadBytes(32);
-                Engine.cQ("ServerRandom", Engine.bun.iim);
+                Engine.bun.ServerRandom = Input.ReadBytes(32);
+                Engine.cQ("ServerRandom", Engine.bun.ServerRandom);
                 // A server random equal to this marker turns the message into a retry request; a
                 // second one in the same session is refused.
-                if (StringUtil2.mg(Engine.bun.iim, HostNameMatcher.oo))
+                if (StringUtil2.BytesEqual(Engine.bun.ServerRandom, HostNameMatcher.HelloRetryRequestRandom))
                 {
-                    if (Engine.bun.iiw)
+                    if (Engine.bun.HelloRetried)
                     {
                         await Engine.c(10, "HELLO_RETRY_REQUEST can only be sent once.");
                     }
                     HelloRetryRequested = true;
-                    Engine.bun.iiw = true;
+                    Engine.bun.HelloRetried = true;
                 }
                 RemainingLength -= 32;
-                Engine.bun.iij = Version;
+                Engine.bun.Version = Version;
                 SessionId = null;
                 // Value 771 is major 3, minor 3; in that case an extension may carry the real
                 // version, which then replaces the one read from the fixed header.
@@ -437,11 +437,11 @@ namespace CloudStorage
                         // The list holds ints, so the chosen version is masked to its low 16 bits
                         // before narrowing to short.
                         Version = (short)(VersionList[0] & 65535);
-                        Engine.bun.iij = Version;
+                        Engine.bun.Version = Version;
                     }
                     VersionList = null;
                 }
-                Engine.bvp = CryptoUtils.a(Version);
+                Engine.bvp = CryptoUtils.IsTls13Version(Version);
                 if (Engine.bvp)
                 {
                     VersionSupported = false;
@@ -460,8 +460,8 @@ namespace CloudStorage
                     Engine.ReportSslStatus(ClientHandshake.IS(Version));
                     // The session id is a one-byte length followed by that many bytes, so it costs
                     // its length plus 1.
-                    Engine.bun.J = Input.ReadBytes(Input.ReadUInt8());
-                    RemainingLength -= Engine.bun.J.Length + 1;
+                    Engine.bun.SessionId = Input.ReadBytes(Input.ReadUInt8());
+                    RemainingLength -= Engine.bun.SessionId.Length + 1;
                     CipherSuiteId = Input.ReadInt16();
                     RemainingLength -= 2;
                     CipherSuiteSupported = false;
@@ -477,13 +477,13 @@ namespace CloudStorage
                     {
                         await Engine.c(47, "Cipher suite invalid.");
                     }
-                    Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.K(CipherSuiteId));
-                    Engine.bun.iir.v(CipherSuiteId);
-                    Engine.bun.c.v(CipherSuiteId);
+                    Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.GetNameOrCode(CipherSuiteId));
+                    Engine.bun.ReadState.SelectSuite(CipherSuiteId);
+                    Engine.bun.WriteState.SelectSuite(CipherSuiteId);
                     CompressionMethod = Input.ReadUInt8();
                     RemainingLength--;
-                    Engine.bun.iir.S(CompressionMethod);
-                    Engine.bun.c.S(CompressionMethod);
+                    Engine.bun.ReadState.SetCompression(CompressionMethod);
+                    Engine.bun.WriteState.SetCompression(CompressionMethod);
                     if (RemainingLength > 0)
                     {
                         ExtensionsRemaining = Input.ReadInt16();
@@ -506,10 +506,10 @@ namespace CloudStorage
                                     {
                                         GroupMatched = false;
                                         GroupIdValue = Input.ReadInt16();
-                                        GroupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
+                                        GroupNames = StringUtil2.SplitBy("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
                                         for (GroupNameIndex = 0; GroupNameIndex < GroupNames.Length; GroupNameIndex++)
                                         {
-                                            if (GroupIdValue == HostNameMatcher.a(GroupNames[GroupNameIndex]))
+                                            if (GroupIdValue == HostNameMatcher.GroupCode(GroupNames[GroupNameIndex]))
                                             {
                                                 GroupMatched = true;
                                                 break;
@@ -519,19 +519,19 @@ namespace CloudStorage
                                         {
                                             await Engine.c(50, "Cannot find a matching group id in HELLO_RETRY_REQUEST, the selected groupid is: " + GroupIdValue);
                                         }
-                                        Engine.bun.iix = GroupIdValue;
+                                        Engine.bun.RetryGroup = GroupIdValue;
                                         GroupNames = null;
                                     }
                                     else
                                     {
                                         // A key share already set from an earlier entry means the
                                         // server sent a second one.
-                                        if (Engine.bun.j != null)
+                                        if (Engine.bun.KeyAgreement != null)
                                         {
                                             await Engine.c(47, "The server sent more than one server_share entry.");
                                         }
                                         GroupId = Input.ReadInt16();
-                                        Engine.ReportSslStatus("Selected Group: " + HostNameMatcher.l(GroupId));
+                                        Engine.ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(GroupId));
                                         KeyLength = Input.ReadInt16();
                                         KeyExchangeKey = Input.ReadBytes(KeyLength);
                                         Engine.cQ("group_key", KeyExchangeKey);
@@ -540,13 +540,13 @@ namespace CloudStorage
                                         for (GroupIndex = 0; GroupIndex < Engine.bvu.Count; KeyShareGroup = null, GroupIndex++)
                                         {
                                             KeyShareGroup = (HandshakeHashContext)Engine.bvu[GroupIndex];
-                                            if (KeyShareGroup.v() == GroupId)
+                                            if (KeyShareGroup.GetGroup() == GroupId)
                                             {
-                                                Engine.bun.j = KeyShareGroup;
+                                                Engine.bun.KeyAgreement = KeyShareGroup;
                                                 break;
                                             }
                                         }
-                                        if (Engine.bun.j == null)
+                                        if (Engine.bun.KeyAgreement == null)
                                         {
                                             await Engine.c(47, "No matching group found.");
                                         }
@@ -557,7 +557,7 @@ namespace CloudStorage
                                     await Engine.c(47, "Unsupported EXT_PRE_SHARED_KEY.");
                                     break;
                                 case 44:
-                                    Engine.bun.A = Input.ReadBytes(Input.ReadInt16());
+                                    Engine.bun.RetryCookie = Input.ReadBytes(Input.ReadInt16());
                                     break;
                                 default:
                                     // Unknown extensions are skipped by reading and discarding
@@ -572,15 +572,15 @@ namespace CloudStorage
                         if (!HelloRetryRequested)
                         {
                             Engine.cQ("group_key", KeyExchangeKey);
-                            Engine.bun.j.uj(KeyExchangeKey);
+                            Engine.bun.KeyAgreement.SetPeerKey(KeyExchangeKey);
                             Engine.pf();
                         }
                         KeyExchangeKey = null;
                     }
                     if (HelloRetryRequested)
                     {
-                        Engine.bun.J = null;
-                        Engine.bun.Vy();
+                        Engine.bun.SessionId = null;
+                        Engine.bun.SetPrfHashId();
                         Record = Engine.bup.GetArray();
                         // The split point is where this message starts within the transcript
                         // buffer: its length minus the body length plus the 4-byte header, and one
@@ -589,7 +589,7 @@ namespace CloudStorage
                         // Everything before this message is reduced and written back as a single
                         // synthetic message of type 254 with a 3-byte length, followed by the
                         // retry message bytes unchanged.
-                        EncryptedRecord = Engine.bun.q(Engine.bup.CopyRange(0, RecordSplit));
+                        EncryptedRecord = Engine.bun.HashTranscript(Engine.bup.CopyRange(0, RecordSplit));
                         Engine.bup.ResetBuffer();
                         Engine.bup.WriteUInt8(254);
                         Engine.bup.Write(new byte[2]);
@@ -616,22 +616,22 @@ namespace CloudStorage
                     DowngradeMessage = "";
                     if (Version == 771)
                     {
-                        DowngradeMarker = HostNameMatcher.Z;
+                        DowngradeMarker = HostNameMatcher.DowngradeToTls12;
                         DowngradeMessage = "tls 1.2 downgrade attack detected.";
                     }
                     else
                     {
-                        DowngradeMarker = HostNameMatcher.ol;
+                        DowngradeMarker = HostNameMatcher.DowngradeToTls11;
                         DowngradeMessage = "tls 1.1 downgrade attack detected.";
                     }
                     if (DowngradeMarker != null)
                     {
-                        SignatureOffset = Engine.bun.iim.Length - DowngradeMarker.Length;
+                        SignatureOffset = Engine.bun.ServerRandom.Length - DowngradeMarker.Length;
                         // The comparison runs from the last byte backwards; MarkerIndex below zero
                         // means every byte matched.
                         for (MarkerIndex = DowngradeMarker.Length - 1; MarkerIndex >= 0; MarkerIndex--)
                         {
-                            if (DowngradeMarker[MarkerIndex] != Engine.bun.iim[SignatureOffset + MarkerIndex])
+                            if (DowngradeMarker[MarkerIndex] != Engine.bun.ServerRandom[SignatureOffset + MarkerIndex])
                             {
                                 break;
                             }
@@ -652,37 +652,37 @@ namespace CloudStorage
                 CompressionFlag = Input.ReadUInt8();
                 // Three bytes: two for the cipher suite and one for the compression flag.
                 RemainingLength -= 3;
-                Engine.bun.J = SessionId;
-                Engine.bun.iir.v(NegotiatedCipher);
-                Engine.bun.iir.S(CompressionFlag);
-                Engine.bun.c.v(NegotiatedCipher);
-                Engine.bun.c.S(CompressionFlag);
-                Engine.bun.Vy();
+                Engine.bun.SessionId = SessionId;
+                Engine.bun.ReadState.SelectSuite(NegotiatedCipher);
+                Engine.bun.ReadState.SetCompression(CompressionFlag);
+                Engine.bun.WriteState.SelectSuite(NegotiatedCipher);
+                Engine.bun.WriteState.SetCompression(CompressionFlag);
+                Engine.bun.SetPrfHashId();
                 if (RemainingLength > 0)
                 {
                     ExtensionLength = Input.ReadInt16();
                     Engine.S(Input, ExtensionLength);
                 }
-                Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.iij));
-                Engine.ReportSslStatus("Selected " + Engine.bun.iir.J + " cipher suite");
+                Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.Version));
+                Engine.ReportSslStatus("Selected " + Engine.bun.ReadState.Suite + " cipher suite");
                 Engine.buo = 1;
                 Engine.l = false;
                 // An empty session id never resumes; a non-empty one that the cache accepts
                 // switches to the resumed state and copies this session into the stored one.
                 if (Engine.bus != null && SessionId.Length != 0)
                 {
-                    if (Engine.bus.U(SessionId))
+                    if (Engine.bus.WasResumed(SessionId))
                     {
                         Engine.buo = 8;
                         Engine.IC(Engine.bun);
                         // Value 772 is major 3, minor 4; the random and secret are written out
                         // only for versions below that and only when the output target is
                         // non-empty.
-                        if (Engine.bvn.Length > 0 && Engine.bun.iij != 772)
+                        if (Engine.bvn.Length > 0 && Engine.bun.Version != 772)
                         {
-                            Engine.AppendToLog("CLIENT_RANDOM", Engine.bun.C, Engine.bun.iil);
+                            Engine.AppendToLog("CLIENT_RANDOM", Engine.bun.ClientRandom, Engine.bun.MasterSecret);
                         }
-                        if (Engine.bum == null) Engine.bum = Engine.bun; else Engine.bum.D(Engine.bun);
+                        if (Engine.bum == null) Engine.bum = Engine.bun; else Engine.bum.CopyFrom(Engine.bun);
                         Engine.l = true;
                         Engine.ReportSslStatus("Resuming previous SSL session.");
                     }

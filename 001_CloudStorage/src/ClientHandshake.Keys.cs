@@ -4,70 +4,70 @@ namespace CloudStorage {
         private void DeriveHandshakeSecrets() {
             // Cleared first so that, unless it is set again before the check below, the early
             // secret is extracted from the zero block.
-            SecurityContext.d = null;
-            SecurityContext.j.uE();
-            byte[] sharedSecret = SecurityContext.j.uX();
+            SecurityContext.Psk = null;
+            SecurityContext.KeyAgreement.ComputeSecret();
+            byte[] sharedSecret = SecurityContext.KeyAgreement.GetSecret();
             LogHexDump("dhSecret", sharedSecret);
-            SecurityContext.Vy();
-            CipherSuiteNames suite = SecurityContext.iir.J;
-            // The zero block has hash length, e.g. 32 bytes when T() is 32. It stands in for a
+            SecurityContext.SetPrfHashId();
+            CipherSuiteNames suite = SecurityContext.ReadState.Suite;
+            // The zero block has hash length, e.g. 32 bytes when GetMacLength() is 32. It stands in for a
             // missing PSK and is also the input for the master-secret extract.
-            byte[] zeros = new byte[suite.T()];
-            if (SecurityContext.d == null) {
-                SecurityContext.d = zeros;
+            byte[] zeros = new byte[suite.GetMacLength()];
+            if (SecurityContext.Psk == null) {
+                SecurityContext.Psk = zeros;
             }
-            LogHexDump("PSK", SecurityContext.d);
-            byte[] earlySecret = CipherSuiteNames.l(suite.fj(), SecurityContext.d, zeros);
+            LogHexDump("PSK", SecurityContext.Psk);
+            byte[] earlySecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), SecurityContext.Psk, zeros);
             // Key-log lines are written only when KeyLogFile is non-empty, each tagged with the
-            // client random C.
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.C, earlySecret);
+            // ClientRandom.
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.ClientRandom, earlySecret);
             LogHexDump("Tls13_EarlySecret", earlySecret);
-            byte[] emptyHash = HashFactory.b(suite.fI()).ComputeHash(CharsetHolder.awa);
+            byte[] emptyHash = HashFactory.CreateHashAlgorithm(suite.GetMacHash()).ComputeHash(CharsetHolder.awa);
             LogHexDump("h0", emptyHash);
             byte[] derivedSecret = earlySecret;
             // Derived from the early secret with the hash of the empty input, before being
             // combined with sharedSecret. The same step on handshakeSecret yields masterDerived.
-            derivedSecret = CipherSuiteNames.e(suite.fj(), earlySecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            derivedSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), earlySecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             LogHexDump("preHandshakeSecret", derivedSecret);
-            byte[] handshakeSecret = CipherSuiteNames.l(suite.fj(), derivedSecret, sharedSecret);
+            byte[] handshakeSecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), derivedSecret, sharedSecret);
             LogHexDump("Tls13_HandshakeSecret", handshakeSecret);
             if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.ToArray());
             // The transcript is hashed as it stands now. No later handshake message may be
             // appended before this point, or both handshake traffic secrets change.
-            byte[] transcriptHash = SecurityContext.q(HandshakeMessages.ToArray());
+            byte[] transcriptHash = SecurityContext.HashTranscript(HandshakeMessages.ToArray());
             LogHexDump("h2", transcriptHash);
-            ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.k, transcriptHash, HostNameMatcher.iii);
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ClientHandshakeTrafficSecret);
+            ClientHandshakeTrafficSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.ClientHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ClientHandshakeTrafficSecret);
             LogHexDump("Tls13_ClientHandshakeTrafficSecret", ClientHandshakeTrafficSecret);
-            ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.j, transcriptHash, HostNameMatcher.iii);
-            if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ServerHandshakeTrafficSecret);
+            ServerHandshakeTrafficSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
+            if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
-            // Key length comes from p() and IV length from x(), both with an empty context.
-            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            // Key length comes from GetKeyLength() and IV length from GetIvLength(), both with an empty context.
+            byte[] clientKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeKey", clientKey);
-            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            byte[] clientIv = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.GetIvLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeIV", clientIv);
-            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            byte[] serverKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeKey", serverKey);
-            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            byte[] serverIv = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.GetIvLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeIV", serverIv);
-            byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            byte[] masterDerived = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             // Extracting with the zero block gives the master secret.
-            SecurityContext.iil = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
-            LogHexDump("MasterSecret", SecurityContext.iil);
-            SecurityContext.U(clientKey, clientIv);
-            SecurityContext.b(serverKey, serverIv);
+            SecurityContext.MasterSecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), masterDerived, zeros);
+            LogHexDump("MasterSecret", SecurityContext.MasterSecret);
+            SecurityContext.SetClientKey(clientKey, clientIv);
+            SecurityContext.SetServerKey(serverKey, serverIv);
             // Finished keys have hash length and use the same empty context as the keys and IVs.
-            byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            byte[] clientFinishedKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.GetMacLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("client_finished_key", clientFinishedKey);
-            byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            byte[] serverFinishedKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.GetMacLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("server_finished_key", serverFinishedKey);
-            SecurityContext.T(clientFinishedKey, serverFinishedKey);
-            SecurityContext.l(clientIv, serverIv);
-            SecurityContext.iir.v();
-            SecurityContext.c.v();
+            SecurityContext.SetMacKeys(clientFinishedKey, serverFinishedKey);
+            SecurityContext.SetStaticIvs(clientIv, serverIv);
+            SecurityContext.ReadState.Activate();
+            SecurityContext.WriteState.Activate();
             // The first context becomes PreviousContext; later ones are passed to its D.
-            if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.D(SecurityContext);
+            if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.CopyFrom(SecurityContext);
         }
 
         private void ParseApplicationProtocols(ByteReader reader, int length) {
@@ -141,21 +141,21 @@ namespace CloudStorage {
         private void ProcessRsaClientKeyExchange(ByteReader reader, int length) {
             this.ReportSslStatus("ClientKeyExchange message with rsa encrypted pre-master-secret received");
             int encryptedLength = length;
-            // When SecurityContext.uX() holds, the ciphertext carries a two-byte length prefix.
+            // When SecurityContext.IsTls10To12() holds, the ciphertext carries a two-byte length prefix.
             // Otherwise the whole body of length bytes is the ciphertext.
-            if (SecurityContext.uX()) {
+            if (SecurityContext.IsTls10To12()) {
                 encryptedLength = reader.ReadInt16();
             }
             byte[] encrypted = reader.ReadBytes(encryptedLength);
-            byte[] preMasterSecret = SecurityContext.U(encrypted);
-            // The expected bytes come from iik. For 771 (0x0303), both majorVersion and
+            byte[] preMasterSecret = SecurityContext.DecryptPreMaster(encrypted);
+            // The expected bytes come from OfferedVersion. For 771 (0x0303), both majorVersion and
             // minorVersion are 3.
-            short majorVersion = (byte) (SecurityContext.iik >> 8);
-            short minorVersion = (byte) (SecurityContext.iik & 255);
+            short majorVersion = (byte) (SecurityContext.OfferedVersion >> 8);
+            short minorVersion = (byte) (SecurityContext.OfferedVersion & 255);
             // A wrong version in the first two bytes does not abort here. A random 48-byte secret
             // replaces it, so the handshake goes on and the failure shows up later, when the two
             // sides' master secrets differ.
-            if (preMasterSecret[0] != majorVersion || !(preMasterSecret[1] == minorVersion)) { preMasterSecret = HashFactory.mm(48); this.ReportSslStatus("Failed to decrypt Client RSA pre-master-secret, generating new random one"); }
+            if (preMasterSecret[0] != majorVersion || !(preMasterSecret[1] == minorVersion)) { preMasterSecret = HashFactory.RandomBytes(48); this.ReportSslStatus("Failed to decrypt Client RSA pre-master-secret, generating new random one"); }
             this.SetMasterSecret(preMasterSecret);
             // preMasterSecret must not be cleared before SetMasterSecret has derived the master
             // secret from it.
@@ -168,16 +168,16 @@ namespace CloudStorage {
             // one. An empty key raises 276 without a certificate and 278 with one.
             byte[] publicKey = reader.ReadBytes(reader.ReadInt16());
             if (publicKey.Length != 0) {
-                SecurityContext.j.uj(publicKey);
+                SecurityContext.KeyAgreement.SetPeerKey(publicKey);
             }
             else {
-                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
+                if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
                 throw new ApiException(278, "Certificates with Fixed Diffie-Hellman keys not supported at this time");
             }
-            byte[] preMasterSecret = SecurityContext.j.uQ();
+            byte[] preMasterSecret = SecurityContext.KeyAgreement.GetPreMasterSecret();
             // Unlike the ECDH path, the DH secret passes through TlsContext.F before the master
             // secret is set.
-            this.SetMasterSecret(TlsContext.F(preMasterSecret));
+            this.SetMasterSecret(TlsContext.StripLeadingZeros(preMasterSecret));
             ClearBuffer(preMasterSecret);
         }
 
@@ -187,31 +187,31 @@ namespace CloudStorage {
             int keyLength = reader.ReadUInt8() & 255;
             byte[] publicKey = reader.ReadBytes(keyLength);
             if (publicKey.Length != 0) {
-                SecurityContext.j.uj(publicKey);
+                SecurityContext.KeyAgreement.SetPeerKey(publicKey);
             }
             else {
-                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
+                if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
                 throw new ApiException(278, "Certificates with Fixed Elliptic Curve Diffie-Hellman keys not supported at this time");
             }
             byte[] preMasterSecret;
             // For suite kinds 13 and 14, the key from Certificate is handed to the exchange before
             // the secret is computed.
-            if (SecurityContext.iir.J.M() == 14 || SecurityContext.iir.J.M() == 13) {
-                ServerKey serverKey = (ServerKey) ChainValidator.S(Certificate);
-                ((IKeyExchange) (object) (SecurityContext.j)).n(serverKey);
+            if (SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 14 || SecurityContext.ReadState.Suite.GetKeyExchangeKind() == 13) {
+                ServerKey serverKey = ChainValidator.EcKeyOf(Certificate);
+                ((IKeyExchange) (object) (SecurityContext.KeyAgreement)).UseStaticKey(serverKey);
             }
-            preMasterSecret = SecurityContext.j.uQ();
+            preMasterSecret = SecurityContext.KeyAgreement.GetPreMasterSecret();
             this.SetMasterSecret(preMasterSecret);
             ClearBuffer(preMasterSecret);
         }
 
         private ByteReader BuildClientHello() {
             ByteReader hello = this.CreateEmptyRecord(1);
-            hello.WriteInt16(SecurityContext.iik);
-            hello.Write(SecurityContext.C);
-            if (SecurityContext.J != null) {
-                hello.WriteUInt8(SecurityContext.J.Length);
-                hello.Write(SecurityContext.J);
+            hello.WriteInt16(SecurityContext.OfferedVersion);
+            hello.Write(SecurityContext.ClientRandom);
+            if (SecurityContext.SessionId != null) {
+                hello.WriteUInt8(SecurityContext.SessionId.Length);
+                hello.Write(SecurityContext.SessionId);
             }
             else {
                 hello.WriteUInt8(0);
@@ -278,39 +278,39 @@ namespace CloudStorage {
                 }
                 this.WriteExtension(extensions, 43, versions.ToArray(), 1);
                 ByteReader groups = new ByteReader(), keyShares = new ByteReader();
-                string[] groupNames = StringUtil2.J(KeyExchangeGroups, ",", true, false);
+                string[] groupNames = StringUtil2.SplitBy(KeyExchangeGroups, ",", true, false);
                 KeyExchanges.Clear();
                 KeyShareGroupIds.Clear();
                 for (int index = 0; index < groupNames.Length; index++) {
                     string groupName = groupNames[index];
-                    int groupId = HostNameMatcher.a(groupName);
+                    int groupId = HostNameMatcher.GroupCode(groupName);
                     KeyShareGroupIds.Add(groupId);
                     groups.WriteUInt16(groupId);
                     bool sendShare = PreferredKeyGroups.Contains(groupName);
                     // With iiw set, PreferredKeyGroups is ignored and only the group equal to
-                    // SecurityContext.iix gets a key share.
-                    if (SecurityContext.iiw) {
-                        sendShare = groupId == SecurityContext.iix;
+                    // SecurityContext.RetryGroup gets a key share.
+                    if (SecurityContext.HelloRetried) {
+                        sendShare = groupId == SecurityContext.RetryGroup;
                     }
                     if (sendShare) {
                         KeyExchange keyExchange; IKeyExchange ecdh;
                         if (IsSupportedNamedGroup(groupId)) {
-                            keyExchange = KeyExchange.W();
+                            keyExchange = KeyExchange.CreateEcdh();
                             ecdh = (IKeyExchange) (object) keyExchange;
-                            ecdh.C(groupId, true);
-                            ecdh.n();
+                            ecdh.SelectGroup(groupId, true);
+                            ecdh.NewKeyPair();
                         } else {
-                            keyExchange = KeyExchange.H();
-                            keyExchange.l(false, groupId, true);
+                            keyExchange = KeyExchange.CreateServerDh();
+                            keyExchange.UseNamedGroup(false, groupId, true);
                         }
                         KeyExchanges.Add(keyExchange);
                         // Each share is a group id, a two-byte key length, then the key.
                         keyShares.WriteUInt16(groupId);
-                        byte[] publicKey = keyExchange.ut();
+                        byte[] publicKey = keyExchange.GetKeyShare();
                         keyShares.WriteUInt16(publicKey.Length);
                         keyShares.Write(publicKey);
                         LogHexDump("send keyshare pbk", publicKey);
-                        if (SecurityContext.iiw) {
+                        if (SecurityContext.HelloRetried) {
                             // Stopping here also leaves every later group out of groups and
                             // KeyShareGroupIds, so with iiw set the supported-groups extension
                             // ends at the group that got a share.
@@ -320,10 +320,10 @@ namespace CloudStorage {
                 }
                 this.WriteExtension(extensions, 10, groups.ToArray(), 2);
                 this.WriteExtension(extensions, 51, keyShares.ToArray(), 2);
-                // 44 is sent only with iiw set and SecurityContext.A present, as raw bytes behind
+                // 44 is sent only with iiw set and SecurityContext.RetryCookie present, as raw bytes behind
                 // a two-byte length.
-                if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.A != null) {
-                    this.WriteExtension(extensions, 44, SecurityContext.A, 2);
+                if (IsVersionFlagSet() && SecurityContext.HelloRetried && SecurityContext.RetryCookie != null) {
+                    this.WriteExtension(extensions, 44, SecurityContext.RetryCookie, 2);
                 }
                 ByteReader pskModes = new ByteReader();
                 // A single mode, value 1, behind a one-byte list length.
@@ -345,19 +345,19 @@ namespace CloudStorage {
             // the curve, point-format and SignatureAlgorithmsLegacy extensions are built instead.
             if (IsVersionFlagSet()) {
                 ByteReader schemes = new ByteReader();
-                string[] schemeNames = StringUtil2.J(SignatureAlgorithms, ",", true, false);
+                string[] schemeNames = StringUtil2.SplitBy(SignatureAlgorithms, ",", true, false);
                 for (int index = 0; index < schemeNames.Length; index++) {
-                    schemes.WriteUInt16(HostNameMatcher.D(schemeNames[index]));
+                    schemes.WriteUInt16(HostNameMatcher.SchemeCode(schemeNames[index]));
                 }
                 this.WriteExtension(extensions, 13, schemes.ToArray(), 2);
             }
             else {
-                bool hasEccSuites = CipherSuiteNames.H(this.CipherSuites);
+                bool hasEccSuites = CipherSuiteNames.AnyEllipticCurve(this.CipherSuites);
                 if (hasEccSuites) {
                     ByteReader curves = new ByteReader();
-                    string[] curveNames = StringUtil2.J(SupportedGroups, ",", true, false);
+                    string[] curveNames = StringUtil2.SplitBy(SupportedGroups, ",", true, false);
                     for (int index = 0; index < curveNames.Length; index++) {
-                        int curveId = HostNameMatcher.a(curveNames[index]);
+                        int curveId = HostNameMatcher.GroupCode(curveNames[index]);
                         curves.WriteUInt16(curveId);
                     }
                     this.WriteExtension(extensions, 10, curves.ToArray(), 2);
@@ -389,7 +389,7 @@ namespace CloudStorage {
                             continue;
                         }
                         protocolList.WriteByte((byte) (protocols[index].Length & 255));
-                        protocolList.Write(StringUtil2.Vu(protocols[index]));
+                        protocolList.Write(StringUtil2.RawBytes(protocols[index]));
                     }
                     byte[] protocolBytes = protocolList.ToArray();
                     extensions.WriteUInt16(16);
@@ -416,13 +416,13 @@ namespace CloudStorage {
         }
 
         private void RestoreHandshakeState(TlsContext context) {
-            context.iir.v(context.iir.J.fW());
-            context.c.v(context.c.J.fW());
-            context.U(context.O, context.iit);
-            context.b(context.f, context.W);
-            context.l(context.iit, context.W);
-            context.iir.v();
-            context.c.v();
+            context.ReadState.SelectSuite(context.ReadState.Suite.GetCode());
+            context.WriteState.SelectSuite(context.WriteState.Suite.GetCode());
+            context.SetClientKey(context.ClientTrafficKey, context.ClientTrafficIv);
+            context.SetServerKey(context.ServerTrafficKey, context.ServerTrafficIv);
+            context.SetStaticIvs(context.ClientTrafficIv, context.ServerTrafficIv);
+            context.ReadState.Activate();
+            context.WriteState.Activate();
         }
 
         private byte[] GetHandshakeBytes() {
@@ -430,28 +430,28 @@ namespace CloudStorage {
         }
 
         private byte[] ComputeVerifyData(TlsContext context, byte[] senderLabel, bool fromClient) {
-            byte[] masterSecret = context.iil;
+            byte[] masterSecret = context.MasterSecret;
             byte[] messages = GetHandshakeBytes();
             LogHexDump("masterSecret", masterSecret);
             LogHexDump("data for hsMessages", messages);
             // Three paths: a combined MD5/SHA-1 digest, a value from the sending side's suite over
-            // the transcript hash, or PreviousContext.S over the transcript hash.
-            if (context.uQ()) {
+            // the transcript hash, or PreviousContext.ComputeVerifyData over the transcript hash.
+            if (context.IsSsl3()) {
                 return ComputeMd5Sha1Prf(senderLabel, masterSecret, messages);
             }
-            else if (context.uE()) {
-                byte[] hash = context.q(messages);
+            else if (context.IsTls13()) {
+                byte[] hash = context.HashTranscript(messages);
                 LogHexDump("hash", hash);
-                CipherSuiteNames macSuite = context.p(fromClient);
-                LogHexDump("cipher hmac base key", macSuite.fC());
-                return macSuite.x(hash);
+                CipherSuiteNames macSuite = context.GetFinishedSuite(fromClient);
+                LogHexDump("cipher hmac base key", macSuite.GetMacKey());
+                return macSuite.ComputeMac(hash);
             }
             else {
-                byte[] digest = context.q(messages);
-                CipherSuiteNames suite = context.c.J;
-                // If c has no suite yet, the iir suite supplies fk().
-                if (suite == null) suite = context.iir.J;
-                return PreviousContext.S(masterSecret, senderLabel, digest, suite.fk());
+                byte[] digest = context.HashTranscript(messages);
+                CipherSuiteNames suite = context.WriteState.Suite;
+                // If c has no suite yet, the iir suite supplies GetPrfHash().
+                if (suite == null) suite = context.ReadState.Suite;
+                return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.GetPrfHash());
             }
         }
 
@@ -460,46 +460,46 @@ namespace CloudStorage {
         /// constant)). A null sender is left out of the inner hash.
         /// </summary>
         private byte[] ComputeMd5Sha1Prf(byte[] sender, byte[] masterSecret, byte[] messages) {
-            System.Security.Cryptography.HashAlgorithm md5 = HashFactory.I("MD5");
-            System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.I("SHA1");
+            System.Security.Cryptography.HashAlgorithm md5 = HashFactory.CreateHash("MD5");
+            System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.CreateHash("SHA1");
             ByteReader data = new ByteReader();
             data.Write(messages);
             if (sender != null) {
                 data.Write(sender);
             }
             data.Write(masterSecret);
-            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.ihl));
-            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.ihm));
-            return HostNameMatcher.C(md5Hash, sha1Hash);
+            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.Md5Pad2, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.Md5Pad1));
+            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.Sha1Pad2, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.Sha1Pad1));
+            return HostNameMatcher.Concat(md5Hash, sha1Hash);
         }
 
         private void SetMasterSecret(byte[] preMasterSecret) {
             LogHexDump("pre-master-secret", preMasterSecret);
             // Both paths request 48 bytes. The key-log line pairs the result with the client
             // random.
-            SecurityContext.iil = SecurityContext.uX() ? ComputeExtendedMasterSecret(preMasterSecret) : this.ComputeMasterSecret(preMasterSecret);
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_RANDOM", SecurityContext.C, SecurityContext.iil);
-            LogHexDump("master-secret", SecurityContext.iil);
+            SecurityContext.MasterSecret = SecurityContext.IsTls10To12() ? ComputeExtendedMasterSecret(preMasterSecret) : this.ComputeMasterSecret(preMasterSecret);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_RANDOM", SecurityContext.ClientRandom, SecurityContext.MasterSecret);
+            LogHexDump("master-secret", SecurityContext.MasterSecret);
             this.ReportSslStatus("Master Secret Key generated");
         }
 
         private byte[] ComputeExtendedMasterSecret(byte[] preMasterSecret) {
-            byte[] label = HostNameMatcher.o;
-            byte[] clientRandom = SecurityContext.C;
+            byte[] label = HostNameMatcher.MasterSecretLabel;
+            byte[] clientRandom = SecurityContext.ClientRandom;
             LogHexDump("client-random", clientRandom);
-            byte[] serverRandom = SecurityContext.iim;
+            byte[] serverRandom = SecurityContext.ServerRandom;
             LogHexDump("server-random", serverRandom);
-            byte[] seed = HostNameMatcher.K(label, clientRandom, serverRandom);
-            return SecurityContext.AA(preMasterSecret, seed, 48);
+            byte[] seed = HostNameMatcher.Concat(label, clientRandom, serverRandom);
+            return SecurityContext.ComputePrfFromSeed(preMasterSecret, seed, 48);
         }
 
         private byte[] ComputeMasterSecret(byte[] preMasterSecret) {
-            byte[] clientRandom = SecurityContext.C;
+            byte[] clientRandom = SecurityContext.ClientRandom;
             LogHexDump("client-random", clientRandom);
-            byte[] serverRandom = SecurityContext.iim;
+            byte[] serverRandom = SecurityContext.ServerRandom;
             LogHexDump("server-random", serverRandom);
-            byte[] seed = HostNameMatcher.C(clientRandom, serverRandom);
-            return SecurityContext.AA(preMasterSecret, seed, 48);
+            byte[] seed = HostNameMatcher.Concat(clientRandom, serverRandom);
+            return SecurityContext.ComputePrfFromSeed(preMasterSecret, seed, 48);
         }
 
         private byte[] HashWithFinal(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] final) {
@@ -508,7 +508,7 @@ namespace CloudStorage {
             hash.Initialize();
             hash.TransformBlock(data, 0, data.Length, data, 0);
             hash.TransformFinalBlock(final, 0, final.Length);
-            return HashFactory.C(hash);
+            return HashFactory.FinishHash(hash);
         }
 
         private byte[] HashWithSeed(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] seed, byte[] final) {
@@ -516,29 +516,29 @@ namespace CloudStorage {
             hash.TransformBlock(data, 0, data.Length, data, 0);
             hash.TransformBlock(seed, 0, seed.Length, seed, 0);
             hash.TransformFinalBlock(final, 0, final.Length);
-            return HashFactory.C(hash);
+            return HashFactory.FinishHash(hash);
         }
 
         /// <summary>
         /// Session values are applied after PreviousContext's, so a resumable session for
-        /// ServerName wins. Only the local random is filled: C on a client, iim on a server.
+        /// ServerName wins. Only the local random is filled: ClientRandom on a client, ServerRandom on a server.
         /// </summary>
         private TlsContext CreateContext() {
             TlsContext context = new TlsContext();
-            context.iir.g(EnableRecordProtection);
-            context.c.g(EnableRecordProtection);
-            context.M = IsClient;
-            context.iij = 769;
-            context.iip = Certificate;
+            context.ReadState.SetProtection(EnableRecordProtection);
+            context.WriteState.SetProtection(EnableRecordProtection);
+            context.IsClient = IsClient;
+            context.Version = 769;
+            context.LocalCertificate = Certificate;
             if (PreviousContext != null) {
-                context.J = PreviousContext.J;
-                context.iin = PreviousContext.iin;
-                context.iil = PreviousContext.iil;
+                context.SessionId = PreviousContext.SessionId;
+                context.PeerCertificate = PreviousContext.PeerCertificate;
+                context.MasterSecret = PreviousContext.MasterSecret;
             }
-            if (Session != null && Session.n()) {
-                if (CanResumeSession && Session.q(ServerName)) {
-                    context.J = Session.H();
-                    context.iil = Session.q();
+            if (Session != null && Session.CanResume()) {
+                if (CanResumeSession && Session.IsForHost(ServerName)) {
+                    context.SessionId = Session.GetId();
+                    context.MasterSecret = Session.GetMasterSecret();
                     this.ReportSslStatus("Resuming previous SSL session.");
                 }
             }
@@ -546,70 +546,70 @@ namespace CloudStorage {
             random.WriteUInt32(MonotonicClock.NowMilliseconds() / 1000L);
             random.WriteRandom(28);
             if (IsClient) {
-                context.C = random.ToArray();
+                context.ClientRandom = random.ToArray();
             }
             else {
-                context.iim = random.ToArray();
+                context.ServerRandom = random.ToArray();
             }
             return context;
         }
 
         private void DeriveKeyBlock(TlsContext context) {
-            byte[] masterSecret = context.iil;
-            CipherSuiteNames suite = context.iir.J;
+            byte[] masterSecret = context.MasterSecret;
+            CipherSuiteNames suite = context.ReadState.Suite;
             // The key-block seed puts the server random first, the reverse of the master-secret
             // seed.
-            byte[] label = context.uQ() ? CharsetHolder.awa : HostNameMatcher.P;
-            byte[] seed = HostNameMatcher.C(context.iim, context.C);
-            if (suite.fE()) {
+            byte[] label = context.IsSsl3() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
+            byte[] seed = HostNameMatcher.Concat(context.ServerRandom, context.ClientRandom);
+            if (suite.IsAead()) {
                 // Two keys plus two 4-byte IVs, so 16-byte keys give a 40-byte block. No MAC keys
                 // are taken, and the IV passed with each key is empty.
-                byte[] keyBlock = context.S(masterSecret, label, seed, 2 * (suite.p() + 4));
+                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 2 * (suite.GetKeyLength() + 4));
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientKey = reader.ReadBytes(suite.p());
-                byte[] serverKey = reader.ReadBytes(suite.p());
+                byte[] clientKey = reader.ReadBytes(suite.GetKeyLength());
+                byte[] serverKey = reader.ReadBytes(suite.GetKeyLength());
                 byte[] clientIv = reader.ReadBytes(4);
                 byte[] serverIv = reader.ReadBytes(4);
-                context.U(clientKey, CharsetHolder.awa);
-                context.b(serverKey, CharsetHolder.awa);
-                context.l(clientIv, serverIv);
+                context.SetClientKey(clientKey, CharsetHolder.awa);
+                context.SetServerKey(serverKey, CharsetHolder.awa);
+                context.SetStaticIvs(clientIv, serverIv);
             }
             else {
                 // A fixed 256 bytes, read in order: two MAC keys, two encryption keys, two IVs.
                 // For example, 20+20+16+16+16+16 = 104 bytes are used.
-                byte[] keyBlock = context.S(masterSecret, label, seed, 256);
+                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 256);
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientMacKey = reader.ReadBytes(suite.T());
+                byte[] clientMacKey = reader.ReadBytes(suite.GetMacLength());
                 LogHexDump("Client MAC Key", clientMacKey);
-                byte[] serverMacKey = reader.ReadBytes(suite.T());
+                byte[] serverMacKey = reader.ReadBytes(suite.GetMacLength());
                 LogHexDump("Server MAC Key", serverMacKey);
-                byte[] clientKey = reader.ReadBytes(suite.p());
-                byte[] serverKey = reader.ReadBytes(suite.p());
-                // When fx() holds, final keys of length Y() are re-derived with the client random
-                // first. The IVs then come from a separate 2*x() block, not from the key block.
-                if (suite.fx()) {
-                    seed = HostNameMatcher.C(context.C, context.iim);
-                    clientKey = context.S(clientKey, HostNameMatcher.y, seed, suite.Y());
-                    serverKey = context.S(serverKey, HostNameMatcher.e, seed, suite.Y());
-                    reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.G, seed, 2 * suite.x()));
+                byte[] clientKey = reader.ReadBytes(suite.GetKeyLength());
+                byte[] serverKey = reader.ReadBytes(suite.GetKeyLength());
+                // When IsExport() holds, final keys of length GetExportKeyLength() are re-derived with the client random
+                // first. The IVs then come from a separate 2*GetIvLength() block, not from the key block.
+                if (suite.IsExport()) {
+                    seed = HostNameMatcher.Concat(context.ClientRandom, context.ServerRandom);
+                    clientKey = context.ComputePrf(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.GetExportKeyLength());
+                    serverKey = context.ComputePrf(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.GetExportKeyLength());
+                    reader = new ByteReader(context.ComputePrf(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.GetIvLength()));
                 }
-                byte[] clientIv = reader.ReadBytes(suite.x());
-                byte[] serverIv = reader.ReadBytes(suite.x());
+                byte[] clientIv = reader.ReadBytes(suite.GetIvLength());
+                byte[] serverIv = reader.ReadBytes(suite.GetIvLength());
                 LogHexDump("Client Encryption Key", clientKey);
                 LogHexDump("Server Encryption Key", serverKey);
                 LogHexDump("Client IV", clientIv);
                 LogHexDump("server IV", serverIv);
-                context.T(clientMacKey, serverMacKey);
-                context.U(clientKey, clientIv);
-                context.b(serverKey, serverIv);
+                context.SetMacKeys(clientMacKey, serverMacKey);
+                context.SetClientKey(clientKey, clientIv);
+                context.SetServerKey(serverKey, serverIv);
             }
         }
 
         /// <summary>
         /// Versions 768 to 771 each need their own flag. With the version flag set, 771 is accepted
-        /// regardless, plus whatever TlsContext.a accepts.
+        /// regardless, plus whatever TlsContext.IsTls13Version accepts.
         /// </summary>
         private bool IsVersionSupported(short version) {
             if (version == 768 && this.IsKeyExchangeFlagSet()) return true;
@@ -617,14 +617,14 @@ namespace CloudStorage {
             if (version == 770 && this.IsHashFlagSet()) return true;
             if (version == 771 && this.IsSignatureFlagSet()) return true;
             if (IsVersionFlagSet()) {
-                return TlsContext.a(version) || version == 771;
+                return TlsContext.IsTls13Version(version) || version == 771;
             }
             return false;
         }
 
         private void WriteEncryptedRecord(byte[] data, ByteReader output, long sequence, byte contentType) {
             // PreviousContext must be set; its c state is used to build the record.
-            byte[] record = ProtectRecord(PreviousContext.c, data, 0, data.Length, sequence, contentType);
+            byte[] record = ProtectRecord(PreviousContext.WriteState, data, 0, data.Length, sequence, contentType);
             output.Write(record);
         }
     }

@@ -57,7 +57,7 @@ namespace CloudStorage
       {
         // Each handshake message starts with a 1-byte type and a 3-byte big-endian body length, so
         // a complete message spans messageLength + 4 bytes.
-        int messageLength = StringUtil2.I(buffer.CopyRange(buffer.GetPosition() + 1, 3), 0, 3);
+        int messageLength = StringUtil2.ReadBigEndian(buffer.CopyRange(buffer.GetPosition() + 1, 3), 0, 3);
         // A partial message stops the loop; its bytes stay in the buffer and are carried into the
         // next call.
         if (buffer.GetRemaining() < messageLength + 4)
@@ -73,9 +73,9 @@ namespace CloudStorage
     internal async Task t(ByteReader buffer, int messageLength)
     {
       // Only one retry request is allowed per handshake, so a second one is rejected.
-      if (bun.iiw)
+      if (bun.HelloRetried)
         await c(10, "HELLO_RETRY_REQUEST can only be sent once.");
-      bun.iiw = true;
+      bun.HelloRetried = true;
       int suiteId = buffer.ReadInt16();
       // The starting value of 2 counts the suite id that has already been read, so the total can
       // be checked against messageLength.
@@ -103,11 +103,11 @@ namespace CloudStorage
       if (groupId == 0)
         await c(50, "Cannot find group id in HELLO_RETRY_REQUEST");
       bool groupFound = false;
-      string[] groupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
+      string[] groupNames = StringUtil2.SplitBy("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
       for (int nameIndex = 0; nameIndex < groupNames.Length; nameIndex++)
       {
         string groupName = groupNames[nameIndex];
-        int namedGroupId = HostNameMatcher.a(groupName);
+        int namedGroupId = HostNameMatcher.GroupCode(groupName);
         if (namedGroupId == groupId)
         {
           groupFound = true;
@@ -117,7 +117,7 @@ namespace CloudStorage
       if (!groupFound)
         await c(50, "Cannot find a matching group id in HELLO_RETRY_REQUEST, the selected groupid is: " + groupId.ToString());
       // The selected group is stored before the new hello is sent, so that hello uses it.
-      bun.iix = groupId;
+      bun.RetryGroup = groupId;
       await pI();
     }
 
@@ -135,7 +135,7 @@ namespace CloudStorage
         case 1:
           // After a retry, the transcript buffer is kept rather than restarted, so both hellos
           // stay in the running transcript.
-          if (!(bvp && bun != null && bun.iiw))
+          if (!(bvp && bun != null && bun.HelloRetried))
             bup = new ByteReader();
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvj)
@@ -210,10 +210,10 @@ namespace CloudStorage
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvp)
           {
-            if (bun.M)
+            if (bun.IsClient)
             {
               Ix(false);
-              if (bun.x)
+              if (bun.CertificateRequested)
               {
                 await pX();
                 await Cq();

@@ -66,24 +66,24 @@ namespace CloudStorage
                         break;
                 }
             }
-            // Only the first entry, the end-entity certificate, becomes iin; the full list still
+            // Only the first entry, the end-entity certificate, becomes PeerCertificate; the full list still
             // goes to cP for chain processing.
             if (certificateList.Count > 0)
-                bun.iin = new CertificateHandle((byte[])certificateList[0]);
+                bun.PeerCertificate = new CertificateHandle((byte[])certificateList[0]);
             // In server mode with client authentication required, an empty list is a hard failure.
-            if (bun.iin == null && !buk && buq)
+            if (bun.PeerCertificate == null && !buk && buq)
                 throw new ApiException(276, "Client did not send any certificates and SSLAuthenticateClients is true");
-            await cP(bun.iin, certificateList);
+            await cP(bun.PeerCertificate, certificateList);
             // Key exchange types 13 and 14 take the static ECDH key from the certificate itself,
             // so no ServerKeyExchange follows; see OnServerKeyExchange, which rejects it for these
             // types.
-            if (bun.iir.J.M() == 13 || bun.iir.J.M() == 14)
+            if (bun.ReadState.Suite.GetKeyExchangeKind() == 13 || bun.ReadState.Suite.GetKeyExchangeKind() == 14)
             {
-                HandshakeHashContext keyHolder = HandshakeHashContext.W();
+                HandshakeHashContext keyHolder = HandshakeHashContext.CreateEcdh();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
-                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.S(bun.iin);
-                keyParams.D(certWrapper);
-                bun.j = keyHolder;
+                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.PeerCertificate);
+                keyParams.UsePeerCertificate(certWrapper);
+                bun.KeyAgreement = keyHolder;
                 keyHolder = null;
                 keyParams = null;
                 certWrapper = null;
@@ -100,55 +100,55 @@ namespace CloudStorage
             if (buo != 4)
                 await IV("CertificateVerify");
             string sigAlgName = "";
-            if (bun.ut() || bun.uE())
+            if (bun.IsTls12() || bun.IsTls13())
             {
                 int sigScheme = reader.ReadInt16();
-                if (bun.uE())
-                    bun.iiu = sigScheme;
+                if (bun.IsTls13())
+                    bun.PeerSignatureScheme = sigScheme;
                 else
                     sigAlgName = IT(sigScheme);
                 if (bvj)
-                    LogMessage("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
+                    LogMessage("CertificateVerify SignatureScheme:" + HostNameMatcher.SchemeName(sigScheme));
             }
             byte[] signature = reader.ReadBytes(reader.ReadInt16());
             cQ("signature", signature);
             byte[] handshakeData = pt();
             cQ("data for h2 : hsMessages", handshakeData);
-            bool isRsa = bun.iin.vm() == 1;
+            bool isRsa = bun.PeerCertificate.KeyType() == 1;
             // Fallback when no scheme was sent: RSA uses MD5SHA1 and others SHA1, unless iio
             // selects SHA256 (1) or SHA384 (2) for RSA.
             if (sigAlgName.Length == 0)
             {
                 sigAlgName = (isRsa ? "MD5SHA1" : "SHA1");
-                if (isRsa && bun.iio == 1)
+                if (isRsa && bun.PrfHashId == 1)
                     sigAlgName = "SHA256";
-                if (isRsa && bun.iio == 2)
+                if (isRsa && bun.PrfHashId == 2)
                     sigAlgName = "SHA384";
             }
             byte[] toVerify = null;
-            // Here R builds the input from iil and the transcript. It is not logged, unlike the
+            // Here R builds the input from MasterSecret and the transcript. It is not logged, unlike the
             // hashed forms.
-            if (bun.uQ())
+            if (bun.IsSsl3())
             {
-                toVerify = R(null, bun.iil, handshakeData);
+                toVerify = R(null, bun.MasterSecret, handshakeData);
             }
             else
             {
-                if (bun.uE())
+                if (bun.IsTls13())
                 {
-                    // With uE the scheme stored above names the algorithm and replaces any
+                    // With IsTls13 the scheme stored above names the algorithm and replaces any
                     // sigAlgName chosen from the fallback.
-                    sigAlgName = HostNameMatcher.v(bun.iiu);
-                    toVerify = bun.r(handshakeData, false);
+                    sigAlgName = HostNameMatcher.SchemeHash(bun.PeerSignatureScheme);
+                    toVerify = bun.BuildCertificateVerifyContent(handshakeData, false);
                 }
                 else
                 {
-                    var hashAlgorithm = HashFactory.I(sigAlgName);
+                    var hashAlgorithm = HashFactory.CreateHash(sigAlgName);
                     toVerify = hashAlgorithm.ComputeHash(handshakeData);
                 }
                 cQ("toVerify", toVerify);
             }
-            if (!bun.Ay(toVerify, signature, sigAlgName))
+            if (!bun.VerifyCertificateVerify(toVerify, signature, sigAlgName))
             {
                 ReportSslStatus("Could not validate client certificate verify message");
                 throw new ApiException(276, "Could not verify certificate verify signature");
@@ -163,7 +163,7 @@ namespace CloudStorage
             if (buo != 1)
                 await IV("ServerKeyExchange");
 
-            int keyExchangeType = bun.iir.J.M();
+            int keyExchangeType = bun.ReadState.Suite.GetKeyExchangeKind();
             switch (keyExchangeType)
             {
                 case 1:
@@ -198,7 +198,7 @@ namespace CloudStorage
             // that length.
             byte extensionsLength = reader.ReadUInt8();
             remainingLength--;
-            bun.iiv = reader.ReadBytes(extensionsLength);
+            bun.CertificateRequestContext = reader.ReadBytes(extensionsLength);
             remainingLength -= extensionsLength;
             ByteReader extensionReader = new ByteReader();
             while (remainingLength > 0)
@@ -258,8 +258,8 @@ namespace CloudStorage
                         await c(109, "No matching signature scheme.");
                     }
                     if (bvj)
-                        LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(selectedScheme));
-                    bun.Q = selectedScheme;
+                        LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(selectedScheme));
+                    bun.LocalSignatureScheme = selectedScheme;
                 }
                 else
                 {
@@ -268,7 +268,7 @@ namespace CloudStorage
             }
             // State 3 then lets OnCertificate accept the server certificate.
             buo = 3;
-            bun.x = true;
+            bun.CertificateRequested = true;
         }
 
         public async global::System.Threading.Tasks.Task OnCertificateRequest(ByteReader reader, int index)
@@ -288,22 +288,22 @@ namespace CloudStorage
             }
             int extensionLength = reader.ReadInt16();
             reader.ReadBytes(extensionLength);
-            bun.x = true;
+            bun.CertificateRequested = true;
         }
 
         public async global::System.Threading.Tasks.Task OnServerEcdhKeyExchange(ByteReader reader, int index)
         {
-            HandshakeHashContext group = HandshakeHashContext.W();
+            HandshakeHashContext group = HandshakeHashContext.CreateEcdh();
             int startPosition = reader.GetPosition();
             byte curveType = reader.ReadUInt8();
             if (curveType == 3)
             {
                 int namedCurve = reader.ReadInt16() & 65535;
-                ReportSslStatus("Selected Group: " + HostNameMatcher.l(namedCurve));
+                ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(namedCurve));
                 byte[] pointBytes = reader.ReadBytes(reader.ReadUInt8() & 255);
                 EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
-                ecParams.C(namedCurve, false);
-                ecParams.uj(pointBytes);
+                ecParams.SelectGroup(namedCurve, false);
+                ecParams.SetPeerKey(pointBytes);
                 pointBytes = null;
                 ecParams = null;
             }
@@ -316,11 +316,11 @@ namespace CloudStorage
             int endPosition = reader.GetPosition();
             int length = endPosition - startPosition;
             byte[] publicKey = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.fp())
+            if (!bun.ReadState.Suite.IsAnonymous())
             {
                 bool useSha2 = false;
-                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-                if (bun.ut())
+                string hashName = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+                if (bun.IsTls12())
                 {
                     int hashValue = reader.ReadUInt8();
                     // Packs the hash byte (high) and signature byte (low) into one code; e.g. 0x08
@@ -358,25 +358,25 @@ namespace CloudStorage
                     {
                         // An unknown code is only logged; hashName keeps its earlier default and
                         // verification still runs with it.
-                        ReportSslStatus("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(sigAlgCode));
+                        ReportSslStatus("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(sigAlgCode));
                     }
                 }
                 await S(publicKey, reader, hashName, useSha2);
                 hashName = null;
             }
-            bun.j = group;
+            bun.KeyAgreement = group;
         }
 
         public async global::System.Threading.Tasks.Task OnServerDhKeyExchange(ByteReader reader, int index)
         {
-            HandshakeHashContext dhParams = HandshakeHashContext.H();
+            HandshakeHashContext dhParams = HandshakeHashContext.CreateServerDh();
             int startPosition = reader.GetPosition();
-            dhParams.e(reader.ReadBytes(reader.ReadInt16()));
-            dhParams.v(reader.ReadBytes(reader.ReadInt16()));
-            dhParams.uj(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetPrime(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetGenerator(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.SetPeerKey(reader.ReadBytes(reader.ReadInt16()));
             // p is a byte array, so Length * 8 is its bit size; e.g. 128 bytes gives 1024 bits,
             // which passes. bvg skips the check.
-            if (!bvg && dhParams.p().Length * 8 < 1024)
+            if (!bvg && dhParams.GetPrime().Length * 8 < 1024)
             {
                 // An alert is sent before throwing so the peer learns why the handshake stopped.
                 await cM(2, 47);
@@ -387,18 +387,18 @@ namespace CloudStorage
             // the bytes passed to S.
             int length = endPosition - startPosition;
             byte[] signature = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.fp())
+            if (!bun.ReadState.Suite.IsAnonymous())
             {
-                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-                if (bun.ut())
+                string hashName = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+                if (bun.IsTls12())
                 {
                     int hashCode = reader.ReadInt16();
                     // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio
                     // is 2, before the explicit code overrides it.
-                    if (bun.iir.J.fO())
+                    if (bun.ReadState.Suite.UsesRsaAuthentication())
                     {
                         hashName = "SHA256";
-                        if (bun.iio == 2)
+                        if (bun.PrfHashId == 2)
                             hashName = "SHA384";
                     }
                     // 16-bit hash/signature pairs: the high byte is the hash (2 = SHA1 up to 6 =
@@ -415,13 +415,13 @@ namespace CloudStorage
                         hashName = "SHA512";
                     else
                     {
-                        ReportSslStatus("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                        ReportSslStatus("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(hashCode));
                     }
                 }
                 await S(signature, reader, hashName, false);
                 hashName = null;
             }
-            bun.j = dhParams;
+            bun.KeyAgreement = dhParams;
         }
     }
 

@@ -7,7 +7,7 @@ namespace CloudStorage {
 
 		private byte[] ProtectRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
 			// Which builder runs depends on PreviousContext, not on the context that is passed in.
-			if (PreviousContext.uX()) {
+			if (PreviousContext.IsTls10To12()) {
 				return (BuildAeadRecord(context, data, offset, length, sequence, contentType));
 			} else {
 				return (BuildMacRecord(context, data, offset, length, sequence, contentType));
@@ -18,17 +18,17 @@ namespace CloudStorage {
 			// Reserves 13 bytes ahead of the payload for the fields written before it.
 			ByteReader record = new ByteReader(13 + length);
 			record.WriteUInt64(sequence);
-			record.WriteByte((byte)(contentType));
-			record.WriteInt16(PreviousContext.iij);
+			record.WriteByte(contentType);
+			record.WriteInt16(PreviousContext.Version);
 			record.WriteUInt16(length);
 			record.Write(data, offset, length);
-			return (context.J.x(record.ToArray()));
+			return (context.Suite.ComputeMac(record.ToArray()));
 		}
 
 		private byte[] BuildMacRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
-			CipherSuiteNames suite = context.J;
-			byte[] secret = suite.fC();
-			byte[] innerPad = suite.fG();
+			CipherSuiteNames suite = context.Suite;
+			byte[] secret = suite.GetMacKey();
+			byte[] innerPad = suite.GetPad1();
 			// Capacity is the sum of what is written below, in order: secret, inner pad, 8 for the
 			// sequence, 1 for the type, 2 for the length, then the data. A 20-byte secret, 40-byte
 			// pad and 100 data bytes give 171.
@@ -36,28 +36,28 @@ namespace CloudStorage {
 			input.Write(secret);
 			input.Write(innerPad);
 			input.WriteUInt64(sequence);
-			input.WriteByte((byte)(contentType));
+			input.WriteByte(contentType);
 			input.WriteUInt16(length);
 			input.Write(data, offset, length);
-			string hashName = suite.fI();
+			string hashName = suite.GetMacHash();
 			byte[] innerHash = ComputeHashBytes(hashName, input.ToArray());
-			byte[] outerInput = HostNameMatcher.K(secret, suite.fv(), innerHash);
+			byte[] outerInput = HostNameMatcher.Concat(secret, suite.GetPad2(), innerHash);
 			return (ComputeHashBytes(hashName, outerInput));
 		}
 
 		private static byte[] ComputeHashBytes(string hashName, byte[] data) {
-			System.Security.Cryptography.HashAlgorithm hash = HashFactory.I(hashName);
+			System.Security.Cryptography.HashAlgorithm hash = HashFactory.CreateHash(hashName);
 			return (hash.ComputeHash(data));
 		}
 
 		private byte[] ComputeVerifyData(byte[] handshakeHash, string hashName) {
-			byte[] result = HostNameMatcher.K(SecurityContext.C, SecurityContext.iim, handshakeHash);
+			byte[] result = HostNameMatcher.Concat(SecurityContext.ClientRandom, SecurityContext.ServerRandom, handshakeHash);
 			result = CreateHashAlgorithm(hashName).ComputeHash(result);
-			return (SecurityContext.o(result));
+			return (SecurityContext.Sign(result));
 		}
 
 		private byte[] GenerateRandomBytes() {
-			return (HashFactory.mm(32));
+			return (HashFactory.RandomBytes(32));
 		}
 
 		private void ClearBuffer(byte[] buffer) {
@@ -145,7 +145,7 @@ namespace CloudStorage {
 			// other readers while it is written.
 			if (!(File.Exists(KeyLogFile))) File.Create(KeyLogFile).Close();
 			FileStream stream = File.Open(KeyLogFile, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
-			byte[] line = StringUtil2.Vu(((label + " ") + (StringUtil2.VW(clientRandom)) + " " + (StringUtil2.VW(secret)) + "\n"));
+			byte[] line = StringUtil2.RawBytes(((label + " ") + (StringUtil2.HexString(clientRandom)) + " " + (StringUtil2.HexString(secret)) + "\n"));
 			stream.Write(line,0,line.Length);
 			stream.Close();
 		}
@@ -166,10 +166,10 @@ namespace CloudStorage {
 		internal static byte[] ParseSignatureAlgorithmList(string value) {
 			// Entries that are not exactly two dash-separated parts, or that name an unknown hash
 			// or signature, are dropped rather than rejected.
-			string[] entries = StringUtil2.J(value, ",", true, true);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, true);
 			ByteBuffer3 result = new ByteBuffer3();
 			for (int index = 0; index < entries.Length; index++) {
-				string[] parts = StringUtil2.J(entries[index], "-", true, true);
+				string[] parts = StringUtil2.SplitBy(entries[index], "-", true, true);
 				if (parts.Length == 2) {
 					int hashCode = -1;
 					int signatureCode = -1;
@@ -191,7 +191,7 @@ namespace CloudStorage {
 					if ((hashCode >= 0) && (signatureCode >= 0)) {
 						// Each accepted entry adds two bytes, hash then signature, so "sha256-rsa"
 						// adds {4, 1} and "all-all" adds {255, 255}.
-						result.J(new byte[] {(byte)(hashCode), (byte)(signatureCode)});
+						result.Put(new byte[] {(byte)(hashCode), (byte)(signatureCode)});
 					}
 				}
 			}
@@ -218,7 +218,7 @@ namespace CloudStorage {
 			text.Append("Cipher Suites:\r\n    ");
 			for (int index = 0; index < suites.Length; index++) {
 				if (index > 0) text.Append(";\r\n    ");
-				text.Append(CipherSuiteNames.K(suites[index]));
+				text.Append(CipherSuiteNames.GetNameOrCode(suites[index]));
 			}
 			return (text.GetText());
 		}
@@ -246,7 +246,7 @@ namespace CloudStorage {
 				default: {
 					// Masks to the low 16 bits before the TLS1.3 check, so 0x10304 is tested as
 					// 0x0304.
-					if (TlsContext.a((short)((version)&(65535)))) {
+					if (TlsContext.IsTls13Version((short)((version)&(65535)))) {
 						text.Append("TLS1.3");
 					} else {
 						text.Append(("Unknown (" + (version.ToString()) + ")"));
@@ -282,7 +282,7 @@ namespace CloudStorage {
 			for (int index = 0; index < data.Length; index++) {
 				// Each byte prints as two hex digits and a space; bytes below 32 or above 126 show
 				// as '.' in the text column, and a row is flushed every 16 bytes.
-				text += hexDigits[(((int)(((byte)(data[index])))&(240))) >> 4].ToString() + hexDigits[data[index] & 15].ToString() + " ";
+				text += hexDigits[((data[index] & (240))) >> 4].ToString() + hexDigits[data[index] & 15].ToString() + " ";
 				if (data[index] < 32 || data[index] > 126) {
 					ascii += ".";
 				} else {
@@ -370,9 +370,9 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			for (int index = 0; index < entries.Length; index++) {
-				string[] parts = StringUtil2.J(entries[index], "-", true, false);
+				string[] parts = StringUtil2.SplitBy(entries[index], "-", true, false);
 				if (parts.Length != 2) {
 					throw new ApiException(202, "Invalid TLS12SignatureAlgorithms value '" + entries[index] + "'.");
 				}
@@ -391,7 +391,7 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			for (int index = 0; index < entries.Length; index++) {
 				if (!"rsa_pss_sha256,rsa_pss_sha384,rsa_pss_sha512,rsa_pkcs1_sha256,rsa_pkcs1_sha384,rsa_pkcs1_sha512,ecdsa_secp256r1_sha256,ecdsa_secp384r1_sha384,ecdsa_secp521r1_sha512,ed25519,ed448".Contains(entries[index])) {
 					throw new ApiException(202, "Invalid TLS13SignatureAlgorithms value '" + entries[index] + "'.");
@@ -404,7 +404,7 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			// The non-TLS1.3 list accepts only the three ecdhe_secp curves.
 			string allowed = isTls13 ? "ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192" : "ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1";
 			for (int index = 0; index < entries.Length; index++) {

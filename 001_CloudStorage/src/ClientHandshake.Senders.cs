@@ -29,10 +29,10 @@ namespace CloudStorage {
 						// The record version comes from the pending context when one exists, and
 						// otherwise from the active one. An alert can therefore go out before any
 						// pending context has been set up.
-						RecordVersion = Owner.bun != null ? Owner.bun.iij : Owner.bum.iij;
+						RecordVersion = Owner.bun != null ? Owner.bun.Version : Owner.bum.Version;
 						// Content type 21 is the TLS alert record type. The alert is written as a
 						// raw record, not wrapped as a handshake message.
-						awaiter = Owner.x((byte)21, RecordVersion, Message).GetAwaiter();
+						awaiter = Owner.x(21, RecordVersion, Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
 							Awaiter = awaiter;
@@ -81,7 +81,7 @@ namespace CloudStorage {
 					// through the same shared awaiter, so the branch does not need to be known on
 					// resume.
 					if (state != 0 && state != 1 && state != 2) {
-						FlightType = Owner.bun.iir.J.M();
+						FlightType = Owner.bun.ReadState.Suite.GetKeyExchangeKind();
 						switch (FlightType) {
 						case 5:
 						case 6:
@@ -113,7 +113,7 @@ namespace CloudStorage {
 							awaiter.GetResult();
 							break;
 						case 2:
-							if (Owner.bun.Vd()) {
+							if (Owner.bun.IsExportSuite()) {
 								awaiter = Owner.pL().GetAwaiter();
 								if (!awaiter.IsCompleted) {
 									state = this.State = 0;
@@ -165,22 +165,22 @@ namespace CloudStorage {
 						Message = this.Owner.ja(13);
 						// A null context is written as length 0 with no bytes. It is never written
 						// as a missing field.
-						this.SigAlgsLength = this.Owner.bun.iiv != null ? this.Owner.bun.iiv.Length : 0;
+						this.SigAlgsLength = this.Owner.bun.CertificateRequestContext != null ? this.Owner.bun.CertificateRequestContext.Length : 0;
 						Message.WriteUInt8(this.SigAlgsLength);
-						if (this.SigAlgsLength > 0) Message.Write(this.Owner.bun.iiv);
+						if (this.SigAlgsLength > 0) Message.Write(this.Owner.bun.CertificateRequestContext);
 						ListMessage = new ByteReader();
 						// 13 is the extension type. The two lengths that follow differ by the
 						// two-byte inner length field. With 3 names, for example, the outer length
 						// is 8 and the list length is 6.
 						ListMessage.WriteUInt16(13);
-						AlgorithmNames = StringUtil2.J(this.Owner.bvr, ",", true, false);
+						AlgorithmNames = StringUtil2.SplitBy(this.Owner.bvr, ",", true, false);
 						ListMessage.WriteUInt16(AlgorithmNames.Length * 2 + 2);
 						ListMessage.WriteUInt16(AlgorithmNames.Length * 2);
 						Index = 0;
 						for (; Index < AlgorithmNames.Length; Index++) {
 							// Each name maps to a two-byte code. The lengths above assume exactly
 							// two bytes per name.
-							ListMessage.WriteUInt16(HostNameMatcher.D(AlgorithmNames[Index]));
+							ListMessage.WriteUInt16(HostNameMatcher.SchemeCode(AlgorithmNames[Index]));
 						}
 						// The extension block gets its own two-byte length, written before the
 						// block itself.
@@ -244,13 +244,13 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						this.HashContext = HandshakeHashContext.g();
-						this.HashContext.l(Owner.bun.iir.J.fx(), Owner.bvh, false);
+						this.HashContext = HandshakeHashContext.CreateDh();
+						this.HashContext.UseNamedGroup(Owner.bun.ReadState.Suite.IsExport(), Owner.bvh, false);
 						// Each of prime, generator and public value is written with a two-byte
 						// length. The +6 in the capacity covers those three prefixes.
-						Prime = CryptoUtils.F(this.HashContext.p());
-						Generator = this.HashContext.r();
-						PublicKey = CryptoUtils.F(this.HashContext.uc());
+						Prime = CryptoUtils.StripLeadingZeros(this.HashContext.GetPrime());
+						Generator = this.HashContext.GetGenerator();
+						PublicKey = CryptoUtils.StripLeadingZeros(this.HashContext.GetPublicKey());
 						ParamsMessage = new ByteReader(Prime.Length + Generator.Length + PublicKey.Length + 6);
 						ParamsMessage.WriteUInt16(Prime.Length);
 						ParamsMessage.Write(Prime);
@@ -261,20 +261,20 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						// Suites for which fp holds send the parameters unsigned.
-						if (!Owner.bun.iir.J.fp()) {
-							UseMd5Sha1 = Owner.bun.iir.J.fO();
+						// Suites for which IsAnonymous holds send the parameters unsigned.
+						if (!Owner.bun.ReadState.Suite.IsAnonymous()) {
+							UseMd5Sha1 = Owner.bun.ReadState.Suite.UsesRsaAuthentication();
 							HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
-							// When ut holds, a signature-algorithm identifier goes before the
+							// When IsTls12 holds, a signature-algorithm identifier goes before the
 							// signature. sha256 or sha384 replaces sha1 only for RSA-signed
 							// suites, where iio is 1 or 2. DSA suites always use sha1.
-							if (Owner.bun.ut()) {
+							if (Owner.bun.IsTls12()) {
 								SigHashName = "sha1";
-								if (UseMd5Sha1 && Owner.bun.iio == 1) {
+								if (UseMd5Sha1 && Owner.bun.PrfHashId == 1) {
 									SigHashName = "sha256";
 									HashName = "SHA256";
 								}
-								if (UseMd5Sha1 && Owner.bun.iio == 2) {
+								if (UseMd5Sha1 && Owner.bun.PrfHashId == 2) {
 									SigHashName = "sha384";
 									HashName = "SHA384";
 								}
@@ -292,7 +292,7 @@ namespace CloudStorage {
 						// Stores the key context on the pending state before the send. Later steps
 						// can then derive the shared secret even if the send completes
 						// asynchronously.
-						Owner.bun.j = this.HashContext;
+						Owner.bun.KeyAgreement = this.HashContext;
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -358,12 +358,12 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						RsaParams = CryptoUtils.Vu();
-						Modulus = CryptoUtils.F(RsaParams.Modulus);
-						Exponent = CryptoUtils.F(RsaParams.Exponent);
+						RsaParams = CryptoUtils.CreateExportRsaKey();
+						Modulus = CryptoUtils.StripLeadingZeros(RsaParams.Modulus);
+						Exponent = CryptoUtils.StripLeadingZeros(RsaParams.Exponent);
 						// Hands the generated key to the pending state before anything is sent, so
 						// the matching private key is available to decrypt the reply.
-						Owner.bun.v(RsaParams);
+						Owner.bun.SetTemporaryRsaKey(RsaParams);
 						ParamsMessage = new ByteReader(Modulus.Length + Exponent.Length + 4);
 						ParamsMessage.WriteUInt16(Modulus.Length);
 						ParamsMessage.Write(Modulus);
@@ -372,15 +372,15 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						UseMd5Sha1 = Owner.bun.iir.J.fO();
+						UseMd5Sha1 = Owner.bun.ReadState.Suite.UsesRsaAuthentication();
 						HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
-						if (Owner.bun.ut()) {
+						if (Owner.bun.IsTls12()) {
 							SigHashName = "sha1";
-							if (UseMd5Sha1 && Owner.bun.iio == 1) {
+							if (UseMd5Sha1 && Owner.bun.PrfHashId == 1) {
 								SigHashName = "sha256";
 								HashName = "SHA256";
 							}
-							if (UseMd5Sha1 && Owner.bun.iio == 2) {
+							if (UseMd5Sha1 && Owner.bun.PrfHashId == 2) {
 								SigHashName = "sha384";
 								HashName = "SHA384";
 							}
@@ -447,7 +447,7 @@ namespace CloudStorage {
 						Message.WriteUInt8(2);
 						Message.WriteUInt8(1);
 						Message.WriteUInt8(2);
-						if (Owner.bun.ut()) {
+						if (Owner.bun.IsTls12()) {
 							Bytes = ClientHandshake.IO("sha256-rsa,sha1-dsa");
 							Message.WriteUInt16(Bytes.Length);
 							Message.Write(Bytes);
@@ -455,7 +455,7 @@ namespace CloudStorage {
 						}
 
 						CaSource = new ChainVerifier();
-						CaList = CaSource.x();
+						CaList = CaSource.RootNames();
 						// Remembers where the two-byte total length sits. A zero is written there
 						// first and patched once the list has been sized.
 						LengthOffset = Message.GetPosition();
@@ -531,7 +531,7 @@ namespace CloudStorage {
 					if (state != 0) {
 						Message = new ByteReader();
 						Message.WriteUInt8(1);
-						awaiter = this.Owner.x((byte)20, this.Owner.bun.iij, this.Message).GetAwaiter();
+						awaiter = this.Owner.x(20, this.Owner.bun.Version, this.Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
 							Awaiter = awaiter;
@@ -548,10 +548,10 @@ namespace CloudStorage {
 					// When buk holds, the new write cipher is kept in bus and seeded with bux.
 					// Otherwise it is installed through IB.
 					if (Owner.buk) {
-						Owner.bus = Owner.bun.VG();
-						Owner.bus.H(Owner.bux);
+						Owner.bus = Owner.bun.ToSession();
+						Owner.bus.SetHost(Owner.bux);
 					} else {
-						Owner.IB(Owner.bun.VG());
+						Owner.IB(Owner.bun.ToSession());
 					}
 					// The pending state becomes the active one unless buk holds and an active
 					// state already exists. In either case, the active state takes over the
@@ -559,8 +559,8 @@ namespace CloudStorage {
 					if (!Owner.buk || Owner.bum == null) {
 						Owner.bum = Owner.bun;
 					}
-					Owner.bum.c = Owner.bun.c;
-					Owner.bum.c.v();
+					Owner.bum.WriteState = Owner.bun.WriteState;
+					Owner.bum.WriteState.Activate();
 					Owner.ReportSslStatus("ChangeCipherSpec message sent. Switching write context");
 				} catch (System.Exception ex) {
 					this.State = -2;
@@ -591,16 +591,16 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						PreMasterSecret = HashFactory.mm(48);
+						PreMasterSecret = HashFactory.RandomBytes(48);
 						// The first two bytes carry the offered version, high byte first. For
 						// example, 0x0303 gives 03 03.
-						PreMasterSecret[0] = (byte)(Owner.bun.iik >> 8);
-						PreMasterSecret[1] = (byte)(Owner.bun.iik & 0xFF);
+						PreMasterSecret[0] = (byte)(Owner.bun.OfferedVersion >> 8);
+						PreMasterSecret[1] = (byte)(Owner.bun.OfferedVersion & 0xFF);
 						// The secret is given to Iy before encryption and to Ia only after the
 						// send has completed. Keep this order.
 						Owner.Iy(PreMasterSecret);
 						Message = Owner.ja(16);
-						Owner.bun.v(PreMasterSecret, Message);
+						Owner.bun.WriteEncryptedPreMaster(PreMasterSecret, Message);
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -657,7 +657,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0 && state != 1 && state != 2) {
-						KeyExchangeType = Owner.bun.c.J.M();
+						KeyExchangeType = Owner.bun.WriteState.Suite.GetKeyExchangeKind();
 						int nextState;
 						if (KeyExchangeType == 1 || KeyExchangeType == 2) {
 							awaiter = Owner.CJ().GetAwaiter();
@@ -711,7 +711,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						VerifyData = HashSource.l(true);
+						VerifyData = HashSource.GetFinishedLabel(true);
 						Message = Owner.ja(20);
 						Owner.bvz = Owner.f(HashSource, VerifyData, true);
 						Message.Write(Owner.bvz);
@@ -770,22 +770,22 @@ namespace CloudStorage {
 						// When bvp holds, a one-byte-length context comes first, and each
 						// certificate is followed by a two-byte zero.
 						if (Owner.bvp) {
-							Message.WriteUInt8(Owner.bun.iiv == null ? 0 : Owner.bun.iiv.Length);
-							if (Owner.bun.iiv != null) {
-								Message.Write(Owner.bun.iiv);
+							Message.WriteUInt8(Owner.bun.CertificateRequestContext == null ? 0 : Owner.bun.CertificateRequestContext.Length);
+							if (Owner.bun.CertificateRequestContext != null) {
+								Message.Write(Owner.bun.CertificateRequestContext);
 							}
 						}
 
 						if (Owner.bur == null) {
 							Message.WriteUInt24(0);
-							if (Owner.bun.M && Owner.bun.x) {
+							if (Owner.bun.IsClient && Owner.bun.CertificateRequested) {
 								Owner.ReportSslStatus("Client certificate is not specified.");
 							}
 						} else {
 							ChainMessage = new ByteReader();
 							Chain = null;
 							try {
-								Chain = Owner.bur.l(Owner.bvl);
+								Chain = Owner.bur.Chain(Owner.bvl);
 							} catch (ApiException error) {
 								ChainError = error;
 								Owner.RaiseAlert(0x117, "Could not get certificate chain for our certificate");
@@ -804,7 +804,7 @@ namespace CloudStorage {
 									break;
 								}
 
-								CertBytes = Chain[Index].pj();
+								CertBytes = Chain[Index].Encoded();
 								// Null or empty encodings are skipped and add nothing to the
 								// length.
 								if (CertBytes != null && CertBytes.Length != 0) {
@@ -878,30 +878,30 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						EcdhParams = (EcdhKeyExchange)Owner.bun.j;
-						EcdhParams.n();
-						PublicKey = EcdhParams.uc();
+						EcdhParams = (EcdhKeyExchange)Owner.bun.KeyAgreement;
+						EcdhParams.NewKeyPair();
+						PublicKey = EcdhParams.GetPublicKey();
 						ParamsMessage = new ByteReader();
 						// Curve type 3, then a two-byte curve id, then the point with a one-byte
 						// length. This layout limits the point to 255 bytes.
 						ParamsMessage.WriteUInt8(3);
-						ParamsMessage.WriteUInt16(EcdhParams.D());
+						ParamsMessage.WriteUInt16(EcdhParams.GetCurveGroup());
 						ParamsMessage.WriteUInt8(PublicKey.Length);
 						ParamsMessage.Write(PublicKey);
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						// Suites for which fp holds skip the signature. Otherwise MD5SHA1 is used
-						// unless ut holds.
-						if (!Owner.bun.iir.J.fp()) {
+						// Suites for which IsAnonymous holds skip the signature. Otherwise MD5SHA1 is used
+						// unless IsTls12 holds.
+						if (!Owner.bun.ReadState.Suite.IsAnonymous()) {
 							HashName = "MD5SHA1";
-							if (Owner.bun.ut()) {
+							if (Owner.bun.IsTls12()) {
 								// Hash codes are 4 for sha256, 5 for sha384 and 2 for sha1.
-								if (Owner.bun.iio == 1) {
+								if (Owner.bun.PrfHashId == 1) {
 									HashAlg = 4;
 									HashName = "sha256";
 								} else {
-									if (Owner.bun.iio == 2) {
+									if (Owner.bun.PrfHashId == 2) {
 										HashAlg = 5;
 										HashName = "sha384";
 									} else {
@@ -912,7 +912,7 @@ namespace CloudStorage {
 
 								// The signature code is 3 for suite type 11 and 1 for all others.
 								// These two bytes go before the signature length.
-								if (Owner.bun.iir.J.M() == 11) SigAlg = 3; else SigAlg = 1;
+								if (Owner.bun.ReadState.Suite.GetKeyExchangeKind() == 11) SigAlg = 3; else SigAlg = 1;
 								Message.WriteUInt8(HashAlg);
 								Message.WriteUInt8(SigAlg);
 							}

@@ -16,14 +16,14 @@ namespace CloudStorage
             // Reads exponentLength - modulusLength bytes starting at modulusLength, the span
             // between the two positions taken before and after the key fields.
             byte[] exponentBytes = input.CopyRange(modulusLength, exponentLength - modulusLength);
-            string hashAlgorithm = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-            if (bun.ut())
+            string hashAlgorithm = bun.ReadState.Suite.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
+            if (bun.IsTls12())
             {
                 int hashCode = input.ReadInt16();
-                if (bun.iir.J.fO())
+                if (bun.ReadState.Suite.UsesRsaAuthentication())
                 {
                     hashAlgorithm = "SHA256";
-                    if (bun.iio == 2)
+                    if (bun.PrfHashId == 2)
                     {
                         hashAlgorithm = "SHA384";
                     }
@@ -55,12 +55,12 @@ namespace CloudStorage
                 {
                     // An unknown code is only logged, and the default hash chosen earlier stays in
                     // effect.
-                    ReportSslStatus("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                    ReportSslStatus("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(hashCode));
                 }
             }
             await S(exponentBytes, input, hashAlgorithm, false);
             // The parameters are stored only after S has finished with the signed bytes.
-            bun.v(rsaParams);
+            bun.SetTemporaryRsaKey(rsaParams);
         }
 
         private async Task ServerHelloDoneProcessor(int sequence)
@@ -72,12 +72,12 @@ namespace CloudStorage
             pd();
             try
             {
-                if (bun.x)
+                if (bun.CertificateRequested)
                 {
                     await pX();
                 }
                 await pZ();
-                if (bun.x)
+                if (bun.CertificateRequested)
                 {
                     await Cq();
                 }
@@ -104,13 +104,13 @@ namespace CloudStorage
             }
             byte[] theirVerify = input.ReadBytes(verifyLength);
             cQ("theirVerify", theirVerify);
-            byte[] label = bum.l(false);
+            byte[] label = bum.GetFinishedLabel(false);
             cQ("label", label);
             byte[] ourVerify = f(bum, label, false);
             cQ("ourVerify", ourVerify);
             // On a mismatch, alert level 2 with description 40 is sent before the exception is
             // thrown.
-            if (!StringUtil2.mg(ourVerify, theirVerify))
+            if (!StringUtil2.BytesEqual(ourVerify, theirVerify))
             {
                 await cM(2, 40);
                 throw new ApiException(286, "Could not verify the Finished message received");
@@ -125,7 +125,7 @@ namespace CloudStorage
             {
                 await IV("ClientKeyExchange");
             }
-            int messageType = bun.iir.J.M();
+            int messageType = bun.ReadState.Suite.GetKeyExchangeKind();
             // Suite types 1 and 2, types 11 to 15, and all other types each build the key exchange
             // body in their own way.
             if (messageType == 1 || messageType == 2)
@@ -147,7 +147,7 @@ namespace CloudStorage
             string summary = "Negotiated SSL parameters:";
             summary += " Protocol: ";
             string protocolName = "";
-            short protocolVersion = bum.iij;
+            short protocolVersion = bum.Version;
             switch (protocolVersion)
             {
                 case 768:
@@ -172,41 +172,41 @@ namespace CloudStorage
                     break;
             }
             summary += protocolName;
-            CipherSuiteNames cipher = bum.iir.J;
-            // p() is multiplied by 8, so a 16 from p() is reported as 128.
-            summary = summary + " Cipher: " + cipher.v() + " Cipher strength: " + (cipher.p() * 8).ToString();
-            if (!cipher.fE())
+            CipherSuiteNames cipher = bum.ReadState.Suite;
+            // GetKeyLength() is multiplied by 8, so a 16 from GetKeyLength() is reported as 128.
+            summary = summary + " Cipher: " + cipher.GetCipherName() + " Cipher strength: " + (cipher.GetKeyLength() * 8).ToString();
+            if (!cipher.IsAead())
             {
-                summary = summary + " Hash: " + cipher.fI();
-                summary = summary + " Hash Strength: " + StringUtil2.mk(cipher.T(), 4);
+                summary = summary + " Hash: " + cipher.GetMacHash();
+                summary = summary + " Hash Strength: " + StringUtil2.ToHexBytes(cipher.GetMacLength(), 4);
             }
             string keyExchangeName = "";
             if (bvp)
             {
-                keyExchangeName = HostNameMatcher.l(bum.j.v());
+                keyExchangeName = HostNameMatcher.GroupName(bum.KeyAgreement.GetGroup());
             }
             else
             {
-                keyExchangeName = cipher.n();
+                keyExchangeName = cipher.GetKeyExchangeName();
             }
-            summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.VA().ToString();
+            summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.GetKeyExchangeBits().ToString();
             if (bvp)
             {
-                summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.q(bum.Q));
-                summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.q(bum.iiu));
+                summary = summary + " Local Signature scheme: " + (bum.LocalSignatureScheme == 0 ? "None" : HostNameMatcher.SchemeName(bum.LocalSignatureScheme));
+                summary = summary + " Remote Signature scheme: " + (bum.PeerSignatureScheme == 0 ? "None" : HostNameMatcher.SchemeName(bum.PeerSignatureScheme));
             }
-            CollectionUtil.j(bvy, "SSLNegotiatedVersion", protocolName);
-            CollectionUtil.j(bvy, "SSLNegotiatedCipher", cipher.v());
-            CollectionUtil.j(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
-            CollectionUtil.j(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
-            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
-            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedVersion", protocolName);
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipher", cipher.GetCipherName());
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipherSuite", cipher.GetSuiteName());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeySize", (cipher.GetKeyLength() * 8).ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchangeSize", bum.GetKeyExchangeBits().ToString());
             ReportSslStatus(summary);
             // State 10 means the handshake is finished. The transcript buffer is released because
             // it is no longer needed.
             bup = null;
             buo = 10;
-            bum.iiw = false;
+            bum.HelloRetried = false;
             await jy(null);
         }
 
@@ -238,12 +238,12 @@ namespace CloudStorage
             bun = Cd();
             ByteReader writer = new ByteReader();
             writer.WriteUInt16(0);
-            writer.WriteByte((byte)1);
-            bun.iik = CO();
-            writer.WriteInt16(bun.iik);
+            writer.WriteByte(1);
+            bun.OfferedVersion = CO();
+            writer.WriteInt16(bun.OfferedVersion);
             ReportSslStatus(Cf());
-            int[] cipherSuites = CipherSuiteNames.C(buz, bun.iik, bvg, buw, CharsetHolder.awi);
-            byte[] random = bun.J;
+            int[] cipherSuites = CipherSuiteNames.GetOfferedSuites(buz, bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
+            byte[] random = bun.SessionId;
             if (random == null)
             {
                 random = CharsetHolder.awa;
@@ -263,9 +263,9 @@ namespace CloudStorage
             // the hello always carries 16 zero bytes.
             for (int index2 = 0; index2 < 16; index2++)
             {
-                bun.C[index2] = 0;
+                bun.ClientRandom[index2] = 0;
             }
-            writer.Write(bun.C, 16, 16);
+            writer.Write(bun.ClientRandom, 16, 16);
             // The length written into the header leaves out the two header bytes themselves.
             int recordLength = writer.GetLength() - 2;
             // SSL 2 two-byte record header: the high bit set marks a header with no padding, and
@@ -286,20 +286,20 @@ namespace CloudStorage
             bvb = null;
             // The transcript and state are kept only on a TLS 1.3 retry whose state has not yet
             // been marked done. In every other case both start fresh.
-            if (!(bup != null && U()) || bun != null && !bun.iiw)
+            if (!(bup != null && U()) || bun != null && !bun.HelloRetried)
             {
                 bup = new ByteReader();
                 bun = Cd();
             }
-            bun.iik = CO();
+            bun.OfferedVersion = CO();
             // Outside TLS 1.3, the version offered is also taken as the negotiated version until
             // the server replies.
-            if (!bvp && !bun.iiw)
+            if (!bvp && !bun.HelloRetried)
             {
-                bun.iij = bun.iik;
+                bun.Version = bun.OfferedVersion;
             }
             // Under TLS 1.3, the suite list is built for 772 whatever version is offered.
-            N = CipherSuiteNames.C(buz, U() ? 772 : bun.iik, bvg, buw, CharsetHolder.awi);
+            N = CipherSuiteNames.GetOfferedSuites(buz, U() ? 772 : bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
             ReportSslStatus(Cf());
             ReportSslStatus(In(N));
             ByteReader writer = ph();
@@ -313,7 +313,7 @@ namespace CloudStorage
 
         private async Task ServerHelloSender(CryptoUtils parameters)
         {
-            bool isTls13 = CryptoUtils.a(parameters.iij);
+            bool isTls13 = CryptoUtils.IsTls13Version(parameters.Version);
             ByteReader writer = ja(2);
             if (isTls13)
             {
@@ -323,22 +323,22 @@ namespace CloudStorage
             }
             else
             {
-                writer.WriteInt16(parameters.iij);
+                writer.WriteInt16(parameters.Version);
             }
-            writer.Write(parameters.iim);
-            writer.WriteUInt8(parameters.J.Length);
-            writer.Write(parameters.J);
-            int cipherCode = parameters.iir.J.fW();
+            writer.Write(parameters.ServerRandom);
+            writer.WriteUInt8(parameters.SessionId.Length);
+            writer.Write(parameters.SessionId);
+            int cipherCode = parameters.ReadState.Suite.GetCode();
             writer.WriteUInt16(cipherCode);
             ByteReader extensions = new ByteReader();
             if (bvp)
             {
-                writer.WriteUInt8(parameters.iir.g());
+                writer.WriteUInt8(parameters.ReadState.GetCompression());
                 // Extension type 51 is key_share: a group code, then a length-prefixed public key.
                 extensions.WriteUInt16(51);
                 ByteReader keyShareWriter = new ByteReader();
-                keyShareWriter.WriteUInt16(parameters.j.v());
-                byte[] keyBytes = parameters.j.ut();
+                keyShareWriter.WriteUInt16(parameters.KeyAgreement.GetGroup());
+                byte[] keyBytes = parameters.KeyAgreement.GetKeyShare();
                 keyShareWriter.WriteUInt16(keyBytes.Length);
                 keyShareWriter.Write(keyBytes);
                 extensions.WriteUInt16(keyShareWriter.GetLength());
@@ -346,15 +346,15 @@ namespace CloudStorage
                 // The same buffer is reused for the supported_versions body once the key_share
                 // body has been copied out.
                 keyShareWriter.ResetBuffer();
-                keyShareWriter.WriteInt16(parameters.iij);
+                keyShareWriter.WriteInt16(parameters.Version);
                 extensions.WriteUInt16(43);
                 extensions.WriteUInt16(keyShareWriter.GetLength());
                 extensions.Write(keyShareWriter.ToArray());
             }
             else
             {
-                writer.WriteUInt8(parameters.iir.g());
-                if (CipherSuiteNames.e(cipherCode))
+                writer.WriteUInt8(parameters.ReadState.GetCompression());
+                if (CipherSuiteNames.IsEllipticCurveCode(cipherCode))
                 {
                     ByteReader groupWriter = new ByteReader();
                     for (int groupIndex = 0; groupIndex < buj.Length; groupIndex++)
@@ -362,7 +362,7 @@ namespace CloudStorage
                         groupWriter.WriteUInt8(buj[groupIndex]);
                     }
                     // Extension 11 carries the point formats from buj. It is sent only for suites
-                    // that e() accepts.
+                    // that IsEllipticCurveCode() accepts.
                     v(extensions, 11, groupWriter.ToArray(), 1);
                 }
             }

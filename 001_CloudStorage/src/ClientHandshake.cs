@@ -294,7 +294,7 @@ namespace CloudStorage
 		public CipherSuiteNames GetKeySchedule()
 		{
 			// PreviousContext must already be set, which happens on the first SwitchReadContext.
-			return PreviousContext.iir.J;
+			return PreviousContext.ReadState.Suite;
 		}
 		
 		public byte[] GetClientHandshakeSecret()
@@ -372,15 +372,15 @@ namespace CloudStorage
 		{
 			// PreviousContext is checked first and SecurityContext only as a fallback. Either one
 			// meeting the condition selects HashFactory.I.
-			bool useManagedHashFirst = (PreviousContext != null && PreviousContext.uX() && !PreviousContext.uQ() && !PreviousContext.ut());
+			bool useManagedHashFirst = (PreviousContext != null && PreviousContext.IsTls10To12() && !PreviousContext.IsSsl3() && !PreviousContext.IsTls12());
 			if (!useManagedHashFirst)
-				useManagedHashFirst = (SecurityContext != null && SecurityContext.uX() && !SecurityContext.uQ() && !SecurityContext.ut());
+				useManagedHashFirst = (SecurityContext != null && SecurityContext.IsTls10To12() && !SecurityContext.IsSsl3() && !SecurityContext.IsTls12());
 			
 			if (useManagedHashFirst) {
-				return HashFactory.I(algorithmName);
+				return HashFactory.CreateHash(algorithmName);
 			}
 			
-			return HashFactory.b(algorithmName);
+			return HashFactory.CreateHashAlgorithm(algorithmName);
 		}
 		
 		private void RaiseAlert(int e, string es)
@@ -409,23 +409,23 @@ namespace CloudStorage
 		{
 			if (callbacks != null) {
 				
-				// The host receives the default verdict (accept only when the status equals iie)
+				// The host receives the default verdict (accept only when the status equals ChainOk)
 				// and may overwrite accept[0] to change it.
 				bool[] accept = new bool[] {
-					validationStatus == HostNameMatcher.iie
+					validationStatus == HostNameMatcher.ChainOk
 				};
 				
-				if (validationStatus != HostNameMatcher.iie) {
+				if (validationStatus != HostNameMatcher.ChainOk) {
 					// A failing status code is prefixed in brackets so the host can see it next to
 					// the description.
-					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
+					validationDesc = "[" + StringUtil2.HexOf((int)validationStatus) + "] " + validationDesc;
 				}
 				
-				callbacks.FireSSLServerAuthentication(cert, leaf.po(), leaf.ph(), validationDesc, accept);
+				callbacks.FireSSLServerAuthentication(cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
-			// With no host callbacks, only a status equal to iie is accepted.
-			return validationStatus == HostNameMatcher.iie;
+			// With no host callbacks, only a status equal to ChainOk is accepted.
+			return validationStatus == HostNameMatcher.ChainOk;
 		}
 		
 		private void ReportClientHello(string sMsgToSend, string hexMsg, int[] arr, string[] strs, string[] strs2, string[] strs3)
@@ -439,16 +439,16 @@ namespace CloudStorage
 			if (clientEvents != null) {
 				
 				bool[] accept = new bool[] {
-					validationStatus == HostNameMatcher.iie
+					validationStatus == HostNameMatcher.ChainOk
 				};
 				
-				if (validationStatus != HostNameMatcher.iie) {
-					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
+				if (validationStatus != HostNameMatcher.ChainOk) {
+					validationDesc = "[" + StringUtil2.HexOf((int)validationStatus) + "] " + validationDesc;
 				}
-				clientEvents.s("", cert, leaf.po(), leaf.ph(), validationDesc, accept);
+				clientEvents.s("", cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
-			return validationStatus == HostNameMatcher.iie;
+			return validationStatus == HostNameMatcher.ChainOk;
 		}
 		
 		private void InitializeReceiveBuffer()
@@ -645,7 +645,7 @@ namespace CloudStorage
 		
 		internal byte[] ApplySequenceNumber(byte[] iv, long sequence)
 		{
-			byte[] nonce = StringUtil2.W(iv);
+			byte[] nonce = StringUtil2.CopyAll(iv);
 			for (int n = 0; n < 8; n++) {
 				// Each of the low 8 bytes of the sequence is XORed into the IV from the end, most
 				// significant first, so the IV must be at least 8 bytes long. For example,
@@ -676,7 +676,7 @@ namespace CloudStorage
 				return null;
 			}
 			byte contentType = buffer.GetByteAt(offset);
-			if (HostNameMatcher.b(contentType)) {
+			if (HostNameMatcher.IsContentType(contentType)) {
 				int length = buffer.GetUInt16At(offset + 3);
 				// The length at offset+3 excludes the header. For example, a length of 256 needs
 				// 261 bytes, and only then is the record returned as a view of exactly those
@@ -714,11 +714,11 @@ namespace CloudStorage
 			if (PreviousContext == null)
 				PreviousContext = SecurityContext;
 			// iir is shared before D copies the rest of SecurityContext.
-			PreviousContext.iir = SecurityContext.iir;
-			PreviousContext.iir.v();
+			PreviousContext.ReadState = SecurityContext.ReadState;
+			PreviousContext.ReadState.Activate();
 			ReportSslStatus("ChangeCipherSpec message received. Switching read context");
-			PreviousContext.D(SecurityContext);
-			PreviousContext.Vy();
+			PreviousContext.CopyFrom(SecurityContext);
+			PreviousContext.SetPrfHashId();
 		}
 		
 		// derives the TLS 1.3 client and server traffic secrets, the exporter secret
@@ -727,50 +727,50 @@ namespace CloudStorage
 		{
 			byte[] handshakeBytes = GetHandshakeBytes();
 			LogHexDump("data for h4, hsMessages", handshakeBytes);
-			byte[] h4 = PreviousContext.q(handshakeBytes);
+			byte[] h4 = PreviousContext.HashTranscript(handshakeBytes);
 			LogHexDump("h4", h4);
-			CipherSuiteNames hi = PreviousContext.p(useExplicitHash);
+			CipherSuiteNames hi = PreviousContext.GetFinishedSuite(useExplicitHash);
 			
 			// The three secrets must be derived before the keys and IVs below, because those are
 			// expanded from clientTrafficSecret and serverTrafficSecret. Key lengths come from
-			// hi.p() and IV lengths from hi.x().
-			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.V, h4, HostNameMatcher.iii);
+			// hi.GetKeyLength() and IV lengths from hi.GetIvLength().
+			clientTrafficSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			// Secrets go to the key log only when a log path has been set; an empty path turns
 			// logging off.
 			if (KeyLogFile.Length > 0)
-				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.C, clientTrafficSecret);
+				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, clientTrafficSecret);
 			LogHexDump("context.Tls13_ClientTrafficSecret", clientTrafficSecret);
 			
-			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.t, h4, HostNameMatcher.iii);
+			serverTrafficSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
-				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.C, serverTrafficSecret);
+				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, serverTrafficSecret);
 			LogHexDump("context.Tls13_ServerTrafficSecret", serverTrafficSecret);
 			
-			PreviousContext.iis = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.A, h4, HostNameMatcher.iii);
+			PreviousContext.ExporterSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
-				AppendToLog("EXPORTER_SECRET", PreviousContext.C, PreviousContext.iis);
-			LogHexDump("context.Tls13_ExportSecret", PreviousContext.iis);
-			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.iii);
-			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.O);
-			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.iii);
-			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.iit);
-			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.iii);
-			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.f);
-			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.iii);
-			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.W);
+				AppendToLog("EXPORTER_SECRET", PreviousContext.ClientRandom, PreviousContext.ExporterSecret);
+			LogHexDump("context.Tls13_ExportSecret", PreviousContext.ExporterSecret);
+			PreviousContext.ClientTrafficKey = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.ClientTrafficKey);
+			PreviousContext.ClientTrafficIv = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.GetIvLength(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.ClientTrafficIv);
+			PreviousContext.ServerTrafficKey = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.ServerTrafficKey);
+			PreviousContext.ServerTrafficIv = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.GetIvLength(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.ServerTrafficIv);
 		}
 		
 		private static ObjectList2 FilterSignatureSchemes(CertificateHandle certificate, string schemes)
 		{
-			string[] names = StringUtil2.J(schemes, ",", true, false);
+			string[] names = StringUtil2.SplitBy(schemes, ",", true, false);
 			int[] codes = new int[names.Length];
 			for (int n = 0; n < names.Length; n++) {
-				codes[n] = HostNameMatcher.D(names[n]);
+				codes[n] = HostNameMatcher.SchemeCode(names[n]);
 			}
 			ObjectList2 result = new ObjectList2();
 			int keyType = 0;
 			if (certificate != null) {
-				keyType = certificate.vm();
+				keyType = certificate.KeyType();
 			}
 			// Key type 1 keeps any of a fixed set of codes. Key types 3 and 4 keep only the code
 			// that matches the key's curve. A null certificate or any other key type yields an
@@ -790,7 +790,7 @@ namespace CloudStorage
 					}
 				}
 			} else if (keyType == 3) {
-				int curve = ((ServerKey)ChainValidator.S(certificate)).fco;
+				int curve = ChainValidator.EcKeyOf(certificate).CurveCode;
 				for (int n = 0; n < codes.Length; n++) {
 					int code = codes[n];
 					if (curve == 0 && code == 1027) {
@@ -802,7 +802,7 @@ namespace CloudStorage
 					}
 				}
 			} else if (keyType == 4) {
-				int curve = ((ServerKey)ChainValidator.n(certificate)).fco;
+				int curve = ChainValidator.EdKeyOf(certificate).CurveCode;
 				for (int n = 0; n < codes.Length; n++) {
 					int code = codes[n];
 					if (curve == 3 && code == 2055) {

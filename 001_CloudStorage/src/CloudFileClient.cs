@@ -257,11 +257,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetRangeText() 
   {
-    return base.R.GetText();
+    return base.byteRange.GetText();
   }
   public void SetRangeText(string value) 
   {
-    base.R.Set(value);
+    base.byteRange.Set(value);
   }
 
 
@@ -274,18 +274,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   public string GetResumableUploadState() 
   {
     if (nextPartNumber <= 0 || this.largeFileId.Length() == 0) return "";
-    rdf.CopyFrom(this.largeFileId);
-    rdf.Append("<#[|]#>");
-    rdf.Append(nextPartNumber);
+    scratchText.CopyFrom(this.largeFileId);
+    scratchText.Append("<#[|]#>");
+    scratchText.Append(nextPartNumber);
     // The URL and token are written only as a pair, so the setter sees either 2 or 4 fields.
     if (partUploadUrl.Length()  > 0 && this.partUploadAuthToken.Length() > 0)
     {
-      rdf.Append("<#[|]#>");
-      rdf.Append(partUploadUrl.GetText());
-      rdf.Append("<#[|]#>");
-      rdf.Append(this.partUploadAuthToken.GetText());
+      scratchText.Append("<#[|]#>");
+      scratchText.Append(partUploadUrl.GetText());
+      scratchText.Append("<#[|]#>");
+      scratchText.Append(this.partUploadAuthToken.GetText());
     }
-    return rdf.GetText();
+    return scratchText.GetText();
   }
   public void SetResumableUploadState(string value) 
   {
@@ -461,7 +461,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_cancel_large_file", url);
-    Jm("fileId", multipartFileId);
+    AddParam("fileId", multipartFileId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -479,7 +479,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void AddExtraParam(string name, string value) 
   {
-    this.Aj(extraParams, name, value, false);
+    this.SetNameValue(extraParams, name, value, false);
   }
 
 
@@ -488,9 +488,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     RequireValue(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
     RequireValue(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
 
-    QM(0);
-    base.QQ(this.applicationKeyId.GetText());
-    base.Qd(this.applicationKey.GetText());
+    SetAuthScheme(0);
+    base.SetAuthUser(this.applicationKeyId.GetText());
+    base.SetAuthPassword(this.applicationKey.GetText());
     // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
     // key id and key set just before are used instead.
     authContext = -1;
@@ -510,17 +510,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       ObjectList partList = new ObjectList();
-      rdf.Clear();
+      scratchText.Clear();
       // All parts are collected in pages of 1000, the maximum for a page, because
-      // b2_finish_large_file needs every part's SHA1 in a single call. rdf starts empty and
+      // b2_finish_large_file needs every part's SHA1 in a single call. scratchText starts empty and
       // carries the next part number between pages.
       do 
       {
-        ListPartsPage(multipartFileId, 1000, false, partList, rdf);
-      } while (rdf.Length() > 0);
+        ListPartsPage(multipartFileId, 1000, false, partList, scratchText);
+      } while (scratchText.Length() > 0);
 
       TextBuffer url = new TextBuffer();
       BuildApiUrl("b2_finish_large_file", url);
@@ -562,7 +562,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     WriteStringField("destinationBucketId", destBucketId, 2);
     this.WriteRaw("fileName", destFileName);
-    WriteStringField("range", base.R.GetText(), 2);
+    WriteStringField("range", base.byteRange.GetText(), 2);
 
     // REPLACE is sent only when copying metadata is enabled and there is something to send: a
     // content type, a modified time, or at least one entry. Otherwise the source's metadata is
@@ -600,7 +600,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     this.WriteRaw("largeFileId", multipartFileId);
     WriteInt("partNumber", partNumber);
-    WriteStringField("range", base.R.GetText(), 2);
+    WriteStringField("range", base.byteRange.GetText(), 2);
     HeaderWriter.EndObject();
     SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
@@ -635,13 +635,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/applicationKeyId");
-    rdf.Set(base.NodeText());
+    scratchText.Set(base.NodeText());
     // The new key id and the secret key are returned together as "id\nkey". Callers split the
     // result on the newline.
-    rdf.Append('\n');
+    scratchText.Append('\n');
     this.SetPath("/json/applicationKey");
-    rdf.Append(base.NodeText());
-    return rdf.GetText();
+    scratchText.Append(base.NodeText());
+    return scratchText.GetText();
   }
 
 
@@ -677,7 +677,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_key", url);
-    Jm("applicationKeyId", keyId);
+    AddParam("applicationKeyId", keyId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -690,8 +690,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_bucket", url);
-    Jm("accountId", accountInfo.p());
-    Jm("bucketId", bucketId);
+    AddParam("accountId", accountInfo.p());
+    AddParam("bucketId", bucketId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -706,7 +706,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       StringList fileIds = new StringList();
       TextBuffer url = new TextBuffer();
@@ -716,8 +716,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // sends no delete request.
       for (int i = fileIds.GetCount() - 1; !(i < 0); i--) 
       {
-        Jm("fileName", fileName);
-        Jm("fileId", fileIds.Get(i));
+        AddParam("fileName", fileName);
+        AddParam("fileId", fileIds.Get(i));
         SendTextRequest(url.GetText(), 1, "");
       }
     }
@@ -738,7 +738,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       B2FileInfo info = new B2FileInfo();
       TextBuffer url = new TextBuffer();
@@ -746,8 +746,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       BuildApiUrl("b2_delete_file_version", url);
       // b2_delete_file_version needs the file name as well as the id, so the name is looked up
       // from the id first.
-      Jm("fileName", info.T());
-      Jm("fileId", fileId);
+      AddParam("fileName", info.T());
+      AddParam("fileId", fileId);
       SendTextRequest(url.GetText(), 1, "");
     }
     finally
@@ -803,7 +803,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_download_file_by_id", url);
-    Jm("fileId", fileId);
+    AddParam("fileId", fileId);
     DownloadFile(url.GetText(), authToken.GetText());
   }
 
@@ -816,8 +816,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
-    Jm("accountId", accountInfo.p());
-    Jm("bucketId", bucketId);
+    AddParam("accountId", accountInfo.p());
+    AddParam("bucketId", bucketId);
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/buckets");
@@ -843,9 +843,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_download_authorization", url);
-    Jm("bucketId", allowedBucketId);
-    Jm("fileNamePrefix", allowedPrefix);
-    JJ("validDurationInSeconds", validityDuration); // Must not be 0.
+    AddParam("bucketId", allowedBucketId);
+    AddParam("fileNamePrefix", allowedPrefix);
+    AddParamInt("validDurationInSeconds", validityDuration); // Must not be 0.
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/authorizationToken");
@@ -879,8 +879,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_hide_file", url);
-    Jm("bucketId", bucketId);
-    Jm("fileName", fileName);
+    AddParam("bucketId", bucketId);
+    AddParam("fileName", fileName);
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/fileId");
@@ -894,14 +894,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_keys", url);
-    Jm("accountId", accountInfo.p());
-    U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
-    JV("startApplicationKeyId", this.keyPagingToken.GetText());
+    AddParam("accountId", accountInfo.p());
+    AddParamIntIf(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
+    AddParamIfSet("startApplicationKeyId", this.keyPagingToken.GetText());
     SendTextRequest(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
-    if (!base.m || this.keyPagingToken.Length() == 0)
+    if (!base.AccumulatePages || this.keyPagingToken.Length() == 0)
     {
       appKeys.Clear();
     }
@@ -921,8 +921,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
-    Jm("accountId", accountInfo.p());
-    JV("bucketId", accountInfo.U());
+    AddParam("accountId", accountInfo.p());
+    AddParamIfSet("bucketId", accountInfo.U());
     SendTextRequest(url.GetText(), 1, "");
 
     this.buckets.Clear();
@@ -972,7 +972,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void SendApiRequest(string httpMethod, string operation, string body) 
   {
-    int method = base.Y(httpMethod, 1);
+    int method = base.GetMethodCode(httpMethod, 1);
     // Only methods 1, 2 and 3 are accepted, matching the GET, POST and HEAD uses elsewhere in this
     // class.
     if (method != 1 && method != 3 && method != 2) throw new ServiceException(202, "HttpMethod must be GET, HEAD, or POST.");
@@ -980,15 +980,15 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
-    H(false, -1L, false);
+    PrepareRequest(false, -1L, false);
     this.SendTextRequest(url.GetText(), method, body, false);
     this.StoreResponseBody(requestBody, false);
 
     if (base.IsJsonContent())
     {
       TextBuffer response = new TextBuffer();
-      eb(response);
-      PV(response);
+      ReadBodyText(response);
+      OnResponseText(response);
     }
   }
 
@@ -1057,9 +1057,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // -1 disables the size check, so every upload goes through the simple path.
     if (!(SimpleUploadLimit == -1L))
     {
-      this.my();
+      this.ForgetUploadFile();
 
-      long size = eI(requestBody);
+      long size = GetUploadSize(requestBody);
       if (size > SimpleUploadLimit) 
       {
         // The large-file path ends with its own FinishLargeFile call and returns the final file
@@ -1071,7 +1071,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       // We are now committed to doing simple file upload.
       TextBuffer uploadUrl = new TextBuffer();
@@ -1079,24 +1079,24 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer encodedValue = new TextBuffer();
       GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
       encodedValue.AppendUrlEncoded(fileName);
-      this.q("X-Bz-File-Name", encodedValue.GetText());
-      base.er(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
+      this.AddHeader("X-Bz-File-Name", encodedValue.GetText());
+      base.SetRequestContentType(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
 
       // Set source last modified time from client modified time.
-      JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
+      AddHeaderIfSet("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
 
       FileInfoEntry entry = null;
       for (int i = 0; i < metadata.Count; i++) 
       {
         entry = (FileInfoEntry)metadata[i];
 
-        rdf.Set("X-Bz-Info-");
-        rdf.Append(entry.g());
+        scratchText.Set("X-Bz-Info-");
+        scratchText.Append(entry.g());
         encodedValue.Clear();
         // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
         // is.
         encodedValue.AppendUrlEncoded(entry.v());
-        this.q(rdf.GetText(), encodedValue.GetText());
+        this.AddHeader(scratchText.GetText(), encodedValue.GetText());
       }
 
       // This is 2 so that a rejected upload token is reported as 702 instead of clearing the main
@@ -1123,12 +1123,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       TextBuffer uploadUrl = new TextBuffer();
       TextBuffer uploadAuthToken = new TextBuffer();
       GetUploadUrl(multipartFileId, true, uploadUrl, uploadAuthToken);
-      base.S("X-Bz-Part-Number", partNumber);
+      base.AddHeaderInt("X-Bz-Part-Number", partNumber);
       authContext = 2;
       UploadSimple(uploadUrl.GetText(), uploadAuthToken.GetText(), false);
     }
@@ -1184,13 +1184,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void DownloadFile(string url, string token) 
   {
-    eG(rdf);
-    JY("Range", rdf.GetText());
+    FormatRangeHeader(scratchText);
+    AddHeaderIfSet("Range", scratchText.GetText());
     try
     {
       SetDownloadMode(true);
       SetFollowRedirects(true);
-      base.Nj(token);
+      base.SetAuthToken(token);
       this.SendTextRequest(url, 1, "", false);
     }
     finally
@@ -1223,7 +1223,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void ComputeSha1(string sourcePath, ByteBuffer data, TextBuffer result) 
   {
-    P("sha1", sourcePath, data, requestBody, false, false, result);
+    ComputeDigest("sha1", sourcePath, data, requestBody, false, false, result);
   }
 
 
@@ -1231,7 +1231,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
-    Jm("fileId", fileId);
+    AddParam("fileId", fileId);
     SendTextRequest(url.GetText(), 1, "");
     this.ParseFileEntry("/json", info);
   }
@@ -1252,20 +1252,20 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       namePrefix.Set(accountInfo.x());
     }
 
-    Jm("bucketId", bucketId);
+    AddParam("bucketId", bucketId);
     // b2_list_unfinished_large_files names this parameter "namePrefix", while the other two list
     // calls use "prefix".
-    JV(mode == 1 ? "namePrefix" : "prefix", namePrefix.GetText());
+    AddParamIfSet(mode == 1 ? "namePrefix" : "prefix", namePrefix.GetText());
     switch (mode) 
     {
       case 0:
       {
         BuildApiUrl("b2_list_file_names", url);
-        JV("delimiter", delimiter.GetText());
-        U(!(maxResults == -1), "maxFileCount", maxResults);
+        AddParamIfSet("delimiter", delimiter.GetText());
+        AddParamIntIf(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
-          Jm("startFileName", this.fileListToken.GetText());
+          AddParam("startFileName", this.fileListToken.GetText());
         }
         break;
       }
@@ -1274,15 +1274,15 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         BuildApiUrl("b2_list_unfinished_large_files", url);
         if (continuing)
         {
-          Jm("startFileId", this.fileListToken.GetText());
+          AddParam("startFileId", this.fileListToken.GetText());
         }     
         break;
       }
       case 2:
       {
         BuildApiUrl("b2_list_file_versions", url);
-        JV("delimiter", delimiter.GetText());
-        U(!(maxResults == -1), "maxFileCount", maxResults);
+        AddParamIfSet("delimiter", delimiter.GetText());
+        AddParamIntIf(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
           StringList tokenParts = new StringList();
@@ -1291,8 +1291,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // file id, as built after the previous page. startFileId is added only when both parts
           // are present.
           J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
-          Jm("startFileName", tokenParts.Get(0));
-          e(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
+          AddParam("startFileName", tokenParts.Get(0));
+          AddParamIf(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
         }
         break;
       }
@@ -1301,7 +1301,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // Discard any pre-existing file list unless iterating with an existing subclass
     // ListFiles instance.
-    if (!(base.m && lastListMode == mode) || !continuing)
+    if (!(base.AccumulatePages && lastListMode == mode) || !continuing)
     {
       files.Clear();
     }
@@ -1363,11 +1363,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_file_versions", url);
     do
     {
-      Jm("bucketId", bucketId);
-      JJ("maxFileCount", 10000);
-      Jm("prefix", fileName);
-      JV("startFileName", startFileName.GetText());
-      JV("startFileId", startFileId.GetText());
+      AddParam("bucketId", bucketId);
+      AddParamInt("maxFileCount", 10000);
+      AddParam("prefix", fileName);
+      AddParamIfSet("startFileName", startFileName.GetText());
+      AddParamIfSet("startFileId", startFileId.GetText());
       SendTextRequest(url.GetText(), 1, "");
 
       this.SetPath("/json/files");
@@ -1401,15 +1401,15 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_parts", url);
-    Jm("fileId", fileId);
-    U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
+    AddParam("fileId", fileId);
+    AddParamIntIf(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
-    U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
+    AddParamIntIf(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
     SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
-    if (!(!fireEvents || base.m) || startPart.Length() == 0)
+    if (!(!fireEvents || base.AccumulatePages) || startPart.Length() == 0)
     {
       partList.Clear();
     }
@@ -1453,8 +1453,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       StringList capabilityList = new StringList();
       WriteChildValues(capabilityList);
-      this.T(capabilityList, ",", rdf);
-      accountInfo.PB(rdf.GetText());
+      this.T(capabilityList, ",", scratchText);
+      accountInfo.PB(scratchText.GetText());
     }
     if (base.PathExists("/json/absoluteMinimumPartSize")) 
     {
@@ -1506,8 +1506,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       if (this.PathExistsWithSuffix(keyPath.GetText(), "/capabilities")) 
       {
         WriteChildValues(capabilityList);
-        this.T(capabilityList, ",", rdf);
-        key.r(rdf.GetText());
+        this.T(capabilityList, ",", scratchText);
+        key.r(scratchText.GetText());
       }
       if (this.PathExistsWithSuffix(keyPath.GetText(), "/expirationTimestamp")) 
       {
@@ -1705,7 +1705,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void GetUploadUrl(string id, bool forPart, TextBuffer uploadUrl, TextBuffer uploadAuthToken) 
   {
     BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
-    Jm(forPart ? "fileId" : "bucketId", id);
+    AddParam(forPart ? "fileId" : "bucketId", id);
     SendTextRequest(uploadUrl.GetText(), 1, "");
 
     this.SetPath("/json/uploadUrl");
@@ -1723,7 +1723,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try 
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       // Check for an existing resumable upload state string.
       bool resuming = this.largeFileId.Length() > 0;
@@ -1741,25 +1741,25 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         // The source may be staged to a temporary file. Its path is recorded so the finally block
         // deletes it even when the upload throws.
-        if ((size > 0L || rcy != null) && this.mk())
+        if ((size > 0L || CurrentUploadStream != null) && this.EncryptionEnabled())
         {
           // SHA1 includes this entire buffer regardless of its size.
-          ea(sourcePath);
-          AB(sourcePath.GetText(), true, requestBody, rcy);
+          MakeTempFile(sourcePath);
+          ApplyEncryption(sourcePath.GetText(), true, requestBody, CurrentUploadStream);
           sourceCreated = true;
-          size = el(sourcePath.GetText());
+          size = GetFileSize(sourcePath.GetText());
         }
         // Part URL and token are fetched only when the resume state did not supply both.
         if (partUploadUrl.Length() == 0 || this.partUploadAuthToken.Length() == 0)
         {
           GetUploadUrl(this.largeFileId.GetText(), true, partUploadUrl, this.partUploadAuthToken);
         }
-        this.q(size, requestBody, sourcePath.GetText());
+        this.UploadInFragments(size, requestBody, sourcePath.GetText());
       }
       FinishLargeFile(this.largeFileId.GetText());
 
       // Return the completed fileId and reset state.
-      rdf.Set(this.largeFileId.GetText());
+      scratchText.Set(this.largeFileId.GetText());
       // After finishing, the resume state is cleared so the next large upload starts a new file,
       // and GetResumableUploadState returns "".
       transferOffset = 0L;
@@ -1767,12 +1767,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       partUploadUrl.Clear();
       this.partUploadAuthToken.Clear();
       this.largeFileId.Clear();
-      return rdf.GetText();
+      return scratchText.GetText();
     }
     finally
     {
       base.N = false;
-      if (sourceCreated) eM(sourcePath.GetText());
+      if (sourceCreated) RemoveTempFile(sourcePath.GetText());
       ResetRequestState();
     }
   }
@@ -1780,29 +1780,29 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void UploadSimple(string uploadUrl, string uploadAuthToken, bool useSource) 
   {
-    this.my();
+    this.ForgetUploadFile();
 
     TextBuffer sourcePath = new TextBuffer();
     bool sourceCreated = false;
-    long length = eI(requestBody);
+    long length = GetUploadSize(requestBody);
     // The body length is recomputed from the staged file when one is created, so the length header
     // matches what is sent.
-    if (useSource && (length > 0L || rcy != null) && this.mk()) 
+    if (useSource && (length > 0L || CurrentUploadStream != null) && this.EncryptionEnabled()) 
     {
       // SHA1 includes this entire buffer regardless of its size.
-      ea(sourcePath);
-      AB(sourcePath.GetText(), true, requestBody, rcy);
+      MakeTempFile(sourcePath);
+      ApplyEncryption(sourcePath.GetText(), true, requestBody, CurrentUploadStream);
       sourceCreated = true;
-      length = el(sourcePath.GetText());
+      length = GetFileSize(sourcePath.GetText());
     }
     try 
     {
-      eS(length); // HTTP body length.
-      this.ComputeSha1(sourcePath.GetText(), null, rdf);
-      this.q("X-Bz-Content-Sha1", rdf.GetText());
-      base.Nj(uploadAuthToken);
+      SetUploadLength(length); // HTTP body length.
+      this.ComputeSha1(sourcePath.GetText(), null, scratchText);
+      this.AddHeader("X-Bz-Content-Sha1", scratchText.GetText());
+      base.SetAuthToken(uploadAuthToken);
       // An upload with no body still goes out as a POST with an empty body.
-      bool hasBody = eh(sourcePath.GetText());
+      bool hasBody = SendsBufferedData(sourcePath.GetText());
       if (hasBody)
       {
         SendRequestBody(uploadUrl, 2, requestBody.ToArray(), requestBody.Length(), true);
@@ -1814,8 +1814,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     finally
     { 
-      this.mH();
-      if (sourceCreated) eM(sourcePath.GetText());
+      this.ClearUploadFile();
+      if (sourceCreated) RemoveTempFile(sourcePath.GetText());
     }
   }
 
@@ -1862,9 +1862,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void SendPart(ByteBuffer part, string sha1) 
   {
     authContext = 3;
-    base.Nj(this.partUploadAuthToken.GetText());
-    base.S("X-Bz-Part-Number", nextPartNumber);
-    this.q("X-Bz-Content-Sha1", sha1);
+    base.SetAuthToken(this.partUploadAuthToken.GetText());
+    base.AddHeaderInt("X-Bz-Part-Number", nextPartNumber);
+    this.AddHeader("X-Bz-Content-Sha1", sha1);
     SendRequestBody(partUploadUrl.GetText(), 2, part.ToArray(), part.Length(), true);
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
@@ -1888,7 +1888,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < extraParams.Count; i++) 
     {
       NameValuePair param = (NameValuePair)extraParams[i];
-      Jm(param.GetName(), param.GetValue());
+      AddParam(param.GetName(), param.GetValue());
     }
 
     // Re-create the URL with the query string pairs taken into the parameter list.
@@ -1922,12 +1922,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         {
           continue;
         }
-        Jm(name.GetText(), value.GetText());
+        AddParam(name.GetText(), value.GetText());
       }
     }
-    for (int i = 0; i < rda.Count; i++) 
+    for (int i = 0; i < pendingParams.Count; i++) 
     {
-      NameValuePair pair = (NameValuePair)rda[i];
+      NameValuePair pair = (NameValuePair)pendingParams[i];
       result.Append(i > 0 ? '&' : '?');
       result.AppendUrlEncoded(pair.GetName());
       result.Append('=');
@@ -1957,7 +1957,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         line.RemoveStart(colon + 1);
         line.Trim();
         header.SetValue(line.GetText());
-        rcz.Add(header);
+        pendingHeaders.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
@@ -1973,9 +1973,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer headers = new TextBuffer();
     NameValuePair header = null;
-    for (int i = 0; i < rcz.Count; i++) 
+    for (int i = 0; i < pendingHeaders.Count; i++) 
     {
-      header = (NameValuePair)rcz[i];
+      header = (NameValuePair)pendingHeaders[i];
       headers.Append(header.GetName());
       headers.Append(": ");
       headers.Append(header.GetValue());
@@ -1997,23 +1997,23 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // their own token first.
       if (authContext == 0) 
       {
-        this.Nj(authToken.GetText());
+        this.SetAuthToken(authToken.GetText());
       }
       BuildRequestUrl(url, requestUrl);
       ReadResponseHeaders();
       WriteRequestHeaders();
 
-      et(requestUrl.GetText());
-      this.C(body, 0, length);
+      SetRequestUrl(requestUrl.GetText());
+      this.SetPostData(body, 0, length);
 
-      D(method, isUpload);
+      PerformRequest(method, isUpload);
     }
     finally
     { 
       // Inside a multi-request operation (N set), this step is left to the operation's own finally
       // block.
-      if (!base.N) this.mR();
-      this.mS();
+      if (!base.N) this.ClearParams();
+      this.ClearPostData();
       ResetRequestState();
     }
   }
@@ -2027,16 +2027,16 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     authContext = 0;
     if (retryingPart)
     {
-      rcz.Clear();
-      rda.Clear();
+      pendingHeaders.Clear();
+      pendingParams.Clear();
     }
     else base.ResetRequestState();
-    base.QQ("");
-    base.Qd("");
-    base.Nj("");
-    base.er("");
+    base.SetAuthUser("");
+    base.SetAuthPassword("");
+    base.SetAuthToken("");
+    base.SetRequestContentType("");
     base.SetOtherHeaders("");
-    base.NB("");
+    base.SetAuthorizationValue("");
   }
 
 

@@ -7,7 +7,7 @@ namespace CloudStorage
 
 		/// <summary>
 		/// Runs the download of the selected item in two awaited steps: a lookup into a fresh
-		/// ItemSink, then cQ. State 0 resumes after the lookup and state 1 after cQ. -1 means
+		/// ItemSink, then DownloadContentAsync. State 0 resumes after the lookup and state 1 after DownloadContentAsync. -1 means
 		/// running and -2 means done.
 		/// </summary>
 		private sealed class DownloadItemStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -42,7 +42,7 @@ namespace CloudStorage
 						{
 							this.owner.II();
 							this.item = new ItemSink();
-							awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+							awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.itemName.GetText(), this.item).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -58,15 +58,15 @@ namespace CloudStorage
 						// This rethrows any failure of the lookup, so the folder check below only
 						// runs when the item has been filled in.
 						awaiter.GetResult();
-						// Any nonzero pf() stops the download with error 607 before any transfer
-						// starts. Only items reporting zero reach cQ.
-						if (this.item.pf() != 0)
+						// Any nonzero ItemType() stops the download with error 607 before any transfer
+						// starts. Only items reporting zero reach DownloadContentAsync.
+						if (this.item.ItemType() != 0)
 						{
 							throw new ApiException(607, "The currently selected resource is a folder and cannot be downloaded.");
 						}
-						// pe() from the looked-up item is handed to cQ. The item must already be
+						// Size() from the looked-up item is handed to DownloadContentAsync. The item must already be
 						// resolved by X here, or the value would be empty.
-						awaiter = this.owner.cQ(this.item.pe()).GetAwaiter();
+						awaiter = this.owner.DownloadContentAsync(this.item.Size()).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 1);
@@ -96,7 +96,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Sets "latest" through U before ju runs. The order matters because ju reads what U has
+		/// Sets "latest" through SetDeltaNextLink before ju runs. The order matters because ju reads what SetDeltaNextLink has
 		/// just set.
 		/// </summary>
 		private sealed class SelectLatestStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -113,7 +113,7 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.U("latest");
+						this.owner.SetDeltaNextLink("latest");
 						awaiter = this.owner.ju().GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
@@ -250,7 +250,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.item = new ItemSink();
-						awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+						awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.itemName.GetText(), this.item).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -271,7 +271,7 @@ namespace CloudStorage
 					// this item.
 					this.owner.ds();
 					this.owner.Gm(this.item);
-					this.owner.FireResourceList(this.item.g(), this.item.pp(), this.item.pd(), this.item.I(), this.item.pf(), this.item.W(), this.item.pJ(), this.item.pe(), this.item.K(), this.item.U());
+					this.owner.FireResourceList(this.item.Id(), this.item.Name(), this.item.Path(), this.item.Description(), this.item.ItemType(), this.item.Created(), this.item.Modified(), this.item.Size(), this.item.ETag(), this.item.Deleted());
 				}
 				catch (Exception exception)
 				{
@@ -380,18 +380,18 @@ namespace CloudStorage
 							else
 							{
 								this.urlBuilder = new TextBuffer2();
-								// A non-empty A holds a full link to continue from. It is used
-								// verbatim and both eox and s are set. The scope switch and the
+								// A non-empty drivesNextLink holds a full link to continue from. It is used
+								// verbatim and both completeUrl and skipQuery are set. The scope switch and the
 								// $top option are skipped, because that link already carries its
 								// own query.
-								if (this.owner.A.Length() > 0)
+								if (this.owner.drivesNextLink.Length() > 0)
 								{
-									this.owner.eox = (this.owner.s = true);
-									this.urlBuilder.Set(this.owner.A.GetText());
+									this.owner.completeUrl = (this.owner.skipQuery = true);
+									this.urlBuilder.Set(this.owner.drivesNextLink.GetText());
 								}
 								else
 								{
-									this.driveScope = this.owner.eod;
+									this.driveScope = this.owner.drivesScope;
 									// Scope 1 lists a group's drives, scope 2 a site's drives, and
 									// any other value a user's drives. Each scope falls back to
 									// the caller's default path when its id is empty: "/drives",
@@ -399,13 +399,13 @@ namespace CloudStorage
 									switch (this.driveScope)
 									{
 									case 1:
-										if (this.owner.eoc.Length() > 0)
+										if (this.owner.groupId.Length() > 0)
 										{
 											this.urlBuilder.Set("/groups/");
 											// The group id goes in through eO, while the fixed
 											// text goes in through S and v. For example, id "g1"
 											// gives "/groups/" + eO("g1") + "/drives".
-											this.urlBuilder.AppendUrlEncoded(this.owner.eoc.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.groupId.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -414,10 +414,10 @@ namespace CloudStorage
 										}
 										break;
 									case 2:
-										if (this.owner.eon.Length() > 0)
+										if (this.owner.siteId.Length() > 0)
 										{
 											this.urlBuilder.Set("/sites/");
-											this.urlBuilder.AppendUrlEncoded(this.owner.eon.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.siteId.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -426,13 +426,13 @@ namespace CloudStorage
 										}
 										break;
 									default:
-										if (this.owner.eor.Length() > 0)
+										if (this.owner.userId.Length() > 0)
 										{
 											// The user id fills the %s placeholder, for example
 											// "u1" gives "/users/u1/drives".
 											this.urlBuilder.Format("/users/%s/drives", new object[]
 											{
-												this.owner.eor.GetText()
+												this.owner.userId.GetText()
 											});
 										}
 										else
@@ -441,11 +441,11 @@ namespace CloudStorage
 										}
 										break;
 									}
-									// $top is added only for a positive eof. Zero or a negative
+									// $top is added only for a positive maxResults. Zero or a negative
 									// value leaves the page size to the service.
-									if (this.owner.eof > 0)
+									if (this.owner.maxResults > 0)
 									{
-										this.owner.AddHeaderInt("$top", this.owner.eof);
+										this.owner.AddHeaderInt("$top", this.owner.maxResults);
 									}
 								}
 								awaiter = this.owner.SendCommandAsync(this.urlBuilder.GetText(), 1, "").GetAwaiter();
@@ -459,10 +459,10 @@ namespace CloudStorage
 								}
 							}
 							awaiter.GetResult();
-							// dO runs unless iby is set and a continuation link was used. So a
-							// follow-up page with iby set keeps what earlier pages produced, and
+							// dO runs unless accumulateResults is set and a continuation link was used. So a
+							// follow-up page with accumulateResults set keeps what earlier pages produced, and
 							// any first page starts fresh.
-							if (!this.owner.iby || this.owner.A.Length() == 0)
+							if (!this.owner.accumulateResults || this.owner.drivesNextLink.Length() == 0)
 							{
 								this.owner.dO();
 							}
@@ -491,7 +491,7 @@ namespace CloudStorage
 						}
 					}
 					this.hasNextLink = awaiter2.GetResult();
-					this.owner.b(this.hasNextLink ? ((ClientBase)this.owner).GetResponseText() : "");
+					this.owner.SetDrivesNextLink(this.hasNextLink ? owner.GetResponseText() : "");
 				}
 				catch (Exception exception)
 				{
@@ -509,7 +509,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Mode 3 is requested when eoe is set and mode 1 otherwise. Both go through the same a()
+		/// Mode 3 is requested when listSharedItems is set and mode 1 otherwise. Both go through the same a()
 		/// call as Refresh (mode 0) and ExecuteRequest (mode 2).
 		/// </summary>
 		private sealed class RequestMetadataStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -526,7 +526,7 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						awaiter = this.owner.a(this.owner.eoe ? 3 : 1, "").GetAwaiter();
+						awaiter = this.owner.a(this.owner.listSharedItems ? 3 : 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -578,7 +578,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.owner.ThrowIfEmpty(this.parentId, "ParentId must be specified when calling this method.", true);
-						awaiter = this.owner.f(this.parentId, "", false).GetAwaiter();
+						awaiter = this.owner.MoveOrCopyAsync(this.parentId, "", false).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -611,7 +611,7 @@ namespace CloudStorage
 		}
 		/// <summary>
 		/// Polls the copy-status URL and normalises three outputs: O (percent text), k (status) and
-		/// eny (resource id). States 1 to 4 resume after each of the four JSON lookups.
+		/// copiedResourceId (resource id). States 1 to 4 resume after each of the four JSON lookups.
 		/// </summary>
 		private sealed class MonitorCopyStatusStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
 		{
@@ -675,17 +675,17 @@ namespace CloudStorage
 									else
 									{
 										// jy checks that j is set before the flags are raised. A
-										// missing URL fails with this message and leaves eov, eox
-										// and eow as they were.
-										this.owner.CheckNotEmpty(this.owner.j.GetText(), "CopyStatusURL must be set before calling this method.");
+										// missing URL fails with this message and leaves decodeQuery, completeUrl
+										// and preAuthenticatedUrl as they were.
+										this.owner.CheckNotEmpty(this.owner.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
 										bool flag;
 										// All three flags are set to true before T runs, so the
 										// request is sent with them in effect. ResumeSession uses
 										// the same pattern.
-										this.owner.eov = (flag = true);
-										this.owner.eox = flag;
-										this.owner.eow = flag;
-										awaiter = this.owner.SendCommandAsync(this.owner.j.GetText(), 1, "").GetAwaiter();
+										this.owner.decodeQuery = (flag = true);
+										this.owner.completeUrl = flag;
+										this.owner.preAuthenticatedUrl = flag;
+										awaiter = this.owner.SendCommandAsync(this.owner.copyStatusUrl.GetText(), 1, "").GetAwaiter();
 										if (!awaiter.IsCompleted)
 										{
 											this.State = (num = 0);
@@ -696,7 +696,7 @@ namespace CloudStorage
 										}
 									}
 									awaiter.GetResult();
-									awaiter2 = this.owner.c("/json/percentageComplete", this.owner.O).GetAwaiter();
+									awaiter2 = this.owner.TryReadValueAsync("/json/percentageComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 1);
@@ -713,7 +713,7 @@ namespace CloudStorage
 								this.needsPercentFallback = (this.notComplete = !this.percentageCompleteReached);
 								if (this.needsPercentFallback)
 								{
-									awaiter2 = this.owner.c("/json/percentComplete", this.owner.O).GetAwaiter();
+									awaiter2 = this.owner.TryReadValueAsync("/json/percentComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 2);
@@ -736,9 +736,9 @@ namespace CloudStorage
 							// get a number.
 							if (this.needsPercentFallback)
 							{
-								this.owner.O.Set("0.0");
+								this.owner.copyPercentDone.Set("0.0");
 							}
-							awaiter2 = this.owner.c("/json/status", this.owner.k).GetAwaiter();
+							awaiter2 = this.owner.TryReadValueAsync("/json/status", this.owner.copyStatus).GetAwaiter();
 							if (!awaiter2.IsCompleted)
 							{
 								this.State = (num = 3);
@@ -753,9 +753,9 @@ namespace CloudStorage
 						// not survive.
 						if (!this.statusCompleted)
 						{
-							this.owner.k.Clear();
+							this.owner.copyStatus.Clear();
 						}
-						awaiter2 = this.owner.c("/json/resourceId", this.owner.eny).GetAwaiter();
+						awaiter2 = this.owner.TryReadValueAsync("/json/resourceId", this.owner.copiedResourceId).GetAwaiter();
 						if (!awaiter2.IsCompleted)
 						{
 							this.State = (num = 4);
@@ -768,19 +768,19 @@ namespace CloudStorage
 					this.hasResourceId = awaiter2.GetResult();
 					if (!this.hasResourceId)
 					{
-						this.owner.eny.Clear();
+						this.owner.copiedResourceId.Clear();
 					}
 					// A non-empty resource id overrides whatever status the service sent and
 					// forces "completed". A "completed" status, whether sent or forced, then
 					// forces O to "100.0". For example, status "inProgress" with percent "40.0"
 					// and a resourceId yields "completed" and "100.0".
-					if (this.owner.eny.Length() > 0)
+					if (this.owner.copiedResourceId.Length() > 0)
 					{
-						this.owner.k.Set("completed");
+						this.owner.copyStatus.Set("completed");
 					}
-					if (this.owner.k.EqualsIgnoreCase("completed"))
+					if (this.owner.copyStatus.EqualsIgnoreCase("completed"))
 					{
-						this.owner.O.Set("100.0");
+						this.owner.copyPercentDone.Set("100.0");
 					}
 				}
 				catch (Exception exception)
@@ -797,7 +797,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Resumes an upload session by requesting the URL in eol. jy rejects an empty eol first,
+		/// Resumes an upload session by requesting the URL in uploadSessionUrl. jy rejects an empty uploadSessionUrl first,
 		/// and the three flags are raised before the request, as in the copy-status poll.
 		/// </summary>
 		private sealed class ResumeSessionStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -814,12 +814,12 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.CheckNotEmpty(this.owner.eol.GetText(), "ResumeURL must be set before calling this method.");
+						this.owner.CheckNotEmpty(this.owner.uploadSessionUrl.GetText(), "ResumeURL must be set before calling this method.");
 						bool flag;
-						this.owner.eov = (flag = true);
-						this.owner.eox = flag;
-						this.owner.eow = flag;
-						awaiter = this.owner.SendCommandAsync(this.owner.eol.GetText(), 1, "").GetAwaiter();
+						this.owner.decodeQuery = (flag = true);
+						this.owner.completeUrl = flag;
+						this.owner.preAuthenticatedUrl = flag;
+						awaiter = this.owner.SendCommandAsync(this.owner.uploadSessionUrl.GetText(), 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -903,7 +903,7 @@ namespace CloudStorage
 
 		/// <summary>
 		/// Sends a caller-built request. It checks the method and the path, builds the URL, sends
-		/// it through p, then handles the response through a(eok) and, when S() reports one, a
+		/// it through p, then handles the response through a(chunk) and, when S() reports one, a
 		/// follow-up read into a fresh buffer.
 		/// </summary>
 		private sealed class SendRequestStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -962,18 +962,18 @@ namespace CloudStorage
 								}
 								// An empty path is rejected here. This also makes the
 								// requestPath[0] read below safe.
-								if (((CharsetHolder)this.owner).GetLength(this.requestPath) == 0)
+								if (owner.GetLength(this.requestPath) == 0)
 								{
 									throw new ApiException(202, "RequestPath must not be empty.");
 								}
 								this.urlBuilder = new TextBuffer2();
-								// A path that starts with the eob prefix is taken as a full URL.
-								// It is used unchanged and sets eox and eov. The length test comes
+								// A path that starts with the baseUrl prefix is taken as a full URL.
+								// It is used unchanged and sets completeUrl and decodeQuery. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
-								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.eob.Length() && ((CharsetHolder)this.owner).W(this.owner.eob.GetText(), this.requestPath, this.owner.eob.Length()) == 0)
+								if (owner.GetLength(this.requestPath) >= this.owner.baseUrl.Length() && owner.W(this.owner.baseUrl.GetText(), this.requestPath, this.owner.baseUrl.Length()) == 0)
 								{
 									this.urlBuilder.Set(this.requestPath);
-									this.owner.eox = (this.owner.eov = true);
+									this.owner.completeUrl = (this.owner.decodeQuery = true);
 								}
 								else
 								{
@@ -1000,7 +1000,7 @@ namespace CloudStorage
 								}
 							}
 							awaiter.GetResult();
-							awaiter = this.owner.StartUploadAsync(this.owner.eok, false).GetAwaiter();
+							awaiter = this.owner.StartUploadAsync(this.owner.chunk, false).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 1);
@@ -1011,10 +1011,10 @@ namespace CloudStorage
 							}
 						}
 						awaiter.GetResult();
-						// S() decides whether the response gets a follow-up read. ce prepares the
-						// buffer and Gs fills it. When S() is false, the last awaited step is
-						// a(eok).
-						hasQuery = ((ClientBase)this.owner).S();
+						// IsResponseTrue() decides whether the response gets a follow-up read. ce prepares the
+						// buffer and Gs fills it. When IsResponseTrue() is false, the last awaited step is
+						// a(chunk).
+						hasQuery = owner.IsResponseTrue();
 						if (hasQuery)
 						{
 							this.queryBuilder = new TextBuffer2();
@@ -1067,7 +1067,7 @@ namespace CloudStorage
 				{
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					DriveBrowser.ResolveItemStateMachine stateMachine;
-					// States 1 and 2 resume inside the folder branch, so the lookup and the pf()
+					// States 1 and 2 resume inside the folder branch, so the lookup and the ItemType()
 					// check are skipped there. The item was already checked on the first pass.
 					if (num != 1 && num != 2)
 					{
@@ -1082,19 +1082,19 @@ namespace CloudStorage
 							this.owner.II();
 							// c returns null when nothing matches. The item is then reported with
 							// error 604 instead of being dereferenced.
-							this.item = this.owner.c(this.owner.eoi.GetText(), this.owner.E.GetText());
+							this.item = this.owner.c(this.owner.remoteId.GetText(), this.owner.remotePath.GetText());
 							if (this.item == null)
 							{
 								this.errorBuilder = new TextBuffer2();
 								// The parts join into "Could not find an item in the Resources
 								// collection property with the specified resource id." The message
-								// says "path" when eoi is empty, which matches which key was used
+								// says "path" when remoteId is empty, which matches which key was used
 								// for the lookup.
 								this.errorBuilder.Set("Could not find an item in the Resource");
 								this.errorBuilder.Append("s collection property");
 								this.errorBuilder.AppendFormat(" with the specified resource %s.", new object[]
 								{
-									(this.owner.eoi.Length() > 0) ? "id" : "path"
+									(this.owner.remoteId.Length() > 0) ? "id" : "path"
 								});
 								throw new ApiException(604, this.errorBuilder.GetText());
 							}
@@ -1110,9 +1110,9 @@ namespace CloudStorage
 						}
 						awaiter.GetResult();
 					}
-					// The pf() test runs only on the first pass. On resume, num alone keeps the
+					// The ItemType() test runs only on the first pass. On resume, num alone keeps the
 					// machine in this branch.
-					if (num == 1 || num == 2 || this.item.pf() == 0)
+					if (num == 1 || num == 2 || this.item.ItemType() == 0)
 					{
 						if (num == 2)
 						{
@@ -1131,7 +1131,7 @@ namespace CloudStorage
 							else
 							{
 								this.folder = new ItemSink();
-								awaiter = this.owner.q("/json", this.folder).GetAwaiter();
+								awaiter = this.owner.ReadItemAsync("/json", this.folder).GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 1);

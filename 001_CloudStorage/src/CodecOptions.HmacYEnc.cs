@@ -104,11 +104,11 @@ namespace CloudStorage
 
                 if (partCrc != null)
                 {
-                    partCrc.p(current);
+                    partCrc.Update(current);
                 }
                 if (fileCrc != null)
                 {
-                    fileCrc.p(current);
+                    fileCrc.Update(current);
                 }
 
                 encoded = (byte)(current + 42);
@@ -161,26 +161,26 @@ namespace CloudStorage
                     while (done < totalLength)
                     {
                         partCrc = new Crc32();
-                        c.Write(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
+                        c.Write(awn.Encode(YBeginHeader(partNumber, gxc, totalLength, gwn) + "\r\n"));
                         partLength = done + gxb > totalLength ? totalLength - done : gxb;
 
-                        c.Write(awn.o(S(done, partLength) + "\r\n"));
+                        c.Write(awn.Encode(YPartLine(done, partLength) + "\r\n"));
 
                         await AO(partLength, partCrc, fileCrc);
 
-                        partTrailer = q(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
+                        partTrailer = YEndPartTrailer(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
 
-                        c.Write(awn.o(partTrailer));
+                        c.Write(awn.Encode(partTrailer));
                         done += partLength;
                         partNumber = partNumber + 1;
                     }
                 }
                 else
                 {
-                    c.Write(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
+                    c.Write(awn.Encode(YBeginHeader(0, gxc, totalLength, gwn) + "\r\n"));
                     await AO(totalLength, null, fileCrc);
-                    trailer = U(totalLength, fileCrc);
-                    c.Write(awn.o(trailer));
+                    trailer = YEndTrailer(totalLength, fileCrc);
+                    c.Write(awn.Encode(trailer));
                 }
             }
             catch (Exception e)
@@ -215,7 +215,7 @@ namespace CloudStorage
 
                 if (value == -1)
                 {
-                    trailer = StringUtil2.J(buffer, 0, length);
+                    trailer = StringUtil2.RawText(buffer, 0, length);
                     break;
                 }
 
@@ -234,7 +234,7 @@ namespace CloudStorage
                     continue;
                 }
 
-                line = StringUtil2.J(buffer, 0, length);
+                line = StringUtil2.RawText(buffer, 0, length);
                 switch (phase)
                 {
                     case 1:
@@ -254,7 +254,7 @@ namespace CloudStorage
                         {
                             if (line.IndexOf(" part=", StringComparison.Ordinal) != -1)
                             {
-                                As(line, " pcrc32=", partCrc);
+                                CheckTrailerCrc(line, " pcrc32=", partCrc);
                             }
                             partCrc = new Crc32();
                             trailer = line;
@@ -278,7 +278,7 @@ namespace CloudStorage
                 case 1:
                     try
                     {
-                        Z(trailer, " crc32=");
+                        TrailerNumber(trailer, " crc32=");
                     }
                     catch (Exception)
                     {
@@ -287,7 +287,7 @@ namespace CloudStorage
                     break;
             }
 
-            As(trailer, " crc32=", fileCrc);
+            CheckTrailerCrc(trailer, " crc32=", fileCrc);
         }
 
         internal async Task r(byte[] data, int count, Crc32 partCrc, Crc32 fileCrc)
@@ -303,10 +303,10 @@ namespace CloudStorage
                     value -= 42;
 
                     c.WriteLowByte(value);
-                    partCrc.p(value);
+                    partCrc.Update(value);
                     if (fileCrc != null)
                     {
-                        fileCrc.p(value);
+                        fileCrc.Update(value);
                     }
                 }
                 catch (Exception e)

@@ -143,7 +143,7 @@ namespace CloudStorage {
                     }
                 }
             }
-            OutputStream.Write(StringUtil2.Vo(encoded.GetText()));
+            OutputStream.Write(StringUtil2.ToRawBytes(encoded.GetText()));
         }
 
         /// <summary>
@@ -188,7 +188,7 @@ namespace CloudStorage {
             int read;
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.K(), chunk, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.DefaultEncoding(), chunk, 0, read);
                 OutputStream.Write(converted, 0, converted.Length);
             }
         }
@@ -201,7 +201,7 @@ namespace CloudStorage {
             int read;
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(StringUtil2.K(), System.Text.Encoding.UTF8, chunk, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(StringUtil2.DefaultEncoding(), System.Text.Encoding.UTF8, chunk, 0, read);
                 OutputStream.Write(converted, 0, converted.Length);
             }
         }
@@ -445,7 +445,7 @@ namespace CloudStorage {
             bool fromStream = true;
             if ((object)data != null) {
                 fromStream = false;
-                input = new ByteArraySource(StringUtil2.Vo(data));
+                input = new ByteArraySource(StringUtil2.ToRawBytes(data));
             }
             // read base64 data from the input and convert it to UTF-16,
             // also for modified UTF-7.
@@ -477,7 +477,7 @@ namespace CloudStorage {
                         for (int i = 0; i < bytes.Length; i += 2) {
                             chars.Append((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
                         }
-                        if (fromStream) OutputStream.Write(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
+                        if (fromStream) OutputStream.Write(StringUtil2.ToRawBytes(chars.GetText())); else result.Append(chars.GetText());
                     }
                 } else if (!inBase64) {
                     // normal char                     
@@ -543,14 +543,14 @@ namespace CloudStorage {
                     pair[0] = (byte)(text[i] >> 8);
                     pair[1] = (byte)text[i];
                     if (pair[0] != 0) {
-                        pending.J(pair);
+                        pending.Put(pair);
                     } else if (pair[1] == shift[0]) {
                         if (fromStream) {
                             OutputStream.Write(this.Utf7FlushBits(pending, shift));
                             OutputStream.Write(shift);
                         } else {
-                            output.J(this.Utf7FlushBits(pending, shift));
-                            output.J(shift);
+                            output.Put(this.Utf7FlushBits(pending, shift));
+                            output.Put(shift);
                         }
                     } else if ((isModifiedUtf7 &&
                         pair[1] >= 32 && !(pair[1] > 126)) ||
@@ -565,17 +565,17 @@ namespace CloudStorage {
                             OutputStream.Write(this.Utf7FlushBits(pending, shift));
                             OutputStream.WriteLowByte(pair[1]);
                         } else {
-                            output.J(this.Utf7FlushBits(pending, shift));
+                            output.Put(this.Utf7FlushBits(pending, shift));
                             output.AppendLowByte((ushort)(pair[1] & 0xff));
                         }
                     } else {
-                        pending.J(pair);
+                        pending.Put(pair);
                     }
                 }
                 if (fromStream) {
                     OutputStream.Write(this.Utf7FlushBits(pending, shift));
                 } else {
-                    output.J(this.Utf7FlushBits(pending, shift));
+                    output.Put(this.Utf7FlushBits(pending, shift));
                 }
                 return output.ToRawString();
             }
@@ -606,7 +606,7 @@ namespace CloudStorage {
                 ByteArraySource source = new ByteArraySource(pending.ToArray());
                 ByteArrayTarget target = new ByteArrayTarget();
                 target.WriteLowByte(shift[0]);
-                this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
+                this.WriteBase64(source, target, false, false, false);
                 target.WriteLowByte(shift[1]);
                 byte[] encoded = target.r();
                 // modified UTF-7 uses ',' in place of '/'
@@ -697,9 +697,9 @@ namespace CloudStorage {
         /// </summary><param name="algorithm">The algorithm.</param>
         /// <returns>System.Byte[].</returns>
         private byte[] ComputeKeyedHash(string algorithm) {
-            System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.Z(algorithm);
-            HashFactory.K(hmac, hmacKey);
-            byte[] hash = hmac.ComputeHash((System.IO.Stream)Source);
+            System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.CreateHmac(algorithm);
+            HashFactory.SetHmacKey(hmac, hmacKey);
+            byte[] hash = hmac.ComputeHash(Source);
             return hash;
         }
 
@@ -743,7 +743,7 @@ namespace CloudStorage {
         private string BuildYEndTrailer(long size, Crc32 fullCrc) {
             string trailer = "=yend size=" + size;
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.GetValue(), 4, isDisposed);
             }
             return trailer;
         }
@@ -763,9 +763,9 @@ namespace CloudStorage {
         private string BuildYEndPartTrailer(long part, long partSize, Crc32 partCrc, Crc32 fullCrc) {
             string trailer = "=yend size=" + partSize +
                 " part=" + part +
-                " pcrc32=" + StringUtil2.W(partCrc.uf(), 4, isDisposed);
+                " pcrc32=" + StringUtil2.FormatHex(partCrc.GetValue(), 4, isDisposed);
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.GetValue(), 4, isDisposed);
             }
             return trailer;
         }
@@ -785,10 +785,10 @@ namespace CloudStorage {
                 }
                 // update crc
                 if (partCrc != null) {
-                    partCrc.p(value);
+                    partCrc.Update(value);
                 }
                 if (fullCrc != null) {
-                    fullCrc.p(value);
+                    fullCrc.Update(value);
                 }
                 byte encoded = (byte)(value + 42);
                 //escape null, newline, carriage return, equal sign
@@ -908,7 +908,7 @@ namespace CloudStorage {
                     if (end == -1) {
                         end = line.Length;
                     }
-                    return (int)StringUtil2.VT(StringUtil2.Substring(line, start + head.Length, end));
+                    return (int)StringUtil2.ParseHexLong(StringUtil2.Substring(line, start + head.Length, end));
                 } catch (System.Exception) {
                     throw new ApiException(1, "Protocol error. Trailer line contains an invalid " + head + " value.");
                 }
@@ -922,7 +922,7 @@ namespace CloudStorage {
         /// </summary><param name="line">The line.</param><param name="head">The head.</param><param name="crc">The crc32.</param>
         /// <exception cref="ApiException">ApiException</exception>
         private void VerifyTrailerCrc(string line, string head, Crc32 crc) {
-            if (this.ParseTrailerNumber(line, head) != (int)crc.uf()) {
+            if (this.ParseTrailerNumber(line, head) != (int)crc.GetValue()) {
                 throw new ApiException(1, "Protocol error. Failed CRC32 verification.");
             }
         }
@@ -940,9 +940,9 @@ namespace CloudStorage {
                 try {
                     value -= 42;
                     OutputStream.WriteLowByte(value);
-                    partCrc.p(value);
+                    partCrc.Update(value);
                     if (fullCrc != null) {
-                        fullCrc.p(value);
+                        fullCrc.Update(value);
                     }
                 } catch (System.Exception ex) {
                     throw new ApiException(ex);
@@ -1002,10 +1002,10 @@ namespace CloudStorage {
                     value = Source.ReadByte();
                     ReportProgress();
                 } catch (System.IO.IOException ex) {
-                    throw new ApiException((System.Exception)ex);
+                    throw new ApiException(ex);
                 }
                 if (value == -1) {
-                    trailer = StringUtil2.J(line, 0, length);
+                    trailer = StringUtil2.RawText(line, 0, length);
                     break;
                 }
                 if (value != 13 && value != 10) {
@@ -1015,7 +1015,7 @@ namespace CloudStorage {
                     line[length++] = (byte)value;
                 } else {
                     if (length == 0) continue;
-                    text = StringUtil2.J(line, 0, length);
+                    text = StringUtil2.RawText(line, 0, length);
                     switch (phase) {
                         case 1:
                             this.RequirePrefix(text, "=ybegin ");

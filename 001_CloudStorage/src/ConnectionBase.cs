@@ -73,21 +73,21 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Receiving a reply: while off, what arrives is kept and handed on once it is on again.</summary>
-		public void yV(bool value) {
+		public void SetReceiving(bool value) {
 			receiving = value;
 			Pump();
 		}
 
 		/// <summary>Byte-count mode (outside line mode): hands on at most count bytes in all, then keeps
 		/// what follows until the mode changes; 0 hands on everything.</summary>
-		public void yu(int count) {
+		public void SetByteLimit(int count) {
 			byteLimit = count > 0 ? count : 0;
 			limitReached = false;
 			Pump();
 		}
 
 		/// <summary>Waits until the writes under way are out.</summary>
-		public async Task a() {
+		public async Task FlushWritesAsync() {
 			await writeLock.WaitAsync();
 			try {
 				System.IO.Stream target = stream;
@@ -180,10 +180,10 @@ namespace CloudStorage {
 				// What arrived before the close is taken by the session before it hears of the close: while it
 				// holds data in, the close waits (at most the session's timeout).
 				long until = MonotonicClock.NowMilliseconds() + Math.Max(1, owner.GetTimeout()) * 1000L;
-				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.QC()) && MonotonicClock.NowMilliseconds() < until) await Task.Delay(10);
+				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.IsAcceptingData()) && MonotonicClock.NowMilliseconds() < until) await Task.Delay(10);
 				lock (receiveLock) {
 					Pump();
-					if (heldCount > 0 && receiving && acceptData && owner.QC() && !limitReached) {
+					if (heldCount > 0 && receiving && acceptData && owner.IsAcceptingData() && !limitReached) {
 						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
 						heldCount = 0;
 						owner.DeliverData(rest, rest.Length);
@@ -217,7 +217,7 @@ namespace CloudStorage {
 				if (delivering) return;
 				delivering = true;
 				try {
-					while (receiving && acceptData && owner.QC() && heldCount > 0) {
+					while (receiving && acceptData && owner.IsAcceptingData() && heldCount > 0) {
 						int used = DeliverNext();
 						if (used == 0) break;
 						heldCount -= used;
@@ -255,8 +255,8 @@ namespace CloudStorage {
 				byteLimit -= count;
 				if (byteLimit == 0) limitReached = true;
 			}
-			// With mO the session takes the receive buffer itself, of which bji bytes are valid.
-			owner.DeliverData(owner.mO ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
+			// With dataInBuffer the session takes the receive buffer itself, of which validByteCount bytes are valid.
+			owner.DeliverData(owner.dataInBuffer ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
 			return count;
 		}
 

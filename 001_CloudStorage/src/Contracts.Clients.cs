@@ -35,21 +35,21 @@ namespace CloudStorage {
 		}
 		/// <summary>Makes the access token the request's Bearer authorization.</summary>
 		public virtual Task AuthorizeAsync() {
-			if (accessToken.Length > 0) GB("Bearer " + accessToken);
+			if (accessToken.Length > 0) SetAuthorizationValue("Bearer " + accessToken);
 			return Task.FromResult(0);
 		}
 		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
 		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
 		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
-			chunk.Load(tb());
+			chunk.Load(GetResponseBytes());
 			return Task.FromResult(0);
 		}
-		public virtual new string dy() { return base.dy(); }
+		public virtual new string GetAuthorizationValue() { return base.GetAuthorizationValue(); }
 		/// <summary>A GET of the URL in request, the body read into the JSON reader.</summary>
 		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.GetText(), 1, ""); }
 		/// <summary>The client's config level; the rest goes to the transfer settings.</summary>
 		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
-		public virtual new void GB(string value) { base.GB(value); }
+		public virtual new void SetAuthorizationValue(string value) { base.SetAuthorizationValue(value); }
 		public virtual string GetAccessToken() { return accessToken; }
 		public virtual void SetAccessToken(string value) { accessToken = value ?? ""; }
 		public virtual int GetAuthMechanism() { return authMechanism; }
@@ -59,10 +59,10 @@ namespace CloudStorage {
 			string text = response.GetText();
 			string message = text;
 			try {
-				await ResponseJson.cM(text);
+				await ResponseJson.ParseAsync(text);
 				foreach (string path in new[] { "/json/error/message", "/json/message", "/json/error_description", "/json/error_summary", "/json/error" }) {
-					if (ResponseJson.cU(path)) {
-						ResponseJson.cY(path);
+					if (ResponseJson.HasXPath(path)) {
+						ResponseJson.SelectXPath(path);
 						message = ResponseJson.GetXText();
 						break;
 					}
@@ -74,8 +74,8 @@ namespace CloudStorage {
 		/// <summary>A JSON response body goes into the reader; any other body leaves it empty.</summary>
 		protected internal virtual async Task ParseResponseAsync(TextBuffer2 response) {
 			string text = response.GetText().Trim();
-			ResponseJson.r();
-			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.cM(text);
+			ResponseJson.Reset();
+			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.ParseAsync(text);
 		}
 		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { return GetConfigValueAsync(request); }
 		public virtual Task ReinitializeAsync() {
@@ -110,8 +110,8 @@ namespace CloudStorage {
 			if (length < 0 || length > data.Length) length = data.Length;
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
-			LW(url);
-			LF(body);
+			SetTargetUrl(url);
+			SetPostData(body);
 			await SendWithRetryAsync(method, retry);
 		}
 		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.GetBytes(), chunk.GetLength(), true); }
@@ -121,22 +121,22 @@ namespace CloudStorage {
 		/// <summary>Authorizes the account (AuthorizeAsync).</summary>
 		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
 		/// <summary>The number of children of the selected JSON node.</summary>
-		public new int C() { return ResponseJson.Lm(); }
+		public int GetChildCount() { return ResponseJson.GetChildCount(); }
 		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
-		public Task f(string name, string value, int type) {
+		public Task WriteJsonPropertyAsync(string name, string value, int type) {
 			if (type == 1) RequestJson.Raw(name, value);
 			else if (type != 2 || !string.IsNullOrEmpty(value)) RequestJson.String(name, value);
 			return Task.FromResult(0);
 		}
 		/// <summary>Writes a JSON number property.</summary>
-		public Task f(string name, long value) {
+		public Task WriteJsonPropertyAsync(string name, long value) {
 			RequestJson.Number(name, value);
 			return Task.FromResult(0);
 		}
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
-		public void GN(string value) { LX(value); }
+		public void SetBodyContentType(string value) { SetRequestContentType(value); }
 		/// <summary>Writes a JSON string property.</summary>
 		public Task WriteJsonStringAsync(string name, string value) {
 			RequestJson.String(name, value);
@@ -145,22 +145,22 @@ namespace CloudStorage {
 		/// <summary>The value at the selected JSON path.</summary>
 		public string GetResponseText() { return ResponseJson.GetXText(); }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
-		public new void ir(string value) { base.ir(value); }
+		public new void SetUser(string value) { base.SetUser(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
-		public new void K() {
+		public void StartNewRequest() {
 			ResetRequestState();
 			ResetJsonWriter();
 		}
-		public new void LW(string value) { base.LW(value); }
-		public new void LX(string value) { base.LX(value); }
+		public new void SetTargetUrl(string value) { base.SetTargetUrl(value); }
+		public new void SetRequestContentType(string value) { base.SetRequestContentType(value); }
 		/// <summary>Writes a JSON property whose value is a number or a boolean.</summary>
-		public Task m(string name, object value) {
+		public Task WriteJsonValueAsync(string name, object value) {
 			if (value is bool) RequestJson.Boolean(name, (bool)value);
 			else RequestJson.Raw(name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			return Task.FromResult(0);
 		}
 		/// <summary>Writes a JSON bool property.</summary>
-		public Task R(string name, bool value) {
+		public Task WriteJsonBooleanAsync(string name, bool value) {
 			RequestJson.Boolean(name, value);
 			return Task.FromResult(0);
 		}
@@ -168,8 +168,8 @@ namespace CloudStorage {
 		public void ResetJsonWriter() { RequestJson.Reset(); }
 		public void ResetRequest() { ResetRequestState(); }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool S() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
-		public void SelectPath(string path) { ResponseJson.cY(path); }
+		public bool IsResponseTrue() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
+		public void SelectPath(string path) { ResponseJson.SelectXPath(path); }
 		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
 		/// <summary>A body is read for every request but HEAD.</summary>
@@ -199,8 +199,8 @@ namespace CloudStorage {
 			if (length < 0 || length > data.Length) length = data.Length;
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
-			LW(command);
-			LF(body);
+			SetTargetUrl(command);
+			SetPostData(body);
 			await SendWithRetryAsync(expectedCode, flag);
 		}
 		/// <summary>An error response: the service's error header first (CheckServerError), then the XML Code and Message.</summary>
@@ -255,37 +255,37 @@ namespace CloudStorage {
 			return count;
 		}
 		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
-		public Task<bool> C(string path, TextBuffer2 value) {
+		public Task<bool> TryReadPathAsync(string path, TextBuffer2 value) {
 			System.Xml.XmlNode node = Find(path);
 			if (node == null) return Task.FromResult(false);
 			selected = node;
 			value.Set(node.InnerText);
 			return Task.FromResult(true);
 		}
-		public new void GB(string value) { base.GB(value); }
+		public new void SetAuthorizationValue(string value) { base.SetAuthorizationValue(value); }
 		public int GetNodeCount() { return C(); }
 		public string GetNodeText() { return selected == null ? "" : selected.InnerText; }
 		/// <summary>The Content-Type of the request body.</summary>
-		public void GN(string value) { LX(value); }
+		public void GN(string value) { SetRequestContentType(value); }
 		public bool HasResponseText() { return responseXml != null; }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
-		public new void LW(string value) { base.LW(value); }
-		public new void LX(string value) { base.LX(value); }
+		public new void SetTargetUrl(string value) { base.SetTargetUrl(value); }
+		public new void SetRequestContentType(string value) { base.SetRequestContentType(value); }
 		/// <summary>The selected element's name.</summary>
 		public string q() { return selected == null ? "" : selected.LocalName; }
 		/// <summary>Selects the node at a path; error 102 when there is none.</summary>
-		public void U(string value) { Select(value); }
+		public void SelectPath(string value) { Select(value); }
 		/// <summary>Selects sub under the index-th (1-based) child of path.</summary>
 		public void U(string name, int value, string defaultValue) { Select(name + "/*[" + value + "]" + defaultValue); }
 		/// <summary>Reads the text at path + sub into target ("" when absent).</summary>
-		public void U(string name, string value, TextBuffer2 target) {
+		public void ReadPathText(string name, string value, TextBuffer2 target) {
 			System.Xml.XmlNode node = Find(name + value);
 			target.Set(node == null ? "" : node.InnerText);
 		}
 		/// <summary>Selects the index-th (1-based) child of path.</summary>
-		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }
+		public void SelectChild(string path, int index) { Select(path + "/*[" + index + "]"); }
 		/// <summary>The selected node's text as a number (the clients read lengths and range ends with it).</summary>
-		public long Z() {
+		public long GetNodeNumber() {
 			long value;
 			return long.TryParse(GetNodeText().Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
 		}

@@ -21,17 +21,17 @@ namespace CloudStorage {
 		public static string M(string method) { return method == null ? "" : method.Trim().ToUpperInvariant(); }
 
 		/// <summary>True when the response body goes to a file or stream rather than to memory.</summary>
-		public bool n() { return j.Length > 0 || ResponseTarget != null; }
+		public bool WritesResponseToTarget() { return j.Length > 0 || ResponseTarget != null; }
 		/// <summary>LocalFile: the file that the response body is written to.</summary>
 		public void a(object value) { j = value == null ? "" : value.ToString(); }
 		/// <summary>The stream that the response body is written to (a caller's stream, or the LocalFile opened for it).</summary>
-		public void r(object value) { ResponseTarget = value as IAuthMethod; }
+		public void SetResponseTarget(object value) { ResponseTarget = value as IAuthMethod; }
 		protected internal IAuthMethod ResponseTarget;
 		/// <summary>AttachedFile: the local file sent as the request body.</summary>
-		public void U(string value) { k = value ?? ""; }
+		public void SetAttachedFilePath(string value) { k = value ?? ""; }
 		/// <summary>Sends text on the connection, in the component's charset; mode 1 protocol text, 2 body data.</summary>
 		public Task p(string text, int mode) {
-			byte[] data = awn.o(text ?? "");
+			byte[] data = awn.Encode(text ?? "");
 			return J(data, 0, data.Length, mode);
 		}
 
@@ -77,7 +77,7 @@ namespace CloudStorage {
 		void ChatSession.IListener.u() { ListenerOf(owner)?.u(); }
 		void ChatSession.IListener.q(byte[] data, bool endOfLine) { AsyncHelper.RunSync(OnDataInAsync(data, endOfLine)); }
 		void ChatSession.IListener.Log(int level, string message, string logType) { FireLog(level, message, logType); }
-		private ChatSession.IListener ListenerOf(object target) { return target == (object)this ? null : target as ChatSession.IListener; }
+		private ChatSession.IListener ListenerOf(object target) { return target == this ? null : target as ChatSession.IListener; }
 		/// <summary>Data in (a line without its terminator in line mode).</summary>
 		protected internal virtual Task OnDataInAsync(byte[] data, bool endOfLine) {
 			ListenerOf(owner)?.q(data, endOfLine);
@@ -290,7 +290,7 @@ namespace CloudStorage {
 					header = new MetadataEntry(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim());
 					headers.Add(header);
 				} else if (header != null) {
-					header.H(" " + line.Trim());
+					header.AppendValue(" " + line.Trim());
 				}
 			}
 		}
@@ -324,26 +324,26 @@ namespace CloudStorage {
 
 		public PartInfo() { }
 		/// <summary>Archive description.</summary>
-		public void C(object value) { description = value == null ? "" : value.ToString(); }
-		public string l() { return description; }
+		public void SetDescription(object value) { description = value == null ? "" : value.ToString(); }
+		public string GetDescription() { return description; }
 		/// <summary>Creation date of the upload.</summary>
-		public void p(object value) { creationDate = value == null ? "" : value.ToString(); }
-		public string v() { return creationDate; }
+		public void SetCreationDate(object value) { creationDate = value == null ? "" : value.ToString(); }
+		public string GetCreationDate() { return creationDate; }
 		/// <summary>Multipart upload id.</summary>
-		public void U(object value) { uploadId = value == null ? "" : value.ToString(); }
-		public string I() { return uploadId; }
+		public void SetUploadId(object value) { uploadId = value == null ? "" : value.ToString(); }
+		public string GetUploadId() { return uploadId; }
 		/// <summary>Size of the part in bytes.</summary>
-		public void l(long value) { size = value; }
-		public long Y() { return size; }
+		public void SetSize(long value) { size = value; }
+		public long GetSize() { return size; }
 		/// <summary>First byte of the part in the archive.</summary>
-		public void W(long value) { start = value; }
-		public long p() { return start; }
+		public void SetStart(long value) { start = value; }
+		public long GetStart() { return start; }
 		/// <summary>SHA-256 tree hash of the part, in hex.</summary>
-		public void b(object value) { treeHash = value == null ? "" : value.ToString(); }
-		public string T() { return treeHash; }
+		public void SetTreeHash(object value) { treeHash = value == null ? "" : value.ToString(); }
+		public string GetTreeHash() { return treeHash; }
 		/// <summary>ARN of the vault.</summary>
-		public void x(object value) { vaultArn = value == null ? "" : value.ToString(); }
-		public string W() { return vaultArn; }
+		public void SetVaultArn(object value) { vaultArn = value == null ? "" : value.ToString(); }
+		public string GetVaultArn() { return vaultArn; }
 	}
 
 	/// <summary>Cipher and hash helpers of the transfer encryption (TransferBase).</summary>
@@ -358,11 +358,11 @@ namespace CloudStorage {
 		/// <summary>A hash algorithm by name; kind 1 the managed one, 2 the FIPS (CNG) one, 3 the platform's (CSP).</summary>
 		public static HashAlgorithm CreateHash(string name, int kind) {
 			switch ((name ?? "").Replace("-", "").ToLowerInvariant()) {
-				case "md5": return kind == 2 ? (HashAlgorithm)new MD5Cng() : new MD5CryptoServiceProvider();
-				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : (HashAlgorithm)new SHA1Managed();
-				case "sha256": return kind == 2 ? new SHA256Cng() : kind == 3 ? new SHA256CryptoServiceProvider() : (HashAlgorithm)new SHA256Managed();
-				case "sha384": return kind == 2 ? new SHA384Cng() : kind == 3 ? new SHA384CryptoServiceProvider() : (HashAlgorithm)new SHA384Managed();
-				case "sha512": return kind == 2 ? new SHA512Cng() : kind == 3 ? new SHA512CryptoServiceProvider() : (HashAlgorithm)new SHA512Managed();
+				case "md5": return kind == 2 ? new MD5Cng() : new MD5CryptoServiceProvider();
+				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : new SHA1Managed();
+				case "sha256": return kind == 2 ? new SHA256Cng() : kind == 3 ? new SHA256CryptoServiceProvider() : new SHA256Managed();
+				case "sha384": return kind == 2 ? new SHA384Cng() : kind == 3 ? new SHA384CryptoServiceProvider() : new SHA384Managed();
+				case "sha512": return kind == 2 ? new SHA512Cng() : kind == 3 ? new SHA512CryptoServiceProvider() : new SHA512Managed();
 				default: throw new CryptographicException("Unsupported hash algorithm: " + name);
 			}
 		}

@@ -33,7 +33,7 @@ namespace CloudStorage {
 		/// <summary>The chain-policy flags for the checks asked (CERT_CHAIN_REVOCATION_CHECK_CHAIN when any).</summary>
 		public int GetCheckFlags() { return Mode == 0 ? 0 : 0x20000000; }
 		/// <summary>The revocation checks asked (ChainValidator's options).</summary>
-		public int U() { return Mode; }
+		public int Checks() { return Mode; }
 	}
 
 	/// <summary>The record layer above a TLS handshake: receives plaintext, sends records, reports state.</summary>
@@ -81,7 +81,7 @@ namespace CloudStorage {
 		protected internal virtual string GetProperty(ConfigLine setting) {
 			if (setting.Is("CodePage") || setting.Is("Charset")) {
 				if (setting.IsGet()) return charset;
-				W(setting.GetValue());
+				SetCharset(setting.GetValue());
 				return "";
 			}
 			throw new ServiceException(202, "Unknown config property name \"" + setting.GetName() + "\".");
@@ -114,11 +114,11 @@ namespace CloudStorage {
 		/// <summary>The TLS events go to the owner when it listens for them.</summary>
 		public virtual void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) {
 			IBlobEvents sink = ownerArg as IBlobEvents;
-			if (sink != null && sink != (object)this) sink.FireSSLServerAuthentication(certEncoded, certSubject, certIssuer, status, accept);
+			if (sink != null && sink != this) sink.FireSSLServerAuthentication(certEncoded, certSubject, certIssuer, status, accept);
 		}
 		public virtual void FireSSLStatus(string message) {
 			IBlobEvents sink = ownerArg as IBlobEvents;
-			if (sink != null && sink != (object)this) sink.FireSSLStatus(message);
+			if (sink != null && sink != this) sink.FireSSLStatus(message);
 		}
 	}
 

@@ -8,12 +8,12 @@ namespace CloudStorage {
 	}
 
 	internal partial class BlobContainerClient {
-		public void SetContainer(string value) { SetBlobPath(value); }
+		public void SetContainer(string value) { SetSelectedContainer(value); }
 		public Task DownloadFileAsync(string blobName) { return GetBlobAsync(blobName); }
 	}
 
 	internal partial class B2Api {
-		public void SetContainer(string value) { SetBucketName(value); }
-		public Task DownloadFileAsync(string fileName) { return DownloadFileByName(GetBucketName(), fileName); }
+		public void SetContainer(string value) { SetApplicationKeyId(value); }
+		public Task DownloadFileAsync(string fileName) { return DownloadFileByName(GetApplicationKeyId(), fileName); }
 	}
 }

@@ -13,7 +13,7 @@ namespace CloudStorage
     private async Task ThrowServerErrorAsync(TextBuffer2 response)
     {
       TextBuffer2 message = new TextBuffer2();
-      this.r();
+      this.ClearResponse();
       try
       {
         this.JsonDocument.Load(response.GetText());
@@ -22,7 +22,7 @@ namespace CloudStorage
         if (await this.TrySelectAsync("/json/error/code"))
           message.AppendFormat(" [%s]: ", new object[1]
           {
-            (object) this.GetResponseText()
+            this.GetResponseText()
           });
         else
           message.Append(": ");

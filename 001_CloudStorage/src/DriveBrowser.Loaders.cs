@@ -32,20 +32,20 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
         case 0:
           // A "latest" value is sent as the token query parameter and then cleared, so it is sent
           // once.
-          if(enx.IsEqual("latest"))
+          if(deltaNextLink.IsEqual("latest"))
           {
             AddHeader("token", "latest");
-            enx.Clear();
+            deltaNextLink.Clear();
           }
           // A stored next link takes precedence over a stored delta link; only with neither is a
           // fresh delta URL built.
-          if(enx.Length() > 0)
+          if(deltaNextLink.Length() > 0)
           {
-            buffer.Set(enx.GetText());
+            buffer.Set(deltaNextLink.GetText());
           }
-          else if(eog.Length() > 0)
+          else if(deltaLink.Length() > 0)
           {
-            buffer.Set(eog.GetText());
+            buffer.Set(deltaLink.GetText());
           }
           else
           {
@@ -56,9 +56,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 1:
-          if(N.Length() > 0)
+          if(childrenNextLink.Length() > 0)
           {
-            buffer.Set(N.GetText());
+            buffer.Set(childrenNextLink.GetText());
           }
           else
           {
@@ -67,15 +67,15 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 3:
-          if(N.Length() > 0)
+          if(childrenNextLink.Length() > 0)
           {
-            buffer.Set(N.GetText());
+            buffer.Set(childrenNextLink.GetText());
           }
           else
           {
-            if(eor.Length() > 0)
+            if(userId.Length() > 0)
             {
-              buffer.Format("/users/%s/drive/sharedWithMe", ((object)eor.GetText()));
+              buffer.Format("/users/%s/drive/sharedWithMe", userId.GetText());
             }
             else
             { buffer.Set("/me/drive/sharedWithMe"); }
@@ -83,9 +83,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 2:
-          if(eom.Length() > 0)
+          if(searchNextLink.Length() > 0)
           {
-            buffer.Set(eom.GetText());
+            buffer.Set(searchNextLink.GetText());
           }
           else
           {
@@ -100,16 +100,16 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       // $top is added only to a freshly built request, because a reused continuation link is sent
       // as it is.
-      if(!flagA && (eof > 0))
-      { AddHeaderInt("$top", eof); }
+      if(!flagA && (maxResults > 0))
+      { AddHeaderInt("$top", maxResults); }
 
-      eox = s = flagA;
+      completeUrl = skipQuery = flagA;
 
       await SendCommandAsync(buffer.GetText(), 1, "");
 
-      // When iby is set, the same kind of listing was requested last time, and a stored link is
+      // When accumulateResults is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
-      if(((iby && (eoy == chunkSize)) && flagA))
+      if(((accumulateResults && (lastListingKind == chunkSize)) && flagA))
       {}
       else
       { ds(); }
@@ -125,30 +125,30 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
-          U((flagB ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaNextLink((flagB ? this.GetResponseText() : ""));
 
           flagC = await TrySelectAsync("/json/@odata.deltaLink");
 
-          g((flagC ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaLink((flagC ? this.GetResponseText() : ""));
 
           break;
         case 1:
           flagD = await TrySelectAsync("/json/@odata.nextLink");
 
-          cf((flagD ? ((ClientBase)this).GetResponseText() : ""));
+          SetChildrenNextLink((flagD ? this.GetResponseText() : ""));
 
           break;
         case 2:
           flagE = await TrySelectAsync("/json/@odata.nextLink");
 
-          cU((flagE ? ((ClientBase)this).GetResponseText() : ""));
+          SetSearchNextLink((flagE ? this.GetResponseText() : ""));
 
           break;
       }
 
       // Records the listing kind so that the next call can tell whether it continues the same
       // listing.
-      eoy = chunkSize;
+      lastListingKind = chunkSize;
     }
 
     private async Task ItemListLoader()
@@ -160,13 +160,13 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).C();
+      count = this.GetChildCount();
       // Elements are addressed with 1-based indexes, from 1 through the count read from
       // /json/value.
       for(index = 1;index<=count;index++)
       {
         item = new SessionInfo();
-        requestBuilder.Format("/json/value/[%d]", ((object)index));
+        requestBuilder.Format("/json/value/[%d]", index);
         await R(requestBuilder.GetText(), item);
         Gf(item);
         u(item.W(), item.x(), item.D(), item.n(), item.I(), item.b());
@@ -179,29 +179,29 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       if(await TrySelectAsync(itemId, "/quota/deleted"))
       { target.x(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/description"))
-      { target.I(((ClientBase)this).GetResponseText()); }
+      { target.I(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/id"))
-      { target.M(((ClientBase)this).GetResponseText()); }
+      { target.M(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/name"))
-      { target.H(((ClientBase)this).GetResponseText()); }
+      { target.H(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/user/id"))
-      { target.C(((ClientBase)this).GetResponseText()); }
+      { target.C(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/user/displayName"))
-      { target.K(((ClientBase)this).GetResponseText()); }
+      { target.K(this.GetResponseText()); }
       // Group owner values are written to the same fields as user owner values, so when both are
       // present the group values are kept.
       if(await TrySelectAsync(itemId, "/owner/group/id"))
-      { target.C(((ClientBase)this).GetResponseText()); }
+      { target.C(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/group/displayName"))
-      { target.K(((ClientBase)this).GetResponseText()); }
+      { target.K(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/quota/remaining"))
       { target.a(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/quota/state"))
-      { target.p(cI(((ClientBase)this).GetResponseText())); }
+      { target.p(cI(this.GetResponseText())); }
       if(await TrySelectAsync(itemId, "/quota/total"))
       { target.T(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/driveType"))
-      { target.n(cO(((ClientBase)this).GetResponseText())); }
+      { target.n(cO(this.GetResponseText())); }
       if(await TrySelectAsync(itemId, "/quota/used"))
       { target.S(GetResponseLong()); }
     }
@@ -216,15 +216,15 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).C();
+      count = this.GetChildCount();
       for(index = 1;index<=count;index++)
       {
         item = new ItemSink();
-        // When eoe is set, the item data is read from the element's remoteItem object.
-        requestBuilder.Format((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
-        await q(requestBuilder.GetText(), item);
+        // When listSharedItems is set, the item data is read from the element's remoteItem object.
+        requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), index);
+        await ReadItemAsync(requestBuilder.GetText(), item);
         Gm(item);
-        FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());
+        FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
         item = null;
       }
     }

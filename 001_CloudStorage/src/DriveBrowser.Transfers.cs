@@ -13,20 +13,20 @@ namespace CloudStorage {
         async Task ContentReader(ItemSink Item, bool IsNewUpload) {
             // Resuming from a nonzero StartByte is only possible when a resume URL is already
             // held; otherwise error 609 is thrown before any I/O.
-            if (AutoCloseFlag && StartByte > 0 && eol.Length() == 0)
+            if (AutoCloseFlag && StartByte > 0 && uploadSessionUrl.Length() == 0)
                 throw new ApiException(609, "ResumeURL must be set before attempting to resume an upload.");
             ValidateLocalFileReadable();
             TextBuffer2 tempFile = new TextBuffer2();
             bool hasUploaded = false;
-            long byteCount = GetUploadSize(eok);
-            // Nothing is sent when pf() is nonzero, or when the content is empty and this is not a
+            long byteCount = GetUploadSize(chunk);
+            // Nothing is sent when ItemType() is nonzero, or when the content is empty and this is not a
             // new upload.
-            if (Item.pf() == 0 && (byteCount != 0 || IsNewUpload)) {
+            if (Item.ItemType() == 0 && (byteCount != 0 || IsNewUpload)) {
                 // Encrypted content is written to a temporary file first, so the size sent must be
                 // re-read from that file rather than taken from the source.
                 if ((byteCount > 0 || UploadStream != null) && IsEncryptionConfigured()) {
                     GenerateTempPath(tempFile);
-                    await ProcessFileAsync(tempFile.GetText(), true, eok, UploadStream);
+                    await ProcessFileAsync(tempFile.GetText(), true, chunk, UploadStream);
                     hasUploaded = true;
                     byteCount = GetFileSize(tempFile.GetText());
                 }
@@ -34,9 +34,9 @@ namespace CloudStorage {
                 TextBuffer2 metadataBuffer = new TextBuffer2();
                 // The content type, extra headers and chunk index are saved here and restored in
                 // the finally block, so a failed upload leaves the client's settings unchanged.
-                int chunkIndex = tX();
+                int chunkIndex = GetRedirectLimit();
                 try {
-                    contentType.Set(eV());
+                    contentType.Set(GetRequestContentType());
                     metadataBuffer.Set(GetOtherHeaders());
                     ClearLogs();
                     LogRequestResponse = true;
@@ -44,10 +44,10 @@ namespace CloudStorage {
                     // upload session.
                     if (byteCount == 0) {
                         TextBuffer2 contentBuffer = new TextBuffer2();
-                        X("content", Item.pp(), contentBuffer);
+                        X("content", Item.Name(), contentBuffer);
                         Ij();
                         AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
-                        LX("application/octet-stream");
+                        SetRequestContentType("application/octet-stream");
                         try {
                             BeginNestedProgress(0);
                             await SendCommandAsync(contentBuffer.GetText(), 5, "");
@@ -56,28 +56,28 @@ namespace CloudStorage {
                         }
                     }
                     else if (!AutoCloseFlag || StartByte <= 0) {
-                        await l(Item, IsNewUpload);
-                        LX("application/octet-stream");
+                        await CreateUploadSessionAsync(Item, IsNewUpload);
+                        SetRequestContentType("application/octet-stream");
                         if (AutoCloseFlag) {
-                            iS(0);
-                            await TransferFileAsync(byteCount, eok, tempFile.GetText());
+                            SetRedirectLimit(0);
+                            await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                         }
                         else
                             await U(byteCount, tempFile.GetText());
                     }
                     else {
-                        LX("application/octet-stream");
-                        iS(0);
-                        await TransferFileAsync(byteCount, eok, tempFile.GetText());
+                        SetRequestContentType("application/octet-stream");
+                        SetRedirectLimit(0);
+                        await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                     }
                 }
                 finally {
                     // The temporary file is removed only when this call created it.
                     if (hasUploaded)
                         DeleteFileQuietly(tempFile.GetText());
-                    LX(contentType.GetText());
+                    SetRequestContentType(contentType.GetText());
                     SetOtherHeaders(metadataBuffer.GetText());
-                    iS(chunkIndex);
+                    SetRedirectLimit(chunkIndex);
                     LogRequestResponse = false;
                     ResetRequestState();
                 }
@@ -95,18 +95,18 @@ namespace CloudStorage {
             if (headerBuffer.Length() > 0 && !headerBuffer.EndsWith("\r\n"))
                headerBuffer.Append("\r\n");
             // The If-Match header is added only when the item carries a non-empty value for it.
-            if (GetLength(Item.K()) > 0)
-                headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.K() });
-            H("", Item.g(), Item.pd(), responseBuffer);
+            if (GetLength(Item.ETag()) > 0)
+                headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.ETag() });
+            H("", Item.Id(), Item.Path(), responseBuffer);
             Ij();
-            ((ClientBase)this).K();
+            ((ClientBase)this).StartNewRequest();
             await JsonBody.BeginObjectAsync();
 
             await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-            await JsonBody.WritePropertyAsync("name", Item.pp(), 2);
-            await ((ClientBase)this).f("description", Item.I(), 2);
-            pathBuffer.Set(Item.pC());
-            await cR(pathBuffer);
+            await JsonBody.WritePropertyAsync("name", Item.Name(), 2);
+            await ((ClientBase)this).WriteJsonPropertyAsync("description", Item.Description(), 2);
+            pathBuffer.Set(Item.ParentId());
+            await ResolveRootIdAsync(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
             // "/drive/root:" path reference.
             if (pathBuffer.Length() > 0) {
@@ -117,9 +117,9 @@ namespace CloudStorage {
                 await JsonBody.EndObjectAsync();
                 
             }
-            else if (GetLength(Item.pq()) > 0) {
+            else if (GetLength(Item.ParentPath()) > 0) {
                 pathBuffer.Set("/drive/root:");
-                pathBuffer.Append(Item.pq());
+                pathBuffer.Append(Item.ParentPath());
                 await JsonBody.WriteNameAsync("parentReference");
                 await JsonBody.BeginObjectAsync();
                 await JsonBody.WritePropertyAsync("path", pathBuffer.GetText(), 2);
@@ -127,12 +127,12 @@ namespace CloudStorage {
 
             }
             // fileSystemInfo is written only when a created or modified timestamp was supplied.
-            if (eoo.Length() > 0 || eop.Length() > 0) {
+            if (fileSystemCreated.Length() > 0 || fileSystemModified.Length() > 0) {
                 await JsonBody.WriteNameAsync("fileSystemInfo");
                 await JsonBody.BeginObjectAsync();
 
-                await ((ClientBase)this).f("createdDateTime", eoo.GetText(), 2);
-                await ((ClientBase)this).f("lastModifiedDateTime", eop.GetText(), 2);
+                await ((ClientBase)this).WriteJsonPropertyAsync("createdDateTime", fileSystemCreated.GetText(), 2);
+                await ((ClientBase)this).WriteJsonPropertyAsync("lastModifiedDateTime", fileSystemModified.GetText(), 2);
                 await JsonBody.EndObjectAsync();
 
             }
@@ -146,25 +146,25 @@ namespace CloudStorage {
                 SetOtherHeaders(nameBuffer.GetText());
             }
             // The item's timestamps are updated only after the request succeeds.
-            if (eoo.Length() > 0)
-                Item.b(eoo.GetText());
-            if (eop.Length() > 0)
-                Item.T(eop.GetText());
+            if (fileSystemCreated.Length() > 0)
+                Item.SetFileSystemCreated(fileSystemCreated.GetText());
+            if (fileSystemModified.Length() > 0)
+                Item.SetFileSystemModified(fileSystemModified.GetText());
         }
 
         async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {
             q(0, ChunkStart - 1, ChunkStart);
             bool isFinal = await CanSkipUploadAsync(SessionUrl);
-            // The range request is skipped only when CanSkipUploadAsync returns true and eok holds
+            // The range request is skipped only when CanSkipUploadAsync returns true and chunk holds
             // no bytes.
-            if (!isFinal || eok.GetLength() != 0) {
+            if (!isFinal || chunk.GetLength() != 0) {
                 try {
                     BeginNestedProgress(ChunkStart);
-                    eow = eox = eov = true;
+                    preAuthenticatedUrl = completeUrl = decodeQuery = true;
                     if (isFinal)
-                        await SendChunkAsync(eol.GetText(), 5, eok.GetBytes(), eok.GetLength(), true);
+                        await SendChunkAsync(uploadSessionUrl.GetText(), 5, chunk.GetBytes(), chunk.GetLength(), true);
                     else
-                        await SendCommandAsync(eol.GetText(), 5, "");
+                        await SendCommandAsync(uploadSessionUrl.GetText(), 5, "");
                 }
                 finally {
                     EndProgress();
@@ -173,14 +173,14 @@ namespace CloudStorage {
         }
 
         async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
-            eow = eox = eov = true;
+            preAuthenticatedUrl = completeUrl = decodeQuery = true;
             q(StartByte, StartByte + Chunk.GetLength() - 1, TargetOffset);
-            await SendChunkAsync(eol.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
+            await SendChunkAsync(uploadSessionUrl.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
             // StartByte advances only after the chunk has been sent, so a failed send leaves the
             // resume point unchanged.
             StartByte = TargetOffset;
             TextBuffer2 responseBuffer = new TextBuffer2();
-            responseBuffer.Set(te());
+            responseBuffer.Set(ReadStatusLine());
             if (responseBuffer.Contains("202"))
                 Ix();
         }
@@ -189,27 +189,27 @@ namespace CloudStorage {
             // A negative Length means the whole Data array is sent.
             if (Length < 0)
                 Length = Data.Length;
-            if (eou.x() && !eow && enw.Length() == 0) {
-                if (eou.I())
-                    await eou.v(false);
-                ce(eou.M());
+            if (authorizer.x() && !preAuthenticatedUrl && accessTokenSetting.Length() == 0) {
+                if (authorizer.I())
+                    await authorizer.v(false);
+                SetRawAuthorization(authorizer.M());
             }
             TextBuffer2 headerBuffer = new TextBuffer2();
             TextBuffer2 extraBuffer = new TextBuffer2();
             try {
-                if (eow) {
+                if (preAuthenticatedUrl) {
                     extraBuffer.Set(GetAuthorization());
-                    ce("");
+                    SetRawAuthorization("");
                 }
                 i(Path, headerBuffer);
-                LW(headerBuffer.GetText());
-                x(Data, 0, Length);
+                SetTargetUrl(headerBuffer.GetText());
+                SetBodyBytes(Data, 0, Length);
                 await SendWithRetryAsync(Attempts, UseFallback);
             }
             finally {
                 // The value saved above is put back only if one was saved.
                 if (extraBuffer.Length() > 0)
-                    ce(extraBuffer.GetText());
+                    SetRawAuthorization(extraBuffer.GetText());
                 if (!LogRequestResponse)
                     ClearLogs();
                 LogTransfer();

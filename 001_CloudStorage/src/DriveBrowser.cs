@@ -7,7 +7,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private bool renameOnConflict;
   private OAuthAuthorizer authClient;
   private bool decodeQueryValues;
-  private bool resetRequested;
+  private bool skipAuthorization;
   private bool omitApiVersion;
   private bool skipQueryParams;
   private int lastStatusCode;
@@ -56,7 +56,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void ResetDefaults()
   {
       decodeQueryValues = false;
-      resetRequested = false;
+      skipAuthorization = false;
       omitApiVersion = false;
       skipQueryParams = false;
       // -1 marks that no request has completed yet.
@@ -66,8 +66,8 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       // -1 is the only value below 1 that SetMaxResults accepts.
       maxResultsValue = -1;
       renameOnConflict = false;
-      LX("application/json");
-      iS(1);
+      SetRequestContentType("application/json");
+      SetRedirectLimit(1);
       driveIdValue.Clear();
       conflictBehavior.Clear();
       driveNameValue.Clear();
@@ -102,14 +102,14 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// <summary>
   /// The access token used to authenticate requests.
   /// </summary>
-  public override void GB(string value)
+  public override void SetAuthorizationValue(string value)
   {
-      // The token is kept locally so that dy returns it, and is also passed to the base client.
+      // The token is kept locally so that GetAuthorizationValue returns it, and is also passed to the base client.
       accessTokenValue.Set(value);
-      base.GB(value);
+      base.SetAuthorizationValue(value);
   }
   
-  public override string dy()
+  public override string GetAuthorizationValue()
   {
       return accessTokenValue.GetText();
   }
@@ -669,7 +669,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
               {
                   name.UrlDecode();
                   value.UrlDecode();
-                  if (StringUtil2.VP(value.GetText()))
+                  if (StringUtil2.IsRawUtf8(value.GetText()))
                   {
                       value.SetUtf8FromRaw(value.GetText());
                   }
@@ -695,7 +695,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       skipQueryParams = false;
       omitApiVersion = false;
-      resetRequested = false;
+      skipAuthorization = false;
       decodeQueryValues = false;
       base.ResetRequestState();
   }

@@ -55,7 +55,7 @@ namespace CloudStorage {
             range = new TextBuffer2();
             TextBuffer2 status;
             status = new TextBuffer2();
-            status.Set(te());
+            status.Set(ReadStatusLine());
             if (status.IndexOf("308") > 0) {
                 range.Set(cW("Range"));
                 if (range.Length() > 0) {
@@ -180,7 +180,7 @@ namespace CloudStorage {
                     }
                 }
             } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.presentation")) {
-                format.Set(presentationExtension.GetText());
+                format.Set(slidesExportFormat.GetText());
                 if (format.IndexOf('.') == 0) {
                     format.RemoveStart(1);
                 }
@@ -239,10 +239,10 @@ namespace CloudStorage {
             TextBuffer2 query;
             query = new TextBuffer2();
             int queryIndex;
-            int index = icp.Count - 1;
+            int index = queryParams.Count - 1;
             QueryParam param;
             while (!(index < 0)) {
-                param = (QueryParam)icp[index];
+                param = (QueryParam)queryParams[index];
                 if (CompareNames(param.GetName(), "q") == 0) {
                     if (query.Length() > 0) {
                         query.Append(" and ");
@@ -250,13 +250,13 @@ namespace CloudStorage {
                     query.Append('(');
                     query.Append(param.GetValue());
                     query.Append(')');
-                    icp.a(index);
+                    queryParams.RemoveAt(index);
                 }
                 index--;
             }
             queryIndex = -1;
             if (query.Length() > 0) {
-                queryIndex = icp.Count;
+                queryIndex = queryParams.Count;
                 SetQueryParameter("q", query.GetText());
             }
             int extraIndex = 0;
@@ -265,7 +265,7 @@ namespace CloudStorage {
                 bool isQuery = CompareNames(extra.GetName(), "q") == 0;
                 if (isQuery && !(queryIndex < 0)) {
                     if (this.GetLength(extra.GetValue()) > 0) {
-                        QueryParam existing = (QueryParam)icp[queryIndex];
+                        QueryParam existing = (QueryParam)queryParams[queryIndex];
                         TextBuffer2 combined;
                         combined = new TextBuffer2();
                         combined.Append('(');
@@ -277,7 +277,7 @@ namespace CloudStorage {
                     }
                 } else {
                     if (isQuery) {
-                        queryIndex = icp.Count;
+                        queryIndex = queryParams.Count;
                     }
                     SetQueryParameter(extra.GetName(), extra.GetValue());
                 }
@@ -321,8 +321,8 @@ namespace CloudStorage {
                 }
             }
             int paramIndex = 0;
-            while (paramIndex < icp.Count) {
-                QueryParam param = (QueryParam)icp[paramIndex];
+            while (paramIndex < queryParams.Count) {
+                QueryParam param = (QueryParam)queryParams[paramIndex];
                 url.Append(paramIndex > 0 ? '&' : '?');
                 url.AppendUrlEncoded(param.GetName());
                 url.Append('=');
@@ -373,8 +373,8 @@ namespace CloudStorage {
         }
         private System.Threading.Tasks.Task InitializeBaseAsync() => base.ConnectAsync();
         private System.Threading.Tasks.Task<string> GetFieldValueAsync(CommandRequest request) => base.ProcessRequestAsync(request);
-        private void SetBaseUrl(string url) => base.GB(url);
-        private void LogWarning(string message) => base.LW(message);
+        private void SetBaseUrl(string url) => base.SetAuthorizationValue(url);
+        private void LogWarning(string message) => base.SetTargetUrl(message);
         private sealed class ConnectState : System.Runtime.CompilerServices.IAsyncStateMachine {
             public int State;
             public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
@@ -489,8 +489,8 @@ namespace CloudStorage {
                 }
                 if (request.Matches("IconLink") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
-                    result = ((UploadRequest)client.ecu[index]).GetBody();
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.resources[index]).GetBody();
                     return true;
                 }
                 if (request.Matches("IncludeFolderProperties")) {
@@ -498,7 +498,7 @@ namespace CloudStorage {
                     return true;
                 }
                 if (request.Matches("IncludeItemsFromAllDrives")) {
-                    if (request.IsQuery()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.GetBool();
+                    if (request.IsQuery()) result = client.includeItemsFromAllDrives ? "True" : "False"; else client.includeItemsFromAllDrives = request.GetBool();
                     return true;
                 }
                 if (request.Matches("ListResourcesMode")) {
@@ -523,16 +523,16 @@ namespace CloudStorage {
                 }
                 if (request.Matches("NormalizedFileName") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
                     TextBuffer2 name = new TextBuffer2();
-                    client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
+                    client.MergePermissionEntry((UploadRequest)client.resources[index], name);
                     result = name.GetText();
                     return true;
                 }
                 if (request.Matches("ResourceKey") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
-                    result = ((UploadRequest)client.ecu[index]).GetTag();
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.resources[index]).GetTag();
                     return true;
                 }
                 if (request.Matches("SearchIncomplete") && request.IsQuery()) {
@@ -548,7 +548,7 @@ namespace CloudStorage {
                     return true;
                 }
                 if (request.Matches("SlidesExportFormat")) {
-                    if (request.IsQuery()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.GetValue());
+                    if (request.IsQuery()) result = client.slidesExportFormat.GetText(); else client.slidesExportFormat.Set(request.GetValue());
                     return true;
                 }
                 if (request.Matches("TransferOwnership")) {
@@ -561,16 +561,16 @@ namespace CloudStorage {
                 }
                 if (request.Matches("IncludeAllFields")) {
                     if (request.IsQuery()) {
-                        result = client.defaultFieldsMode.EqualsIgnoreCase("*") ? "True" : "False";
+                        result = client.requestedFields.EqualsIgnoreCase("*") ? "True" : "False";
                     } else if (request.GetBool()) {
-                        client.defaultFieldsMode.Set("*");
+                        client.requestedFields.Set("*");
                     } else {
-                        client.defaultFieldsMode.Set("default");
+                        client.requestedFields.Set("default");
                     }
                     return true;
                 }
                 if (request.Matches("RequestedFields")) {
-                    if (request.IsQuery()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.GetValue());
+                    if (request.IsQuery()) result = client.requestedFields.GetText(); else client.requestedFields.Set(request.GetValue());
                     return true;
                 }
                 if (request.Matches("RevisionId")) {
@@ -679,8 +679,8 @@ namespace CloudStorage {
                         State = state = -1;
                     }
                     awaiter.GetResult();
-                    ((ClientBase)Client).SelectPath("/json/id");
-                    result = ((ClientBase)Client).GetResponseText();
+                    Client.SelectPath("/json/id");
+                    result = Client.GetResponseText();
                 } catch (System.Exception ex) {
                     State = -2;
                     permission = null;

@@ -46,9 +46,9 @@ namespace CloudStorage {
 				// POST files/{id}/copy; the result is the new file's id.
 				DriveClient c = X;
 				c.RequireResourceId(S, "Must specify a resource Id when calling this method.", true);
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
-				await c.f("name", o, 2);
+				await c.WriteJsonPropertyAsync("name", o, 2);
 				if (c.GetLength(b) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, b);
@@ -103,7 +103,7 @@ namespace CloudStorage {
 				// the new folder's id.
 				DriveClient c = m;
 				c.RequireName(een, "Must specify a folder name when calling this method.");
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
 				await c.WriteJsonStringAsync("name", een);
 				await c.WriteJsonStringAsync("mimeType", "application/vnd.google-apps.folder");
@@ -161,7 +161,7 @@ namespace CloudStorage {
 				// POST drives; the result is the new drive's id.
 				DriveClient c = C;
 				c.RequireName(eep, "Must specify a shared drive name when calling this method.");
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
 				await c.WriteJsonStringAsync("name", eep);
 				c.RequestJson.EndObject();
@@ -252,7 +252,7 @@ namespace CloudStorage {
 			private async Task RunAsync() {
 				DriveClient c = v;
 				c.RequireResourceId(l, "Must specify a shared drive Id when calling this method.", true);
-				c.v(c.eds, "useDomainAdminAccess", "true");
+				c.v(c.domainAdminAccess, "useDomainAdminAccess", "true");
 				await c.SendCommandAsync("/drive/v3/drives/" + Uri.EscapeDataString(l), 6, "");
 			}
 
@@ -300,8 +300,8 @@ namespace CloudStorage {
 				if (c.GetLength(e) > 0) c.SetLocalFile(e);
 				UploadRequest info = new UploadRequest();
 				await c.FetchFileMetadata(eet, "id,mimeType,name,size", info);
-				if (info.e().StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
-					await c.ValidateAccountAsync(eet, info.e());
+				if (info.MimeType().StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
+					await c.ValidateAccountAsync(eet, info.MimeType());
 				} else {
 					c.SetQueryParameter("alt", "media");
 					await c.SetFileSizeAsync("/drive/v3/files/" + Uri.EscapeDataString(eet), info.GetPosition());
@@ -1256,16 +1256,16 @@ namespace CloudStorage {
 				TextBuffer2 type = new TextBuffer2();
 				c.WriteRoleName(Source.GetWidth(), role);
 				c.WritePermissionTypeName(Source.GetHeight(), type);
-				c.K();
+				c.StartNewRequest();
 				c.SetQueryParameter("supportsAllDrives", "true");
-				c.v(c.eds, "useDomainAdminAccess", "true");
+				c.v(c.domainAdminAccess, "useDomainAdminAccess", "true");
 				switch (Source.GetLevel()) {
 					case 1:
 						c.RequestJson.StartObject(null);
 						await c.WriteJsonStringAsync("role", role.GetText());
 						await c.WriteJsonStringAsync("type", type.GetText());
-						if (type.EqualsIgnoreCase("domain")) await c.f("domain", Source.GetCaption(), 2);
-						else await c.f("emailAddress", Source.GetFooter(), 2);
+						if (type.EqualsIgnoreCase("domain")) await c.WriteJsonPropertyAsync("domain", Source.GetCaption(), 2);
+						else await c.WriteJsonPropertyAsync("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path, 2, c.RequestJson.GetOutput());
 						break;
@@ -1325,9 +1325,9 @@ namespace CloudStorage {
 				DriveClient c = Client;
 				c.ResetJsonWriter();
 				c.RequestJson.StartObject(null);
-				await c.f("name", MimeType, 2);
-				await c.f("mimeType", c.GetLength(File.e()) > 0 ? File.e() : c.mimeType.GetText(), 2);
-				await c.f("description", File.GetMethod(), 2);
+				await c.WriteJsonPropertyAsync("name", MimeType, 2);
+				await c.WriteJsonPropertyAsync("mimeType", c.GetLength(File.MimeType()) > 0 ? File.MimeType() : c.mimeType.GetText(), 2);
+				await c.WriteJsonPropertyAsync("description", File.GetMethod(), 2);
 				if (!Trashed && c.GetLength(FileName) > 0) {
 					StringList2 parents = new StringList2();
 					c.AddFieldsQuery(FileName, ",", parents);
@@ -1574,9 +1574,9 @@ namespace CloudStorage {
 				// order and fields come from the settings; the files are read by FileListFetcher.
 				DriveClient c = client;
 				if (!isNextPage) {
-					if (c.searchQuery.Length() > 0) c.U(c.icp, "q", c.searchQuery.GetText(), true);
-					if (!c.includeTrashed) c.U(c.icp, "q", "trashed = false", true);
-					if (c.isFolderOnly) c.U(c.icp, "q", "mimeType = 'application/vnd.google-apps.folder'", true);
+					if (c.searchQuery.Length() > 0) c.U(c.queryParams, "q", c.searchQuery.GetText(), true);
+					if (!c.includeTrashed) c.U(c.queryParams, "q", "trashed = false", true);
+					if (c.isFolderOnly) c.U(c.queryParams, "q", "mimeType = 'application/vnd.google-apps.folder'", true);
 				}
 				TextBuffer2 corpora = new TextBuffer2();
 				c.WriteResourcesMode(c.listResourcesScope, corpora);
@@ -1590,7 +1590,7 @@ namespace CloudStorage {
 				c.ApplyDefaultFields("files(copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink),nextPageToken");
 				bool continuing = c.pageToken.Length() > 0;
 				await c.SendCommandAsync("/drive/v3/files", 1, "");
-				if (!c.AccumulatePages || !continuing) c.ecu.Clear();
+				if (!c.AccumulatePages || !continuing) c.resources.Clear();
 				await c.SetFlagAsync(false);
 				c.Z(c.Text("/json/nextPageToken"));
 			}
@@ -1680,12 +1680,12 @@ namespace CloudStorage {
 				// Each change of the answer is read by ProcessChangeStateMachine, kept and given to ChangeList.
 				DriveClient c = client;
 				string path = "/json/changes";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
 					await c.ApplyFileInfoAsync(path + "/[" + index + "]", change);
-					c.ecr.Add(change);
+					c.changes.Add(change);
 					c.FireChangeList(change.GetExtension(), change.GetName(), change.IsOpen(), change.GetMime(), change.GetStatus());
 				}
 			}
@@ -1778,13 +1778,13 @@ namespace CloudStorage {
 				// Each permission of the answer is read by PermissionFlagsStateMachine, kept and given to PermissionList.
 				DriveClient c = client;
 				string path = "/json/permissions";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);
-					c.ecs.Add(permission);
-					c.FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
+					c.permissionList.Add(permission);
+					c.FirePermissionList(permission.PermissionId(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
 				}
 			}
 
@@ -1823,7 +1823,7 @@ namespace CloudStorage {
 			}
 
 			private async Task RunAsync() {
-				// Ends a run of requests that kept their state (icq): the flag is lowered and the request state reset.
+				// Ends a run of requests that kept their state (keepRequestState): the flag is lowered and the request state reset.
 				DriveClient c = owner;
 				c.batchInProgress = false;
 				c.ResetState();

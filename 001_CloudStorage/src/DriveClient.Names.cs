@@ -4,10 +4,10 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>
 	/// DriveClient's other half: the second names under which its other files reach its fields,
-	/// settings and steps. Lists: ecu the resources (fileList; a revision listing fills it too), ecs the permissions
-	/// (excludedFileIds), ecv the shared drives (stringsList), ecr the changes (fieldsList). ecq the About record
-	/// (requestOptions), edt the fields mode (defaultFieldsMode), edo the resumable upload's session URL (fileName),
-	/// ecx/edj the changes page token and start page token, w the drive id, eds UseDomainAdminAccess, icq the flag that
+	/// settings and steps. Lists: resources (fileList; a revision listing fills it too), permissionList
+	/// (excludedFileIds), sharedDrives (stringsList), changes (fieldsList). about the About record
+	/// (requestOptions), fieldsMode (requestedFields), resumeUrl the resumable upload's session URL (fileName),
+	/// changesToken/startToken the changes page token and start page token, sharedDriveId the drive id, domainAdminAccess UseDomainAdminAccess, keepRequestState the flag that
 	/// keeps the request state between the requests of one call (isDirty), credentials the OAuth authorizer.
 	/// </summary>
 	internal partial class DriveClient {
@@ -24,38 +24,38 @@ namespace CloudStorage {
 		private readonly TextBuffer2 resourceName = new TextBuffer2();
 		private bool useDomainAdminAccess;
 		/// <summary>Set while an upload session's status is asked for (CheckUploadStatus).</summary>
-		private bool eea;
+		private bool checkingUploadStatus;
 		private bool reportUploadLength = true;
 		private DriveJsonWriter jsonWriter;
 		private JsonInput errorInput;
 
-		private ObjectList2 ecu { get { return fileList; } }
+		private ObjectList2 resources { get { return fileList; } }
 		private ObjectList2 revisions { get { return fileList; } }
-		private ObjectList2 ecs { get { return excludedFileIds; } }
+		private ObjectList2 permissionList { get { return excludedFileIds; } }
 		private ObjectList2 permissions { get { return excludedFileIds; } }
-		private ObjectList2 ecv { get { return stringsList; } }
+		private ObjectList2 sharedDrives { get { return stringsList; } }
 		private ObjectList2 drives { get { return stringsList; } }
-		private ObjectList2 ecr { get { return fieldsList; } }
-		private FileLock ecq { get { return requestOptions; } }
-		private TextBuffer2 edt { get { return defaultFieldsMode; } }
-		private TextBuffer2 edo { get { return fileName; } }
+		private ObjectList2 changes { get { return fieldsList; } }
+		private FileLock about { get { return requestOptions; } }
+		private TextBuffer2 fieldsMode { get { return requestedFields; } }
+		private TextBuffer2 resumeUrl { get { return fileName; } }
 		private TextBuffer2 uploadSessionUrl { get { return fileName; } }
-		private TextBuffer2 ecx { get { return changesPageToken; } }
-		private TextBuffer2 edj { get { return startPageToken; } }
-		private TextBuffer2 w { get { return driveId; } }
+		private TextBuffer2 changesToken { get { return changesPageToken; } }
+		private TextBuffer2 startToken { get { return startPageToken; } }
+		private TextBuffer2 sharedDriveId { get { return driveId; } }
 		/// <summary>Changes are asked for in one shared drive when a drive id is set.</summary>
-		private bool edd { get { return driveId.Length() > 0; } }
-		private int edh { get { return maxResults; } }
-		private bool eds { get { return useDomainAdminAccess; } }
+		private bool inSharedDrive { get { return driveId.Length() > 0; } }
+		private int pageSize { get { return maxResults; } }
+		private bool domainAdminAccess { get { return useDomainAdminAccess; } }
 		private bool iby { get { return AccumulatePages; } }
 		private bool accumulateResults { get { return AccumulatePages; } }
 		private int permissionsPageSize { get { return maxPermissionResults; } }
 		private int revisionsPageSize { get { return maxResults; } }
 		private int drivesPageSize { get { return maxSharedDriveResults; } }
-		private bool icq { get { return isDirty; } set { isDirty = value; } }
+		private bool keepRequestState { get { return isDirty; } set { isDirty = value; } }
 		private bool batchInProgress { get { return isDirty; } set { isDirty = value; } }
 		private OAuthAuthorizer credentials { get { return authorizer; } }
-		private ObjectList2 icp { get { return AdditionalHeaders; } }
+		private ObjectList2 queryParams { get { return AdditionalHeaders; } }
 		private DriveJsonWriter httpSession { get { return jsonWriter ?? (jsonWriter = new DriveJsonWriter(RequestJson)); } }
 		private JsonInput jsonParser { get { return errorInput ?? (errorInput = new JsonInput(ResponseJson)); } }
 
@@ -86,13 +86,13 @@ namespace CloudStorage {
 		private void GE() { ResetRequest(); }
 		private string cW(string name) { return GetHeaderValue(name); }
 		private string GetResponseHeader(string name) { return GetHeaderValue(name); }
-		private int GetRetryLimit() { return tX(); }
-		private void SetRetryLimit(int value) { iS(value); }
+		private int GetRetryLimit() { return GetRedirectLimit(); }
+		private void SetRetryLimit(int value) { SetRedirectLimit(value); }
 		/// <summary>The name the upload's chunks are reported under (the file's title).</summary>
 		private string GetResourceName() { return resourceName.GetText(); }
 		private void SetResourceName(string value) { resourceName.Set(value); }
-		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
-		private void ResetParser() { r(); }
+		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
+		private void ResetParser() { ClearResponse(); }
 		/// <summary>0 when an unfinished upload answered 308 with the range it holds (StartByte follows it), else 600.</summary>
 		private int jS() { return ResolveResumeStatus(); }
 
@@ -100,7 +100,7 @@ namespace CloudStorage {
 		private Task<bool> JsonPathExists(string path) { return TrySelectAsync(path); }
 		private Task<bool> HasJsonValue(string path, string suffix) { return TrySelectAsync(path, suffix); }
 		private string GetSelectedText() { return GetResponseText(); }
-		private bool ReadBoolValue() { return v(); }
+		private bool ReadBoolValue() { return IsSelectedTrue(); }
 		private bool HasResponseContent() { return responseTarget.Length() > 0; }
 		private void GetResponseText(TextBuffer2 output) { output.Set(responseTarget.GetText()); }
 		/// <summary>The answer of a custom request goes into the JSON reader.</summary>
@@ -149,7 +149,7 @@ namespace CloudStorage {
 		private Task ParsePermissions() { return RefreshCredentialsAsync(); }
 		private Task ParseRevisions() { return InitializeAsync(); }
 		private Task ParseDrives() { return LoadSharedDrivesAsync(); }
-		private Task WritePropertyAsync(string name, bool value) { return R(name, value); }
+		private Task WritePropertyAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
 
 		/// <summary>Each fragment of a resumable upload (TransferBase.TransferFileAsync) goes to the session URL through
 		/// DownloadAsync's machine (ChunkUploadStateMachine: UploadBlockAsync), which moves StartByte on.</summary>
@@ -157,9 +157,9 @@ namespace CloudStorage {
 
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
-			if (!ResponseJson.cU(path)) return "";
+			if (!ResponseJson.HasXPath(path)) return "";
 			SelectPath(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
+			return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5 ? "" : GetResponseText();
 		}
 
 		/// <summary>The JSON body writer of the Drive calls (metadata of an upload, trashed flag).</summary>
@@ -179,8 +179,8 @@ namespace CloudStorage {
 			private string text = "";
 			public JsonInput(XmlReader reader) { this.reader = reader; }
 			public void SetInput(string value) { text = value ?? ""; }
-			public Task ParseAsync() { return reader.cM(text); }
-			public void SetXPath(string path) { reader.cY(path); }
+			public Task ParseAsync() { return reader.ParseAsync(text); }
+			public void SetXPath(string path) { reader.SelectXPath(path); }
 			public string GetValue() { return reader.GetXText(); }
 		}
 	}

@@ -7,7 +7,7 @@ namespace CloudStorage {
 		  async Task RetrieveItemAsync(string path, UploadRequest record) {
 		    if (await TrySelectAsync(path, "/copyRequiresWriterPermission")) {
 		      // The stored flag is the inverse of the value read.
-		      record.SetReady(!v());
+		      record.SetReady(!IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/createdTime")) {
 		      record.SetUrl(GetResponseText());
@@ -31,7 +31,7 @@ namespace CloudStorage {
 		      record.SetSecret(GetResponseText());
 		      // The MIME type is compared with the Drive folder type; a result of 0 (a match)
 		      // stores 1, and anything else stores 0.
-		      record.SetRetryCount(CompareNames(record.e(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
+		      record.SetRetryCount(CompareNames(record.MimeType(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
 		    }
 		    if (await TrySelectAsync(path, "/modifiedTime")) {
 		      record.SetRegion(GetResponseText());
@@ -54,10 +54,10 @@ namespace CloudStorage {
 		      parentsPath.Set(path);
 		      parentsPath.Append("/parents");
 		      StringList2 parents = new StringList2();
-		      int parentCount = C();
+		      int parentCount = GetChildCount();
 		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
 		      for (int m = 1; !(m > parentCount); m++) {
-		        X(parentsPath.GetText(), m);
+		        SelectChild(parentsPath.GetText(), m);
 		        parents.Add(GetResponseText());
 		      }
 		      I(parents, ",", parentsPath);
@@ -73,13 +73,13 @@ namespace CloudStorage {
 		      record.SetPosition(GetResponseLong());
 		    }
 		    if (await TrySelectAsync(path, "/starred")) {
-		      record.SetPaused(v());
+		      record.SetPaused(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/trashed")) {
-		      record.SetDone(v());
+		      record.SetDone(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/viewedByMe")) {
-		      record.SetCanceled(v());
+		      record.SetCanceled(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/webViewLink")) {
 		      record.SetError(GetResponseText());
@@ -90,7 +90,7 @@ namespace CloudStorage {
 		    TextBuffer2 drivePath = new TextBuffer2();
 		    drivePath.Set("/json/drives");
 		    SelectPath(drivePath.GetText());
-		    int driveCount = C();
+		    int driveCount = GetChildCount();
 		    for (int index = 0; index < driveCount; index++) {
 		      var drive = new ChunkStatus();
 		      // The path is rebuilt from "/json/drives" on every pass because one buffer serves
@@ -102,7 +102,7 @@ namespace CloudStorage {
 		      drivePath.Append(']');
 		      await AddPermissionAsync(drivePath.GetText(), drive);
 		      // Each drive is stored before its event fires.
-		      ecv.Add(drive);
+		      sharedDrives.Add(drive);
 		      FireSharedDriveList(drive.GetSubject(), drive.GetSummary(), drive.GetTitle(), drive.IsValid(), drive.GetIndex(), drive.GetTotal());
 		    }
 		  }

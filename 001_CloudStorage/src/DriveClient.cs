@@ -17,7 +17,7 @@ namespace CloudStorage
 		private IDriveFileOperations eventSink = null;
 
 		private bool includeFolderProperties;
-		private bool useDefaultScope;
+		private bool includeItemsFromAllDrives;
 
 		private int listResourcesMode;
 		private int listResourcesScope;
@@ -64,7 +64,7 @@ namespace CloudStorage
 
 		private TextBuffer2 sheetsExportFormat = new TextBuffer2();
 
-		private TextBuffer2 presentationExtension = new TextBuffer2();
+		private TextBuffer2 slidesExportFormat = new TextBuffer2();
 
 		private TextBuffer2 clientId = new TextBuffer2();
 
@@ -82,7 +82,7 @@ namespace CloudStorage
 
 		private TextBuffer2 searchQuery = new TextBuffer2();
 
-		private TextBuffer2 defaultFieldsMode = new TextBuffer2();
+		private TextBuffer2 requestedFields = new TextBuffer2();
 
 		private TextBuffer2 sortOrder = new TextBuffer2();
 
@@ -129,7 +129,7 @@ namespace CloudStorage
 		{
 			this.isCancelled = false;
 			this.includeFolderProperties = false;
-			this.useDefaultScope = true;
+			this.includeItemsFromAllDrives = true;
 			this.listResourcesMode = 0;
 			this.listResourcesScope = 0;
 			// The limits start at -1, which is the only value below 1 that their setters accept.
@@ -141,7 +141,7 @@ namespace CloudStorage
 			this.includeTrashed = false;
 			this.isDownloadEnabled = false;
 
-			this.LX("application/json");
+			this.SetRequestContentType("application/json");
 
 			// Lists and options are reset in place rather than replaced. Any reference a caller
 			// got from an accessor such as GetExcludedFileIds stays attached to this client and
@@ -156,7 +156,7 @@ namespace CloudStorage
 			this.docsExportFormat.Set("docx");
 			this.drawingsExportFormat.Set("png");
 			this.sheetsExportFormat.Set("xlsx");
-			this.presentationExtension.Set("pptx");
+			this.slidesExportFormat.Set("pptx");
 
 			this.baseUrl.Set("https://www.googleapis.com");
 			this.clientId.Clear();
@@ -168,7 +168,7 @@ namespace CloudStorage
 			this.folderId.Clear();
 			// "default" selects the branch in ApplyDefaultFields that uses the caller's field
 			// list. Any other text here replaces that list.
-			this.defaultFieldsMode.Set("default");
+			this.requestedFields.Set("default");
 			this.fileName.Clear();
 			this.mimeType.Clear();
 			this.fieldsList.Clear();
@@ -201,16 +201,16 @@ namespace CloudStorage
 		/// The value is stored in contentType before the base class sees it, so contentType already
 		/// holds the new value if the base call throws.
 		/// </summary>
-		public override void GB(string value)
+		public override void SetAuthorizationValue(string value)
 		{
 			this.contentType.Set(value);
-			base.GB(value);
+			base.SetAuthorizationValue(value);
 		}
 
 		/// <summary>
-		/// Reads the copy kept by GB instead of asking the base class.
+		/// Reads the copy kept by SetAuthorizationValue instead of asking the base class.
 		/// </summary>
-		public override string dy()
+		public override string GetAuthorizationValue()
 		{
 			return contentType.GetText();
 		}
@@ -870,18 +870,18 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// The result depends on whether defaultFieldsMode passes the Z("default") test. If it
+		/// The result depends on whether requestedFields passes the Z("default") test. If it
 		/// does, the caller's fields go to jR. Otherwise the stored mode text goes to jM and the
 		/// fields argument is ignored.
 		/// </summary>
 		private void ApplyDefaultFields(string fields)
 		{
-			if (this.defaultFieldsMode.EqualsIgnoreCase("default"))
+			if (this.requestedFields.EqualsIgnoreCase("default"))
 			{
 				this.jR("fields", fields);
 				return;
 			}
-			this.jM("fields", this.defaultFieldsMode.GetText());
+			this.jM("fields", this.requestedFields.GetText());
 			return;
 		}
 
@@ -1001,8 +1001,8 @@ namespace CloudStorage
 		{
 			TextBuffer2 sourceType = new TextBuffer2();
 			TextBuffer2 exportType = new TextBuffer2();
-			target.Set(entry.W());
-			sourceType.Set(entry.e());
+			target.Set(entry.Name());
+			sourceType.Set(entry.MimeType());
 			if (target.Length() > 0 && sourceType.Length() > 0)
 			{
 				ResolveExportMimeType(sourceType, exportType);

@@ -62,8 +62,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     listSharedResources = false;
     maxResults = -1;
     renameIfExists = false;
-    er("application/json");
-    this.Qy(1);
+    SetRequestContentType("application/json");
+    this.SetResponseMode(1);
     this.deltaToken.Clear();
     conflictBehavior.Clear();
     resourceId.Clear();
@@ -77,7 +77,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     itemUrl.Clear();
     endpoint.Set("https://graph.microsoft.com");
     groupId.Clear();
-    rda.Clear();
+    pendingParams.Clear();
     nextLink.Clear();
     relativePath.Clear();
     remoteId.Clear();
@@ -219,11 +219,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetRange() {
-    return base.R.GetText();
+    return base.byteRange.GetText();
   }
 
   public void PathExists(string range) {
-    base.R.Set(range);
+    base.byteRange.Set(range);
   }
 
   public string GetRemoteId() {
@@ -337,13 +337,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       {
         int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
-        return GetResourceAt(index).a();
+        return GetResourceAt(index).FileSystemCreated();
       }
     } else if (setting.Is("ResourceClientModifiedTime") && setting.IsGet()) {
       {
         int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
-        return GetResourceAt(index).q();
+        return GetResourceAt(index).FileSystemModified();
       }
     } else if (setting.Is("SiteId")) {
       if (setting.IsGet()) return this.siteId.GetText();
@@ -364,8 +364,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         return groups.GetText();
       }
     } else if (setting.Is("Range")) {
-      if (setting.IsGet()) return base.R.GetText();
-      base.R.Set(setting.GetValue());
+      if (setting.IsGet()) return base.byteRange.GetText();
+      base.byteRange.Set(setting.GetValue());
     } else if (setting.Is("UserId")) {
       if (setting.IsGet()) return this.userId.GetText();
       this.userId.Set(setting.GetValue());
@@ -396,7 +396,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void Authorize(string name, string value) {
-    Aj(queryParams, name, value, false);
+    SetNameValue(queryParams, name, value, false);
   }
 
   public void RefreshAccessToken() {
@@ -464,10 +464,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     ResourceItem item = new ResourceItem();
     FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
-    // Only files can be downloaded. pR is the folder flag set by ReadResource, where 0 means the
+    // Only files can be downloaded. ItemType() is the folder flag set by ReadResource, where 0 means the
     // item has a "/file" facet.
-    if (item.pR() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
-    DownloadItem(item.pN());
+    if (item.ItemType() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
+    DownloadItem(item.Size());
   }
 
   public void FetchLatestDelta() {
@@ -485,7 +485,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     this.ReadDrive("/json", drive);
     ClearDrives();
     AddDrive(drive);
-    OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+    OnDriveList(drive.Id(), drive.Name(), drive.Description(), drive.DriveType(), drive.OwnerId(), drive.OwnerName());
   }
 
   public void GetItem() {
@@ -494,7 +494,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
     ClearResources();
     AddResource(item);
-    FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+    FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
   }
 
   public void FetchDelta() {
@@ -527,12 +527,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         else url.Set("/me/drives");
         break;
       }
-      if (maxResults > 0) JJ("$top", maxResults);
+      if (maxResults > 0) AddParamInt("$top", maxResults);
     }
     SendTextRequest(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
-    if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
+    if (! (this.AccumulatePages && itemUrl.Length() > 0)) ClearDrives();
     ParseDrives();
     // Stores the next page link back into ItemUrl, so calling ListDrives again fetches the next
     // page. An empty value ends paging.
@@ -576,7 +576,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SendRequest(string method, string path, string body) {
-    switch (Y(method, 1)) {
+    switch (GetMethodCode(method, 1)) {
       case 1:
       case 3:
       case 2:
@@ -591,7 +591,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     // A path that already starts with the endpoint is treated as an absolute URL, for example a
     // next link from a prior response. Any other path is made relative with a leading slash.
-    if (GetLength(path) >= this.endpoint.Length() && U(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
+    if (GetLength(path) >= this.endpoint.Length() && CompareLeading(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
       url.Set(path);
       absoluteUrl = decodeQuery = true;
     } else {
@@ -601,13 +601,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       url.Append(path);
     }
 
-    H(false, -1L, false);
-    SendTextRequest(url.GetText(), Y(method, 1), body, false);
+    PrepareRequest(false, -1L, false);
+    SendTextRequest(url.GetText(), GetMethodCode(method, 1), body, false);
     this.StoreResponseBody(this.uploadBuffer, false);
     if (base.IsJsonContent()) {
       TextBuffer text = new TextBuffer();
-      eb(text);
-      PV(text);
+      ReadBodyText(text);
+      OnResponseText(text);
     }
   }
 
@@ -625,7 +625,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     UpdateResourceMetadata(item);
     // Folders get a metadata PATCH only. For files, the PATCH response is read back so the upload
     // targets the item as it now is.
-    if (item.pR() != 0) return;
+    if (item.ItemType() != 0) return;
     ResourceItem updated = new ResourceItem();
     ReadResource("/json", updated);
     UploadResource(updated, false);
@@ -634,7 +634,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   public string UploadFile(string fileName) {
     RequireValue(fileName, "FileName must be specified when calling this method.");
     ResourceItem item = new ResourceItem();
-    item.H(fileName);
+    item.SetName(fileName);
     UploadResource(item, true);
     SetPath("/json/id");
     return base.NodeText();
@@ -823,21 +823,21 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetDownloadMode(true);
       // A Range header is sent when resuming a partial download (rct greater than 0) or when an
       // explicit range is set.
-      if (transferOffset > 0L || base.R.Length() > 0) {
+      if (transferOffset > 0L || base.byteRange.Length() > 0) {
         headers.Set(GetOtherHeaders());
         savedHeaders.Set(GetOtherHeaders());
         if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
           headers.Append("\r\n");
         }
 
-        eG(range);
+        FormatRangeHeader(range);
         headers.Append("Range: ");
         headers.Append(range.GetText());
         headers.Append("\r\n");
         SetOtherHeaders(headers.GetText());
       }
 
-      T(true, size);
+      PrepareDownload(true, size);
       SendTextRequest(url.GetText(), 1, "", false);
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
@@ -867,8 +867,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       ResourceItem item = GetResourceAt(i);
       // An id match wins when an id is given. Otherwise the item is matched by path. Within one
       // item, a path match is also accepted when the id differs.
-      if (hasId && Compare(id, item.Z()) == 0) return item;
-      if (Compare(path, item.pj()) == 0) return item;
+      if (hasId && Compare(id, item.Id()) == 0) return item;
+      if (Compare(path, item.Path()) == 0) return item;
     }
 
     return null;
@@ -886,8 +886,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     StringList ids = new StringList();
     url.Set("/sites");
     if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.GetText());
-    else Jm("search", "");
-    Jm("$select", "id");
+    else AddParam("search", "");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
@@ -912,7 +912,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     StringList ids = new StringList();
     if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.GetText());
     else url.Set("/me/memberOf");
-    Jm("$select", "id");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
@@ -941,7 +941,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     switch (mode) {
       case 0:
       if (deltaToken.EqualsText("latest")) {
-        Jm("token", "latest");
+        AddParam("token", "latest");
         this.deltaToken.Clear();
       }
       if (this.deltaToken.Length() > 0) {
@@ -983,12 +983,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       break;
     }
 
-    if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
+    if (! isNextLink && maxResults > 0) AddParamInt("$top", maxResults);
     absoluteUrl = skipQueryParams = isNextLink;
     SendTextRequest(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
     // request or a mode change clears the list.
-    if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
+    if (! (this.AccumulatePages && lastListMode == mode) || ! isNextLink) ClearResources();
     ParseResources();
     switch (mode) {
       case 0:
@@ -1018,24 +1018,24 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       path.Format("/json/value/[%d]", i);
       ReadDrive(path.GetText(), drive);
       AddDrive(drive);
-      OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+      OnDriveList(drive.Id(), drive.Name(), drive.Description(), drive.DriveType(), drive.OwnerId(), drive.OwnerName());
     }
   }
 
   private void ReadDrive(string path, DriveInfo drive) {
-    if (PathExistsWithSuffix(path, "/quota/deleted")) drive.n(ReadLong());
-    if (PathExistsWithSuffix(path, "/description")) drive.D(base.NodeText());
-    if (PathExistsWithSuffix(path, "/id")) drive.r(base.NodeText());
-    if (PathExistsWithSuffix(path, "/name")) drive.K(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/user/id")) drive.e(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/user/displayName")) drive.W(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/group/id")) drive.e(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/group/displayName")) drive.W(base.NodeText());
-    if (PathExistsWithSuffix(path, "/quota/remaining")) drive.J(ReadLong());
-    if (PathExistsWithSuffix(path, "/quota/state")) drive.C(ParseQuotaState(base.NodeText()));
-    if (PathExistsWithSuffix(path, "/quota/total")) drive.I(ReadLong());
-    if (PathExistsWithSuffix(path, "/driveType")) drive.b(ParseDriveType(base.NodeText()));
-    if (PathExistsWithSuffix(path, "/quota/used")) drive.o(ReadLong());
+    if (PathExistsWithSuffix(path, "/quota/deleted")) drive.SetDeleted(ReadLong());
+    if (PathExistsWithSuffix(path, "/description")) drive.SetDescription(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) drive.SetId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) drive.SetName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/id")) drive.SetOwnerId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/displayName")) drive.SetOwnerName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/id")) drive.SetOwnerId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/displayName")) drive.SetOwnerName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/quota/remaining")) drive.SetRemaining(ReadLong());
+    if (PathExistsWithSuffix(path, "/quota/state")) drive.SetState(ParseQuotaState(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/total")) drive.SetTotal(ReadLong());
+    if (PathExistsWithSuffix(path, "/driveType")) drive.SetDriveType(ParseDriveType(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/used")) drive.SetUsed(ReadLong());
   }
 
   private void ParseResources() {
@@ -1046,49 +1046,49 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       path.Format(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
       ReadResource(path.GetText(), item);
       AddResource(item);
-      FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+      FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
     }
   }
 
   private void ReadResource(string path, ResourceItem item) {
     TextBuffer parentPath = new TextBuffer();
-    if (PathExistsWithSuffix(path, "/folder/childCount")) item.W(ReadInt());
-    if (PathExistsWithSuffix(path, "/fileSystemInfo/createdDateTime")) item.l(base.NodeText());
-    if (PathExistsWithSuffix(path, "/fileSystemInfo/lastModifiedDateTime")) item.p(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/hashes/crc32Hash")) item.J(base.NodeText());
-    if (PathExistsWithSuffix(path, "/createdDateTime")) item.n(base.NodeText());
-    item.g(PathExistsWithSuffix(path, "/deleted"));
-    if (PathExistsWithSuffix(path, "/description")) item.Y(base.NodeText());
-    if (PathExistsWithSuffix(path, "/parentReference/driveId")) item.v(base.NodeText());
-    if (PathExistsWithSuffix(path, "/eTag")) item.M(base.NodeText());
-    if (PathExistsWithSuffix(path, "/id")) item.U(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/mimeType")) item.q(base.NodeText());
-    if (PathExistsWithSuffix(path, "/lastModifiedDateTime")) item.b(base.NodeText());
-    if (PathExistsWithSuffix(path, "/name")) item.H(base.NodeText());
-    if (PathExistsWithSuffix(path, "/parentReference/id")) item.D(base.NodeText());
-    item.ll("");
+    if (PathExistsWithSuffix(path, "/folder/childCount")) item.SetChildCount(ReadInt());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/createdDateTime")) item.SetFileSystemCreated(base.NodeText());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/lastModifiedDateTime")) item.SetFileSystemModified(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/crc32Hash")) item.SetCrc32(base.NodeText());
+    if (PathExistsWithSuffix(path, "/createdDateTime")) item.SetCreated(base.NodeText());
+    item.SetDeleted(PathExistsWithSuffix(path, "/deleted"));
+    if (PathExistsWithSuffix(path, "/description")) item.SetDescription(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/driveId")) item.SetDriveId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/eTag")) item.SetETag(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) item.SetId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/mimeType")) item.SetMimeType(base.NodeText());
+    if (PathExistsWithSuffix(path, "/lastModifiedDateTime")) item.SetModified(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) item.SetName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/id")) item.SetParentId(base.NodeText());
+    item.SetPath("");
     if (PathExistsWithSuffix(path, "/parentReference/path")) {
       parentPath.Set(base.NodeText());
       // Keeps only the part after the first ':' of a parentReference path such as
       // "/drive/root:/a/b", giving "/a/b". The item path then becomes "/a/b/name". With no colon,
       // the whole string is kept.
-      item.lW(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
+      item.SetParentPath(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
       if (parentPath.Length() > 0) {
-        parentPath.Format("%s/%s", item.pa(), item.pv());
-        item.ll(parentPath.GetText());
+        parentPath.Format("%s/%s", item.ParentPath(), item.Name());
+        item.SetPath(parentPath.GetText());
       }
     }
 
-    if (PathExistsWithSuffix(path, "/file/hashes/quickXorHash")) item.lt(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/hashes/sha1Hash")) item.lp(base.NodeText());
-    if (PathExistsWithSuffix(path, "/size")) item.lE(ReadLong());
-    item.lJ(PathExistsWithSuffix(path, "/file") ? 0 : 1);
-    if (PathExistsWithSuffix(path, "/webUrl")) item.li(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/quickXorHash")) item.SetQuickXor(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/sha1Hash")) item.SetSha1(base.NodeText());
+    if (PathExistsWithSuffix(path, "/size")) item.SetSize(ReadLong());
+    item.SetItemType(PathExistsWithSuffix(path, "/file") ? 0 : 1);
+    if (PathExistsWithSuffix(path, "/webUrl")) item.SetWebUrl(base.NodeText());
     // Tries the item's three hash variants from index 2 down to 0 and keeps the first non-empty
     // one.
     for (int i = 2; i >= 0; i--) {
-      item.S(i);
-      if (GetLength(item.T()) > 0) return;
+      item.SelectHash(i);
+      if (GetLength(item.Hash()) > 0) return;
     }
   }
 
@@ -1109,8 +1109,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   private void UpdateConflictBehavior() {
     // Precedence: rename if RenameIfExists is set, otherwise replace if the base overwrite flag
-    // rcr is set, otherwise fail.
-    this.conflictBehavior.Set(renameIfExists ? "rename" : rcr ? "replace" : "fail");
+    // overwriteAllowed is set, otherwise fail.
+    this.conflictBehavior.Set(renameIfExists ? "rename" : overwriteAllowed ? "replace" : "fail");
 
   }
 
@@ -1124,14 +1124,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (! isNew && GetLength(item.F()) > 0) {
+    if (! isNew && GetLength(item.ETag()) > 0) {
       // When replacing an existing item, If-Match with its eTag makes the server refuse the
       // session if the file changed since it was listed.
-      headers.AppendFormat("If-Match: %s\r\n", item.F());
+      headers.AppendFormat("If-Match: %s\r\n", item.ETag());
     }
 
-    if (isNew) BuildSelectedItemUrl("createUploadSession", item.pv(), url);
-    else BuildItemUrl("createUploadSession", "", item.pj(), url);
+    if (isNew) BuildSelectedItemUrl("createUploadSession", item.Name(), url);
+    else BuildItemUrl("createUploadSession", "", item.Path(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.BeginObject();
@@ -1139,7 +1139,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.BeginObject();
     HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
     if (isNew) {
-      HeaderWriter.WriteProperty("name", item.pv(), 2);
+      HeaderWriter.WriteProperty("name", item.Name(), 2);
       if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
         HeaderWriter.SetNextName("fileSystemInfo");
         HeaderWriter.BeginObject();
@@ -1169,66 +1169,66 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     BuildDriveUrl(url);
     url.Append("/root");
-    Jm("$select", "id");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/id");
     id.Set(base.NodeText());
   }
 
   private void UploadResource(ResourceItem item, bool isNew) {
-    if (rcv && transferOffset > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
-    my();
+    if (resumable && transferOffset > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
+    ForgetUploadFile();
     TextBuffer tempPath = new TextBuffer();
     bool usingTempFile = false;
-    long length = eI(uploadBuffer);
+    long length = GetUploadSize(uploadBuffer);
     // Folders are never uploaded. An empty replacement for an existing item is skipped, while an
     // empty new file still gets created below.
-    if (item.pR() != 0 || length == 0L && ! isNew) return;
-    if ((length > 0L || rcy != null) && mk()) {
-      ea(tempPath);
-      AB(tempPath.GetText(), true, uploadBuffer, rcy);
+    if (item.ItemType() != 0 || length == 0L && ! isNew) return;
+    if ((length > 0L || CurrentUploadStream != null) && EncryptionEnabled()) {
+      MakeTempFile(tempPath);
+      ApplyEncryption(tempPath.GetText(), true, uploadBuffer, CurrentUploadStream);
       usingTempFile = true;
-      length = el(tempPath.GetText());
+      length = GetFileSize(tempPath.GetText());
     }
 
     TextBuffer savedContentType = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
-    int savedMode = tt();
+    int savedMode = GetResponseMode();
     try {
-      savedContentType.Set(ig());
+      savedContentType.Set(GetRequestContentType());
       savedHeaders.Set(GetOtherHeaders());
-      mR();
+      ClearParams();
       base.N = true;
       // Zero-byte files go through a single PUT to /content, because the upload session path needs
       // at least one byte range.
       if (length == 0L) {
         TextBuffer url = new TextBuffer();
-        BuildSelectedItemUrl("content", item.pv(), url);
+        BuildSelectedItemUrl("content", item.Name(), url);
         UpdateConflictBehavior();
-        Jm("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
-        er("application/octet-stream");
+        AddParam("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
+        SetRequestContentType("application/octet-stream");
         try {
-          eS(0L);
+          SetUploadLength(0L);
           SendTextRequest(url.GetText(), 5, "");
         } finally {
-          mH();
+          ClearUploadFile();
         }
       } else {
         // A session is created unless a resumable upload is continuing from a known offset, in
         // which case the stored ResumeURL is reused.
-        if (! (rcv && transferOffset > 0L)) CreateUploadSession(item, isNew);
-        er("application/octet-stream");
-        if (rcv) {
-          Qy(0);
-          q(length, uploadBuffer, tempPath.GetText());
+        if (! (resumable && transferOffset > 0L)) CreateUploadSession(item, isNew);
+        SetRequestContentType("application/octet-stream");
+        if (resumable) {
+          SetResponseMode(0);
+          UploadInFragments(length, uploadBuffer, tempPath.GetText());
         } else UploadInSingleRequest(length, tempPath.GetText());
       }
 
     } finally {
-      if (usingTempFile) eM(tempPath.GetText());
-      er(savedContentType.GetText());
+      if (usingTempFile) RemoveTempFile(tempPath.GetText());
+      SetRequestContentType(savedContentType.GetText());
       SetOtherHeaders(savedHeaders.GetText());
-      Qy(savedMode);
+      SetResponseMode(savedMode);
       base.N = false;
       ResetFlags();
     }
@@ -1249,27 +1249,27 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (GetLength(item.F()) > 0) {
-      headers.AppendFormat("If-Match: %s\r\n", item.F());
+    if (GetLength(item.ETag()) > 0) {
+      headers.AppendFormat("If-Match: %s\r\n", item.ETag());
     }
 
-    BuildItemUrl("", item.Z(), item.pj(), url);
+    BuildItemUrl("", item.Id(), item.Path(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.BeginObject();
     HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-    HeaderWriter.WriteProperty("name", item.pv(), 2);
-    WriteStringField("description", item.U(), 2);
-    parentRef.Set(item.pc());
+    HeaderWriter.WriteProperty("name", item.Name(), 2);
+    WriteStringField("description", item.Description(), 2);
+    parentRef.Set(item.ParentId());
     ResolveRootId(parentRef);
     if (parentRef.Length() > 0) {
       HeaderWriter.SetNextName("parentReference");
       HeaderWriter.BeginObject();
       HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
       HeaderWriter.EndObject();
-    } else if (GetLength(item.pa()) > 0) {
+    } else if (GetLength(item.ParentPath()) > 0) {
       parentRef.Set("/drive/root:");
-      parentRef.Append(item.pa());
+      parentRef.Append(item.ParentPath());
       HeaderWriter.SetNextName("parentReference");
       HeaderWriter.BeginObject();
       HeaderWriter.WriteProperty("path", parentRef.GetText(), 2);
@@ -1293,11 +1293,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     }
 
     if (this.clientCreatedTime.Length() > 0) {
-      item.l(this.clientCreatedTime.GetText());
+      item.SetFileSystemCreated(this.clientCreatedTime.GetText());
     }
 
     if (this.clientModifiedTime.Length() > 0) {
-      item.p(this.clientModifiedTime.GetText());
+      item.SetFileSystemModified(this.clientModifiedTime.GetText());
     }
   }
 
@@ -1305,15 +1305,15 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // A single request covers the whole range "0-(length-1)/length", for example "bytes 0-9/10"
     // for 10 bytes.
     SetContentRange(0L, length - 1L, length);
-    bool fromBuffer = eh(tempPath);
+    bool fromBuffer = SendsBufferedData(tempPath);
     if (fromBuffer && uploadBuffer.Length() == 0) return;
     try {
-      eS(length);
+      SetUploadLength(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
       if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.ToArray(), uploadBuffer.Length(), true);
       else SendTextRequest(resumeUrl.GetText(), 5, "");
     } finally {
-      mH();
+      ClearUploadFile();
     }
   }
 
@@ -1326,7 +1326,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendRequestBody(resumeUrl.GetText(), 5, fragment.ToArray(), fragment.Length(), true);
     transferOffset = total;
     TextBuffer status = new TextBuffer();
-    status.Set(iz());
+    status.Set(GetStatusText());
     if (status.Contains("202")) ParseUploadStatus();
   }
 
@@ -1350,14 +1350,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     url.Append(path);
     // Query parameters already in the path, such as those in next links, are split out and
-    // re-added through Jm, so they merge with the configured parameters into one query string.
+    // re-added through AddParam, so they merge with the configured parameters into one query string.
     // Pairs with an empty name are dropped.
     url.Trim();
     if (skipQueryParams) return;
     int queryStart;
     for (int i = 0; i < this.queryParams.Count; i++) {
       NameValuePair param = (NameValuePair)this.queryParams[i];
-      Jm(param.GetName(), param.GetValue());
+      AddParam(param.GetName(), param.GetValue());
     }
 
     queryStart = url.IndexOf('?');
@@ -1382,18 +1382,18 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         if (decodeQuery) {
           name.UrlDecode();
           value.UrlDecode();
-          if (ByteArrayHelper.fN(value.GetText())) {
+          if (ByteArrayHelper.IsRawUtf8(value.GetText())) {
             value.SetUtf8FromRaw(value.GetText());
           }
         }
 
-        Jm(name.GetText(), value.GetText());
+        AddParam(name.GetText(), value.GetText());
         index++;
       }
     }
 
-    for (int i = 0; i < this.rda.Count; i++) {
-      NameValuePair param = (NameValuePair)this.rda[i];
+    for (int i = 0; i < this.pendingParams.Count; i++) {
+      NameValuePair param = (NameValuePair)this.pendingParams[i];
       url.Append(i > 0 ? '&' : '?');
       url.AppendUrlEncoded(param.GetName());
       url.Append('=');
@@ -1419,9 +1419,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
 
       BuildRequestUrl(path, fullUrl);
-      et(fullUrl.GetText());
-      C(body, 0, length);
-      D(method, isUpload);
+      SetRequestUrl(fullUrl.GetText());
+      SetPostData(body, 0, length);
+      PerformRequest(method, isUpload);
     } finally {
       // The token is restored only when one was saved, so a request made with omitAuthorization
       // cannot wipe the bearer token for later calls.
@@ -1429,8 +1429,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         base.SetAccessToken(savedToken.GetText());
       }
 
-      if (! base.N) mR();
-      mS();
+      if (! base.N) ClearParams();
+      ClearPostData();
       ResetFlags();
     }
   }

@@ -84,9 +84,9 @@ namespace CloudStorage {
       thumbnailFormat = 0;
       thumbnailMode = 0;
       thumbnailSize = 1;
-      er("application/json");
+      SetRequestContentType("application/json");
 
-      account.x();
+      account.Clear();
       listCursor.Clear();
       createLinkExpiration.Clear();
       createLinkPassword.Clear();
@@ -342,11 +342,11 @@ namespace CloudStorage {
 
     protected internal override string GetOrSetProperty(ConfigLine setting) {
       if (setting.Is("AccountHomeNamespace") && setting.IsGet()) {
-        return account.K();
+        return account.HomeNamespace();
       } else if (setting.Is("AccountHomePath") && setting.IsGet()) {
-        return account.a();
+        return account.HomePath();
       } else if (setting.Is("AccountRootNamespace") && setting.IsGet()) {
-        return account.n();
+        return account.RootNamespace();
       } else if (setting.Is("AllowCopySharedFolders")) {
         if (setting.IsGet()) return allowCopySharedFolders ? "True" : "False";
         allowCopySharedFolders = setting.BoolValue();
@@ -425,7 +425,7 @@ namespace CloudStorage {
     }
 
     public void AddRequestHeader(string name, string value) {
-      Aj(requestHeaders, name, value, false);
+      SetNameValue(requestHeaders, name, value, false);
     }
 
     public void RefreshOAuthToken() {
@@ -501,9 +501,9 @@ namespace CloudStorage {
       GetCachedMetadata(path.GetText(), metadata);
       // A folder is downloaded as a zip, and only when AllowFolderDownloads is set. A file with an
       // export format is fetched from the export endpoint.
-      var isFolder = metadata.XX() == 1;
+      var isFolder = metadata.ItemType() == 1;
       if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
-      var isExport = (!isFolder && GetLength(metadata.a()) > 0);
+      var isExport = (!isFolder && GetLength(metadata.ExportAs()) > 0);
       base.ResetHeaderWriter();
       HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
@@ -516,25 +516,25 @@ namespace CloudStorage {
         WriteRaw("size", path.GetText());
       }
       HeaderWriter.EndObject();
-      Jm("arg", HeaderWriter.GetOutput());
+      AddParam("arg", HeaderWriter.GetOutput());
       if (isFolder) {
         DownloadFrom("https://content.dropboxapi.com/2/files/download_zip", false);
       }
       else {
         // For exports written to a local file, the export extension is appended when the file name
         // does not already end with it. The comparison is made on copies passed through o().
-        if (isExport && rcq.v() > 0 && rcx == null) {
+        if (isExport && LocalFileName.v() > 0 && CurrentDownloadStream == null) {
           var extension = new TextBuffer();
           var localFile = new TextBuffer();
           extension.Set(".");
-          extension.Append(metadata.a());
+          extension.Append(metadata.ExportAs());
           extension.ToLower();
-          localFile.Set(rcq.a());
+          localFile.Set(LocalFileName.a());
           localFile.ToLower();
           if (!localFile.EndsWith(extension.GetText())) {
-            rcq.U(".");
-            rcq.U(metadata.a());
-            Pu(rcq);
+            LocalFileName.U(".");
+            LocalFileName.U(metadata.ExportAs());
+            SetLocalFileName(LocalFileName);
           }
         }
         switch (downloadType) {
@@ -556,8 +556,8 @@ namespace CloudStorage {
     public void LoadAccountAndSpace() {
       try {
         N = true;
-        mR();
-        account.x();
+        ClearParams();
+        account.Clear();
         omitContentType = true;
         SendTextRequest("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
         ParseAccount(account);
@@ -600,7 +600,7 @@ namespace CloudStorage {
       GetMetadata(path.GetText(), metadata);
       resources.Clear();
       resources.Add(metadata);
-      FireResourceList(metadata.H(), metadata.I(), metadata.r(), metadata.XX(), metadata.Y(), metadata.Xl(), metadata.C(), metadata.n(), metadata.o(), metadata.F());
+      FireResourceList(metadata.Id(), metadata.Name(), metadata.PathLower(), metadata.ItemType(), metadata.ModifiedTime(), metadata.Size(), metadata.Sharing(), metadata.Revision(), metadata.ContentHash(), metadata.Deleted());
     }
 
     public void ListFolderPage(string folder) {
@@ -640,7 +640,7 @@ namespace CloudStorage {
       }
       SendTextRequest("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
-      if (base.m == false || sharedLinksCursor.Length() == 0) {
+      if (base.AccumulatePages == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
       }
       ParseSharedLinks();
@@ -689,7 +689,7 @@ namespace CloudStorage {
     }
 
     public void SendRequest(string httpMethod, string requestPath, string body) {
-      var method = Y(httpMethod, 2);
+      var method = GetMethodCode(httpMethod, 2);
       if (method != 1 && method != 2) throw new ServiceException(202, "HttpMethod must be GET or POST.");
       if (GetLength(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
 
@@ -702,13 +702,13 @@ namespace CloudStorage {
       url.Append(requestPath);
       // A request without a body omits the content type.
       if (GetLength(body) == 0) omitContentType = true;
-      H(false, -1L, false);
+      PrepareRequest(false, -1L, false);
       SendTextRequest(url.GetText(), method, body, false);
       StoreResponseBody(uploadContent, false);
       if (IsJsonContent()) {
         var response = new TextBuffer();
-        eb(response);
-        PV(response);
+        ReadBodyText(response);
+        OnResponseText(response);
       }
     }
 
@@ -719,7 +719,7 @@ namespace CloudStorage {
       if (revisionId.Length() > 0) {
         mode.Set("update");
       }
-      else if (renameIfExists == false && rcr) {
+      else if (renameIfExists == false && overwriteAllowed) {
         mode.Set("overwrite");
       }
       else {
@@ -743,12 +743,12 @@ namespace CloudStorage {
       WriteInt("timeout", timeout);
       HeaderWriter.EndObject();
       var changed = false;
-      var previousTimeout = ((ITimeoutSettings)this).C();
+      var previousTimeout = this.C();
       try {
         // The timeout is raised 90 seconds above the long-poll timeout so the local request does
         // not give up before the server answers. For example, a timeout of 120 waits up to 210
         // seconds. The earlier value is restored in the finally block even if the request fails.
-        VE(timeout + 90);
+        SetTimeout(timeout + 90);
         // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
         // this one request only.
         omitAuthorization = true;
@@ -756,7 +756,7 @@ namespace CloudStorage {
         changed = (PathExists("/json/changes") && IsTrue());
       }
       finally {
-        VE(previousTimeout);
+        SetTimeout(previousTimeout);
       }
       return changed;
     }
@@ -766,7 +766,7 @@ namespace CloudStorage {
       HeaderWriter.BeginObject();
       // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
       // after the fields closes the extra commit object.
-      if (length > 0L && rcv) {
+      if (length > 0L && resumable) {
         if (uploadSessionId.Length() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
 
         HeaderWriter.SetNextName("cursor");
@@ -796,7 +796,7 @@ namespace CloudStorage {
       WriteStringField("client_modified", ConvertDate(clientModifiedTime.GetText(), dateFormat.GetText(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
       WriteBool("mute", muteFileUploads);
       HeaderWriter.EndObject();
-      if (length > 0L && rcv) {
+      if (length > 0L && resumable) {
         HeaderWriter.EndObject();
       }
       result.Set(HeaderWriter.GetOutput());
@@ -877,7 +877,7 @@ namespace CloudStorage {
         var resource = (ResourceMetadata)resources[index];
         // A cached entry matches on its id, its lowercase path (compared with r) or its revision.
         // A hit avoids a get_metadata round trip before a download.
-        if (!(Compare(path, resource.H()) != 0 && Compare(path, resource.r()) != 0) || Compare(path, resource.n()) == 0) return resource;
+        if (!(Compare(path, resource.Id()) != 0 && Compare(path, resource.PathLower()) != 0) || Compare(path, resource.Revision()) == 0) return resource;
 
         index++;
       }
@@ -887,7 +887,7 @@ namespace CloudStorage {
     private void GetCachedMetadata(string path, ResourceMetadata result) {
       var cached = FindCachedResource(path);
       if (cached != null) {
-        result.PX(cached);
+        result.CopyFrom(cached);
       }
       else {
         GetMetadata(path, result);
@@ -1022,21 +1022,21 @@ namespace CloudStorage {
     private bool IsValidPath(string path) {
       var length = GetLength(path);
       // A valid path is either empty or longer than "/", starts with "/", and contains no "id:".
-      return length == 0 || (length > 1 && Y("/", path, 1) == 0 && !path.Contains("id:"));
+      return length == 0 || (length > 1 && CompareStart("/", path, 1) == 0 && !path.Contains("id:"));
     }
 
     private bool IsIdPath(string path) {
       // An id path is an "id:" value with a "/" after it. IndexOf starts at 4, so a slash at index
       // 3 does not count.
-      return GetLength(path) > 6 && Y("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
+      return GetLength(path) > 6 && CompareStart("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
     }
 
     private bool IsId(string path) {
-      return GetLength(path) > 3 && Y("id:", path, 3) == 0 && path.IndexOf('/') == -1;
+      return GetLength(path) > 3 && CompareStart("id:", path, 3) == 0 && path.IndexOf('/') == -1;
     }
 
     private bool IsRevision(string value) {
-      return GetLength(value) > 4 && Y("rev:", value, 4) == 0;
+      return GetLength(value) > 4 && CompareStart("rev:", value, 4) == 0;
     }
 
     private void ListResources(int operation, string path, string query) {
@@ -1119,7 +1119,7 @@ namespace CloudStorage {
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
-      if (!(base.m && lastListOperation == operation) || !continuing) {
+      if (!(base.AccumulatePages && lastListOperation == operation) || !continuing) {
         resources.Clear();
       }
       ParseResources();
@@ -1148,70 +1148,70 @@ namespace CloudStorage {
 
     private void ParseAccount(AccountData target) {
       if (PathExists("/json/country")) {
-        target.U(NodeText());
+        target.SetCountry(NodeText());
       }
       if (PathExists("/json/name/display_name")) {
-        target.b(NodeText());
+        target.SetDisplayName(NodeText());
       }
       if (PathExists("/json/email")) {
-        target.T(NodeText());
+        target.SetEmail(NodeText());
       }
       if (PathExists("/json/name/given_name")) {
-        target.l(NodeText());
+        target.SetGivenName(NodeText());
       }
       if (PathExists("/json/root_info/home_path")) {
-        target.v(NodeText());
+        target.SetHomePath(NodeText());
       }
       if (PathExists("/json/root_info/home_namespace_id")) {
-        target.r(NodeText());
+        target.SetHomeNamespace(NodeText());
       }
       if (PathExists("/json/account_id")) {
-        target.I(NodeText());
+        target.SetAccountId(NodeText());
       }
       if (PathExists("/json/name/surname")) {
-        target.a(NodeText());
+        target.SetSurname(NodeText());
       }
       if (PathExists("/json/root_info/root_namespace_id")) {
-        target.x(NodeText());
+        target.SetRootNamespace(NodeText());
       }
       if (PathExists("/json/team/id")) {
-        target.W(NodeText());
+        target.SetTeamId(NodeText());
       }
       if (PathExists("/json/team_member_id")) {
-        target.H(NodeText());
+        target.SetTeamMemberId(NodeText());
       }
       if (PathExists("/json/team/name")) {
-        target.K(NodeText());
+        target.SetTeamName(NodeText());
       }
       if (PathExists("/json/account_type/.tag")) {
-        target.Z(ParseAccountType(NodeText()));
+        target.SetAccountType(ParseAccountType(NodeText()));
       }
     }
 
     private void ParseSpaceUsage(AccountData target) {
       if (PathExists("/json/used")) {
-        target.NU(ReadLong());
+        target.SetUsed(ReadLong());
       }
       SetPath("/json/allocation/.tag");
       if (Compare("individual", NodeText()) == 0) {
         if (PathExists("/json/allocation/allocated")) {
-          target.S(ReadLong());
+          target.SetAllocated(ReadLong());
         }
       }
       else {
         if (PathExists("/json/allocation/allocated")) {
-          target.Y(ReadLong());
+          target.SetTeamAllocated(ReadLong());
         }
         if (PathExists("/json/allocation/used")) {
-          target.J(ReadLong());
+          target.SetTeamUsed(ReadLong());
         }
         if (PathExists("/json/allocation/user_within_team_space_allocated")) {
-          target.S(ReadLong());
+          target.SetAllocated(ReadLong());
         }
         // When the team response gives no per-user allocation, the team allocation is used in its
         // place.
-        if (target.jR() == 0L) {
-          target.S(target.jI());
+        if (target.Allocated() == 0L) {
+          target.SetAllocated(target.TeamAllocated());
         }
       }
     }
@@ -1230,10 +1230,10 @@ namespace CloudStorage {
         path.Format(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
         ParseResource(path.GetText(), resource);
         if (deleted) {
-          resource.Pw(true);
+          resource.SetDeleted(true);
         }
         resources.Add(resource);
-        FireResourceList(resource.H(), resource.I(), resource.r(), resource.XX(), resource.Y(), resource.Xl(), resource.C(), resource.n(), resource.o(), resource.F());
+        FireResourceList(resource.Id(), resource.Name(), resource.PathLower(), resource.ItemType(), resource.ModifiedTime(), resource.Size(), resource.Sharing(), resource.Revision(), resource.ContentHash(), resource.Deleted());
         index++;
       }
     }
@@ -1243,55 +1243,55 @@ namespace CloudStorage {
       var isFile = true;
       if (PathExistsWithSuffix(path, "/.tag")) {
         text.Set(NodeText());
-        result.Pw(text.EqualsIgnoreCase("deleted"));
+        result.SetDeleted(text.EqualsIgnoreCase("deleted"));
         isFile = (text.EqualsIgnoreCase("folder") == false ? true : false);
       }
-      result.PQ((isFile ? 0 : 1));
+      result.SetItemType((isFile ? 0 : 1));
       if (PathExistsWithSuffix(path, "/name")) {
-        result.Pj(NodeText());
+        result.SetName(NodeText());
       }
       if (PathExistsWithSuffix(path, "/path_lower")) {
-        result.Pi(NodeText());
+        result.SetPathLower(NodeText());
       }
       // Deleted entries carry only a name and a path, so parsing stops there.
-      if (result.F()) return;
+      if (result.Deleted()) return;
 
       if (PathExistsWithSuffix(path, "/id")) {
-        result.PB(NodeText());
+        result.SetId(NodeText());
       }
-      result.PO(0);
+      result.SetSharing(0);
       if (PathExistsWithSuffix(path, "/sharing_info")) {
         // Traverse-only and no-access are checked only for folders, and only the first true flag
         // is kept. Read-only applies to both files and folders.
         if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/traverse_only") && IsTrue()) {
-          result.PO(2);
+          result.SetSharing(2);
         }
         else if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/no_access") && IsTrue()) {
-          result.PO(3);
+          result.SetSharing(3);
         }
         else if (PathExistsWithSuffix(path, "/sharing_info/read_only") && IsTrue()) {
-          result.PO(1);
+          result.SetSharing(1);
         }
         if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/shared_folder_id")) {
-          result.Pf(NodeText());
+          result.SetSharedFolderId(NodeText());
         }
         if (PathExistsWithSuffix(path, "/sharing_info/parent_shared_folder_id")) {
-          result.Ph(NodeText());
+          result.SetParentSharedFolderId(NodeText());
         }
       }
       if (!isFile) return;
 
       if (PathExistsWithSuffix(path, "/client_modified")) {
-        result.Ps(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        result.SetClientModified(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/export_info/export_as")) {
-        result.PN(NodeText());
+        result.SetExportAs(NodeText());
       }
       if (PathExistsWithSuffix(path, "/content_hash")) {
-        result.PP(NodeText());
+        result.SetContentHash(NodeText());
       }
       if (PathExistsWithSuffix(path, "/server_modified")) {
-        result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        result.SetServerModified(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/rev")) {
         text.Set("rev:");
@@ -1299,11 +1299,11 @@ namespace CloudStorage {
         // not stored.
         text.Append(NodeText());
         if (text.Length() > 4) {
-          result.PR(text.GetText());
+          result.SetRevision(text.GetText());
         }
       }
       if (PathExistsWithSuffix(path, "/size")) {
-        result.Pm(ReadLong());
+        result.SetSize(ReadLong());
       }
     }
 
@@ -1317,7 +1317,7 @@ namespace CloudStorage {
         path.Format("/json/links/[%d]", index);
         ParseSharedLink(path.GetText(), link);
         sharedLinks.Add(link);
-        FireSharedLinkList(link.g(), link.I(), link.b(), link.x(), link.S(), link.e(), link.M());
+        FireSharedLinkList(link.Expires(), link.Id(), link.Name(), link.Path(), link.ItemType(), link.Visibility(), link.Url());
         index++;
       }
     }
@@ -1325,27 +1325,27 @@ namespace CloudStorage {
     private void ParseSharedLink(string path, SharedLinkInfo result) {
       if (!PathExistsWithSuffix(path, "/.tag")) throw new ServiceException(600, "Cannot parse shared link.");
 
-      result.H((Compare("file", NodeText()) == 0 ? 0 : 1));
+      result.SetItemType((Compare("file", NodeText()) == 0 ? 0 : 1));
       if (PathExistsWithSuffix(path, "/link_permissions/can_revoke")) {
-        result.S(IsTrue());
+        result.SetCanRevoke(IsTrue());
       }
       if (PathExistsWithSuffix(path, "/expires")) {
-        result.o(NodeText());
+        result.SetExpires(NodeText());
       }
       if (PathExistsWithSuffix(path, "/id")) {
-        result.b(NodeText());
+        result.SetId(NodeText());
       }
       if (PathExistsWithSuffix(path, "/name")) {
-        result.q(NodeText());
+        result.SetName(NodeText());
       }
       if (PathExistsWithSuffix(path, "/path_lower")) {
-        result.K(NodeText());
+        result.SetPath(NodeText());
       }
       if (PathExistsWithSuffix(path, "/url")) {
-        result.Y(NodeText());
+        result.SetUrl(NodeText());
       }
       if (PathExistsWithSuffix(path, "/link_permissions/resolved_visibility/.tag")) {
-        result.C(ParseVisibility(NodeText()));
+        result.SetVisibility(ParseVisibility(NodeText()));
       }
     }
 
@@ -1359,48 +1359,48 @@ namespace CloudStorage {
       // path replaces the id in the buffer.
       id.KeepRange(0, id.IndexOf('/'));
       GetMetadata(id.GetText(), metadata);
-      path.Replace(id.GetText(), metadata.r());
+      path.Replace(id.GetText(), metadata.PathLower());
     }
 
     private void UploadResource(string path, string mode) {
       // Resuming from a non-zero offset needs the session that was already started. Without it the
       // finish call would have no cursor to commit to.
-      if (rcv && transferOffset > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
+      if (resumable && transferOffset > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
-      my();
+      ForgetUploadFile();
       var tempFile = new TextBuffer();
       var usedTempFile = false;
-      var length = eI(uploadContent);
-      if ((length > 0L || rcy != null) && mk()) {
-        ea(tempFile);
-        AB(tempFile.GetText(), true, uploadContent, rcy);
+      var length = GetUploadSize(uploadContent);
+      if ((length > 0L || CurrentUploadStream != null) && EncryptionEnabled()) {
+        MakeTempFile(tempFile);
+        ApplyEncryption(tempFile.GetText(), true, uploadContent, CurrentUploadStream);
         usedTempFile = true;
-        length = el(tempFile.GetText());
+        length = GetFileSize(tempFile.GetText());
       }
       var contentType = new TextBuffer();
       var headers = new TextBuffer();
-      var timeout = tt();
+      var timeout = GetResponseMode();
       try {
-        contentType.Set(ig());
+        contentType.Set(GetRequestContentType());
         headers.Set(GetOtherHeaders());
-        mR();
-        er("application/octet-stream");
+        ClearParams();
+        SetRequestContentType("application/octet-stream");
         N = true;
         var args = new TextBuffer();
         // For a chunked upload, the chunks are sent first through UploadSessionChunk. Only then is
         // the session finished, with the commit arguments wrapped in a cursor/commit object. The
         // session id is cleared after finishing so that the next upload starts a new session.
-        if (length > 0L && rcv) {
-          Qy(0);
-          q(length, uploadContent, tempFile.GetText());
+        if (length > 0L && resumable) {
+          SetResponseMode(0);
+          UploadInFragments(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.GetText());
+          AddParam("arg", args.GetText());
           SendTextRequest("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
           uploadSessionId.Clear();
         }
         else {
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.GetText());
+          AddParam("arg", args.GetText());
           UploadSimple(length, tempFile.GetText());
         }
       }
@@ -1408,10 +1408,10 @@ namespace CloudStorage {
         // This restores the content type, headers and timeout that were replaced for the
         // octet-stream upload, and removes any temporary file. It runs even when the upload
         // throws.
-        if (usedTempFile) eM(tempFile.GetText());
-        er(contentType.GetText());
+        if (usedTempFile) RemoveTempFile(tempFile.GetText());
+        SetRequestContentType(contentType.GetText());
         SetOtherHeaders(headers.GetText());
-        Qy(timeout);
+        SetResponseMode(timeout);
         N = false;
         ResetRequestFlags();
       }
@@ -1419,8 +1419,8 @@ namespace CloudStorage {
 
     private void UploadSimple(long length, string file) {
       try {
-        eS(length);
-        var sendContent = eh(file);
+        SetUploadLength(length);
+        var sendContent = SendsBufferedData(file);
         if (sendContent) {
           SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.ToArray(), uploadContent.Length(), true);
         }
@@ -1429,7 +1429,7 @@ namespace CloudStorage {
         }
       }
       finally {
-        mH();
+        ClearUploadFile();
       }
     }
 
@@ -1441,7 +1441,7 @@ namespace CloudStorage {
       if (!starting) {
         var args = new TextBuffer();
         args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), transferOffset);
-        Jm("arg", args.GetText());
+        AddParam("arg", args.GetText());
       }
       SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.ToArray(), chunk.Length(), starting);
       if (starting) {
@@ -1462,7 +1462,7 @@ namespace CloudStorage {
       var index = 0;
       while (index < requestHeaders.Count) {
         var header = (NameValuePair)requestHeaders[index];
-        Jm(header.GetName(), header.GetValue());
+        AddParam(header.GetName(), header.GetValue());
         index++;
       }
       // Query parameters already in the URL are split out and re-added as parameters, so the query
@@ -1488,11 +1488,11 @@ namespace CloudStorage {
           }
           else continue;
 
-          Jm(name.GetText(), value.GetText());
+          AddParam(name.GetText(), value.GetText());
         }
       }
-      for (var parameter = 0; parameter < rda.Count; parameter++) {
-        var pair = (NameValuePair)rda[parameter];
+      for (var parameter = 0; parameter < pendingParams.Count; parameter++) {
+        var pair = (NameValuePair)pendingParams[parameter];
         result.Append((parameter > 0 ? '&' : '?'));
         result.AppendUrlEncoded(pair.GetName());
         result.Append('=');
@@ -1521,26 +1521,26 @@ namespace CloudStorage {
           base.SetRequestBody("");
         }
         if (omitContentType) {
-          savedContentType.Set(ig());
-          er("");
+          savedContentType.Set(GetRequestContentType());
+          SetRequestContentType("");
         }
         BuildUrl(url, fullUrl);
-        et(fullUrl.GetText());
-        C(content, 0, length);
-        D(method, parseResponse);
+        SetRequestUrl(fullUrl.GetText());
+        SetPostData(content, 0, length);
+        PerformRequest(method, parseResponse);
       }
       finally {
         if (savedBody.Length() > 0) {
           base.SetRequestBody(savedBody.GetText());
         }
         if (savedContentType.Length() > 0) {
-          er(savedContentType.GetText());
+          SetRequestContentType(savedContentType.GetText());
         }
         // Request state is reset after each call unless N is set. LoadAccountAndSpace and
         // UploadResource set N so that their several calls share state.
-        if (!this.N) mR();
+        if (!this.N) ClearParams();
 
-        mS();
+        ClearPostData();
         // The per-request omit flags never carry over to the next request.
         ResetRequestFlags();
       }

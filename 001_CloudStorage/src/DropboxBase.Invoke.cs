@@ -10,7 +10,7 @@ namespace CloudStorage {
             TextBuffer2 paramsBuilder = new TextBuffer2();
             this.ValidateResource("Resource", Path, true, true, true, false, true, paramsBuilder);
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
 
             // A stored cursor takes precedence, so a follow-up call continues the earlier listing
             // and ignores the path.
@@ -29,7 +29,7 @@ namespace CloudStorage {
             else
             {
                 // With neither a cursor nor a path, no JSON body is sent at all.
-                this.omitRequestBody = true;
+                this.skipContentType = true;
             }
             await this.SendCommandAsync("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, this.jsonWriter.ToJson());
             // Earlier links are kept only when paging is being accumulated and this call continued
@@ -74,14 +74,14 @@ namespace CloudStorage {
             // The revision text is normalized before it is sent as "rev".
             idBuilder.Normalize(4);
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
             await this.jsonWriter.WriteStartObjectAsync();
             await this.WriteStringAsync("rev", idBuilder.GetText());
             await this.WriteStringAsync("path", pathBuilder.GetText());
             await this.jsonWriter.WriteEndObjectAsync();
 
             await this.SendCommandAsync("https://api.dropboxapi.com/2/files/restore", 2, this.jsonWriter.ToJson());
-            ((ClientBase)this).SelectPath("/json/id");
+            this.SelectPath("/json/id");
             // Returns the id field of the restored file's metadata from the response.
             return this.ReadText();
         }
@@ -91,7 +91,7 @@ namespace CloudStorage {
             // An empty URL is rejected before any request state is reset.
             this.CheckNotEmpty(Url, "Invalid value provided for SharedLink.");
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
             await this.jsonWriter.WriteStartObjectAsync();
             await this.WriteStringAsync("url", Url);
             await this.jsonWriter.WriteEndObjectAsync();
@@ -137,14 +137,14 @@ namespace CloudStorage {
 
             // An empty AccessToken means no request body is sent.
             if (this.LengthOf(AccessToken) == 0)
-                this.omitRequestBody = true;
+                this.skipContentType = true;
 
             this.BeginTransferCore(false, -1, false);
             await this.SendRequestAsync2(urlBuilder.GetText(), httpMethod, AccessToken, false);
             await this.StartUploadAsync(this.responseTarget, false);
             // The response body is read into a buffer and passed on only when the client says a
             // body should be read.
-            if (((ClientBase)this).ShouldReadBody())
+            if (this.ShouldReadBody())
             {
                 TextBuffer2 bodyBuilder = new TextBuffer2();
                 this.ReadBodyText(bodyBuilder);

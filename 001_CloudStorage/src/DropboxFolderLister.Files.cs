@@ -6,40 +6,40 @@ namespace CloudStorage
 {
     internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient {
         public async Task GetMetadataAsync(string path, UploadPlan options) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("path", path);
-            await R("include_deleted", ProgressAbsolute);
+            await WriteJsonBooleanAsync("include_deleted", ProgressAbsolute);
             await JsonBody.EndObjectAsync();
             await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, JsonBody.ToJson());
             await LoadMetadataAsync("/json", options);
         }
 
         public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("from_path", fromPath);
             await WriteJsonStringAsync("to_path", toPath);
-            await R("autorename", dwh);
+            await WriteJsonBooleanAsync("autorename", dwh);
             // Both the flag name and the endpoint below depend on allowShared.
-            await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
+            await WriteJsonBooleanAsync(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
             await JsonBody.EndObjectAsync();
             await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, JsonBody.ToJson());
         }
 
         public async Task CommitUploadSessionAsync(string folderPath, string cursor, long sinceTicks, TextBuffer2 buffer) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             // The cursor and commit objects are opened only when committing a session, and the
             // extra close further down must run under this same condition or the JSON body is left
             // unbalanced.
             if (sinceTicks > 0 && AutoCloseFlag) {
                 // Fail before anything is written when no session id is held.
-                if (h.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
+                if (uploadSessionId.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
                 await JsonBody.WriteNameAsync("cursor");
                 await JsonBody.BeginObjectAsync();
-                await WriteJsonStringAsync("session_id", h.GetText());
-                await m("offset", sinceTicks);
+                await WriteJsonStringAsync("session_id", uploadSessionId.GetText());
+                await WriteJsonValueAsync("offset", sinceTicks);
                 await JsonBody.EndObjectAsync();
                 await JsonBody.WriteNameAsync("commit");
                 await JsonBody.BeginObjectAsync();
@@ -56,9 +56,9 @@ namespace CloudStorage
             } else {
                 await WriteJsonStringAsync("mode", cursor);
             };
-            await R("autorename", dwh);
-            await f("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
-            await R("mute", muteFileUploads);
+            await WriteJsonBooleanAsync("autorename", dwh);
+            await WriteJsonPropertyAsync("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await WriteJsonBooleanAsync("mute", muteFileUploads);
             await JsonBody.EndObjectAsync();
             // Closes the commit object opened above, so the condition must match the earlier one.
             if (sinceTicks > 0 && AutoCloseFlag) {
@@ -87,7 +87,7 @@ namespace CloudStorage
                     rangeBuffer.Append("-\r\n");
                     SetOtherHeaders(rangeBuffer.GetText());
                 }
-                omitRequestBody = true;
+                skipContentType = true;
                 BeginTransfer(overwrite);
                 await SendRequestAsync2(path, 2, @"", false);
             }

@@ -31,17 +31,17 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       bool flag = !isFile;
       if (flag)
         flag = await TrySelectAsync(path, "/sharing_info/traverse_only");
-      if (flag && v()) {
+      if (flag && IsSelectedTrue()) {
         entry.SetIndex(2);
       } else {
         flag = !isFile;
         if (flag)
           flag = await TrySelectAsync(path, "/sharing_info/no_access");
-        if (flag && v()) {
+        if (flag && IsSelectedTrue()) {
           entry.SetIndex(3);
         } else {
           if (await TrySelectAsync(path, "/sharing_info/read_only") != false &&
-          v())
+          IsSelectedTrue())
             entry.SetIndex(1);
         }
       }
@@ -80,7 +80,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   private async System.Threading.Tasks.Task LoadSharedLinksAsync() {
     TextBuffer2 linkPath = new TextBuffer2();
     SelectPath("/json/links");
-    int count = C();
+    int count = GetChildCount();
     // Link indexes start at 1 in the JSON path syntax, so the loop runs from 1 to count.
     for (int i = 1; i <= count; i++) {
       ChunkInfo link = new ChunkInfo();
@@ -98,7 +98,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     link.SetChunkIndex(CompareNames("file", GetResponseText()) == 0 ? 0 : 1);
 
     if (await TrySelectAsync(path, "/link_permissions/can_revoke") != false)
-      link.SetIsLast(v());
+      link.SetIsLast(IsSelectedTrue());
 
     if (await TrySelectAsync(path, "/expires") != false)
       link.SetName(GetResponseText());
@@ -134,7 +134,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
     // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
     // file from being uploaded partway.
-    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.Length() == 0)
+    if (AutoCloseFlag && this.StartByte > 0 && uploadSessionId.Length() == 0)
       throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
     ValidateLocalFileReadable();
@@ -152,25 +152,25 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
     TextBuffer2 savedHeader = new TextBuffer2();
     TextBuffer2 savedMetadata = new TextBuffer2();
-    int savedSetting = tX();
-    // Header, metadata and the iS setting are saved first so the finally block can restore them
+    int savedSetting = GetRedirectLimit();
+    // Header, metadata and the SetRedirectLimit setting are saved first so the finally block can restore them
     // even when the upload throws.
     try {
-      savedHeader.Set(eV());
+      savedHeader.Set(GetRequestContentType());
       savedMetadata.Set(GetOtherHeaders());
       ClearLogs();
-      LX("application/octet-stream");
+      SetRequestContentType("application/octet-stream");
       LogRequestResponse = true;
       TextBuffer2 arg = new TextBuffer2();
       // Session uploads send the chunks, then commit with upload_session/finish. The session state
       // is cleared only after the commit succeeds.
       if (size > 0 && AutoCloseFlag) {
-        iS(0);
+        SetRedirectLimit(0);
         await TransferFileAsync(size, content, tempFile.GetText());
         await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
         await SendCommandAsync("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
-        h.Clear();
+        uploadSessionId.Clear();
       } else {
         await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
@@ -179,9 +179,9 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       arg = null;
     } finally {
       if (isTempFile) DeleteFileQuietly(tempFile.GetText());
-      LX(savedHeader.GetText());
+      SetRequestContentType(savedHeader.GetText());
       SetOtherHeaders(savedMetadata.GetText());
-      iS(savedSetting);
+      SetRedirectLimit(savedSetting);
       LogRequestResponse = false;
       ResetRequestState();
     }

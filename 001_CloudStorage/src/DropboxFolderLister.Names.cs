@@ -16,7 +16,7 @@ namespace CloudStorage {
 		private TextBuffer2 createLinkExpiration = new TextBuffer2();
 		private TextBuffer2 createLinkPassword = new TextBuffer2();
 		private TextBuffer2 dateFormat = new TextBuffer2();     // DateFormat
-		private bool isSecure;           // IncludeDeleted
+		private bool includeDeletedEntries;           // IncludeDeleted
 		private bool includeMounted;
 		private bool muteFileUploads;
 		private bool permanentlyDelete;
@@ -32,53 +32,53 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinksCursor = new TextBuffer2();
 		private int lastListMode = -1;
 		/// <summary>The upload session id (upload_session/start).</summary>
-		private new TextBuffer2 h = new TextBuffer2();
+		private TextBuffer2 uploadSessionId = new TextBuffer2();
 		private new ObjectList2 j = new ObjectList2();
 		private ObjectList2 sharedLinks = new ObjectList2();
 		private TextBuffer2 headers = new TextBuffer2();
 
-		private UploadState requestContext { get { return requestOptions; } }
-		private new bool N { get { return isSecure; } }
-		private bool dwh { get { return includeDeleted; } }
-		private bool autoRename { get { return includeDeleted; } }
+		private UploadState account { get { return accountInfo; } }
+		private new bool N { get { return includeDeletedEntries; } }
+		private bool dwh { get { return renameIfExists; } }
+		private bool autoRename { get { return renameIfExists; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }
 		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
 		private ByteBuffer2 responseTarget { get { return content; } }
 		/// <summary>The request goes without the Authorization header (longpoll).</summary>
-		private bool skipAuthorization { get { return uploadStarted; } set { uploadStarted = value; } }
+		private bool skipAuthorization { get { return omitAuthorization; } set { omitAuthorization = value; } }
 		/// <summary>The request goes without a Content-Type (no body).</summary>
-		private bool omitRequestBody { get { return uploadFinished; } set { uploadFinished = value; } }
+		private bool skipContentType { get { return omitContentType; } set { omitContentType = value; } }
 		private ObjectList2 Resources { get { return j; } }
 		private IAuthMethod icm { get { return DownloadStream; } }
 		private IDropboxListing eventSink { get { return listener; } }
 		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
 
-		public bool IsIncludeDeleted() { return includeDeleted; }
-		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
-		private bool IncludeDeleted() { return isSecure; }
+		public bool IsRenameIfExists() { return renameIfExists; }
+		public void SetRenameIfExists(bool value) { renameIfExists = value; }
+		private bool IncludeDeleted() { return includeDeletedEntries; }
 		private void SetSharedLinksMarker(string value) { sharedLinksCursor.Set(value); }
 		private void SetPageCursor(string value) { pageCursor.Set(value); }
 		private void SetLatestCursor(string value) { latestCursor.Set(value); }
 		private void SetContinueCursor(string value) { continueCursor.Set(value); }
 		private void SetSearchCursor(string value) { searchCursor.Set(value); }
-		private bool ReadBool() { return S(); }
+		private bool ReadBool() { return IsResponseTrue(); }
 		private string ReadText() { return GetResponseText(); }
 		private string GetText() { return GetResponseText(); }
 		private long GetLong() { return GetResponseLong(); }
-		private int ChildCount() { return C(); }
+		private int ChildCount() { return GetChildCount(); }
 		private int Compare(string a, string b) { return CompareNames(a, b); }
 		private int LengthOf(string value) { return GetLength(value); }
 		private Task<bool> HasPathAsync(string path) { return TrySelectAsync(path); }
 		private Task<bool> SelectPathAsync(string path) { return TrySelectAsync(path); }
 		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
-		private Task WriteIntAsync(string name, int value) { return f(name, value); }
+		private Task WriteIntAsync(string name, int value) { return WriteJsonPropertyAsync(name, value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
 		private new bool eZ(string value) { return GetLength(value) > 0 && IsValidPath(value); }
 		private void ResetFields() { ResetProperties(); }
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
 		private string po() { return GetAuthorization(); }
-		private void Ql(string value) { ce(value); }
+		private void Ql(string value) { SetRawAuthorization(value); }
 
 		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
 		private Task ParseSharedLinksAsync() { return LoadSharedLinksAsync(); }
@@ -118,8 +118,8 @@ namespace CloudStorage {
 
 		/// <summary>The per-request flags are cleared with the request state.</summary>
 		protected internal override void ResetRequestState() {
-			uploadStarted = false;
-			uploadFinished = false;
+			omitAuthorization = false;
+			omitContentType = false;
 			rawRequest = false;
 			base.ResetRequestState();
 		}

@@ -9,10 +9,10 @@ namespace CloudStorage
 		{
 			TextBuffer2 request = new TextBuffer2();
 			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
-			await f("parent_rev", updateRevision.GetText(), 2);
+			await WriteJsonPropertyAsync("parent_rev", updateRevision.GetText(), 2);
 			await JsonBody.EndObjectAsync();
 			await SendCommandAsync(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
 		}
@@ -29,7 +29,7 @@ namespace CloudStorage
 			if (isFolder && !allowFolderDownloads)
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
@@ -95,14 +95,14 @@ namespace CloudStorage
 			{
 				busy = true;
 				eh();
-				requestContext.J();
+				account.J();
 				// dwv is set again before each call, so both requests run with it true.
-				omitRequestBody = true;
+				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
-				await LoadAccountInfoAsync(requestContext);
-				omitRequestBody = true;
+				await LoadAccountInfoAsync(account);
+				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
-				await LoadSpaceAllocationAsync(requestContext);
+				await LoadSpaceAllocationAsync(account);
 			}
 			finally
 			{
@@ -119,14 +119,14 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			url.Set("https://api.dropboxapi.com/2/files/list_folder");
 			url.Append("/get_latest_cursor");
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
-			await base.R("recursive", recurseSubfolders);
-			await base.R("include_deleted", N);
-			await base.R("include_mounted_folders", includeMounted);
+			await base.WriteJsonBooleanAsync("recursive", recurseSubfolders);
+			await base.WriteJsonBooleanAsync("include_deleted", N);
+			await base.WriteJsonBooleanAsync("include_mounted_folders", includeMounted);
 			if (maxResults > 0)
-				await f("limit", maxResults);
+				await WriteJsonPropertyAsync("limit", maxResults);
 			await JsonBody.EndObjectAsync();
 			await SendCommandAsync(url.GetText(), 2, JsonBody.ToJson());
 			bool hasCursor = await TrySelectAsync("/json/cursor");

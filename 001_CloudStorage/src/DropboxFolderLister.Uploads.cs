@@ -33,13 +33,13 @@ namespace CloudStorage
 		/// </summary>
 		private async Task UploadChunkAsync(ByteBuffer2 chunk, long offset)
 		{
-			bool isNewSession = h.Length() == 0;
+			bool isNewSession = uploadSessionId.Length() == 0;
 			if (!isNewSession) {
 				TextBuffer2 payload = new TextBuffer2();
 				try {
 					// The cursor offset is StartByte, the byte count already sent in this session,
 					// not the offset argument; the server checks it against what it has received.
-					payload.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.GetText(), StartByte);
+					payload.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), StartByte);
 					AddHeader("arg", payload.GetText());
 				} finally {
 					payload = null;
@@ -54,7 +54,7 @@ namespace CloudStorage
 					// raised as a service error instead of retrying with no cursor.
 					throw new ApiException(600, "Failed to create upload session.");
 				} else {
-					h.Set(GetResponseText());
+					uploadSessionId.Set(GetResponseText());
 				}
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at
@@ -69,7 +69,7 @@ namespace CloudStorage
 		private async Task ReportErrorAsync(TextBuffer2 error)
 		{
 			TextBuffer2 log = new TextBuffer2();
-			r();
+			ClearResponse();
 			try {
 				JsonDocument.Load(error.GetText());
 				await JsonDocument.ParseAsync();
@@ -126,20 +126,20 @@ namespace CloudStorage
 							offsetBuilder.Set(po());
 							Ql("");
 						}
-						if (omitRequestBody) {
-							tagBuilder.Set(eV());
-							LX("");
+						if (skipContentType) {
+							tagBuilder.Set(GetRequestContentType());
+							SetRequestContentType("");
 						}
 						BuildRequestUrl(path, argBuilder);
-						LW(argBuilder.GetText());
-						x(data, 0, count);
+						SetTargetUrl(argBuilder.GetText());
+						SetBodyBytes(data, 0, count);
 						await SendWithRetryAsync(total, isLast);
 					} finally {
 						if (offsetBuilder.Length() > 0) {
 							Ql(offsetBuilder.GetText());
 						}
 						if (tagBuilder.Length() > 0) {
-							LX(tagBuilder.GetText());
+							SetRequestContentType(tagBuilder.GetText());
 						}
 						// Logs are dropped unless request and response logging is on, but the
 						// transfer record is always written and the request state always reset,

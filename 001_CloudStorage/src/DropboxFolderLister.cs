@@ -218,17 +218,17 @@ namespace CloudStorage {
         // every check and reach the request paths in Advance.
         if (this.request.Matches("AccountHomeNamespace") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.e();
+          value = this.owner.account.e();
           return true;
         }
         if (this.request.Matches("AccountHomePath") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.T();
+          value = this.owner.account.T();
           return true;
         }
         if (this.request.Matches("AccountRootNamespace") && this.request.IsQuery())
         {
-          value = this.owner.requestContext.I();
+          value = this.owner.account.I();
           return true;
         }
         if (this.request.Matches("AllowCopySharedFolders"))
@@ -339,10 +339,10 @@ namespace CloudStorage {
         {
           if (this.request.IsQuery())
           {
-            value = this.owner.isSecure ? "True" : "False";
+            value = this.owner.includeDeletedEntries ? "True" : "False";
             return true;
           }
-          this.owner.isSecure = this.request.GetBool();
+          this.owner.includeDeletedEntries = this.request.GetBool();
           value = "";
           return true;
         }
@@ -438,10 +438,10 @@ namespace CloudStorage {
         {
           if (this.request.IsQuery())
           {
-            value = this.owner.IsIncludeDeleted() ? "True" : "False";
+            value = this.owner.IsRenameIfExists() ? "True" : "False";
             return true;
           }
-          this.owner.SetIncludeDeleted(this.request.GetBool());
+          this.owner.SetRenameIfExists(this.request.GetBool());
           value = "";
           return true;
         }
@@ -590,7 +590,7 @@ namespace CloudStorage {
             this.fromRequest = new TextBuffer2();
             this.toRequest = new TextBuffer2();
             this.owner.ValidatePath("FromResource", this.fromPath, true, false, true, false, false, this.fromRequest);
-            this.owner.ValidatePath("ToResourcePath", this.toPath, true, true, this.owner.includeDeleted, false, false, this.toRequest);
+            this.owner.ValidatePath("ToResourcePath", this.toPath, true, true, this.owner.renameIfExists, false, false, this.toRequest);
             pending = this.owner.SendRequestAsync(this.fromRequest.GetText(), this.toRequest.GetText(), true).GetAwaiter();
             if (!pending.IsCompleted)
             {
@@ -608,7 +608,7 @@ namespace CloudStorage {
             this.state = -1;
           }
           pending.GetResult();
-          ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+          owner.SelectPath("/json/metadata/id");
           result = this.owner.GetResponseText();
         }
         catch (System.Exception ex)
@@ -694,7 +694,7 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+        owner.SelectPath("/json/metadata/id");
         result = this.owner.GetResponseText();
         return true;
       }
@@ -713,14 +713,14 @@ namespace CloudStorage {
             this.owner.ValidatePath("NewFolderPath", this.folderPath, true, true, false, false, false, this.pathRequest);
             return this.owner.BuildRequestAsync(this.pathRequest);
           case 1:
-            ((ClientBase)this.owner).K();
+            owner.StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 2:
             return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
-            // flag comes from includeDeleted.
-            return ((ClientBase)this.owner).R("autorename", this.owner.includeDeleted);
+            // flag comes from renameIfExists.
+            return owner.WriteJsonBooleanAsync("autorename", this.owner.renameIfExists);
           case 4:
             return this.owner.JsonBody.EndObjectAsync();
           default:
@@ -791,7 +791,7 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).SelectPath("/json/url");
+        owner.SelectPath("/json/url");
         result = this.owner.GetResponseText();
         return true;
       }
@@ -810,7 +810,7 @@ namespace CloudStorage {
             // Visibility 2 needs a password. The check runs right after path validation and before
             // any body step, so error 202 leaves nothing sent.
             if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
-            ((ClientBase)this.owner).K();
+            owner.StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 1:
             return this.owner.WriteJsonStringAsync("path", this.linkRequest.GetText());
@@ -827,9 +827,9 @@ namespace CloudStorage {
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.
             this.linkRequest.Set((this.owner.createLinkVisibility == 2) ? this.owner.createLinkPassword.GetText() : "");
-            return this.owner.f("link_password", this.linkRequest.GetText(), 2);
+            return this.owner.WriteJsonPropertyAsync("link_password", this.linkRequest.GetText(), 2);
           case 6:
-            return this.owner.f("expires", this.owner.createLinkExpiration.GetText(), 2);
+            return this.owner.WriteJsonPropertyAsync("expires", this.owner.createLinkExpiration.GetText(), 2);
           case 7:
             return this.owner.JsonBody.EndObjectAsync();
           case 8:

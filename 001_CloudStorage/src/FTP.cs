@@ -6,9 +6,9 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.j.K();
+            Owner.bun.KeyAgreement.GenerateKeyPair();
             // The public key is written with a length prefix taken from its own byte count.
-            Bytes=Owner.bun.j.uc();Index=Bytes.Length;
+            Bytes=Owner.bun.KeyAgreement.GetPublicKey();Index=Bytes.Length;
             KeyExchangeWriter=Owner.ja(16);
             KeyExchangeWriter.WriteUInt8(Index);KeyExchangeWriter.Write(Bytes);
             awaiter=Owner.jQ(KeyExchangeWriter).GetAwaiter();
@@ -22,9 +22,9 @@ namespace CloudStorage {
           }
           awaiter.GetResult();
           Owner.ReportSslStatus("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
-          // The value from uQ() is passed to Iy unchanged here, while the DH path passes it
-          // through CryptoUtils.F first.
-          Buffer=Owner.bun.j.uQ();
+          // The value from GetPreMasterSecret() is passed to Iy unchanged here, while the DH path passes it
+          // through CryptoUtils.StripLeadingZeros first.
+          Buffer=Owner.bun.KeyAgreement.GetPreMasterSecret();
           Owner.Iy(Buffer);
           Owner.Ia(Buffer);
         }catch(System.Exception ex) {State=-2;Bytes=null;KeyExchangeWriter=null;Buffer=null;Builder.SetException(ex);return;}
@@ -46,8 +46,8 @@ namespace CloudStorage {
         try {
           System.Runtime.CompilerServices.TaskAwaiter awaiter;
           if(i!=0) {
-            Owner.bun.j.K();
-            PublicKey=Owner.bun.j.ut();
+            Owner.bun.KeyAgreement.GenerateKeyPair();
+            PublicKey=Owner.bun.KeyAgreement.GetKeyShare();
             KeyExchangeWriter=Owner.ja(16);
             // An odd-length public key has its first byte dropped, so only Length-1 bytes are
             // written after the length prefix; even-length keys go out whole.
@@ -69,9 +69,9 @@ namespace CloudStorage {
           }
           awaiter.GetResult();
           Owner.ReportSslStatus("ClientKeyExchange message with Diffie-Hellman public key sent");
-          PreMasterSecret=Owner.bun.j.uQ();
+          PreMasterSecret=Owner.bun.KeyAgreement.GetPreMasterSecret();
           // Iy receives the transformed secret, but Ia receives the raw one.
-          Owner.Iy(CryptoUtils.F(PreMasterSecret));
+          Owner.Iy(CryptoUtils.StripLeadingZeros(PreMasterSecret));
           Owner.Ia(PreMasterSecret);
         }catch(System.Exception ex) {State=-2;PublicKey=null;KeyExchangeWriter=null;PreMasterSecret=null;Builder.SetException(ex);return;}
         State=-2;PublicKey=null;KeyExchangeWriter=null;PreMasterSecret=null;Builder.SetResult();
@@ -103,29 +103,29 @@ namespace CloudStorage {
               Owner.cQ("Calc certificate verify, hsMessages:",HandshakeMessages);
               ToVerify=null;
               // The hash that gets signed depends on the mode: R over the handshake messages when
-              // uQ() holds, r when uE() holds, and otherwise q when vm() is 1 or SHA-1 when it is
+              // IsSsl3() holds, BuildCertificateVerifyContent when IsTls13() holds, and otherwise HashTranscript when KeyType() is 1 or SHA-1 when it is
               // not.
-              if(Owner.bun.uQ()) {
-                ToVerify=Owner.R((byte[])null,Owner.bun.iil,HandshakeMessages);
+              if(Owner.bun.IsSsl3()) {
+                ToVerify=Owner.R(null, Owner.bun.MasterSecret,HandshakeMessages);
               }else {
-                if(Owner.bun.uE()) {
-                  ToVerify=Owner.bun.r(HandshakeMessages,true);
-                }else {ToVerify=Owner.bun.iip.vm()==1?Owner.bun.q(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
+                if(Owner.bun.IsTls13()) {
+                  ToVerify=Owner.bun.BuildCertificateVerifyContent(HandshakeMessages,true);
+                }else {ToVerify=Owner.bun.LocalCertificate.KeyType()==1?Owner.bun.HashTranscript(HandshakeMessages):HashFactory.CreateHash("SHA1").ComputeHash(HandshakeMessages);}
               }
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
-              this.Signature=Owner.bun.o(ToVerify);
+              this.Signature=Owner.bun.Sign(ToVerify);
               Owner.cQ("Calc certificate verify, signature:",this.Signature);
-              // When ut() holds, the signature is preceded by an algorithm identifier. SHA-1 is
-              // the default; sha256 and sha384 are chosen by iio values 1 and 2, but only with
+              // When IsTls12() holds, the signature is preceded by an algorithm identifier. SHA-1 is
+              // the default; sha256 and sha384 are chosen by PrfHashId values 1 and 2, but only with
               // RSA. DSA always uses sha1.
-              if(Owner.bun.ut()) {
-                UseRsa=Owner.bun.iip.vm()==1;
+              if(Owner.bun.IsTls12()) {
+                UseRsa=Owner.bun.LocalCertificate.KeyType()==1;
                 HashName="sha1";
-                if(UseRsa&&Owner.bun.iio==1)HashName="sha256";
-                if(UseRsa&&Owner.bun.iio==2)HashName="sha384";
+                if(UseRsa&&Owner.bun.PrfHashId==1)HashName="sha256";
+                if(UseRsa&&Owner.bun.PrfHashId==2)HashName="sha384";
                 SignatureWriter.Write(ClientHandshake.IO(string.Concat(HashName,UseRsa?"-rsa":"-dsa")));
                 HashName=null;
-              }else if(Owner.bun.uE()) {SignatureWriter.WriteUInt16(Owner.bun.Q);}
+              }else if(Owner.bun.IsTls13()) {SignatureWriter.WriteUInt16(Owner.bun.LocalSignatureScheme);}
               SignatureWriter.WriteUInt16(this.Signature.Length);
               SignatureWriter.Write(this.Signature);
               awaiter=Owner.jQ(SignatureWriter).GetAwaiter();
@@ -179,14 +179,14 @@ namespace CloudStorage {
               // form one bundle; an empty list gives an empty bundle.
               for(this.Index=0;this.Index<this.Certificates.Count;this.Index++) {
                 if(CertificatePem.Length>0) {CertificatePem+="\r\n";}
-                ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.b((byte[])this.Certificates[this.Index],"CERTIFICATE")));
+                ParsedCertificates.Add(StringUtil2.GetString(StringUtil2.DerToPem((byte[])this.Certificates[this.Index], "CERTIFICATE")));
                 CertificatePem+=(string)ParsedCertificates[this.Index];
               }
-              CheckRevocation=Owner.bvo.U();
+              CheckRevocation=Owner.bvo.Checks();
               // The host name is passed only on the server side and only while bit 31 of bvc is
-              // clear; bvd is passed only on the server side when ut() holds. Otherwise empty
+              // clear; bvd is passed only on the server side when IsTls12() holds. Otherwise empty
               // strings are passed.
-              resultAwaiter=ChainValidator.C(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.ut())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
+              resultAwaiter=ChainValidator.VerifyChainAsync(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.IsTls12())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
               if(!resultAwaiter.IsCompleted) {
                 State=i=0;
                 ResultAwaiter=resultAwaiter;machine=this;
@@ -198,8 +198,8 @@ namespace CloudStorage {
             AwaitedResult=resultAwaiter.GetResult();
             ResultCode=AwaitedResult;
             // Success is logged only when revocation checking was requested and the result equals
-            // iie.
-            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.iie)Owner.ReportSslStatus("OCSP/CRL check OK.");
+            // ChainOk.
+            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.ChainOk)Owner.ReportSslStatus("OCSP/CRL check OK.");
             // A non-empty error status is reported through j with code 280. Processing continues
             // after that call, as shown here.
             if(!StringUtil2.IsNullOrEmpty(ErrorStatus[0])) {
@@ -212,16 +212,16 @@ namespace CloudStorage {
               throw new ApiException(280,this.Messages[0]);
             }
             Party=Owner.buk?"Server":"Client";
-            // Any result other than iie is reported as an error. It does not throw here, because g
+            // Any result other than ChainOk is reported as an error. It does not throw here, because g
             // or m below makes the final accept or reject decision.
-            if(!(ResultCode==HostNameMatcher.iie)) {
-              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.W((long)ResultCode,4,true)," ",this.Messages[0]});
+            if(!(ResultCode==HostNameMatcher.ChainOk)) {
+              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.FormatHex(ResultCode, 4,true)," ",this.Messages[0]});
               Owner.ReportSslStatus(ErrorMessage);
               Owner.RaiseAlert(280,ErrorMessage);
               ErrorMessage=null;
             }
             this.IsValid=false;
-            if(Owner.buk)this.IsValid=Owner.g(StringUtil2.Vu(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);else this.IsValid=Owner.m(StringUtil2.Vu(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);
+            if(Owner.buk)this.IsValid=Owner.g(StringUtil2.RawBytes(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);else this.IsValid=Owner.m(StringUtil2.RawBytes(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);
             // A rejected certificate sends alert (2,46) before throwing. The method never returns
             // false: it either returns true or throws.
             if(!this.IsValid) {
@@ -268,13 +268,13 @@ namespace CloudStorage {
           bool verified=false;
           System.Runtime.CompilerServices.TaskAwaiter awaiter=default(System.Runtime.CompilerServices.TaskAwaiter);
           if(i!=0) {
-            // The input is combined with the C and iim values before hashing. The signature is
+            // The input is combined with the ClientRandom and ServerRandom values before hashing. The signature is
             // then read as a length-prefixed block from Source.
-            this.Digest=HostNameMatcher.K(this.Owner.bun.C,this.Owner.bun.iim,Input);
+            this.Digest=HostNameMatcher.Concat(this.Owner.bun.ClientRandom,this.Owner.bun.ServerRandom,Input);
             Hasher=this.Owner.jG(HashName);
             this.Digest=Hasher.ComputeHash(this.Digest);
             this.Signature=Source.ReadBytes(Source.ReadInt16());
-            verified=this.Owner.bun.o(this.Digest,this.Signature,HashName,IsAlternateMode);
+            verified=this.Owner.bun.VerifyKeyExchangeSignature(this.Digest,this.Signature,HashName,IsAlternateMode);
             // A failed signature check sends alert (1,40) and then throws 276. The exception is
             // thrown only after the alert send completes.
             if(!verified) {
@@ -357,14 +357,14 @@ namespace CloudStorage {
     }
   }
   internal sealed class CredentialsHandle:System.IDisposable {
-    private int configCode;
-    private bool firstFlag;
-    private bool secondFlag;
-    private bool thirdFlag;
-    private int configValue;
-    private string firstText;
-    private string secondText;
-    private nint pointer;
+    private int protocols;
+    private bool client;
+    private bool verify;
+    private bool wantCertificate;
+    private int storeType;
+    private string certificateName;
+    private string store;
+    private nint certContext;
     private nsoftware.Sys.Internal.Public.SecHandle handle=null;
     private bool disposed=false;
     public CredentialsHandle(nsoftware.Sys.Internal.Public.SecHandle handle) {
@@ -382,12 +382,12 @@ namespace CloudStorage {
     public void Dispose() {
       Dispose(true);
       // After an explicit dispose the finalizer is no longer needed, so it is suppressed.
-      System.GC.SuppressFinalize((object)this);
+      System.GC.SuppressFinalize(this);
     }
     private void Dispose(bool disposing) {
       // Releases the OS credentials handle once; later calls and the finalizer only set the flag,
       // because the handle is nulled in the finally block even when the free call throws.
-      if(!disposed&&(object)this.handle!=null) {
+      if(!disposed&& handle != null) {
         try {
           try {
             // Any exception from freeing is swallowed so that Dispose never throws, including from
@@ -408,7 +408,7 @@ namespace CloudStorage {
       if(obj==null||!(obj is CredentialsHandle))return false;
       else {
         CredentialsHandle other=obj as CredentialsHandle;
-        if((object)this.handle==null||(object)other.GetHandle()==null)return false;
+        if(handle == null || other.GetHandle() == null)return false;
         else return this.handle.dwLower==other.GetHandle().dwLower&&this.handle.dwUpper==other.GetHandle().dwUpper;
       }
     }
@@ -420,14 +420,14 @@ namespace CloudStorage {
       return base.GetHashCode();
     }
     public void Configure(int code,bool first,bool second,bool third,int value,string text1,string text2,nint ptr) {
-      configCode=code;firstFlag=first;this.secondFlag=second;this.thirdFlag=third;configValue=value;firstText=text1;secondText=text2;pointer=ptr;
+      protocols=code;client=first;this.verify=second;this.wantCertificate=third;storeType=value;certificateName=text1;store=text2;certContext=ptr;
     }
     /// <summary>
     /// A null string matches only null; a non-null string is compared by ordinal value with
     /// string.Equals.
     /// </summary>
     public bool MatchesConfiguration(int code,bool first,bool second,bool third,int value,string text1,string text2,System.IntPtr ptr) {
-      return configCode==code&&firstFlag==first&&this.secondFlag==second&&this.thirdFlag==third&&configValue==value&&((object)firstText==null&&(object)text1==null||(object)firstText!=null&&firstText.Equals(text1))&&((object)secondText==null&&(object)text2==null||(object)secondText!=null&&secondText.Equals(text2))&&pointer==ptr;
+      return protocols==code&&client==first&&this.verify==second&&this.wantCertificate==third&&storeType==value&&((object)certificateName==null&&(object)text1==null||(object)certificateName!=null&&certificateName.Equals(text1))&&((object)store==null&&(object)text2==null||(object)store!=null&&store.Equals(text2))&&certContext==ptr;
     }
   }
 }

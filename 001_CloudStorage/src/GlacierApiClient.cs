@@ -60,7 +60,7 @@ namespace CloudStorage
 			secretKey.Clear();
 			SetRegion("us-east-1");
 			mB(64000);
-			iS(1);
+			SetRedirectLimit(1);
 			ConfigureSigner();
 		}
 
@@ -98,7 +98,7 @@ namespace CloudStorage
 		}
 		public byte[] GetEncryptionAlgorithm()
 		{
-			return StringUtil2.Vu(responseText.GetText());
+			return StringUtil2.RawBytes(responseText.GetText());
 		}
 		public ObjectList2 GetRequestPath()
 		{
@@ -401,7 +401,7 @@ namespace CloudStorage
 			{
 				if (request.IsQuery())
 				{
-					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.Vm(tb());
+					result = ReadStatusLine() + "\r\n" + tL() + "\r\n" + StringUtil2.RawString(GetResponseBytes());
 				}
 				else
 				{
@@ -740,8 +740,8 @@ namespace CloudStorage
 				PartInfo part = (PartInfo)parts[index];
 				TextBuffer2 hash = new TextBuffer2();
 				TextBuffer2 hexHash = new TextBuffer2();
-				archiveSize += part.Y();
-				hexHash.Set(part.T());
+				archiveSize += part.GetSize();
+				hexHash.Set(part.GetTreeHash());
 				// Part hashes arrive as hex and are turned back into raw bytes before being
 				// combined.
 				SignatureBuilder.U(hexHash, hash);
@@ -1113,15 +1113,15 @@ namespace CloudStorage
 				path.Append("]/");
 				ReadValue(path.GetText(), "RangeInBytes", range);
 				ReadValue(path.GetText(), "SHA256TreeHash", hash);
-				part.C(description.GetText());
-				part.p(creationDate.GetText());
-				part.U(upload.GetText());
-				part.l(GetRangeLength(range.GetText()));
-				part.W(GetRangeStart(range.GetText()));
-				part.x(vaultArn.GetText());
-				part.b(hash.GetText());
+				part.SetDescription(description.GetText());
+				part.SetCreationDate(creationDate.GetText());
+				part.SetUploadId(upload.GetText());
+				part.SetSize(GetRangeLength(range.GetText()));
+				part.SetStart(GetRangeStart(range.GetText()));
+				part.SetVaultArn(vaultArn.GetText());
+				part.SetTreeHash(hash.GetText());
 				parts.Add(part);
-				FirePartList(part.l(), part.v(), part.I(), part.p(), part.Y(), part.T(), part.W());
+				FirePartList(part.GetDescription(), part.GetCreationDate(), part.GetUploadId(), part.GetStart(), part.GetSize(), part.GetTreeHash(), part.GetVaultArn());
 			}
 		}
 		private void ParseVaultList()
@@ -1399,7 +1399,7 @@ namespace CloudStorage
 			}
 			// The payload hash is taken over the final body, after any data upload or JSON text is
 			// written.
-			LF(StringUtil2.Vu(body.GetText()));
+			SetPostData(StringUtil2.RawBytes(body.GetText()));
 			SignatureBuilder.S(body, payloadHash);
 			if (operation == 8 || operation == 19)
 			{
@@ -1617,7 +1617,7 @@ namespace CloudStorage
 		}
 		private void ReadResponseText(TextBuffer2 text)
 		{
-			text.AppendBytes(tb());
+			text.AppendBytes(GetResponseBytes());
 		}
 		private void GetRegionFromUrl(string address, TextBuffer2 result)
 		{
@@ -1644,7 +1644,7 @@ namespace CloudStorage
 			GetRegionFromUrl(requestUrl, regionName);
 			ConfigureSigner();
 			signer.n(false, method, regionName.GetText(), requestUrl, AdditionalHeaders, ico, payloadHash.GetText(), authorization);
-			GB(authorization.GetText());
+			SetAuthorizationValue(authorization.GetText());
 		}
 		private async System.Threading.Tasks.Task SendRequestAsync()
 		{
@@ -1748,8 +1748,8 @@ namespace CloudStorage
 		{
 			// Parsers are reset before each request so no previous reply's values are read.
 			isJson = false;
-			jsonReader.r();
-			jsonReader.b(true);
+			jsonReader.Reset();
+			jsonReader.SetJsonMode(true);
 			xmlParser.ia();
 			xmlParser.jp(true);
 
@@ -1786,13 +1786,13 @@ namespace CloudStorage
 			{
 				TextBuffer2 body = new TextBuffer2();
 				TextBuffer2 message = new TextBuffer2();
-				body.AppendBytes(tb());
+				body.AppendBytes(GetResponseBytes());
 				if (body.Length() > 0)
 				{
 					isJson = IsJsonResponse();
 					if (isJson)
 					{
-						await jsonReader.cM(body.GetText());
+						await jsonReader.ParseAsync(body.GetText());
 						TextBuffer2 value = new TextBuffer2();
 						ReadPath("/json/code", value);
 						if (value.Length() > 0)
@@ -1828,11 +1828,11 @@ namespace CloudStorage
 				isJson = IsJsonResponse();
 				if (isJson)
 				{
-					await jsonReader.cM(StringUtil2.Vm(tb()));
+					await jsonReader.ParseAsync(StringUtil2.RawString(GetResponseBytes()));
 				}
 				else if (IsXmlResponse())
 				{
-					await xmlParser.jM(StringUtil2.Vm(tb()));
+					await xmlParser.jM(StringUtil2.RawString(GetResponseBytes()));
 				}
 			}
 		}
@@ -1860,10 +1860,10 @@ namespace CloudStorage
 			result.Clear();
 			if (isJson)
 			{
-				if (jsonReader.cU(path))
+				if (jsonReader.HasXPath(path))
 				{
-					jsonReader.cY(path);
-					result.Set(jsonReader.Lh());
+					jsonReader.SelectXPath(path);
+					result.Set(jsonReader.GetXJson());
 					// A JSON null becomes an empty value, and surrounding quotes are stripped.
 					if (result.EqualsIgnoreCase("null"))
 					{
@@ -1882,8 +1882,8 @@ namespace CloudStorage
 		{
 			if (isJson)
 			{
-				jsonReader.cY(path);
-				return jsonReader.Lm();
+				jsonReader.SelectXPath(path);
+				return jsonReader.GetChildCount();
 			}
 			else
 			{

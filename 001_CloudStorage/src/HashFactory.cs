@@ -7,35 +7,35 @@ namespace CloudStorage {
 	internal static class HashFactory {
 		static string Plain(string name) { return (name ?? "").Replace("-", "").Replace("_", "").ToUpperInvariant(); }
 
-		public static HashAlgorithm I(string name) {
+		public static HashAlgorithm CreateHash(string name) {
 			string n = Plain(name);
-			if (n.StartsWith("HMAC")) return Z(n);
+			if (n.StartsWith("HMAC")) return CreateHmac(n);
 			if (n == "MD5SHA1") return new Md5Sha1Hash();
 			HashAlgorithm h = HashAlgorithm.Create(n);
 			if (h == null) throw new ApiException(2, "Unsupported hash algorithm: " + name);
 			return h;
 		}
-		public static HashAlgorithm b(string name) { return I(name); }
-		public static HashAlgorithm W(string name) { return I(name); }
+		public static HashAlgorithm CreateHashAlgorithm(string name) { return CreateHash(name); }
+		public static HashAlgorithm GetHashAlgorithm(string name) { return CreateHash(name); }
 
-		public static KeyedHashAlgorithm Z(string name) {
+		public static KeyedHashAlgorithm CreateHmac(string name) {
 			string n = Plain(name);
 			if (!n.StartsWith("HMAC")) n = "HMAC" + n;
 			KeyedHashAlgorithm h = KeyedHashAlgorithm.Create(n);
 			if (h == null) throw new ApiException(2, "Unsupported HMAC algorithm: " + name);
 			return h;
 		}
-		public static KeyedHashAlgorithm K(string name) { return Z(name); }
-		public static void Z(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
-		public static void K(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
+		public static KeyedHashAlgorithm CreateKeyedHash(string name) { return CreateHmac(name); }
+		public static void SetKey(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
+		public static void SetHmacKey(KeyedHashAlgorithm hmac, byte[] key) { hmac.Key = key; }
 
 		/// <summary>Ends a hash fed through TransformBlock and gives its value.</summary>
-		public static byte[] C(HashAlgorithm hash) { hash.TransformFinalBlock(new byte[0], 0, 0); return hash.Hash; }
+		public static byte[] FinishHash(HashAlgorithm hash) { hash.TransformFinalBlock(new byte[0], 0, 0); return hash.Hash; }
 		public static byte[] HMAC(string name, byte[] key, byte[] data) {
-			using (KeyedHashAlgorithm h = Z(name)) { h.Key = key; return h.ComputeHash(data); }
+			using (KeyedHashAlgorithm h = CreateHmac(name)) { h.Key = key; return h.ComputeHash(data); }
 		}
 		/// <summary>count random bytes.</summary>
-		public static byte[] mm(int count) {
+		public static byte[] RandomBytes(int count) {
 			byte[] r = new byte[count];
 			using (var rng = RandomNumberGenerator.Create()) rng.GetBytes(r);
 			return r;
@@ -56,9 +56,9 @@ namespace CloudStorage {
 			}
 			return t;
 		}
-		public void p(int b) { crc = Table[(crc ^ (uint)b) & 0xFF] ^ (crc >> 8); }
+		public void Update(int b) { crc = Table[(crc ^ (uint)b) & 0xFF] ^ (crc >> 8); }
 		/// <summary>The CRC of the bytes so far.</summary>
-		public long uf() { return ~crc & 0xFFFFFFFFL; }
+		public long GetValue() { return ~crc & 0xFFFFFFFFL; }
 	}
 
 	/// <summary>The sync family's byte collector of the text codec.</summary>
@@ -66,12 +66,12 @@ namespace CloudStorage {
 		public void Od(int b) { AppendByte((byte)b); }
 		public void OG(byte[] bytes) { Append(bytes); }
 		public void q(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public int K() { return count; }
-		public byte[] r() { return Copy(); }
+		public int GetCount() { return count; }
+		public byte[] ToArray() { return Copy(); }
 		/// <summary>The bytes as chars one for one.</summary>
-		public string W() { return TextFormat.Raw(data, 0, count); }
-		public void n() { count = 0; }
-		public static bool o(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
+		public string ToRawString() { return TextFormat.Raw(data, 0, count); }
+		public void Clear() { count = 0; }
+		public static bool BytesEqual(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 	}
 
 	/// <summary>An HTTP header of the async family: a name and a value (continuation lines are appended).</summary>
@@ -84,10 +84,10 @@ namespace CloudStorage {
 		public string J() { return name; }
 		public string GetValue() { return value; }
 		public string p() { return value; }
-		public void v(string text) { value = text ?? ""; }
-		public void H(string text) { value += text; }
+		public void SetValue(string text) { value = text ?? ""; }
+		public void AppendValue(string text) { value += text; }
 		/// <summary>True when the name matches pattern (case-insensitive; '*' matches any run of chars).</summary>
-		public bool S(string pattern) {
+		public bool NameMatches(string pattern) {
 			string rx = "^" + System.Text.RegularExpressions.Regex.Escape((pattern ?? "").Trim()).Replace("\\*", ".*") + "$";
 			return System.Text.RegularExpressions.Regex.IsMatch(name, rx, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 		}

@@ -70,7 +70,7 @@ namespace CloudStorage
 
         public string GetConnectionInfo()
         {
-            return ((DatagramSocketControl) gbs).GetRemoteHost();
+            return gbs.GetRemoteHost();
         }
 
         public bool IsConnected()
@@ -98,8 +98,8 @@ namespace CloudStorage
         public async Task OpenConnectionAsync()
         {
             ResetStreams();
-            await ((CharsetHolder) gbs).J("ConnectionTimeout=" + ((ChatSession) sender).n());
-            gbs.asv = ((IConnectionSettings) sender).o();
+            await gbs.J("ConnectionTimeout=" + ((ChatSession) sender).n());
+            gbs.asv = sender.o();
             await gbs.r(sender.ta(), sender.ti());
             ourControlStreamId = gbs.I();
             var frames = new ObjectList2();
@@ -182,7 +182,7 @@ namespace CloudStorage
         public long OpenRequestStream()
         {
             long key = gbs.U();
-            CollectionUtil.j(requestStreams, key, key);
+            CollectionUtil.Store(requestStreams, key, key);
             return key;
         }
 
@@ -212,7 +212,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    sender.pp("Sending Body", "Info");
+                    sender.WriteVerbose("Sending Body", "Info");
                     // Body data is sent in chunks of up to 5 MiB. The loop takes a short read as
                     // the end of the body and sends that chunk with FIN. A body whose length is an
                     // exact multiple of the chunk size ends with an empty DATA frame carrying FIN.
@@ -221,7 +221,7 @@ namespace CloudStorage
                     bool finished = false;
                     while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
-                            sender.pJ(StringUtil2.Vm(StringUtil2.v(8, chunk, 0, length, true)), "RequestBody");
+                            sender.WriteDebug(StringUtil2.RawString(StringUtil2.Encode(8, chunk, 0, length, true)), "RequestBody");
                         }
                         var dataFrame = new DataFrame();
                         // A full chunk is sent as it is. A short chunk is first copied down to its
@@ -255,7 +255,7 @@ namespace CloudStorage
                     {
                     }
                 }
-                sender.pp("Finished sending body", "Info");
+                sender.WriteVerbose("Finished sending body", "Info");
             }
         }
 
@@ -269,9 +269,9 @@ namespace CloudStorage
         public void CreateTransport()
         {
             gbs = new QuicConnection(this, sender.E());
-            AsyncHelper.p<string>(((CharsetHolder) gbs).J("KeepAlive=true"));
+            AsyncHelper.p<string>(gbs.J("KeepAlive=true"));
             gbs.p("h3");
-            AsyncHelper.p<string>(((CharsetHolder) gbs).J("MaxCloseDelay=0"));
+            AsyncHelper.p<string>(gbs.J("MaxCloseDelay=0"));
             ResetStreams();
         }
 
@@ -341,7 +341,7 @@ namespace CloudStorage
             for (int i = 0; i < streams.Count; i++)
             {
                 var stream = (QuicStream) streams[i];
-                if (stream.W() == streamId)
+                if (stream.GetId() == streamId)
                 {
                     return stream;
                 }
@@ -387,14 +387,14 @@ namespace CloudStorage
         {
             try
             {
-                var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
+                var buffer = (PacketBuffer2) CollectionUtil.Lookup(streamBuffers, streamId);
                 if (buffer == null)
                 {
                     var stream = FindStream(streamId);
                     // A stream kind of 3 is handled here as a peer-initiated unidirectional
                     // stream. Its first byte names the stream type, so that byte is read and
                     // skipped only on the first data for the stream, before a buffer exists.
-                    if (stream.U() == 3)
+                    if (stream.GetStreamType() == 3)
                     {
                         // An empty first chunk on such a stream would throw here. The catch below
                         // reports it like any other error.
@@ -412,7 +412,7 @@ namespace CloudStorage
                             // removed below.
                             var pushHeader = new PacketBuffer2(StringUtil2.Copy(data, 1, data.Length - 1));
                             var pushId = pushHeader.ReadVarInt();
-                            CollectionUtil.j(pushStreams, streamId, pushId);
+                            CollectionUtil.Store(pushStreams, streamId, pushId);
                             WriteLog(3, "Peer Push Stream opened(id=" + streamId + ", push id=" + pushId + ")", "Info");
                             offset += pushHeader.GetPosition();
                             length -= pushHeader.GetPosition();
@@ -431,14 +431,14 @@ namespace CloudStorage
                         {
                             // A stream of an unknown type gets no buffer, so every later chunk on
                             // it comes back to this branch and is dropped again.
-                            RaiseError(202, "Unknown Server Initiated Unidirectional Stream: " + streamId + ", ignore the data: " + StringUtil2.VW(data));
+                            RaiseError(202, "Unknown Server Initiated Unidirectional Stream: " + streamId + ", ignore the data: " + StringUtil2.HexString(data));
                             return;
                         }
                         offset++;
                         length--;
                     }
                     buffer = new PacketBuffer2();
-                    CollectionUtil.j(streamBuffers, streamId, buffer);
+                    CollectionUtil.Store(streamBuffers, streamId, buffer);
                 }
                 // Moves the write position to the end of any leftover bytes, so new data is
                 // appended behind an unfinished frame from an earlier call.
@@ -453,7 +453,7 @@ namespace CloudStorage
                 if (streamId == this.peerEncoderStreamId)
                 {
                     var decoderInstructions = new PacketBuffer2();
-                    qpack.C(buffer, (ByteReader) decoderInstructions);
+                    qpack.C(buffer, decoderInstructions);
                     if (decoderInstructions.GetLength() > 0)
                     {
                         // Acknowledgements produced by decoding the peer's encoder instructions go
@@ -519,7 +519,7 @@ namespace CloudStorage
                 var decoderInstructions = new PacketBuffer2();
                 // Header blocks are decoded with this stream's ID, so the QPACK context can track
                 // references per request stream.
-                qpack.C(((HeadersFrame) frame).v(), headers, streamId, (ByteReader) decoderInstructions);
+                qpack.C(((HeadersFrame) frame).v(), headers, streamId, decoderInstructions);
                 if (decoderInstructions.GetLength() > 0)
                 {
                     await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
@@ -560,7 +560,7 @@ namespace CloudStorage
                 // the previous ones.
                 this.pushHeaders.Clear();
                 var decoderInstructions = new PacketBuffer2();
-                qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, (ByteReader) decoderInstructions);
+                qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, decoderInstructions);
                 if (decoderInstructions.GetLength() > 0)
                 {
                     await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
@@ -578,10 +578,10 @@ namespace CloudStorage
                 var status = (string) headers[index + 1];
                 // The value is removed before the name, so the name's index is still valid when it
                 // is removed.
-                headers.a(index + 1);
-                headers.a(index);
-                headers.C(":status", 0);
-                headers.C(status, 1);
+                headers.RemoveAt(index + 1);
+                headers.RemoveAt(index);
+                headers.Insert(":status", 0);
+                headers.Insert(status, 1);
             }
         }
 
@@ -596,7 +596,7 @@ namespace CloudStorage
                     // A content-length header that appears more than once leaves the last value.
                     // Until one is seen, the value stays at -1, which turns off the byte-count
                     // check in IsStreamFinished.
-                    contentLength = StringUtil2.VD((string) headers[i + 1]);
+                    contentLength = StringUtil2.ParseLong((string) headers[i + 1]);
                 }
             }
         }
@@ -614,12 +614,12 @@ namespace CloudStorage
             {
                 return true;
             }
-            var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
+            var buffer = (PacketBuffer2) CollectionUtil.Lookup(streamBuffers, streamId);
             if (buffer != null && buffer.GetLength() > 0)
             {
                 return false;
             }
-            if (stream.GM())
+            if (stream.IsReceiveClosed())
             {
                 return true;
             }

@@ -21,14 +21,14 @@ namespace CloudStorage {
 
         public async Task NotifyTransferAsync(int index, long offset, byte[] data) {
             lastTransferred = offset;
-            FireTransfer(index, offset, ggv[index].C(offset), data);
+            FireTransfer(index, offset, transferCounters[index].C(offset), data);
         }
 
         public async Task FireTransfer(int count, byte[] buffer) {
 			// RequestStream is optional; when it is null the count is still added and
 			// WriteChunkAsync still runs.
 			if (RequestStream != null) {
-              	RequestStream.p(buffer, 0, count);
+              	RequestStream.Put(buffer, 0, count);
             }
 			byteCounter = byteCounter + count;
             await WriteChunkAsync(count, buffer);

@@ -12,9 +12,9 @@ if ((buffer == null || buffer.Length == 0) || count == 0)
     {
 try
     {
-await oh(false);
-bgk.yV(false);
-await f(false, false);
+await AcceptDataAsync(false);
+Connection.SetReceiving(false);
+await CloseSessionAsync(false, false);
     }
 finally
     {
@@ -32,26 +32,26 @@ ggs = null;
     }
 return 0;
     }
-if (! Am() && ggs == null)
+if (! HasConnection() && ggs == null)
     {
 string httpMethod = "GET";
-foi = 1;
+ActiveAction = 1;
 await T(httpMethod);
 await p();
 c = await Ln(httpMethod);
-await d(c, 1);
+await SendWholeAsync(c, 1);
 if (ggs == null)
     {
-S();
-ggs = new ReadBlockingStream(awr, bgk);
+DescribeAuthentication();
+ggs = new ReadBlockingStream(awr, Connection);
     }
     await v(true, 0L);
 // Loops until the response state is read once; foj is set to 1 after the first pass so the loop
 // cannot repeat.
-while (Am() && foj == 0) {
-fpn = await I(0, ew());
+while (HasConnection() && foj == 0) {
+ResponseStatus = await I(0, ew());
 foj = 1;
-await oh(true);
+await AcceptDataAsync(true);
 }
     }
 // Reads are served only from the blocking stream; the request above is sent once, when no stream
@@ -78,10 +78,10 @@ isDefaultPort = fqh == 443;
 if (includeRequestLine)
     {
 header.Append(String.Concat(httpMethod, " "));
-bool bypassProxy = ProxyData.C(base.ek(), foy, fqh, fox);
-if (fqv.D().Length > 0 && fqv.v(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
+bool bypassProxy = ProxyData.IsInBypassList(base.ek(), ServerHost, fqh, fox);
+if (ProxyInfo.GetProxyServer().Length > 0 && ProxyInfo.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
     {
-header.Append(String.Concat(fox, "://", foy));
+header.Append(String.Concat(fox, "://", ServerHost));
 if (! isDefaultPort)
     {
 header.Append(String.Concat(":", fqh.ToString()));
@@ -95,7 +95,7 @@ else
     {
 header.Append(foz);
     }
-    header.Append(String.Concat(" HTTP/", X == null || X.Length == 0 ? fpo : X, "\r\n"));
+    header.Append(String.Concat(" HTTP/", X == null || X.Length == 0 ? HttpVersion : X, "\r\n"));
     }
 // A custom header block starting with "host:" replaces the generated Host line; names under five
 // characters cannot match.
@@ -103,17 +103,17 @@ string hostPrefix = fpm.Length > 4 ? fpm.Substring(0, 5) : "";
 bool hasHostHeader = StringUtil2.EqualsIgnoreCase(hostPrefix, "host:");
 if (! hasHostHeader && ! frb)
     {
-header.Append(String.Concat("Host: ", foy));
+header.Append(String.Concat("Host: ", ServerHost));
 if (! isDefaultPort)
     {
 header.Append(String.Concat(":", fqh.ToString()));
     }
     header.Append("\r\n");
 }
-if (fpg.Length > 0)
-    header.Append(String.Concat("Authorization: ", fpg, "\r\n"));
-if (fqv.a().Length > 0)
-    header.Append(String.Concat("Proxy-Authorization: ", fqv.a(), "\r\n"));
+if (Authorization.Length > 0)
+    header.Append(String.Concat("Authorization: ", Authorization, "\r\n"));
+if (ProxyInfo.GetAuthorization().Length > 0)
+    header.Append(String.Concat("Proxy-Authorization: ", ProxyInfo.GetAuthorization(), "\r\n"));
 if (fph.Length > 0)
     header.Append(String.Concat("Accept: ", fph, "\r\n"));
 if (foq && fpi.Length > 0)
@@ -128,17 +128,17 @@ if (fpk.Length > 0)
     header.Append(String.Concat("Referer: ", fpk, "\r\n"));
 if (fpl.Length > 0)
     header.Append(String.Concat("Pragma: ", fpl, "\r\n"));
-if (fpo.Equals("1.1") || fpo.Equals("2.0"))
+if (HttpVersion.Equals("1.1") || HttpVersion.Equals("2.0"))
     {
 if (w.Length > 0)
     header.Append(String.Concat("Range: bytes=", w, "\r\n"));
-if (! foo && ! fop && fqv.D().Length == 0)
+if (! foo && ! fop && ProxyInfo.GetProxyServer().Length == 0)
     {
 header.Append("Connection: close\r\n");
 }
 }
 else
-    if (fpo.Equals("1.0"))
+    if (HttpVersion.Equals("1.0"))
     {
 if (foo) header.Append("Connection: Keep-Alive\r\n");
 }
@@ -161,26 +161,26 @@ header.Append("; ").Append(iK(cookieIndex).ToString());
 header.Append("\r\n");
 }
 Lg(header);
-bool hasBody = (fqk != null && fqk.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
+bool hasBody = (postData != null && postData.Length > 0) || uploadStream != null || (base.k != null && base.k.Length > 0);
 // Methods 2 and 5 always get body headers, even with no body, so servers see a length.
-if (hasBody || foi == 2 || foi == 5)
+if (hasBody || ActiveAction == 2 || ActiveAction == 5)
     {
-if (foi != 1 && foi != 3 && foi != 6)
+if (ActiveAction != 1 && ActiveAction != 3 && ActiveAction != 6)
     {
-if (Y())
+if (HasRequestBody())
     {
 if (fql.Length > 0)
     header.Append(String.Concat("Content-Type: ", fql, "\r\n"));
-if (! fos)
+if (! ChunkedTransfer)
     {
-if (!fra.J())
+if (!ContentCodec.J())
     {
-header.Append(String.Concat("Content-Length: ", (fqk.Length + D()).ToString(), "\r\n"));
+header.Append(String.Concat("Content-Length: ", (postData.Length + GetUploadLength()).ToString(), "\r\n"));
 }
 else
     {
 header.Append("Content-encoding: gzip\r\n");
-// With gzip the Content-Length is the compressed size, not fqk.Length plus D().
+// With gzip the Content-Length is the compressed size, not postData.Length plus GetUploadLength().
 int compressedLength = await eQ();
 header.Append(String.Concat("Content-Length: ", compressedLength.ToString(), "\r\n"));
 }
@@ -205,27 +205,27 @@ return header.GetText();
 public async Task<ObjectList2>  I(String httpMethod)
 {
 ObjectList2 headers = new ObjectList2();
-headers.Add((object)":method");
-headers.Add((object)httpMethod.ToUpper(System.Globalization.CultureInfo.InvariantCulture));
-headers.Add((object)":scheme");
-headers.Add((object)fox);
-headers.Add((object)":path");
+headers.Add(":method");
+headers.Add(httpMethod.ToUpper(System.Globalization.CultureInfo.InvariantCulture));
+headers.Add(":scheme");
+headers.Add(fox);
+headers.Add(":path");
 if (frb)
     {
-headers.Add((object)fow);
+headers.Add(fow);
 }
 else
     {
-headers.Add((object)foz);
+headers.Add(foz);
 }
-headers.Add((object)":authority");
+headers.Add(":authority");
 if (fqh == 80)
     {
-headers.Add((object)foy);
+headers.Add(ServerHost);
 }
 else
     {
-headers.Add((object)String.Concat(foy, ":", fqh.ToString()));
+headers.Add(String.Concat(ServerHost, ":", fqh.ToString()));
 }
 c = await Ln(httpMethod);
 // HTTP/2 takes its headers from the HTTP/1 text built without the request line, so both forms stay
@@ -242,8 +242,8 @@ string headerValue = line.Substring(colonIndex + 1).Trim();
 // Host is dropped because :authority carries it.
 if (! StringUtil2.EqualsIgnoreCase(headerName, "Host"))
     {
-headers.Add((object)headerName);
-headers.Add((object)headerValue);
+headers.Add(headerName);
+headers.Add(headerValue);
 }
     }
 }
@@ -251,7 +251,7 @@ string joinedHeaders = "";
 for (int pairIndex = 0; pairIndex < headers.Count; pairIndex  +=  2) {
 joinedHeaders = String.Concat(new string[]{joinedHeaders, (string)headers[pairIndex], ": ", (string)headers[pairIndex + 1], "\r\n"});
 }
-c = awn.o(joinedHeaders);
+c = awn.Encode(joinedHeaders);
 return headers;
 }
 
@@ -259,6 +259,6 @@ public async Task<byte[]>  Ln(String httpMethod)
 {
 TextDecoder encoder = awn;
 string text = await LE(httpMethod);
-return encoder.o(text);
+return encoder.Encode(text);
 }
 }}

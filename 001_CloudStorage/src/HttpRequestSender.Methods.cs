@@ -26,19 +26,19 @@ namespace CloudStorage
 			int index = this.IndexOfCookie(cookie);
 			if (index != -1)
 			{
-				this.cookieJar.v(cookie, index);
+				this.cookieJar.SetAt(cookie, index);
 			}
 			else if (this.cookieIndex == -1 || this.cookieJar.Count < this.cookieIndex)
 			{
-				this.cookieJar.I(cookie);
+				this.cookieJar.Push(cookie);
 			}
 			// The cookie event fires even when the cookie was not stored.
-			this.LogRequest(cookie.H(), cookie.q(), cookie.a(), cookie.n(), cookie.U(), cookie.e());
+			this.LogRequest(cookie.GetName(), cookie.GetValue(), cookie.GetDomain(), cookie.GetPath(), cookie.GetExpires(), cookie.IsSecure());
 		}
 
 		public virtual void LogRequest(string name, string value, string domain, string path, string expires, bool secure)
 		{
-			if (this.eventListener != null && this.awo == null)
+			if (this.eventListener != null && this.LastError == null)
 			{
 				this.eventListener.m(name, value, domain, path, expires, secure);
 			}
@@ -59,9 +59,9 @@ namespace CloudStorage
 
 		public override async Task DisconnectAsync()
 		{
-			if (this.connectionPool.I())
+			if (this.http2Session.I())
 			{
-				await this.connectionPool.mf();
+				await this.http2Session.mf();
 			}
 			// HTTP/3 closes through its session instead of the base disconnect.
 			if (this.httpVersion.Equals("3.0"))
@@ -128,11 +128,11 @@ namespace CloudStorage
 			int index = this.IndexOfCookie(cookie);
 			if (index == -1)
 			{
-				this.cookieJar.I(cookie);
+				this.cookieJar.Push(cookie);
 			}
 			else
 			{
-				this.cookieJar.v(cookie, index);
+				this.cookieJar.SetAt(cookie, index);
 			}
 		}
 
@@ -141,16 +141,16 @@ namespace CloudStorage
 			await this.l(request);
 			if (request != null)
 			{
-				((FormUploader)this).k = "";
+				this.k = "";
 			}
 		}
 
 		public async Task ExecuteRequestAsync(IAuthMethod request)
 		{
-			((FormUploader)this).r(request);
+			this.SetResponseTarget(request);
 			if (request != null)
 			{
-				((FormUploader)this).j = "";
+				this.j = "";
 			}
 		}
 
@@ -159,18 +159,18 @@ namespace CloudStorage
 			this.ResetCounters();
 			this.foo = true;
 			this.ExtraHeaders.Clear();
-			this.chunkReader.v();
-			this.Cookies = "";
+			this.contentCodec.v();
+			this.ResponseStatusLine = "";
 			this.redirectLocation = "";
 			this.contentType = "";
 			this.ResponseCode = 0;
-			this.encodedBody.Reset();
+			this.responseHeaderBytes.Reset();
 			this.FlushBuffer();
 			await this.SendHeadersAsync(true);
 			this.ApplyProxyAuth();
 			this.ValidateHttpVersion(this.httpVersion);
-			this.responseBody = this.httpVersion;
-			((ChatSession)this).g("");
+			this.activeHttpVersion = this.httpVersion;
+			this.g("");
 			this.boundary = "";
 			this.proxyAuthenticate = "";
 			// If already connected, the request is only logged and BeginRequest is skipped.
@@ -201,30 +201,30 @@ namespace CloudStorage
 			{
 				try
 				{
-					while (this.IsConnected() && ((WriteQueueStream)this.ggq).GetQueuedBytes() > 0L)
+					while (this.IsConnected() && ((WriteQueueStream)this.uploadStream).GetQueuedBytes() > 0L)
 					{
-						await ((ConnectionBase)this.bgk).a();
+						await Connection.FlushWritesAsync();
 					}
 					// A zero-length chunk followed by a blank line terminates an HTTP/1.1 chunked
 					// body.
-					await ((FormUploader)this).p("0\r\n\r\n", 1);
-					await ((ConnectionBase)this.bgk).a();
+					await this.p("0\r\n\r\n", 1);
+					await Connection.FlushWritesAsync();
 					await this.HandleErrorAsync(null);
 					this.@or(false);
-					await this.f(false, false);
+					await this.CloseSessionAsync(false, false);
 				}
 				finally
 				{
 					// Close errors are ignored so the stream reference is still cleared.
 					try
 					{
-						this.ggq.Close();
+						this.uploadStream.Close();
 					}
 					catch (Exception)
 					{
 					}
 					// Cleared so the next data call builds a fresh queue stream.
-					this.ggq = null;
+					this.uploadStream = null;
 				}
 				return;
 			}
@@ -233,20 +233,20 @@ namespace CloudStorage
 			if (!this.IsConnected())
 			{
 				string method = this.encoding;
-				this.requestCount = (method.Equals("PUT") ? 5 : 2);
+				this.activeAction = (method.Equals("PUT") ? 5 : 2);
 				this.allowCompression = true;
 				this.foo = true;
 				await this.SendHeadersAsync(method);
 				await this.p();
 				this.RequestBody = await this.DownloadBytesAsync(method);
-				await this.d(this.RequestBody, 1);
-				if (this.ggq == null)
+				await this.SendWholeAsync(this.RequestBody, 1);
+				if (this.uploadStream == null)
 				{
-					this.ggq = new WriteQueueStream(this.awr, this.bgk);
+					this.uploadStream = new WriteQueueStream(this.awr, this.Connection);
 				}
 				this.@or(true);
 			}
-			((WriteQueueStream)this.ggq).Write(buffer, offset, count);
+			((WriteQueueStream)this.uploadStream).Write(buffer, offset, count);
 		}
 	}
 }

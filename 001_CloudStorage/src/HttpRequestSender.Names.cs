@@ -6,17 +6,17 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>
 	/// The half of HttpRequestSender that its files call but do not hold. Most names are a second name of a
-	/// field or method the readable half holds (the status line is Cookies and fpn, the response framing is
-	/// ResponseSize and fok ...): they read and write the same state. The rest is the state that only the
+	/// field or method the readable half holds (the status line is ResponseStatusLine and ResponseStatus, the response framing is
+	/// bodyFraming and BodyFraming ...): they read and write the same state. The rest is the state that only the
 	/// short names reach: request headers, the body sink, the transfer counters and the config flags.
 	/// </summary>
 	internal partial class HttpRequestSender {
 		/// <summary>Progress of one direction (0 upload, 1 download): the total size, and the percentage done.</summary>
 		internal sealed class TransferCounter {
-			public long J;
-			public long TotalBytes { get { return J; } set { J = value; } }
+			public long total;
+			public long TotalBytes { get { return total; } set { total = value; } }
 			/// <summary>Percent of J that done is (0 when the total is not known).</summary>
-			public int C(long done) { return J <= 0 ? 0 : (int)Math.Min(100L, done * 100L / J); }
+			public int C(long done) { return total <= 0 ? 0 : (int)Math.Min(100L, done * 100L / total); }
 		}
 
 		// State that only the short names reach.
@@ -31,7 +31,7 @@ namespace CloudStorage {
 		private string h = "";
 		private string eI = "";
 		private string frm = "";
-		private byte[] fqk = new byte[0];
+		private byte[] postData = new byte[0];
 		private bool fov;
 		private bool frb;
 		private int frc = 20;
@@ -50,35 +50,35 @@ namespace CloudStorage {
 		private byte[] fqu = new byte[2];
 		private bool frg;
 		private bool uploadStreaming;
-		private IAuthMethod ggq;
+		private IAuthMethod uploadStream;
 		private IAuthMethod ggs;
 		private long ggu;
-		protected internal readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
+		protected internal readonly TransferCounter[] transferCounters = { new TransferCounter(), new TransferCounter() };
 		private long lastTransferred;
 		private IAuthMethod ownedTarget;
 		private string authorizationString = "";
 
 		// Second names of the readable half's fields.
-		private int foi { get { return requestCount; } set { requestCount = value; } }
-		private int fok { get { return ResponseSize; } set { ResponseSize = value; } }
-		private long fom { get { return contentLength; } set { contentLength = value; } }
+		private int ActiveAction { get { return activeAction; } set { activeAction = value; } }
+		private int BodyFraming { get { return bodyFraming; } set { bodyFraming = value; } }
+		private long BodyBytesLeft { get { return contentLength; } set { contentLength = value; } }
 		private long fon { get { return totalBytes; } set { totalBytes = value; } }
 		private long Q { get { return byteCounter; } set { byteCounter = value; } }
 		private bool foo { get { return keepAlive; } set { keepAlive = value; } }
 		private bool fop { get { return uploadStreaming; } }
 		private bool foq { get { return allowCompression; } set { allowCompression = value; } }
-		private bool fos { get { return isChunked; } set { isChunked = value; } }
+		private bool ChunkedTransfer { get { return isChunked; } set { isChunked = value; } }
 		private bool fot { get { return encodeHostName; } set { encodeHostName = value; } }
-		private bool fou { get { return trackProgress; } set { trackProgress = value; } }
+		private bool TrackProgress { get { return trackProgress; } set { trackProgress = value; } }
 		private bool fpc { get { return isSending; } set { isSending = value; } }
 		private bool fpd { get { return isChunkedEncoding; } set { isChunkedEncoding = value; } }
-		private string fpe { get { return redirectLocation; } set { redirectLocation = value; } }
-		private string fpf { get { return referer; } set { referer = value; } }
-		private string fpg { get { return authorization; } set { authorization = value; } }
+		private string RedirectLocation { get { return redirectLocation; } set { redirectLocation = value; } }
+		private string AuthUser { get { return authUser; } set { authUser = value; } }
+		private string Authorization { get { return authorization; } set { authorization = value; } }
 		private string fpi { get { return acceptEncoding; } set { acceptEncoding = value ?? ""; } }
-		private string fpn { get { return Cookies; } set { Cookies = value; } }
-		private string fpo { get { return httpVersion; } }
-		private string fpp { get { return accept; } }
+		private string ResponseStatus { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
+		private string HttpVersion { get { return httpVersion; } }
+		private string fpp { get { return userAgentHeader; } }
 		private bool fps { get { return isResuming; } set { isResuming = value; } }
 		private string fpu { get { return boundary; } set { boundary = value; } }
 		private string fpv { get { return proxyAuthenticate; } set { proxyAuthenticate = value; } }
@@ -90,52 +90,52 @@ namespace CloudStorage {
 		private bool fqb { get { return keepConnection; } set { keepConnection = value; } }
 		private bool fqc { get { return keepDigestState; } set { keepDigestState = value; } }
 		private DigestAuth fqd { get { return digestAuth; } }
-		private Http2ClientSession fqf { get { return connectionPool; } }
-		private Http3Connection fqg { get { return http3Session; } }
+		private Http2ClientSession Http2Session { get { return http2Session; } }
+		private Http3Connection Http3Session { get { return http3Session; } }
 		private int fqh { get { return port; } }
 		private string fql { get { return contentType2; } }
 		private string fqn { get { return requestMethod; } }
 		private string fqo { get { return cacheKey; } set { cacheKey = value; } }
-		private long fqp { get { return contentLength2; } set { contentLength2 = value < 0 ? 0 : value; } }
+		private long MaxResponseSize { get { return maxResponseSize; } set { maxResponseSize = value < 0 ? 0 : value; } }
 		private ObjectList2 fqr { get { return cookieJar; } }
-		private ByteBuffer3 fqs { get { return encodedBody; } }
+		private ByteBuffer3 fqs { get { return responseHeaderBytes; } }
 		private ByteBuffer3 fqt { get { return outputBuffer; } }
-		private ProxyData fqv { get { return ProxySettings; } }
+		private ProxyData ProxyInfo { get { return ProxySettings; } }
 		private int fqx { get { return cookieIndex; } set { cookieIndex = value; } }
 		private int fqy { get { return lastCookieIndex; } set { lastCookieIndex = value; } }
 		private ObjectList2 fqz { get { return ExtraHeaders; } }
-		private ContentDecoder fra { get { return chunkReader; } }
+		private ContentDecoder ContentCodec { get { return contentCodec; } }
 		private int frd { get { return chunkSize; } set { chunkSize = value; } }
 		private bool frf { get { return allowSameUrl; } set { allowSameUrl = value; } }
 		private bool frh { get { return isHeadRequest; } set { isHeadRequest = value; } }
 		private ConnectionPool frl { get { return connectionPool2; } }
-		private int frn { get { return connectionCount; } }
+		private int LogLevel { get { return httpLogLevel; } }
 		private string fow { get { return proxyUrl; } }
-		private string fox { get { return host; } }
-		private string foy { get { return serverHost; } }
-		private string foz { get { return referrer; } }
+		private string fox { get { return urlScheme; } }
+		private string ServerHost { get { return serverHost; } }
+		private string foz { get { return urlPath; } }
 		private string el { get { return HttpsScheme; } }
 		private string eM { get { return cookieHeader; } set { cookieHeader = value ?? ""; } }
 		private string ev { get { return lastResponseLine; } set { lastResponseLine = value; } }
 		private string w { get { return rangeHeader; } }
 		protected internal byte[] c { get { return RequestBody; } set { RequestBody = value; } }
-		private new string X { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private new string X { get { return activeHttpVersion; } set { activeHttpVersion = value ?? ""; } }
 		private bool B { get { return closeAfterRequest; } set { closeAfterRequest = value; } }
 		private bool pd { get { return sendProxyInfo; } set { sendProxyInfo = value; } }
 		private int ggw { get { return defaultPort; } set { defaultPort = value; } }
 
 		// The readable names of the platform (HttpWebRequest) path in HttpRequestSender.Dispatch.cs.
 		private const int TimeoutScale = 1000;
-		private string UrlScheme { get { return host; } }
+		private string UrlScheme { get { return urlScheme; } }
 		private string UrlHost { get { return serverHost; } }
 		private int UrlPort { get { return port; } }
-		private string UrlPath { get { return referrer; } }
+		private string UrlPath { get { return urlPath; } }
 		private int AuthScheme { get { return ggt; } }
 		private string AuthorizationValue { get { return authorization; } }
-		private string UserName { get { return StripDomain(referer); } }
-		private string Password { get { return acceptHeader; } }
+		private string UserName { get { return StripDomain(authUser); } }
+		private string Password { get { return authPassword; } }
 		/// <summary>The domain of a "DOMAIN\user" user name.</summary>
-		private string Domain { get { int slash = referer.IndexOf('\\'); return slash < 0 ? "" : referer.Substring(0, slash); } }
+		private string Domain { get { int slash = authUser.IndexOf('\\'); return slash < 0 ? "" : authUser.Substring(0, slash); } }
 		private int FollowRedirects { get { return maxRedirects; } }
 		private bool UseChunkedTransfer { get { return isChunked; } }
 		private bool UseKeepAlive { get { return keepAlive; } }
@@ -143,27 +143,27 @@ namespace CloudStorage {
 		private bool AllowCompression { get { return allowCompression; } }
 		private string RequestContentType { get { return contentType2; } }
 		private byte[] RequestHeaderBytes { get { return RequestBody; } set { RequestBody = value; } }
-		private FirewallData Firewall { get { if (bgs == null) bgs = new FirewallData(); return bgs; } }
-		private ContentDecoder PostDataCompression { get { return chunkReader; } }
-		private IAuthMethod UploadStream { get { return ggq; } }
-		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).X; } }
+		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
+		private ContentDecoder PostDataCompression { get { return contentCodec; } }
+		private IAuthMethod UploadStream { get { return uploadStream; } }
+		private bool CloseStreamAfterTransfer { get { return this.AutoCloseStreams; } }
 		private string AttachedFile { get { return base.k; } }
 		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
-		private TransferCounter[] TransferStats { get { return ggv; } }
-		private byte[] PostData { get { return fqk; } }
+		private TransferCounter[] TransferStats { get { return transferCounters; } }
+		private byte[] PostData { get { return postData; } }
 		private ByteBuffer3 UploadSink { get { return RequestStream; } }
 		private bool FireEmptyTransfers { get { return trackProgress; } }
-		private string StatusLine { get { return Cookies; } set { Cookies = value; } }
-		private ByteBuffer3 ResponseHeaderBuffer { get { return encodedBody; } }
+		private string StatusLine { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
+		private ByteBuffer3 ResponseHeaderBuffer { get { return responseHeaderBytes; } }
 		private TextDecoder ResponseCharset { get { return awn; } }
 		private ByteBuffer3 ResponseSink { get { return outputBuffer; } }
 		private int ResponseMode { get { return fol; } set { fol = value; } }
 		private string ResponseFile { get { return base.j; } }
 		private long BytesDownloaded { get { return totalBytes; } set { totalBytes = value; } }
 		private long TotalBytesReceived { get { return byteCounter; } set { byteCounter = value; } }
-		private long ContentLimit { get { return contentLength2; } }
+		private long ContentLimit { get { return maxResponseSize; } }
 		private string RequestHttpVersion { get { return httpVersion; } }
-		private string ActiveHttpVersion { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private string ActiveHttpVersion { get { return activeHttpVersion; } set { activeHttpVersion = value ?? ""; } }
 		private bool UsePlatformHttpClient { get { return fpq; } }
 
 		private static string StripDomain(string user) {
@@ -215,29 +215,29 @@ namespace CloudStorage {
 		protected internal void t(string location, bool[] accept) { NotifyRedirect(location, accept); }
 		private void g(string url, bool redirect) { SetUrlInternal(url, redirect); }
 		private int ef() { return GetAuthScheme(); }
-		private string eh() { return GetReferrer(); }
+		private string eh() { return GetUrlPath(); }
 		private byte[] eS() { return GetResponseBody(); }
 		protected internal string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
-		protected internal void ig(int scheme) { SetAuthScheme(scheme); }
-		protected internal void GB(string value) { SetAuthorization(value); }
-		protected internal string dy() { return GetAuthorization(); }
+		protected internal void SelectAuthScheme(int scheme) { SetAuthScheme(scheme); }
+		protected internal void SetAuthorizationValue(string value) { SetAuthorization(value); }
+		protected internal string GetAuthorizationValue() { return GetAuthorization(); }
 		protected internal string er() { return GetUserAgent(); }
 		protected internal void id(string value) { SetUserAgent(value); }
 		private bool AQ() { return GetKeepAlive(); }
 		private void AA(bool value) { SetKeepAlive(value); }
-		protected internal int tX() { return GetMaxRedirects(); }
-		protected internal void iS(int value) { SetMaxRedirects(value); }
+		protected internal int GetRedirectLimit() { return GetMaxRedirects(); }
+		protected internal void SetRedirectLimit(int value) { SetMaxRedirects(value); }
 		protected internal int y() { return GetLogLevel(); }
 		protected internal void y(int level) { SetLogLevel(level); }
-		protected internal string te() { return GetStatusLine(); }
-		protected internal string tL() { return GetEncodedBody(); }
-		protected internal byte[] tb() { return GetRawBody(); }
+		protected internal string ReadStatusLine() { return GetStatusLine(); }
+		protected internal string tL() { return GetResponseHeaderText(); }
+		protected internal byte[] GetResponseBytes() { return GetRawBody(); }
 		protected internal string em() { return GetCookieHeader(); }
 		protected internal void Lz(bool enabled) { EnableCookies(enabled); }
-		protected internal void iT(string message) { LogInfo(message); }
-		protected internal void pp(string message, string category) { LogVerbose(message, category); }
-		protected internal void pJ(string message, string category) { LogAt(3, message, category); }
+		protected internal void WriteInfo(string message) { LogInfo(message); }
+		protected internal void WriteVerbose(string message, string category) { LogVerbose(message, category); }
+		protected internal void WriteDebug(string message, string category) { LogAt(3, message, category); }
 		private void LogDetail(string message, string category) { LogAt(3, message, category); }
 		private void ConfigureRequest(System.Net.HttpWebRequest request) { ConfigureCertCallback(request); }
 		private void CheckRequestState(System.Net.HttpWebRequest request) { AbortIfRequested(request); }
@@ -264,27 +264,27 @@ namespace CloudStorage {
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
 		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>
-		protected internal void ir(string user) { referer = user ?? ""; }
+		protected internal void SetUser(string user) { authUser = user ?? ""; }
 		/// <summary>The password.</summary>
-		protected internal void @in(string password) { acceptHeader = password ?? ""; }
+		protected internal void @in(string password) { authPassword = password ?? ""; }
 		protected internal string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
 		protected internal void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
 		private void @or(bool streaming) { uploadStreaming = streaming; }
 		private bool PreservesResponse() { return isResuming; }
-		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
+		private bool IsParsingResponse() { return ((FormUploader)this).WritesResponseToTarget(); }
 		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
 		private void G() { ResetCounters(); }
 		protected internal void to() { outputBuffer.Reset(); }
 		private void ResetResponseState() { FlushBuffer(); }
 		private void SetResponseText(string text) {
 			outputBuffer.Reset();
-			if (!string.IsNullOrEmpty(text)) outputBuffer.J(awn.o(text));
+			if (!string.IsNullOrEmpty(text)) outputBuffer.Put(awn.Encode(text));
 		}
 
 		/// <summary>The security protocol bits of the SSLEnabledProtocols setting (0: the platform's own choice).</summary>
 		private int GetSecurityProtocols() {
 			try {
-				return int.Parse(((CharsetHolder)this).J("SSLEnabledProtocols").GetAwaiter().GetResult().Trim());
+				return int.Parse(this.J("SSLEnabledProtocols").GetAwaiter().GetResult().Trim());
 			} catch (Exception) {
 				return 0;
 			}
@@ -298,13 +298,13 @@ namespace CloudStorage {
 		private void OnParseError(ApiException error) { SetPendingError(error); }
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
-		protected internal bool Y() {
-			return fqk.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
+		protected internal bool HasRequestBody() {
+			return postData.Length > 0 || uploadStream != null || !StringUtil2.IsNullOrEmpty(base.k);
 		}
 
 		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
-		private long D() {
-			if (ggq != null) return ggq.uB();
+		private long GetUploadLength() {
+			if (uploadStream != null) return uploadStream.uB();
 			if (!StringUtil2.IsNullOrEmpty(base.k)) {
 				try {
 					return new System.IO.FileInfo(base.k).Length;
@@ -349,20 +349,20 @@ namespace CloudStorage {
 		protected internal Task<string> SendRequestAsync(CommandRequest request) { return HttpOptionAsync(request); }
 
 		/// <summary>Runs an action: 1 GET, 2 POST, 3 HEAD, 5 PUT, 6 DELETE; 0 and 4 are the subclass's actions.</summary>
-		protected internal Task LY(int action) { return ResetStateAsync(action); }
+		protected internal Task RunActionAsync(int action) { return ResetStateAsync(action); }
 		/// <summary>The post data of the next request.</summary>
-		protected internal void LF(byte[] data) { fqk = data ?? new byte[0]; }
+		protected internal void SetPostData(byte[] data) { postData = data ?? new byte[0]; }
 		/// <summary>The Content-Type of the next request's body.</summary>
-		protected internal void LX(string value) { contentType2 = value ?? ""; }
+		protected internal void SetRequestContentType(string value) { contentType2 = value ?? ""; }
 		/// <summary>The URL of the next request.</summary>
-		protected internal void LW(string url) { SetUrl(url ?? ""); }
+		protected internal void SetTargetUrl(string url) { SetUrl(url ?? ""); }
 		/// <summary>A listening connection ended: reported as a connection status.</summary>
 		protected internal Task HandleStatusAsync(int code, string text) {
 			NotifyConnectionStatus("Disconnected", code, text, "");
 			return Task.FromResult(0);
 		}
 
-		private Task CloseConnectionAsync(bool force) { return f(force, false); }
+		private Task CloseConnectionAsync(bool force) { return CloseSessionAsync(force, false); }
 
 		/// <summary>Sends one request: HTTP/3 through the QUIC session, HTTP/2 through the HTTP/2 session, else HTTP/1.x.</summary>
 		private Task e(string method, bool hasBody) {
@@ -436,9 +436,9 @@ namespace CloudStorage {
 			}
 		}
 		private IAuthMethod CreateResponseTarget() { return eC(); }
-		private void OpenResponseTarget(IAuthMethod target) { ((FormUploader)this).r(target); }
+		private void OpenResponseTarget(IAuthMethod target) { this.SetResponseTarget(target); }
 
-		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
+		/// <summary>Writes response body bytes to the target stream that SetResponseTarget() set.</summary>
 		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
 			IAuthMethod target = ResponseTarget;
 			if (target == null || count <= 0) return;
@@ -494,7 +494,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
-		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }
+		protected internal Task e(string text) { return this.p(text, 1); }
 		/// <summary>A response event of the HTTP/2 session: 0 a header (name, value), 1 the status, 2 body bytes, 3 the end.</summary>
 		protected internal Task SendCommandAsync(int phase, object input) { return ProcessResponseEvent(phase, input); }
 
@@ -505,11 +505,11 @@ namespace CloudStorage {
 		private Task v(bool lineMode, long count) { return SendAsync(lineMode, count); }
 
 		/// <summary>The upload stream (in place of AttachedFile).</summary>
-		protected internal async Task l(IAuthMethod source) { ggq = source; }
+		protected internal async Task l(IAuthMethod source) { uploadStream = source; }
 		protected internal Task K(IAuthMethod source) { return l(source); }
-		protected internal void Y(IAuthMethod source) { ggq = source; }
+		protected internal void Y(IAuthMethod source) { uploadStream = source; }
 		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
-		protected internal void W(IAuthMethod target) { ((FormUploader)this).r(target); }
+		protected internal void W(IAuthMethod target) { this.SetResponseTarget(target); }
 		protected internal IAuthMethod x() { return ResponseTarget; }
 		/// <summary>The capture of the request body (TransferredRequest on).</summary>
 		protected internal ByteBuffer3 fqq { get { return RequestStream ?? new ByteBuffer3(); } }
@@ -525,7 +525,7 @@ namespace CloudStorage {
 		/// <summary>The response body's mode: 1 kept in memory, 2 written to the target stream, 0 dropped.</summary>
 		protected internal int J() { return fol; }
 		/// <summary>The response body's framing: 0 none yet, 1 Content-Length, 2 chunked.</summary>
-		protected internal new int n() { return ResponseSize; }
+		protected internal new int n() { return bodyFraming; }
 		/// <summary>The bytes transferred so far in the direction of the last transfer event.</summary>
 		protected internal new long b() { return lastTransferred; }
 
@@ -548,7 +548,7 @@ namespace CloudStorage {
 		/// <summary>True when the SSLProvider setting names the internal (managed) TLS.</summary>
 		private bool UsesInternalSecurityApi() {
 			try {
-				return ((CharsetHolder)this).J("SSLProvider").GetAwaiter().GetResult().Trim() == "1";
+				return this.J("SSLProvider").GetAwaiter().GetResult().Trim() == "1";
 			} catch (Exception) {
 				return false;
 			}

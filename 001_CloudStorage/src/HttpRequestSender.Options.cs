@@ -8,7 +8,7 @@ namespace CloudStorage
         /// <summary>
         /// Reads or sets one named advanced setting. If v.a() is true it is a read and returns the
         /// value as text; otherwise it is a write and returns "". Names not matched here go on to
-        /// the general handler qL, or to fqg for the HTTP/3 TLS names.
+        /// the general handler qL, or to Http3Session for the HTTP/3 TLS names.
         /// </summary>
         private async System.Threading.Tasks.Task<string> HttpOptionAsync(CommandRequest v)
         {
@@ -34,7 +34,7 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fos.ToString();
+					 return this.ChunkedTransfer.ToString();
 				}
 				this.iL(v.GetBool());
 				return "";
@@ -68,9 +68,9 @@ namespace CloudStorage
 				{
 					// The pending iq(false) call is waited on before the value is read.
 					AsyncHelper.RunSync(this.iq(false));
-					return this.dy();
+					return this.GetAuthorizationValue();
 				}
-				this.GB(v.GetValue());
+				this.SetAuthorizationValue(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("AuthorizationString"))
@@ -88,14 +88,14 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqp.ToString();
+					 return this.MaxResponseSize.ToString();
 				}
-				this.fqp = v.GetLong();
+				this.MaxResponseSize = v.GetLong();
 				return "";
 			}
 			else if (v.Matches("TransferredData") && v.IsQuery())
 			{
-				return StringUtil2.Vb(this.tb());
+				return StringUtil2.GetUtf8String(this.GetResponseBytes());
 			}
 			else if (v.Matches("ResetTransferredData") && v.IsQuery())
 			{
@@ -108,7 +108,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("StatusLine") && v.IsQuery())
 			{
-				return this.te();
+				return this.ReadStatusLine();
 			}
 			else if (v.Matches("TransferredRequest"))
 			{
@@ -124,7 +124,7 @@ namespace CloudStorage
 			{
 				// This returns "" when c is null; otherwise c is formatted together with the
 				// SecureHeaderFields list in eI.
-				return this.c == null ? "" : this.C(StringUtil2.Vb(this.c), this.eI);
+				return this.c == null ? "" : this.C(StringUtil2.GetUtf8String(this.c), this.eI);
 			}
 			else if (v.Matches("SecureHeaderFields"))
 			{
@@ -152,72 +152,72 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.v().ToString();
+					 return this.ProxyInfo.GetAuthScheme().ToString();
 				}
-				this.fqv.I(v.GetInt());
+				this.ProxyInfo.SetAuthScheme(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyAuthorization"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.a();
+					 return this.ProxyInfo.GetAuthorization();
 				}
-				this.fqv.T(v.GetValue());
+				this.ProxyInfo.SetAuthorization(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPassword"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.q();
+					 return this.ProxyInfo.GetProxyPassword();
 				}
-				this.fqv.W(v.GetValue());
+				this.ProxyInfo.SetPassword(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyUser"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.o();
+					 return this.ProxyInfo.GetProxyUser();
 				}
-				this.fqv.M(v.GetValue());
+				this.ProxyInfo.SetUser(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyServer"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.D();
+					 return this.ProxyInfo.GetProxyServer();
 				}
-				this.fqv.Y(v.GetValue());
+				this.ProxyInfo.SetServer(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.l().ToString();
+					 return this.ProxyInfo.GetProxyPort().ToString();
 				}
-				this.fqv.p(v.GetInt());
+				this.ProxyInfo.SetPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxySSL"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.U().ToString();
+					 return this.ProxyInfo.GetSslMode().ToString();
 				}
-				this.fqv.x(v.GetInt());
+				this.ProxyInfo.SetSslMode(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyKerberosSPN"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.T();
+					 return this.ProxyInfo.GetServicePrincipal();
 				}
-				this.fqv.q(v.GetValue());
+				this.ProxyInfo.SetServicePrincipal(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("IfModifiedSince"))
@@ -235,7 +235,7 @@ namespace CloudStorage
 				{
 					 return this.M();
 				}
-				((FormUploader)this).a(v.GetValue());
+				this.a(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("MaxHTTPCookies"))
@@ -363,9 +363,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.tX().ToString();
+					 return this.GetRedirectLimit().ToString();
 				}
-				this.iS(v.GetInt());
+				this.SetRedirectLimit(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("MaxRedirectAttempts"))
@@ -397,9 +397,9 @@ namespace CloudStorage
 					 return this.frd.ToString();
 				}
 				this.frd = v.GetInt();
-				// The chunk size is stored in frd and also pushed to fqf, so later changes must
+				// The chunk size is stored in frd and also pushed to Http2Session, so later changes must
 				// keep the two in step.
-				this.fqf.x(this.frd);
+				this.Http2Session.x(this.frd);
 				return "";
 			}
 			else if (v.Matches("AllowIdenticalRedirectURL"))
@@ -442,8 +442,8 @@ namespace CloudStorage
 			}
 			else if (v.Matches("KerberosToken") && !v.IsQuery())
 			{
-				this.ig(2);
-				this.GB("Negotiate " + v.GetValue());
+				this.SelectAuthScheme(2);
+				this.SetAuthorizationValue("Negotiate " + v.GetValue());
 				return "";
 			}
 			else if (v.Matches("NegotiatedHTTPVersion") && v.IsQuery())
@@ -481,9 +481,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.T();
+					 return this.Http2Session.T();
 				}
-				this.fqf.g(v.GetValue());
+				this.Http2Session.g(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("UseInternalKerberos"))
@@ -509,72 +509,72 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.g().ToString();
+					 return this.frl.GetUseTcp().ToString();
 				}
-				this.frl.M(v.GetBool());
+				this.frl.SetUseTcp(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("KerberosCredentialsCacheFile"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.e();
+					 return this.frl.GetCacheFile();
 				}
-				this.frl.Y(v.GetValue());
+				this.frl.SetCacheFile(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSKDCHost"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.a();
+					 return this.frl.GetTgsKdcHost();
 				}
-				this.frl.S(v.GetValue());
+				this.frl.SetTgsKdcHost(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSKDCPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.W().ToString();
+					 return this.frl.GetTgsKdcPort().ToString();
 				}
-				this.frl.o(v.GetInt());
+				this.frl.SetTgsKdcPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSRealm") || v.Matches("KerberosServiceRealm"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cj();
+					 return this.frl.GetRealm();
 				}
-				this.frl.K(v.GetValue());
+				this.frl.SetRealm(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosKDCPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.Y().ToString();
+					 return this.frl.GetKdcPort().ToString();
 				}
-				this.frl.U(v.GetInt());
+				this.frl.SetKdcPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosAutoRefreshToken"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cc().ToString();
+					 return this.frl.HasToken().ToString();
 				}
-				this.frl.T(v.GetBool());
+				this.frl.SetAutoRefresh(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("KerberosMaxAuthRetryCount"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cf().ToString();
+					 return this.frl.GetMaxAuthRetries().ToString();
 				}
-				this.frl.g(v.GetInt());
+				this.frl.SetMaxAuthRetries(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosGSSChecksum"))
@@ -583,54 +583,54 @@ namespace CloudStorage
 				// write. A write falls through to the final return "".
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("GSSChecksum");
+					return await frl.J("GSSChecksum");
 				}
-				await ((CharsetHolder)this.frl).J("GSSChecksum=" + v.GetValue());
+				await frl.J("GSSChecksum=" + v.GetValue());
 			}
 			else if (v.Matches("KerberosIncludePAC"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IncludePAC");
+					return await frl.J("IncludePAC");
 				}
 				// Setting IncludePAC also turns on frk, the UseInternalKerberos flag. It also
 				// calls frl.M(true), the same setter KerberosUseTCP uses, so either value written
 				// here changes both of those settings.
 				this.frk = true;
-				this.frl.M(true);
-				await ((CharsetHolder)this.frl).J("IncludePAC=" + v.GetBool());
+				this.frl.SetUseTcp(true);
+				await frl.J("IncludePAC=" + v.GetBool());
 			}
 			else if (v.Matches("KerberosIntermediateTGSCount"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSCount");
+					return await frl.J("IntermediateTGSCount");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSCount=" + v.GetInt());
+				await frl.J("IntermediateTGSCount=" + v.GetInt());
 			}
 			else if (v.Matches("KerberosIntermediateTGSKDCHosts"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts");
+					return await frl.J("IntermediateTGSKDCHosts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts=" + v.GetValue());
+				await frl.J("IntermediateTGSKDCHosts=" + v.GetValue());
 			}
 			else if (v.Matches("KerberosIntermediateTGSKDCPorts"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts");
+					return await frl.J("IntermediateTGSKDCPorts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts=" + v.GetInt());
+				await frl.J("IntermediateTGSKDCPorts=" + v.GetInt());
 			}
 			else if (v.Matches("KerberosIntermediateTGSRealms"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSRealms");
+					return await frl.J("IntermediateTGSRealms");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSRealms=" + v.GetValue());
+				await frl.J("IntermediateTGSRealms=" + v.GetValue());
 			}
 			else if (v.Matches("RetryErrorCodes"))
 			{
@@ -672,27 +672,27 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fou.ToString();
+					 return this.TrackProgress.ToString();
 				}
-				this.fou = v.GetBool();
+				this.TrackProgress = v.GetBool();
 				return "";
 			}
 			else if (v.Matches("UsePlatformDeflate"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fra.e().ToString();
+					 return this.ContentCodec.e().ToString();
 				}
-				this.fra.C(v.GetBool());
+				this.ContentCodec.C(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("CompressHTTPRequest"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fra.J().ToString();
+					 return this.ContentCodec.J().ToString();
 				}
-				this.fra.U(v.GetBool());
+				this.ContentCodec.U(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("CalculateAuthorization"))
@@ -718,9 +718,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.q().ToString();
+					 return this.Http2Session.q().ToString();
 				}
-				this.fqf.b(v.GetInt());
+				this.Http2Session.b(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ReuseDigest"))
@@ -736,9 +736,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.b().ToString();
+					 return this.Http2Session.b().ToString();
 				}
-				this.fqf.e(v.GetInt());
+				this.Http2Session.e(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("FallBackToHttpProxy"))
@@ -752,16 +752,16 @@ namespace CloudStorage
 			}
 			else if (v.Matches("Http3EnableQUICLogs"))
 			{
-				// This throws error 702 when fqg is null, on reads as well as writes.
-				if (this.fqg == null)
+				// This throws error 702 when Http3Session is null, on reads as well as writes.
+				if (this.Http3Session == null)
 				{
 					throw new ApiException(702, "Please set HTTPVersion to 3 before using the feature.");
 				}
 				if (v.IsQuery())
 				{
-					 return this.fqg.e().ToString();
+					 return this.Http3Session.e().ToString();
 				}
-				this.fqg.K(v.GetBool());
+				this.Http3Session.K(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("UseProxyAutoConfigURL"))
@@ -775,13 +775,13 @@ namespace CloudStorage
 			}
 			else
 			{
-				// The SSLNegotiated* names go to fqg only when fpo is exactly "3.0". In every
+				// The SSLNegotiated* names go to Http3Session only when HttpVersion is exactly "3.0". In every
 				// other case, including those names under other versions, they go to qL.
-				if (!this.fpo.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
+				if (!this.HttpVersion.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
 				{
 					return await this.qL(v);
 				}
-				return await this.fqg.D(v);
+				return await this.Http3Session.D(v);
 			}
 			return "";
 		}

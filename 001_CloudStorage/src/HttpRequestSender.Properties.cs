@@ -19,43 +19,43 @@ namespace CloudStorage
 		// Methods
 		private void CheckResponseStatus()
 		{
-			string statusCode = this.ParseStatusCode(this.Cookies);
+			string statusCode = this.ParseStatusCode(this.ResponseStatusLine);
 			// Authentication checks run before the status checks, so a challenge under scheme 3
 			// reports 160 rather than the generic 151.
 			if (this.boundary.Length > 0 && this.ggt == 3)
 				throw new ApiException(160, "Server requires authentication and AuthScheme was set to authNone.");
-			if (this.proxyAuthenticate.Length > 0 && this.ProxySettings.v() == 3)
+			if (this.proxyAuthenticate.Length > 0 && this.ProxySettings.GetAuthScheme() == 3)
 				throw new ApiException(160, "Server requires proxy authentication and proxy AuthScheme was set to authNone.");
 			// A range request accepts only 206. A 200 is rejected here even though the next check
 			// would pass it.
 			if (this.rangeHeader.Length > 0 && !statusCode.Equals("206"))
-				throw new ApiException(151, "HTTP protocol error. " + statusCode + " " + this.ParseStatusMessage(this.Cookies));
+				throw new ApiException(151, "HTTP protocol error. " + statusCode + " " + this.ParseStatusMessage(this.ResponseStatusLine));
 			// Any 2xx and 101 pass; everything else throws below.
 			if (!statusCode.StartsWith("2", StringComparison.Ordinal) && !statusCode.Equals("101"))
 			{
-				// For 304 and 305 while requestCount is 1 or 3, the recorded redirect target is
+				// For 304 and 305 while activeAction is 1 or 3, the recorded redirect target is
 				// dropped.
-				if ((this.requestCount == 1 || this.requestCount == 3) && (statusCode.Equals("304") || statusCode.Equals("305")))
+				if ((this.activeAction == 1 || this.activeAction == 3) && (statusCode.Equals("304") || statusCode.Equals("305")))
 					this.redirectLocation = "";
 				// && binds tighter than ||, so a 303 always enters this block, while a 302 enters
 				// only when isChunkedEncoding is set.
 				if (statusCode.Equals("303") || statusCode.Equals("302") && this.isChunkedEncoding)
 				{
-					this.requestCount = 1;
+					this.activeAction = 1;
 					this.emptyBytes = CharsetHolder.awa;
-					if (((ChatSession)this).X && this.ggq != null)
+					if (this.AutoCloseStreams && this.uploadStream != null)
 					{
 						try
 						{
-							this.ggq.CloseStream();
+							this.uploadStream.CloseStream();
 						}
 						catch (System.IO.IOException)
 						{
 						}
 					}
-					this.ggq = null;
+					this.uploadStream = null;
 				}
-				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.Cookies, this.Cookies.IndexOf(' ') + 1) + ".";
+				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.ResponseStatusLine, this.ResponseStatusLine.IndexOf(' ') + 1) + ".";
 				// 407 gets its own code 157 so proxy failures can be told apart.
 				if (statusCode.Equals("407"))
 					throw new ApiException(157, "Proxy error: " + message);
@@ -101,11 +101,11 @@ namespace CloudStorage
 			if (lowered.StartsWith("ntlm", StringComparison.Ordinal) || lowered.StartsWith("negotiate", StringComparison.Ordinal))
 			{
 				NtlmToken token = new NtlmToken(header);
-				this.authScheme = token.I();
+				this.authScheme = token.NextToken();
 				// When q() is false, certificatePassword is cleared so no value from an earlier
 				// round carries over.
-				if (token.q())
-					this.certificatePassword = token.I();
+				if (token.HasMoreTokens())
+					this.certificatePassword = token.NextToken();
 				else
 					this.certificatePassword = "";
 			}
@@ -125,14 +125,14 @@ namespace CloudStorage
 			{
 				int code = int.Parse(value.Trim());
 				string reason = ConnectionContext.q(code);
-				this.Cookies = "HTTP/" + this.GetHttpVersion() + " " + value + " " + reason;
+				this.ResponseStatusLine = "HTTP/" + this.GetHttpVersion() + " " + value + " " + reason;
 				this.WriteLog(this.GetHttpVersion(), code, reason);
 			}
 			else if (name.StartsWith("location", StringComparison.Ordinal) && this.maxRedirects != 0)
 			{
 				try
 				{
-					if (this.ParseStatusCode(this.Cookies).StartsWith("3", StringComparison.Ordinal))
+					if (this.ParseStatusCode(this.ResponseStatusLine).StartsWith("3", StringComparison.Ordinal))
 						this.redirectLocation = value;
 				}
 				catch (ApiException)
@@ -154,7 +154,7 @@ namespace CloudStorage
 					if ((this.ggt == 7 || this.ggt == 1) && loweredValue.IndexOf("digest", StringComparison.Ordinal) > -1)
 					{
 						this.boundary = value;
-						this.digestAuth.C(this.boundary);
+						this.digestAuth.ReadChallenge(this.boundary);
 					}
 					else if ((this.ggt == 7 || this.ggt == 4) && loweredValue.IndexOf("ntlm", StringComparison.Ordinal) > -1)
 					{
@@ -178,7 +178,7 @@ namespace CloudStorage
 			}
 			else if (name.StartsWith("proxy-authenticate", StringComparison.Ordinal))
 			{
-				int proxyScheme = this.ProxySettings.v();
+				int proxyScheme = this.ProxySettings.GetAuthScheme();
 				string loweredProxy = value.ToLower(CultureInfo.InvariantCulture);
 				if ((proxyScheme == 6 || proxyScheme == 0) && loweredProxy.IndexOf("basic", StringComparison.Ordinal) > -1)
 				{
@@ -190,7 +190,7 @@ namespace CloudStorage
 					if ((proxyScheme == 6 || proxyScheme == 1) && loweredProxy.IndexOf("digest", StringComparison.Ordinal) > -1)
 					{
 						this.proxyAuthenticate = value;
-						this.proxyDigestAuth.C(this.proxyAuthenticate);
+						this.proxyDigestAuth.ReadChallenge(this.proxyAuthenticate);
 					}
 					else if ((proxyScheme == 6 || proxyScheme == 4) && (loweredProxy.IndexOf("ntlm", StringComparison.Ordinal) > -1 || loweredProxy.IndexOf("negotiate", StringComparison.Ordinal) > -1))
 					{
@@ -205,17 +205,17 @@ namespace CloudStorage
 				// gzip is tested first, so "gzip, deflate" selects gzip. This branch runs only
 				// while autoRedirect, the field behind SetDecodingEnabled, is true.
 				if (loweredEncoding.IndexOf("gzip", StringComparison.Ordinal) > -1)
-					this.chunkReader.SetEncoding("gzip");
+					this.contentCodec.SetEncoding("gzip");
 				else if (loweredEncoding.IndexOf("deflate", StringComparison.Ordinal) > -1)
-					this.chunkReader.SetEncoding("deflate");
+					this.contentCodec.SetEncoding("deflate");
 			}
-			else if (name.StartsWith("content-length", StringComparison.Ordinal) && this.ResponseSize == 0)
+			else if (name.StartsWith("content-length", StringComparison.Ordinal) && this.bodyFraming == 0)
 			{
 				try
 				{
 					this.contentLength = this.ParseNumber(value.Trim(), 10);
-					this.ggv[1].J = this.contentLength;
-					this.ResponseSize = 1; // Content-Length
+					this.transferCounters[1].total = this.contentLength;
+					this.bodyFraming = 1; // Content-Length
 				}
 				catch (ApiException ex)
 				{
@@ -234,7 +234,7 @@ namespace CloudStorage
 			else if (name.StartsWith("transfer-encoding", StringComparison.Ordinal))
 			{
 				if (StringUtil2.EqualsIgnoreCase(value.Trim(), "chunked"))
-					this.ResponseSize = 2;
+					this.bodyFraming = 2;
 			}
 			else if (name.StartsWith("content-type", StringComparison.Ordinal))
 			{
@@ -247,7 +247,7 @@ namespace CloudStorage
 			}
 			else if (name.StartsWith("set-cookie", StringComparison.Ordinal))
 			{
-				Cookie cookie = Cookie.v(value);
+				Cookie cookie = Cookie.Parse(value);
 				// Set-Cookie values for which Cookie.v returns null are dropped.
 				if (cookie != null)
 					this.EnqueueRequest(cookie);
@@ -287,39 +287,39 @@ namespace CloudStorage
 			if (!this.closeAfterRequest)
 			{
 				this.port = this.defaultPort;
-				this.host = this.Scheme;
+				this.urlScheme = this.Scheme;
 				this.serverHost = "";
 			}
 			this.emptyBytes = CharsetHolder.awa;
-			this.cacheKey = this.rangeHeader = this.redirectLocation = this.encoding = base.j = base.k = this.Cookies = this.requestMethod = this.cookieHeader = this.contentType2 = this.acceptLanguage = this.accept = this.cookieDomain = this.contentType = this.connectionName = this.referrer = this.proxyUrl = "";
-			this.digestAuth.I();
-			this.proxyDigestAuth.I();
+			this.cacheKey = this.rangeHeader = this.redirectLocation = this.encoding = base.j = base.k = this.ResponseStatusLine = this.requestMethod = this.cookieHeader = this.contentType2 = this.acceptLanguage = this.userAgentHeader = this.cookieDomain = this.contentType = this.connectionName = this.urlPath = this.proxyUrl = "";
+			this.digestAuth.Reset();
+			this.proxyDigestAuth.Reset();
 			// Same rule as SetAuthScheme: only schemes 4 and 5 set followRedirects.
 			this.followRedirects = this.ggt == 4 || this.ggt == 5;
 			this.proxyAuthenticate = (this.boundary = (this.certificatePassword = ""));
 			this.bodyOffset = 0;
-			this.ProxySettings.M("");
-			this.ProxySettings.W("");
-			this.ProxySettings.k = "";
-			// acceptHeader and referer survive only when connectionPool2 exists, its cc() holds
+			this.ProxySettings.SetUser("");
+			this.ProxySettings.SetPassword("");
+			this.ProxySettings.authorizationValue = "";
+			// authPassword and authUser survive only when connectionPool2 exists, its HasToken() holds
 			// and reuseSession is set.
-			if (!(this.connectionPool2 != null && this.connectionPool2.cc()) || !this.reuseSession)
-				this.acceptHeader = (this.referer = "");
+			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
+				this.authPassword = (this.authUser = "");
 			this.authorization = "";
 			this.cookieJar.Clear();
 			this.ExtraHeaders.Clear();
 			if (!this.closeAfterRequest)
 			{
-				this.connectionPool.ResetState();
+				this.http2Session.ResetState();
 				if (this.http3Session != null)
 					this.http3Session.CreateTransport();
 			}
-			this.chunkReader.Reset();
+			this.contentCodec.Reset();
 		}
 
 		public virtual int GetState()
 		{
-			return this.requestCount;
+			return this.activeAction;
 		}
 
 		internal override void ResetCounters()
@@ -328,7 +328,7 @@ namespace CloudStorage
 			this.contentLength = 0L;
 			this.totalBytes = 0L;
 			this.byteCounter = 0L;
-			this.ResponseSize = 0;
+			this.bodyFraming = 0;
 			this.RedirectCount = 0;
 			if (this.RequestStream != null)
 				this.RequestStream.Reset();
@@ -336,7 +336,7 @@ namespace CloudStorage
 
 		public bool IsIdle()
 		{
-			return this.requestCount == 0;
+			return this.activeAction == 0;
 		}
 
 		/// <summary>
@@ -352,7 +352,7 @@ namespace CloudStorage
 				// empty.
 				bool isProxy = this.boundary.Length == 0;
 				string challenge = isProxy ? this.proxyAuthenticate.ToLower(CultureInfo.InvariantCulture) : this.boundary.ToLower(CultureInfo.InvariantCulture);
-				int scheme = isProxy ? this.ProxySettings.v() : this.ggt;
+				int scheme = isProxy ? this.ProxySettings.GetAuthScheme() : this.ggt;
 				switch (scheme)
 				{
 					case 0:
@@ -381,7 +381,7 @@ namespace CloudStorage
 							{
 								// Restart when no proxy authorization has been built yet or when
 								// certificatePassword holds a value.
-								if (this.ProxySettings.k.Length == 0 || this.certificatePassword.Length != 0)
+								if (this.ProxySettings.authorizationValue.Length == 0 || this.certificatePassword.Length != 0)
 								{
 									this.SetPendingError(null);
 									restarted = true;
@@ -436,12 +436,12 @@ namespace CloudStorage
 			if (url.Length == 0)
 			{
 				this.proxyUrl = "";
-				this.host = this.Scheme;
+				this.urlScheme = this.Scheme;
 				this.serverHost = "";
 				this.port = this.defaultPort;
-				this.referrer = "";
-				this.referer = "";
-				this.acceptHeader = "";
+				this.urlPath = "";
+				this.authUser = "";
+				this.authPassword = "";
 			}
 			else
 			{
@@ -450,16 +450,16 @@ namespace CloudStorage
 					// Were being redirected, ensure our new URL isn't the same as the old one.
 					if (!this.allowSameUrl && url.Equals(this.proxyUrl))
 					{
-						AsyncHelper.RunSync(this.f(false, false));
+						AsyncHelper.RunSync(this.CloseSessionAsync(false, false));
 						string message = "Attempting to redirect to identical URL.  Aborting connection.";
 						throw new ApiException(151, message);
 					}
 					// Result slots start from the current target, so ApplyRedirect begins with
 					// these values.
-					hostResult[0] = this.host;
+					hostResult[0] = this.urlScheme;
 					serverHostResult[0] = this.serverHost;
 					portResult[0] = this.port;
-					pathResult[0] = this.referrer;
+					pathResult[0] = this.urlPath;
 				}
 				else
 				{
@@ -476,28 +476,28 @@ namespace CloudStorage
 				}
 				this.proxyUrl = url;
 				this.ApplyRedirect(url, hostResult, serverHostResult, pathResult, refererResult, acceptResult, portResult, redirect);
-				this.referrer = pathResult[0];
+				this.urlPath = pathResult[0];
 				bool reconnected = false;
 				// See if we need to disconnect because of remote server change.
-				if (!(StringUtil2.EqualsIgnoreCase(this.host, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
+				if (!(StringUtil2.EqualsIgnoreCase(this.urlScheme, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
 				{
-					AsyncHelper.RunSync(this.f(false, false));
+					AsyncHelper.RunSync(this.CloseSessionAsync(false, false));
 					reconnected = true;
 				}
 				if (hostResult[0].Length > 0)
-					this.host = hostResult[0];
+					this.urlScheme = hostResult[0];
 				if (serverHostResult[0].Length > 0)
 					this.SetTargetHost(serverHostResult[0]);
 				if (portResult[0] != 0)
 					this.port = portResult[0];
 				// Reset auth where appropriate.
 				if (reconnected || !this.keepDigestState)
-					this.digestAuth.I();
+					this.digestAuth.Reset();
 				// Proxy digest state is reset on every non-empty URL. Server digest state survives
 				// only on the same server with keepDigestState set.
-				this.proxyDigestAuth.I();
+				this.proxyDigestAuth.Reset();
 				// Restore for further processing.
-				this.host = hostResult[0];
+				this.urlScheme = hostResult[0];
 				this.SetTargetHost(serverHostResult[0]);
 				this.port = portResult[0];
 
@@ -506,8 +506,8 @@ namespace CloudStorage
 				// with empty results.
 				if (!((!redirect || this.maxRedirects == 1) && refererResult[0].Length <= 0) || acceptResult[0].Length > 0)
 				{
-					this.referer = refererResult[0];
-					this.acceptHeader = acceptResult[0];
+					this.authUser = refererResult[0];
+					this.authPassword = acceptResult[0];
 				}
 				if (!redirect)
 				{
@@ -531,7 +531,7 @@ namespace CloudStorage
 		{
 			bool[] secure = new bool[1];
 			string[] query = new string[] { "" };
-			StringUtil2.C(url, hostResult, serverHostResult, pathResult, query, refererResult, acceptResult, portResult, secure, redirect, this.allowPersistence, this.isSending, this.allowRedirect, this.HttpScheme, 80, this.HttpsScheme, 443, ((CharsetHolder)this).C(), this.authOptions);
+			StringUtil2.C(url, hostResult, serverHostResult, pathResult, query, refererResult, acceptResult, portResult, secure, redirect, this.allowPersistence, this.isSending, this.allowRedirect, this.HttpScheme, 80, this.HttpsScheme, 443, this.C(), this.authOptions);
 			if (secure[0])
 				this.Jm(true);
 			if (query[0].Length > 0)
@@ -548,8 +548,8 @@ namespace CloudStorage
 
 		private void SetTargetHost(string value)
 		{
-			if (this.encodeHostName && !StringUtil2.VS(value))
-				this.serverHost = StringUtil2.g(value);
+			if (this.encodeHostName && !StringUtil2.IsAscii(value))
+				this.serverHost = StringUtil2.ToAsciiHost(value);
 			else
 				this.serverHost = value;
 		}
@@ -559,9 +559,9 @@ namespace CloudStorage
 			return this.port;
 		}
 
-		public string GetReferrer()
+		public string GetUrlPath()
 		{
-			return this.referrer;
+			return this.urlPath;
 		}
 
 		public ProxyData GetProxyInfo()
@@ -581,7 +581,7 @@ namespace CloudStorage
 
 		public void SetResponseBody(byte[] data)
 		{
-			this.emptyBytes = StringUtil2.W(data);
+			this.emptyBytes = StringUtil2.CopyAll(data);
 		}
 
 		public void AppendBody(byte[] data, int offset, int count)
@@ -624,7 +624,7 @@ namespace CloudStorage
 		{
 			if (this.RequestStream == null)
 				return "";
-			return StringUtil2.Vb(this.RequestStream.ToArray());
+			return StringUtil2.GetUtf8String(this.RequestStream.ToArray());
 		}
 
 		public bool IsDecodingEnabled()
@@ -668,58 +668,58 @@ namespace CloudStorage
 				return;
 
 			string scheme = "";
-			switch (this.ProxySettings.v())
+			switch (this.ProxySettings.GetAuthScheme())
 			{
 				case 0:
 					// Basic
-					this.ProxySettings.k = "";
-					if (this.ProxySettings.o().Length != 0 || this.ProxySettings.q().Length != 0)
+					this.ProxySettings.authorizationValue = "";
+					if (this.ProxySettings.GetProxyUser().Length != 0 || this.ProxySettings.GetProxyPassword().Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.ProxySettings.k = "Basic " + StringUtil2.q(1, this.ProxySettings.o() + ":" + this.ProxySettings.q());
+						this.ProxySettings.authorizationValue = "Basic " + StringUtil2.EncodeAs(1, this.ProxySettings.GetProxyUser() + ":" + this.ProxySettings.GetProxyPassword());
 					}
 				break;
 				case 1:
 					// Digest
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					// Digest also needs a recorded proxy challenge; Basic needs only a user or a
 					// password.
-					if ((this.ProxySettings.o().Length != 0 || this.ProxySettings.q().Length != 0) && this.proxyAuthenticate.Length > 0)
+					if ((this.ProxySettings.GetProxyUser().Length != 0 || this.ProxySettings.GetProxyPassword().Length != 0) && this.proxyAuthenticate.Length > 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.proxyDigestAuth.K(this.ProxySettings.o(), this.ProxySettings.q());
-						this.proxyDigestAuth.g(this.cacheKey, this.GetReferrer(), this.GetResponseBody());
-						this.ProxySettings.k = this.proxyDigestAuth.C();
+						this.proxyDigestAuth.SetCredentials(this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword());
+						this.proxyDigestAuth.BuildAuthorization(this.cacheKey, this.GetUrlPath(), this.GetResponseBody());
+						this.ProxySettings.authorizationValue = this.proxyDigestAuth.GetAuthorization();
 					}
 				break;
 				case 4:
 					// NTLM
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					// NTLM builds a header when isProxyRequest is set and no certificatePassword
 					// exists yet, or once a challenge is recorded.
 					if ((this.isProxyRequest && this.certificatePassword.Length == 0) || this.proxyAuthenticate.Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.ProxySettings.k = this.authScheme + " " + this.D(this.authScheme, this.ProxySettings.o(), this.ProxySettings.q(), this.serverHost, this.certificatePassword);
-						this.LogVerbose(base.S(), "ProxyRequest");
+						this.ProxySettings.authorizationValue = this.authScheme + " " + this.D(this.authScheme, this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), this.serverHost, this.certificatePassword);
+						this.LogVerbose(base.DescribeAuthentication(), "ProxyRequest");
 					}
 				break;
 				case 5:
 					// Negotiate
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					if (this.isProxyRequest || this.proxyAuthenticate.Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						string servicePrincipal = this.ProxySettings.T();
+						string servicePrincipal = this.ProxySettings.GetServicePrincipal();
 						// Without a configured principal, "HTTP/" followed by serverHost is used.
 						if (StringUtil2.IsNullOrEmpty(servicePrincipal))
 							servicePrincipal = "HTTP/" + this.serverHost;
-						this.ProxySettings.k = "Negotiate " + this.D("Negotiate", this.ProxySettings.o(), this.ProxySettings.q(), servicePrincipal, this.certificatePassword);
-						this.LogVerbose(base.S(), "ProxyRequest");
+						this.ProxySettings.authorizationValue = "Negotiate " + this.D("Negotiate", this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), servicePrincipal, this.certificatePassword);
+						this.LogVerbose(base.DescribeAuthentication(), "ProxyRequest");
 					}
 				break;
 			}
@@ -727,8 +727,8 @@ namespace CloudStorage
 			// attempts, with password and header masked.
 			if (!StringUtil2.IsNullOrEmpty(scheme))
 			{
-				this.LogVerbose("Proxy Authorization: " + this.MaskPassword(this.ProxySettings.k), "Info");
-				string message = "Authenticating to Proxy: Server '" + this.ProxySettings.D() + "' on port " + this.ProxySettings.l().ToString() + " with AuthScheme " + scheme + ". User:'" + this.ProxySettings.o() + "', Password:'" + this.MaskPassword(this.ProxySettings.q()) + "'";
+				this.LogVerbose("Proxy Authorization: " + this.MaskPassword(this.ProxySettings.authorizationValue), "Info");
+				string message = "Authenticating to Proxy: Server '" + this.ProxySettings.GetProxyServer() + "' on port " + this.ProxySettings.GetProxyPort().ToString() + " with AuthScheme " + scheme + ". User:'" + this.ProxySettings.GetProxyUser() + "', Password:'" + this.MaskPassword(this.ProxySettings.GetProxyPassword()) + "'";
 				this.LogVerbose(message, "Info");
 			}
 		}
@@ -743,24 +743,24 @@ namespace CloudStorage
 			this.allowRedirect = enabled;
 		}
 
-		public virtual string GetReferer()
+		public virtual string GetAuthUser()
 		{
-			return this.referer;
+			return this.authUser;
 		}
 
-		public virtual void SetReferer(string value)
+		public virtual void SetAuthUser(string value)
 		{
-			this.referer = StringUtil2.Normalize(value);
+			this.authUser = StringUtil2.Normalize(value);
 		}
 
-		public virtual string GetAcceptHeader()
+		public virtual string GetAuthPassword()
 		{
-			return this.acceptHeader;
+			return this.authPassword;
 		}
 
-		public virtual void SetAcceptHeader(string value)
+		public virtual void SetAuthPassword(string value)
 		{
-			this.acceptHeader = StringUtil2.Normalize(value);
+			this.authPassword = StringUtil2.Normalize(value);
 		}
 
 		public virtual void SetAuthorization(string value)
@@ -778,34 +778,34 @@ namespace CloudStorage
 
 		public void SetAuthScheme(int value)
 		{
-			// Only an actual change clears authorization, acceptHeader and referer;
+			// Only an actual change clears authorization, authPassword and authUser;
 			// followRedirects is recomputed either way.
 			if (this.ggt != value)
 			{
 				this.ggt = value;
-				this.authorization = (this.acceptHeader = (this.referer = ""));
+				this.authorization = (this.authPassword = (this.authUser = ""));
 			}
 			this.followRedirects = this.ggt == 4 || this.ggt == 5;
 		}
 
 		public virtual string GetUserAgent()
 		{
-			return this.accept;
+			return this.userAgentHeader;
 		}
 
 		public virtual void SetUserAgent(string value)
 		{
-			this.accept = (((object)value) != null) ? value : "";
+			this.userAgentHeader = (((object)value) != null) ? value : "";
 		}
 
-		public string GetContentDisposition()
+		public string GetFirewallUserAgent()
 		{
-			return this.contentDisposition;
+			return this.firewallUserAgent;
 		}
 
-		public void SetContentDisposition(string value)
+		public void SetFirewallUserAgent(string value)
 		{
-			this.contentDisposition = (((object)value) != null) ? value : "";
+			this.firewallUserAgent = (((object)value) != null) ? value : "";
 		}
 
 		public string GetCookieDomain()
@@ -830,7 +830,7 @@ namespace CloudStorage
 
 		public string GetStatusLine()
 		{
-			return this.Cookies;
+			return this.ResponseStatusLine;
 		}
 
 		public bool HasBody()
@@ -862,7 +862,7 @@ namespace CloudStorage
 			this.ValidateHttpVersion(version);
 			if (this.httpVersion.Equals("2.0"))
 			{
-				AsyncHelper.p<string>(((CharsetHolder)this).J("ALPNExtension=h2"));
+				AsyncHelper.p<string>(this.J("ALPNExtension=h2"));
 			}
 			if (this.httpVersion.Equals("3.0"))
 			{
@@ -885,7 +885,7 @@ namespace CloudStorage
 		public void SetMaxResponseSize(long value)
 		{
 			// Negative values are clamped to 0.
-			this.contentLength2 = (value >= 0L) ? value : 0L;
+			this.maxResponseSize = (value >= 0L) ? value : 0L;
 		}
 
 		public ObjectList2 GetRequestCookies()
@@ -906,7 +906,7 @@ namespace CloudStorage
 			// A null slot is filled with a new Cookie, so GetCookie never returns null for a valid
 			// index.
 			if (this.cookieJar[index] == null)
-				this.cookieJar.v(new Cookie(), index);
+				this.cookieJar.SetAt(new Cookie(), index);
 		}
 
 		public ObjectList2 GetResponseHeaders()
@@ -924,9 +924,9 @@ namespace CloudStorage
 			return this.outputBuffer.ToArray();
 		}
 
-		public string GetEncodedBody()
+		public string GetResponseHeaderText()
 		{
-			return this.encodedBody.ToRawString();
+			return this.responseHeaderBytes.ToRawString();
 		}
 
 		public long GetTotalBytes()
@@ -936,22 +936,22 @@ namespace CloudStorage
 
 		public override int GetLogLevel()
 		{
-			return this.connectionCount;
+			return this.httpLogLevel;
 		}
 
 		public override void SetLogLevel(int level)
 		{
-			this.connectionCount = level;
+			this.httpLogLevel = level;
 			// Level 2 or higher also turns on Kerberos packet logging in connectionPool2.
-			if (this.connectionCount >= 2)
-				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=true"));
+			if (this.httpLogLevel >= 2)
+				AsyncHelper.p<string>(connectionPool2.J("LogKerberosPackets=true"));
 			else
-				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=false"));
+				AsyncHelper.p<string>(connectionPool2.J("LogKerberosPackets=false"));
 		}
 
 		protected internal void FlushBuffer()
 		{
-			if (this.mO)
+			if (this.dataInBuffer)
 				this.outputBuffer.Reset();
 			else
 				this.outputBuffer.Reset();
@@ -960,14 +960,14 @@ namespace CloudStorage
 		private byte[] ParseSpnegoResponse(byte[] token)
 		{
 			ExtensionBuilder reader = new ExtensionBuilder(token);
-			reader.er();
+			reader.Parse();
 			// The first field must be 0, otherwise 202 is thrown. The nested token under index 2
 			// is then decoded again.
-			if (reader.ct(0).ct(0).ct(0).S() != 0)
+			if (reader.Child(0).Child(0).Child(0).IntValue() != 0)
 				throw new ApiException(202, "The target dosen't accept the preferred security mechanism.");
-			ExtensionBuilder inner = reader.ct(0).ct(2).ct(0).U();
-			inner.er();
-			return inner.ct(2).C();
+			ExtensionBuilder inner = reader.Child(0).Child(2).Child(0).ContentReader();
+			inner.Parse();
+			return inner.Child(2).Encoded();
 		}
 
 		private byte[] BuildSpnegoToken(byte[] token)
@@ -976,23 +976,23 @@ namespace CloudStorage
 			// carries token as the mechToken. 96 is the 0x60 GSS-API application tag; 160 and 162
 			// are context tags [0] and [2]. The calls must keep this nesting order.
 			ExtensionBuilder writer = new ExtensionBuilder();
-			writer.cI(96);
-			writer.cU("1.3.6.1.5.5.2");
-			writer.cI(160);
-			writer.eJ();
-			writer.cI(160);
-			writer.eJ();
-			writer.cU("1.2.840.113554.1.2.2");
-			writer.eU();
-			writer.eB();
-			writer.cI(162);
-			writer.cj(token);
-			writer.eB();
-			writer.eU();
-			writer.eB();
-			writer.eB();
+			writer.Open(96);
+			writer.WriteOid("1.3.6.1.5.5.2");
+			writer.Open(160);
+			writer.OpenSequence();
+			writer.Open(160);
+			writer.OpenSequence();
+			writer.WriteOid("1.2.840.113554.1.2.2");
+			writer.CloseSequence();
+			writer.Close();
+			writer.Open(162);
+			writer.WriteOctetString(token);
+			writer.Close();
+			writer.CloseSequence();
+			writer.Close();
+			writer.Close();
 
-			return writer.eL();
+			return writer.ToArray();
 		}
 
 		public void LogInfo(string message)
@@ -1018,8 +1018,8 @@ namespace CloudStorage
 		public virtual void LogAt(int level, string message, string category)
 		{
 			// Levels are 1 info, 2 verbose and 3 error. A message passes only when its level is at
-			// most connectionCount, so errors appear only at log level 3.
-			if (level > this.connectionCount)
+			// most httpLogLevel, so errors appear only at log level 3.
+			if (level > this.httpLogLevel)
 				return;
 			this.FireLog(level, message, category);
 		}
@@ -1031,7 +1031,7 @@ namespace CloudStorage
 			{
 				// Logging failures are swallowed so they never affect response handling, which
 				// base has already done.
-				if (this.connectionCount >= 1)
+				if (this.httpLogLevel >= 1)
 					this.Log(this.BytesToLogString(data), "FirewallResponse");
 			}
 			catch (System.Exception)
@@ -1050,7 +1050,7 @@ namespace CloudStorage
 				// decoded.
 				if (value < 32 && value != 13 && value != 10)
 				{
-					builder.Append("0x" + StringUtil2.mk(value, 1));
+					builder.Append("0x" + StringUtil2.ToHexBytes(value, 1));
 				}
 				else
 				{
@@ -1097,11 +1097,11 @@ namespace CloudStorage
 			// it, yet FireHeader still runs for every header.
 			if (name.Length == 0 && (this.lastCookieIndex == -1 || this.ExtraHeaders.Count <= this.lastCookieIndex))
 			{
-				((MetadataEntry)this.ExtraHeaders.l()).H(value); //continuation line
+				((MetadataEntry)this.ExtraHeaders.Peek()).AppendValue(value); //continuation line
 			}
 			else if (this.lastCookieIndex == -1 || this.ExtraHeaders.Count < this.lastCookieIndex)
 			{
-				this.ExtraHeaders.I(new MetadataEntry(name, value));
+				this.ExtraHeaders.Push(new MetadataEntry(name, value));
 			}
 			this.FireHeader(name, value);
 		}
@@ -1109,7 +1109,7 @@ namespace CloudStorage
 		public virtual void FireHeader(string name, string value)
 		{
 			// Header events are suppressed while awo is set.
-			if (this.eventListener != null && this.awo == null)
+			if (this.eventListener != null && this.LastError == null)
 				this.eventListener.q(name, value);
 		}
 	}

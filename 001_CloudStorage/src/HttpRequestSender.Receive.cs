@@ -13,8 +13,8 @@ namespace CloudStorage
         string HeaderName = (string)((ObjectList2)Input)[0];
         string HeaderValue = (string)((ObjectList2)Input)[1];
         byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
-        fqs.l(HeaderBytes).J(CharsetHolder.awe);
-        if (frn >= 3) { pJ(StringUtil2.Vm(HeaderBytes), "ResponseHeaders"); }
+        fqs.PutAll(HeaderBytes).Put(CharsetHolder.awe);
+        if (LogLevel >= 3) { WriteDebug(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
         HeaderName = null;
         HeaderValue = null;
@@ -22,19 +22,19 @@ namespace CloudStorage
       }
       else if (Phase == 1)
       {
-        pp("Response: " + fpn, "Info");
-        int StatusCode = int.Parse(LM(fpn).Trim());
+        WriteVerbose("Response: " + ResponseStatus, "Info");
+        int StatusCode = int.Parse(LM(ResponseStatus).Trim());
         // fpr is set for 401 or 407 unless fov is set. While it is set, progress events are not
         // raised for body bytes.
         fpr = ((StatusCode == 401) || (StatusCode == 407)) && !fov;
-        if ((fok == 1 && fom == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
+        if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
         {
-          if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+          if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
           foj = 3;
         }
-        if (fpe.Length == 0)
+        if (RedirectLocation.Length == 0)
         {
-          bool HasBody = ((FormUploader)this).n();
+          bool HasBody = ((FormUploader)this).WritesResponseToTarget();
           // Phase 1 keeps the body for 200 and 206, or for any status when w is non-empty.
           if (StatusCode != 200 && (StatusCode != 206 && w.Length == 0))
           {
@@ -44,11 +44,11 @@ namespace CloudStorage
           {
             // fol 2 sends body bytes through J. fol 1 writes them to fqt.
             fol = 2;
-            if (((FormUploader)this).j.Length != 0)
+            if (this.j.Length != 0)
             {
               try
               {
-                ((FormUploader)this).r(eC());
+                this.SetResponseTarget(eC());
               }
               catch (ApiException HeaderError)
               {
@@ -67,45 +67,45 @@ namespace CloudStorage
       else if (Phase == 2)
       {
         byte[] BodyBuffer = (byte[])Input;
-        if (fpe.Length == 0)
+        if (RedirectLocation.Length == 0)
         {
           int BodyLength = BodyBuffer.Length;
           int BytesRead = BodyBuffer.Length;
-          if (fra.M() != null)
+          if (ContentCodec.M() != null)
           {
-            fra.g(BodyBuffer, 0, BodyBuffer.Length);
-            BodyBuffer = fra.a();
-            BytesRead = fra.l();
-            // When mO is off and the decoded count differs from the buffer length, fra.I() is used
-            // instead of fra.a().
-            if (!mO && BodyBuffer.Length != BytesRead)
+            ContentCodec.g(BodyBuffer, 0, BodyBuffer.Length);
+            BodyBuffer = ContentCodec.a();
+            BytesRead = ContentCodec.l();
+            // When dataInBuffer is off and the decoded count differs from the buffer length, ContentCodec.I() is used
+            // instead of ContentCodec.a().
+            if (!dataInBuffer && BodyBuffer.Length != BytesRead)
             {
-              BodyBuffer = fra.I();
+              BodyBuffer = ContentCodec.I();
             }
           }
-          if (frn >= 3)
+          if (LogLevel >= 3)
           {
-            pJ(StringUtil2.mH(BodyBuffer, BytesRead), "ResponseBody");
+            WriteDebug(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
           }
           fon = fon + BodyLength;
-          // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
+          // Q adds the decoded count when ContentCodec.M() is set and produced bytes. Otherwise it adds the
           // raw length. fon always adds the raw length.
-          Q = Q + (!(fra.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
+          Q = Q + (!(ContentCodec.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
           if (fol == 1)
           {
             int WriteLength = BytesRead;
-            if (fqp > 0)
+            if (MaxResponseSize > 0)
             {
-              // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
+              // The output is capped at MaxResponseSize bytes in total. For example, with MaxResponseSize 1000, 900
               // already written and 300 read, only 100 are written. Once the cap is reached, the
               // result is zero or negative and nothing is written.
-              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.GetCount()));
+              WriteLength = Math.Min(WriteLength, (int)(MaxResponseSize - fqt.GetCount()));
             }
             if (WriteLength > 0)
             {
-              fqt.p(BodyBuffer, 0, WriteLength);
+              fqt.Put(BodyBuffer, 0, WriteLength);
             }
-            if (mO) { fro = BytesRead; }
+            if (dataInBuffer) { fro = BytesRead; }
             if (!fpr && BytesRead > 0)
             {
               await i(1, fon, BodyBuffer);
@@ -132,7 +132,7 @@ namespace CloudStorage
         }
         else
         {
-          // When fpe is non-empty, body bytes are only counted, not stored.
+          // When RedirectLocation is non-empty, body bytes are only counted, not stored.
           fon = fon + BodyBuffer.Length;
           Q = Q + BodyBuffer.Length;
         }
@@ -141,22 +141,22 @@ namespace CloudStorage
       else if (Phase == 3)
       {
         foj = 4;
-        pp("Response Received", "Info");
-        iT("Response:" + fpn + ", " + tb().Length + " Bytes Transferred");
+        WriteVerbose("Response Received", "Info");
+        WriteInfo("Response:" + ResponseStatus + ", " + GetResponseBytes().Length + " Bytes Transferred");
         FireEndTransfer(1);
       }
     }
 
     public async global::System.Threading.Tasks.Task ProcessReceivedData(byte[] Buffer, bool DisposeStream)
     {
-      // With mO set, bji gives the valid byte count and the buffer may be longer than that.
-      int BytesRead = mO ? bji : Buffer.Length;
+      // With dataInBuffer set, validByteCount gives the valid byte count and the buffer may be longer than that.
+      int BytesRead = dataInBuffer ? validByteCount : Buffer.Length;
 
-      // When both fpo and X are "2.0", fqf handles the data entirely and none of the states below
+      // When both HttpVersion and X are "2.0", Http2Session handles the data entirely and none of the states below
       // are used.
-      if (fpo.Equals("2.0") && X.Equals("2.0"))
+      if (HttpVersion.Equals("2.0") && X.Equals("2.0"))
       {
-        await fqf.H(Buffer, BytesRead, DisposeStream);
+        await Http2Session.H(Buffer, BytesRead, DisposeStream);
         return;
       }
 
@@ -166,12 +166,12 @@ namespace CloudStorage
           {
             if (BytesRead > 0)
             {
-              fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
-              string Line = StringUtil2.J(Buffer, 0, BytesRead);
+              fqs.Put(Buffer, 0, BytesRead).Put(CharsetHolder.awe);
+              string Line = StringUtil2.RawText(Buffer, 0, BytesRead);
               string HeaderName = HeaderParser.q(Line);
               string HeaderValue = HeaderParser.I(Line);
 
-              pJ(Line, "ResponseHeaders");
+              WriteDebug(Line, "ResponseHeaders");
               K(HeaderName, HeaderValue);
               Line = null;
               HeaderName = null;
@@ -182,11 +182,11 @@ namespace CloudStorage
             {
               // An empty status, or a 1xx status other than 101, is an interim response. The
               // states are reset so the next status line is read from scratch.
-              if (fpn.Length == 0 || (LM(fpn).StartsWith("1", StringComparison.Ordinal) && !LM(fpn).StartsWith("101", StringComparison.Ordinal)))
+              if (ResponseStatus.Length == 0 || (LM(ResponseStatus).StartsWith("1", StringComparison.Ordinal) && !LM(ResponseStatus).StartsWith("101", StringComparison.Ordinal)))
               {
-                fok = 0;
+                BodyFraming = 0;
                 foj = 0;
-                await oh(false);
+                await AcceptDataAsync(false);
                 return;
               }
             }
@@ -194,22 +194,22 @@ namespace CloudStorage
             {
               N(FirstError);
             }
-            int Index = int.Parse(LM(fpn).Trim());
+            int Index = int.Parse(LM(ResponseStatus).Trim());
             fpr = ((Index == 401) || (Index == 407)) && !fov;
-            // No body is read for 204, 304 or 101, or when fok is 1 and fom is 0. foj 3 skips the
+            // No body is read for 204, 304 or 101, or when BodyFraming is 1 and BodyBytesLeft is 0. foj 3 skips the
             // body phase.
-            if ((fok == 1 && fom == 0) || ((Index == 204 || Index == 304)) || Index == 101)
+            if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((Index == 204 || Index == 304)) || Index == 101)
             {
-              if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+              if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
               foj = 3;
               await v(true, 0);
             }
             else
             {
               foj = 2;
-              if (fpe.Length == 0)
+              if (RedirectLocation.Length == 0)
               {
-                bool Flag = ((FormUploader)this).n();
+                bool Flag = ((FormUploader)this).WritesResponseToTarget();
                 // The body is dropped only when the status is not 200, 201 or 206 and w is empty.
                 // Phase 1 uses the same test but without 201.
                 if (Index != 200 && Index != 201 && (Index != 206 && w.Length == 0))
@@ -219,11 +219,11 @@ namespace CloudStorage
                 if (Flag)
                 {
                   fol = 2;
-                  if (((FormUploader)this).j.Length != 0)
+                  if (this.j.Length != 0)
                   {
                     try
                     {
-                      ((FormUploader)this).r(eC());
+                      this.SetResponseTarget(eC());
                     }
                     catch (ApiException HeaderError)
                     {
@@ -238,17 +238,17 @@ namespace CloudStorage
                 }
                 FireStartTransfer(1);
               }
-              if (fok != 2)
+              if (BodyFraming != 2)
               {
-                // A read never asks for more than QP() bytes. When fok is 1 and fom is below QP(),
-                // exactly fom bytes are requested so the read stops at the end of the body.
-                if ((fok == 1) && (fom < QP()))
+                // A read never asks for more than GetMaxDeliverySize() bytes. When BodyFraming is 1 and BodyBytesLeft is below GetMaxDeliverySize(),
+                // exactly BodyBytesLeft bytes are requested so the read stops at the end of the body.
+                if ((BodyFraming == 1) && (BodyBytesLeft < GetMaxDeliverySize()))
                 {
-                  await v(false, fom);
+                  await v(false, BodyBytesLeft);
                 }
                 else
                 {
-                  await v(false, QP());
+                  await v(false, GetMaxDeliverySize());
                 }
               }
             }
@@ -256,16 +256,16 @@ namespace CloudStorage
           }
         case 2:
           {
-            if (fok == 2 && DisposeStream)
+            if (BodyFraming == 2 && DisposeStream)
             {
               if (BytesRead > 0)
               {
                 try
                 {
-                  string ChunkLine = StringUtil2.J(Buffer, 0, BytesRead).Trim();
-                  if (frn >= 3)
+                  string ChunkLine = StringUtil2.RawText(Buffer, 0, BytesRead).Trim();
+                  if (LogLevel >= 3)
                   {
-                    pJ(ChunkLine, "ResponseBody");
+                    WriteDebug(ChunkLine, "ResponseBody");
                   }
                   // Removed chunk-extension for RFC 7230
                   int Retries = ChunkLine.IndexOf(";", StringComparison.Ordinal);
@@ -275,17 +275,17 @@ namespace CloudStorage
                   {
                     ChunkLine = StringUtil2.Substring(ChunkLine, 0, Retries);
                   }
-                  fom = S(ChunkLine, 16);
+                  BodyBytesLeft = S(ChunkLine, 16);
                   // A zero size switches to state 4. There, each non-empty line is handled as a
                   // trailer header, and an empty line sets foj to 3.
-                  if (fom == 0)
+                  if (BodyBytesLeft == 0)
                   {
-                    fok = 4;
+                    BodyFraming = 4;
                   }
                   else
                   {
-                    fok = 3;
-                    await v(false, fom);
+                    BodyFraming = 3;
+                    await v(false, BodyBytesLeft);
                   }
                   ChunkLine = null;
                 }
@@ -294,7 +294,7 @@ namespace CloudStorage
                   try
                   {
                     // Errors from f are ignored here so that the chunk error is still passed to D.
-                    await f(false, false);
+                    await CloseSessionAsync(false, false);
                   }
                   catch (ApiException)
                   {
@@ -311,16 +311,16 @@ namespace CloudStorage
                 ChunkSizeError = null;
               }
             }
-            else if (fok == 4)
+            else if (BodyFraming == 4)
             {
               if (BytesRead > 0)
               {
-                fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
-                string HeaderLine = StringUtil2.J(Buffer, 0, BytesRead);
+                fqs.Put(Buffer, 0, BytesRead).Put(CharsetHolder.awe);
+                string HeaderLine = StringUtil2.RawText(Buffer, 0, BytesRead);
                 string HeaderKey = HeaderParser.q(HeaderLine);
                 string HeaderText = HeaderParser.I(HeaderLine);
-                pJ("Header: " + HeaderLine, "ResponseHeaders");
-                if (fpe.Length == 0)
+                WriteDebug("Header: " + HeaderLine, "ResponseHeaders");
+                if (RedirectLocation.Length == 0)
                 {
                   pC(HeaderKey, HeaderText);
                 }
@@ -334,15 +334,15 @@ namespace CloudStorage
                 foj = 3;
               }
             }
-            else if (fok == 5)
+            else if (BodyFraming == 5)
             {
-              // fom counts how many of the two bytes after a chunk's data are still due. After the
-              // subtraction, a single byte goes to index 1 - fom: with 2 due it lands at 0 (fom is
-              // now 1), and the next single byte lands at 1 (fom is now 0).
-              fom = fom - (int)Math.Min((long)BytesRead, fom);
+              // BodyBytesLeft counts how many of the two bytes after a chunk's data are still due. After the
+              // subtraction, a single byte goes to index 1 - BodyBytesLeft: with 2 due it lands at 0 (BodyBytesLeft is
+              // now 1), and the next single byte lands at 1 (BodyBytesLeft is now 0).
+              BodyBytesLeft = BodyBytesLeft - (int)Math.Min(BytesRead, BodyBytesLeft);
               if (BytesRead == 1)
               {
-                fqu[(1 - ((int)fom))] = Buffer[0];
+                fqu[(1 - ((int)BodyBytesLeft))] = Buffer[0];
               }
               if (BytesRead > 1)
               {
@@ -353,31 +353,31 @@ namespace CloudStorage
             }
             else
             {
-              if (fpe.Length == 0)
+              if (RedirectLocation.Length == 0)
               {
                 int ChunkBytes = BytesRead;
-                if (fok == 3 || fok == 1)
+                if (BodyFraming == 3 || BodyFraming == 1)
                 {
-                  // In states 1 and 3, the byte count is clamped to the remaining fom so fom never
+                  // In states 1 and 3, the byte count is clamped to the remaining BodyBytesLeft so BodyBytesLeft never
                   // goes below zero.
-                  ChunkBytes = (int)Math.Min((long)ChunkBytes, fom);
-                  fom = fom - ChunkBytes;
+                  ChunkBytes = (int)Math.Min(ChunkBytes, BodyBytesLeft);
+                  BodyBytesLeft = BodyBytesLeft - ChunkBytes;
                 }
                 int FinalSize = ChunkBytes;
-                if (fra.M() != null)
+                if (ContentCodec.M() != null)
                 {
-                  if (fra.g(Buffer, 0, BytesRead))
+                  if (ContentCodec.g(Buffer, 0, BytesRead))
                   {
-                    Buffer = fra.a();
-                    BytesRead = fra.l();
-                    if (!mO && Buffer.Length != BytesRead)
+                    Buffer = ContentCodec.a();
+                    BytesRead = ContentCodec.l();
+                    if (!dataInBuffer && Buffer.Length != BytesRead)
                     {
-                      Buffer = fra.I();
+                      Buffer = ContentCodec.I();
                     }
                   }
                   else
                   {
-                    // When fra.g returns false, nothing is counted or written. r() is still called
+                    // When ContentCodec.g returns false, nothing is counted or written. r() is still called
                     // so reading continues.
                     await r();
                     return;
@@ -387,23 +387,23 @@ namespace CloudStorage
                 // decoding.
                 fon = fon + FinalSize;
                 Q = Q + Buffer.Length;
-                if (frn >= 3)
+                if (LogLevel >= 3)
                 {
-                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                  WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
                 if (fol == 1)
                 {
                   ChunkBytes = BytesRead;
-                  if (fqp > 0)
+                  if (MaxResponseSize > 0)
                   {
-                    // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
-                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.GetCount()));
+                    // Same cap as in phase 2: with MaxResponseSize set, the total in fqt never exceeds MaxResponseSize.
+                    ChunkBytes = Math.Min(ChunkBytes, (int)(MaxResponseSize - fqt.GetCount()));
                   }
                   if (ChunkBytes > 0)
                   {
-                    fqt.p(Buffer, 0, ChunkBytes);
+                    fqt.Put(Buffer, 0, ChunkBytes);
                   }
-                  if (mO) { fro = BytesRead; }
+                  if (dataInBuffer) { fro = BytesRead; }
                   if (!fpr && BytesRead > 0)
                   {
                     await i(1, fon, Buffer);
@@ -431,17 +431,17 @@ namespace CloudStorage
               }
               else
               {
-                // When fpe is non-empty, fom still has to shrink in states 1 and 3 so the chunk
+                // When RedirectLocation is non-empty, BodyBytesLeft still has to shrink in states 1 and 3 so the chunk
                 // and body boundaries stay correct.
-                if (fok == 3 || fok == 1)
+                if (BodyFraming == 3 || BodyFraming == 1)
                 {
-                  fom = fom - (int)(Math.Min((long)BytesRead, fom));
+                  BodyBytesLeft = BodyBytesLeft - (int)(Math.Min(BytesRead, BodyBytesLeft));
                 }
                 fon = fon + BytesRead;
                 Q = Q + BytesRead;
-                if (frn >= 3)
+                if (LogLevel >= 3)
                 {
-                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                  WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
               }
               await r();
@@ -453,20 +453,20 @@ namespace CloudStorage
 
     public async global::System.Threading.Tasks.Task RequestNextChunk()
     {
-      switch (fok)
+      switch (BodyFraming)
       {
         case 1:
           {
-            // In state 1 a fom of zero means the whole body has been read, so the end is signalled
+            // In state 1 a BodyBytesLeft of zero means the whole body has been read, so the end is signalled
             // with v(true, 0).
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
               foj = 3;
               await v(true, 0);
             }
-            else if (fom < QP())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }
@@ -474,22 +474,22 @@ namespace CloudStorage
           {
             // Once a chunk's data is used up, the state moves to 5 and exactly two more bytes are
             // requested. Case 5 then checks them against CharsetHolder.awe.
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
-              fok = 5;
-              fom = 2;
+              BodyFraming = 5;
+              BodyBytesLeft = 2;
               fqu = new byte[2];
               await v(false, 2);
             }
-            else if (fom < QP())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }
         case 5:
           {
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
               // A mismatch raises an error but does not stop parsing. The state still returns to 2
               // so the next chunk-size line is read.
@@ -500,12 +500,12 @@ namespace CloudStorage
                 SetPendingError(ChunkError);
                 ChunkError = null;
               }
-              fok = 2;
+              BodyFraming = 2;
               await v(true, 0);
             }
-            else if (fom < QP())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }

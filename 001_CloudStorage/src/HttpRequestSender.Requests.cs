@@ -9,35 +9,35 @@ namespace CloudStorage
 	{
 		internal async Task SendAsync(bool flush, long byteCount)
 		{
-			bool completed = QC();
-			await oh(false);
+			bool completed = IsAcceptingData();
+			await AcceptDataAsync(false);
 			JB(flush);
 			oE(flush ? CharsetHolder.awe : CharsetHolder.awa);
-			bgk.yu((int)byteCount);
-			await oh(completed);
+			Connection.SetByteLimit((int)byteCount);
+			await AcceptDataAsync(completed);
 		}
 
 		/// <summary>
-		/// Compresses the body only once, because a result already held in fra.S() is returned
+		/// Compresses the body only once, because a result already held in ContentCodec.S() is returned
 		/// unchanged. A body opened here from file path k is always disposed. On failure, error 305
 		/// is raised and null is returned.
 		/// </summary>
 		internal async Task<IAuthMethod> CompressPostDataAsync()
 		{
-			if (fra.S() == null)
+			if (ContentCodec.S() == null)
 			{
 				try
 				{
-					IAuthMethod body = ggq;
-					bool shouldDispose = ((ChatSession)this).X;
-					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
+					IAuthMethod body = uploadStream;
+					bool shouldDispose = this.AutoCloseStreams;
+					if (body == null && !StringUtil2.IsNullOrEmpty(this.k))
 					{
-						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));
+						body = (IAuthMethod)(Stream)new StreamAdapter(new FileUploadStream(this.k));
 						shouldDispose = true;
 					}
 					try
 					{
-						await fra.C(fqk, body);
+						await ContentCodec.C(postData, body);
 					}
 					finally
 					{
@@ -59,7 +59,7 @@ namespace CloudStorage
 					return null;
 				}
 			}
-			return fra.S();
+			return ContentCodec.S();
 		}
 
 		/// <summary>
@@ -79,13 +79,13 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// A nonempty fpe is a redirect location. Mode j 1 always follows it, mode 2 follows it
+		/// A nonempty RedirectLocation is a redirect location. Mode j 1 always follows it, mode 2 follows it
 		/// only when K leaves the host fox unchanged, and any other mode ignores it. The method
 		/// returns true only when the redirect is taken.
 		/// </summary>
 		internal async Task<bool> CheckRedirectAsync(int redirectCount)
 		{
-			if (fpe.Length != 0)
+			if (RedirectLocation.Length != 0)
 			{
 				bool isRedirect;
 				switch (maxRedirects)
@@ -95,12 +95,12 @@ namespace CloudStorage
 						break;
 					case 2:
 						string[] originalHosts = new string[] { fox };
-						string[] currentHosts = new string[] { foy };
+						string[] currentHosts = new string[] { ServerHost };
 						int[] ports = new int[] { fqh };
 						string[] paths = new string[] { foz };
-						string[] schemes = new string[] { fpf };
-						string[] queries = new string[] { acceptHeader };
-						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
+						string[] schemes = new string[] { AuthUser };
+						string[] queries = new string[] { authPassword };
+						K(RedirectLocation, originalHosts, currentHosts, paths, schemes, queries, ports, true);
 						isRedirect = StringUtil2.EqualsIgnoreCase(fox, originalHosts[0]);
 						break;
 					default:
@@ -114,12 +114,12 @@ namespace CloudStorage
 					if (redirectCount > 0)
 					{
 						bool[] flags = new bool[] { true };
-						t(fpe, flags);
+						t(RedirectLocation, flags);
 						if (flags[0])
 						{
 							SetPendingError(null);
-							g(fpe, true);
-							await k();
+							g(RedirectLocation, true);
+							await HandleNextEventAsync();
 						}
 						return flags[0];
 					}
@@ -133,14 +133,14 @@ namespace CloudStorage
 				string responseCode = "";
 				try
 				{
-					responseCode = LM(fpn);
+					responseCode = LM(ResponseStatus);
 				}
 				catch (Exception)
 				{
 				}
 				// With no location, a 3xx status other than 304 or 305 on GET, POST or HEAD is
 				// reported as error 151.
-				if (maxRedirects != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
+				if (maxRedirects != 0 && (ActiveAction == 1 || ActiveAction == 3 || ActiveAction == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
 				{
 					SetPendingError(null);
 					SetPendingError(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
@@ -167,7 +167,7 @@ namespace CloudStorage
 		/// <summary>
 		/// Method 0 only calls u. Otherwise this runs one request with the method codes 1 GET, 2
 		/// POST, 3 HEAD, 5 PUT, 6 DELETE, and 4 calls Z. It loops for as long as a redirect or
-		/// retry is taken, and foi holds the active method until the finally block clears it.
+		/// retry is taken, and ActiveAction holds the active method until the finally block clears it.
 		/// </summary>
 		internal async Task ExecuteRequestAsync(int method)
 		{
@@ -176,14 +176,14 @@ namespace CloudStorage
 				await u();
 				return;
 			}
-			// A nonzero foi means another request is still running, so this one is rejected.
-			if (foi != 0)
+			// A nonzero ActiveAction means another request is still running, so this one is rejected.
+			if (ActiveAction != 0)
 			{
 				throw new ApiException(143, "Busy performing other action.");
 			}
-			pp("URL: " + ew(), "Info");
-			pJ("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
-			foi = method;
+			WriteVerbose("URL: " + ew(), "Info");
+			WriteDebug("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
+			ActiveAction = method;
 			int retries = frc;
 			bool keepAlive = false;
 			try
@@ -195,33 +195,33 @@ namespace CloudStorage
 					// previous response's headers, location or body.
 					G();
 					fqz.Clear();
-					fra.v();
-					fpn = "";
-					fpe = "";
+					ContentCodec.v();
+					ResponseStatus = "";
+					RedirectLocation = "";
 					ev = "";
 					foj = 0;
 					fqs.Reset();
 					to();
 					try
 					{
-						if (foi != 4)
+						if (ActiveAction != 4)
 						{
 							await BuildAuthorizationAsync(true);
-							en();
+							UsesTls();
 						}
-						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
+						if (ActiveAction != 4 && fpu.Length > 0 && Authorization.Length == 0)
 						{
 							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, errorMessage));
 						}
-						else if (foi != 4 && fpv.Length > 0 && fqv.k.Length == 0)
+						else if (ActiveAction != 4 && fpv.Length > 0 && ProxyInfo.authorizationValue.Length == 0)
 						{
 							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, proxyErrorMessage));
 						}
 						else
 						{
-							switch (foi)
+							switch (ActiveAction)
 							{
 								case 1:
 									await e("GET", false);
@@ -246,14 +246,14 @@ namespace CloudStorage
 					}
 					catch (ApiException failure)
 					{
-						SetPendingError(new ApiException((Exception)failure));
+						SetPendingError(new ApiException(failure));
 					}
 					// When the status is listed in frm and fri is set with ef() at 5, the next
 					// pass uses NTLM and a Negotiate header is dropped.
-					if (frm.Length > 0 && frm.Contains(LM(fpn)) && fri && ef() == 5)
+					if (frm.Length > 0 && frm.Contains(LM(ResponseStatus)) && fri && ef() == 5)
 					{
-						if (fpg.ToLower(CultureInfo.InvariantCulture).StartsWith("negotiate", StringComparison.Ordinal))
-							fpg = "";
+						if (Authorization.ToLower(CultureInfo.InvariantCulture).StartsWith("negotiate", StringComparison.Ordinal))
+							Authorization = "";
 						fpu = "NTLM";
 					}
 					// connectionClose ends up true only when foo is set and the response has no
@@ -267,9 +267,9 @@ namespace CloudStorage
 					bool[] flags = new bool[] { !connectionClose };
 					redirected = false;
 					bool needsRetry = false;
-					if (awo != null)
+					if (LastError != null)
 					{
-						int statusCode = awo.GetCode();
+						int statusCode = LastError.GetCode();
 						switch (statusCode)
 						{
 							case 151:
@@ -303,14 +303,14 @@ namespace CloudStorage
 					keepAlive = !(connectionClose || flags[0] || needsRetry);
 					if (flags[0])
 					{
-						await f(false, false);
+						await CloseSessionAsync(false, false);
 						keepAlive = true;
 					}
 					if (keepAlive)
 					{
-						while (Am() || (bgs != null && bgs.T()))
+						while (HasConnection() || (firewallData != null && firewallData.IsConnected()))
 						{
-							await k();
+							await HandleNextEventAsync();
 						}
 					}
 				}
@@ -322,15 +322,15 @@ namespace CloudStorage
 				{
 					await ((ChatSession)this).eh();
 				}
-				foi = 0;
+				ActiveAction = 0;
 				((IConnectionSettings)this).S();
-				fpe = "";
+				RedirectLocation = "";
 				fpu = "";
 				fpv = "";
-				fra.v();
+				ContentCodec.v();
 				g();
 			}
-			((CharsetHolder)this).v();
+			this.v();
 		}
 
 		internal async Task BuildAuthorizationAsync(bool trace)
@@ -350,81 +350,81 @@ namespace CloudStorage
 			switch (scheme)
 			{
 				case 0:
-					fpg = "";
-					if (fpf.Length != 0 || acceptHeader.Length != 0)
+					Authorization = "";
+					if (AuthUser.Length != 0 || authPassword.Length != 0)
 					{
-						if (trace) pp("AuthScheme: Basic", "Info");
-						fpg = "Basic " + StringUtil2.q(1, fpf + ":" + acceptHeader);
+						if (trace) WriteVerbose("AuthScheme: Basic", "Info");
+						Authorization = "Basic " + StringUtil2.EncodeAs(1, AuthUser + ":" + authPassword);
 					}
 					break;
 				case 1:
-					fpg = "";
+					Authorization = "";
 					// Digest needs a user name or password, plus either a server challenge (fpu)
 					// or fqc.
-					if ((fpf.Length != 0 || acceptHeader.Length != 0) && (fpu.Length > 0 || fqc))
+					if ((AuthUser.Length != 0 || authPassword.Length != 0) && (fpu.Length > 0 || fqc))
 					{
-						if (trace) pp("AuthScheme: Digest", "Info");
-						fqd.K(fpf, acceptHeader);
-						fqd.g(fqo, eh(), eS());
-						fpg = fqd.C();
+						if (trace) WriteVerbose("AuthScheme: Digest", "Info");
+						fqd.SetCredentials(AuthUser, authPassword);
+						fqd.BuildAuthorization(fqo, eh(), eS());
+						Authorization = fqd.GetAuthorization();
 					}
 					break;
 				case 4:
-					fpg = "";
+					Authorization = "";
 					// NTLM runs only on a server challenge, or when fpy is set and fpx is empty.
 					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
 					{
-						if (trace) pp("AuthScheme: NTLM", "Info");
-						fpg = fpw + " " + D(fpw, fpf, acceptHeader, foy, fpx);
-						if (trace) pp(((ChatSession)this).S(), "Info");
+						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
+						Authorization = fpw + " " + D(fpw, AuthUser, authPassword, ServerHost, fpx);
+						if (trace) WriteVerbose(this.DescribeAuthentication(), "Info");
 					}
 					break;
 				case 5:
-					fpg = "";
+					Authorization = "";
 					if (fpy || fpu.Length > 0)
 					{
-						if (trace) pp("AuthScheme: Negotiate", "Info");
+						if (trace) WriteVerbose("AuthScheme: Negotiate", "Info");
 						string spn = ((ChatSession)this).eG();
-						// Falls back to "HTTP/" plus foy when eG gives no SPN.
-						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
-						if (frk || !StringUtil2.IsNullOrEmpty(frl.S()))
+						// Falls back to "HTTP/" plus ServerHost when eG gives no SPN.
+						if (spn == null || spn.Length == 0) spn = "HTTP/" + ServerHost;
+						if (frk || !StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()))
 						{
-							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
+							// The password (authPassword) is passed to frl only when frl has neither an S value nor
 							// an e value.
-							if (StringUtil2.IsNullOrEmpty(frl.S()) && StringUtil2.IsNullOrEmpty(frl.e()))
+							if (StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()) && StringUtil2.IsNullOrEmpty(frl.GetCacheFile()))
 							{
-								frl.C(acceptHeader);
+								frl.SetPassword(authPassword);
 							}
-							frl.x(spn);
-							frl.p(fpf);
+							frl.SetServicePrincipal(spn);
+							frl.SetUser(AuthUser);
 							if (!StringUtil2.IsNullOrEmpty(bjj))
 							{
-								frl.b(bjj);
+								frl.SetKdcHost(bjj);
 							}
 							else
 							{
-								frl.b(foy);
+								frl.SetKdcHost(ServerHost);
 							}
-							frl.W(true);
-							await frl.cL();
-							fpg = StringUtil2.GetString(frl.I());
+							frl.SetMutualAuth(true);
+							await frl.RequestTicketAsync();
+							Authorization = StringUtil2.GetString(frl.GetToken());
 						}
 						else
 						{
-							fpg = D("Negotiate", fpf, acceptHeader, spn, fpx);
-							if (trace) pp(((ChatSession)this).S(), "Info");
+							Authorization = D("Negotiate", AuthUser, authPassword, spn, fpx);
+							if (trace) WriteVerbose(this.DescribeAuthentication(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.
-						frg = TokenEncoder.b(fpg);
-						fpg = "Negotiate " + fpg;
+						frg = TokenEncoder.IsKerberos(Authorization);
+						Authorization = "Negotiate " + Authorization;
 					}
 					break;
 			}
 			if (trace)
 			{
-				string header = dL(fpg);
-				pp("Authorization: " + header, "Info");
+				string header = dL(Authorization);
+				WriteVerbose("Authorization: " + header, "Info");
 			}
 		}
 	}

@@ -15,13 +15,13 @@ namespace CloudStorage
 		{
 			fqz.Clear();
 			fqs.Reset();
-			if (!Am())
+			if (!HasConnection())
 			{
 				Lq(url);
 			}
 			else
 			{
-				iT("Already Connected. Sending Request: " + url + " (HTTP " + fpo + ") to " + ew());
+				WriteInfo("Already Connected. Sending Request: " + url + " (HTTP " + HttpVersion + ") to " + ew());
 			}
 
 			if (fqn.Length > 0)
@@ -30,11 +30,11 @@ namespace CloudStorage
 				url = fqn;
 			}
 
-			if (!((ChatSession)this).en()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
-			if (!Am())
+			if (!this.UsesTls()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
+			if (!HasConnection())
 			{
-				await fqg.l();
-				pJ("Remote Host IP: " + fqg.M(), "Info");
+				await Http3Session.l();
+				WriteDebug("Remote Host IP: " + Http3Session.M(), "Info");
 			}
 
 			bool uploading = false;
@@ -43,17 +43,17 @@ namespace CloudStorage
 			try
 			{
 				long uploadSize = 0L;
-				if (includeBody && Y())
+				if (includeBody && HasRequestBody())
 				{
-					// Upload size is D() plus the post data length. Example: D() = 1000 and fqk of
+					// Upload size is GetUploadLength() plus the post data length. Example: GetUploadLength() = 1000 and postData of
 					// 24 bytes gives 1024.
-					uploadSize = D() + fqk.Length;
+					uploadSize = GetUploadLength() + postData.Length;
 				}
 
-				ObjectList2 headers = await fqg.x(fox, url, frb ? fow : foz);
+				ObjectList2 headers = await Http3Session.x(fox, url, frb ? fow : foz);
 				// Taken just after the headers are built so the catch path and the later cleanup
 				// use the same id. It stays -1 if header building throws.
-				requestId = fqg.S();
+				requestId = Http3Session.S();
 				c = await Ln(url);
 				string headerText = "";
 				for (int i = 0; i < headers.Count; i += 2)
@@ -61,46 +61,46 @@ namespace CloudStorage
 					headerText = headerText + (string)headers[i] + ": " + (string)headers[i + 1] + "\r\n";
 				}
 
-				c = awn.o(headerText);
-				pJ("Sending Headers", "Info");
-				if (frn >= 3)
+				c = awn.Encode(headerText);
+				WriteDebug("Sending Headers", "Info");
+				if (LogLevel >= 3)
 				{
 					headerText = dL(headerText);
-					pJ(headerText, "RequestHeaders");
+					WriteDebug(headerText, "RequestHeaders");
 				}
 
-				// A chunked upload from ggq counts as uploading even when no size is known.
-				uploading = uploadSize > 0L || (fos && ggq != null);
+				// A chunked upload from uploadStream counts as uploading even when no size is known.
+				uploading = uploadSize > 0L || (ChunkedTransfer && uploadStream != null);
 				// The last argument marks the header frame as ending the request only when no body
 				// follows.
-				await fqg.I(requestId, headers, !uploading);
+				await Http3Session.I(requestId, headers, !uploading);
 				if (uploading)
 				{
-					pp("Upload Size: " + uploadSize, "Info");
-					ggv[0].J = uploadSize;
+					WriteVerbose("Upload Size: " + uploadSize, "Info");
+					transferCounters[0].total = uploadSize;
 					ggu = 0L;
-					if (fpe.Length == 0 || fou) FireStartTransfer(0);
-					if (fqk.Length > 0)
+					if (RedirectLocation.Length == 0 || TrackProgress) FireStartTransfer(0);
+					if (postData.Length > 0)
 					{
-						pp("Preparing PostData", "Info");
-						await fqg.M(requestId, new BufferInputStream(fqk), true);
+						WriteVerbose("Preparing PostData", "Info");
+						await Http3Session.M(requestId, new BufferInputStream(postData), true);
 					}
 
-					if (ggq != null)
+					if (uploadStream != null)
 					{
-						await fqg.M(requestId, ggq, ((ChatSession)this).X);
-						if (((ChatSession)this).X)
+						await Http3Session.M(requestId, uploadStream, this.AutoCloseStreams);
+						if (this.AutoCloseStreams)
 						{
-							// ggq is dropped only when X says the stream was handed over for
+							// uploadStream is dropped only when AutoCloseStreams says the stream was handed over for
 							// disposal, so a stream that is kept can be reused.
-							ggq = null;
+							uploadStream = null;
 						}
 					}
-					else if (((FormUploader)this).k != null && ((FormUploader)this).k.Length > 0)
+					else if (this.k != null && this.k.Length > 0)
 					{
 						try
 						{
-							await fqg.M(requestId, new StreamAdapter(new FileUploadStream(((FormUploader)this).k)), true);
+							await Http3Session.M(requestId, new StreamAdapter(new FileUploadStream(this.k)), true);
 						}
 						catch (IOException ex)
 						{
@@ -108,19 +108,19 @@ namespace CloudStorage
 						}
 					}
 				}
-				else { if (fou) FireStartTransfer(0); }
+				else { if (TrackProgress) FireStartTransfer(0); }
 
-				pp("Request Sent", "Info");
-				await oh(true);
+				WriteVerbose("Request Sent", "Info");
+				await AcceptDataAsync(true);
 				// Keeps reading until foj reaches 4 or the connection drops.
-				while (Am() && foj != 4)
+				while (HasConnection() && foj != 4)
 				{
-					await k();
+					await HandleNextEventAsync();
 				}
 			}
 			catch (Exception ex)
 			{
-				fqg.n();
+				Http3Session.n();
 				throw new ApiException(ex);
 			}
 
@@ -129,17 +129,17 @@ namespace CloudStorage
 				// Skipped when the id was never assigned.
 				if (requestId >= 0)
 				{
-					await fqg.W(requestId);
+					await Http3Session.W(requestId);
 				}
 
-				if (!foo) await fqg.I();
+				if (!foo) await Http3Session.I();
 				a();
 			}
 			finally
 			{
 				// Runs even if cleanup throws, so a started transfer always gets its end event
 				// under the same condition that started it.
-				if ((uploading && fpe.Length == 0) || fou) FireEndTransfer(0);
+				if ((uploading && RedirectLocation.Length == 0) || TrackProgress) FireEndTransfer(0);
 			}
 		}
 
@@ -150,35 +150,35 @@ namespace CloudStorage
 				int count = 0;
 				// Chunk size comes from frd only in chunked mode with a positive frd. Otherwise it
 				// is 8192 bytes.
-				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
-				pp("Sending Body", "Info");
+				byte[] buffer = ((!ChunkedTransfer || frd <= 0) ? new byte[8192] : new byte[frd]);
+				WriteVerbose("Sending Body", "Info");
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
-					if (fos)
+					if (ChunkedTransfer)
 					{
-						if (frn >= 3)
+						if (LogLevel >= 3)
 						{
-							pJ(StringUtil2.Va(count) + "\r\n", "RequestBody");
+							WriteDebug(StringUtil2.HexOf(count) + "\r\n", "RequestBody");
 						}
 
 						// Each chunk is its size line, then the data, then a line break.
-						await ((FormUploader)this).p(StringUtil2.Va(count) + "\r\n", 1);
+						await this.p(StringUtil2.HexOf(count) + "\r\n", 1);
 					}
 
-					if (frn >= 3)
+					if (LogLevel >= 3)
 					{
-						pJ(StringUtil2.S(buffer, 0, count), "RequestBody");
+						WriteDebug(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
 					}
 
-					await ((ChatSession)this).J(buffer, 0, count, 2);
-					if (fos)
+					await this.J(buffer, 0, count, 2);
+					if (ChunkedTransfer)
 					{
-						if (frn >= 3)
+						if (LogLevel >= 3)
 						{
-							pJ("\r\n", "RequestBody");
+							WriteDebug("\r\n", "RequestBody");
 						}
 
-						await d(CharsetHolder.awe, 1);
+						await SendWholeAsync(CharsetHolder.awe, 1);
 					}
 				}
 			}
@@ -208,18 +208,18 @@ namespace CloudStorage
 		{
 			try
 			{
-				pp("Sending Body", "Info");
+				WriteVerbose("Sending Body", "Info");
 				int count = 0;
-				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
-				byte[] buffer = new byte[fqf.C()];
+				// The buffer is sized by Http2Session.C(), so no write exceeds what Http2Session accepts at once.
+				byte[] buffer = new byte[Http2Session.C()];
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
-					if (frn >= 3)
+					if (LogLevel >= 3)
 					{
-						pJ(StringUtil2.Vm(StringUtil2.v(8, buffer, 0, count, true)), "RequestBody");
+						WriteDebug(StringUtil2.RawString(StringUtil2.Encode(8, buffer, 0, count, true)), "RequestBody");
 					}
 
-					await fqf.H(buffer, 0, count, false);
+					await Http2Session.H(buffer, 0, count, false);
 				}
 			}
 			catch (Exception ex)
@@ -246,19 +246,19 @@ namespace CloudStorage
 		{
 			try
 			{
-				bgk.yV(true);
+				Connection.SetReceiving(true);
 				foj = 0;
 				await v(true, 0L);
-				while (Am() && foj == 0)
+				while (HasConnection() && foj == 0)
 				{
-					pp("Response Received", "Info");
-					fpn = await I(0, ew());
+					WriteVerbose("Response Received", "Info");
+					ResponseStatus = await I(0, ew());
 					try
 					{
-						string statusCode = LM(fpn);
-						string reason = LO(fpn);
+						string statusCode = LM(ResponseStatus);
+						string reason = LO(ResponseStatus);
 						R(tQ(), int.Parse(statusCode.Trim()), reason);
-						pp("Status Line: " + fpn, "Info");
+						WriteVerbose("Status Line: " + ResponseStatus, "Info");
 					}
 					catch (Exception)
 					{
@@ -267,58 +267,58 @@ namespace CloudStorage
 						foj = 2;
 						fol = 1;
 						JB(false);
-						await V(StringUtil2.mS(fpn + "\r\n", ew()), false);
+						await V(StringUtil2.ToCharsetBytes(ResponseStatus + "\r\n", ew()), false);
 						oE(CharsetHolder.awa);
-						await oh(true);
-						while (Am() && foj == 2)
+						await AcceptDataAsync(true);
+						while (HasConnection() && foj == 2)
 						{
-							await k();
+							await HandleNextEventAsync();
 						}
 
 						throw new ApiException(163, "Http protocol error. Cannot parse response code in \"" + ((ChatSession)this).h + "\".");
 					}
 
-					fpn = ((ChatSession)this).h;
+					ResponseStatus = ((ChatSession)this).h;
 					fqs.Reset();
 					fqz.Clear();
 					foj = 1;
-					await oh(true);
-					while (Am() && foj == 1)
+					await AcceptDataAsync(true);
+					while (HasConnection() && foj == 1)
 					{
-						await k();
+						await HandleNextEventAsync();
 					}
 				}
 
-				if (pendingError == null && awo != null)
+				if (pendingError == null && LastError != null)
 				{
-					throw awo;
+					throw LastError;
 				}
 
-				// Waits until foj is 3, or until foi is 3 and foj is 2.
-				while (Am() && !(foj == 3 || (foi == 3 && foj == 2)))
+				// Waits until foj is 3, or until ActiveAction is 3 and foj is 2.
+				while (HasConnection() && !(foj == 3 || (ActiveAction == 3 && foj == 2)))
 				{
-					await k();
+					await HandleNextEventAsync();
 				}
 
-				if (foj != 3 && (foi != 3 || foj != 2))
+				if (foj != 3 && (ActiveAction != 3 || foj != 2))
 				{
 					// A closed connection with chunk state 2 or 3, or with bytes still expected
-					// (fom > 0) in mode 1, means the body was cut short.
-					if (fok == 3 || fok == 2)
+					// (BodyBytesLeft > 0) in mode 1, means the body was cut short.
+					if (BodyFraming == 3 || BodyFraming == 2)
 					{
 						throw new ApiException(164, "Connection was closed before all chunked data was received. Chunked data is incomplete.");
 					}
 
-					if (fok == 1 && fom > 0)
+					if (BodyFraming == 1 && BodyBytesLeft > 0)
 					{
 						throw new ApiException(165, "Connection was closed before all data was received. Http response data is incomplete.");
 					}
 				}
 
-				pp("Transfer Complete", "Info");
-				iT("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
+				WriteVerbose("Transfer Complete", "Info");
+				WriteInfo("Response: " + ResponseStatus + ", " + fon.ToString() + " Bytes Transferred");
 				// pendingError is raised only when VH accepts the status line.
-				if (pendingError != null && StringUtil2.IsNullOrEmpty(fpn))
+				if (pendingError != null && StringUtil2.IsNullOrEmpty(ResponseStatus))
 				{
 					throw new ApiException(pendingError);
 				}
@@ -327,12 +327,12 @@ namespace CloudStorage
 			}
 			finally
 			{
-				await oh(false);
-				bgk.yV(false);
+				await AcceptDataAsync(false);
+				Connection.SetReceiving(false);
 				int responseCode = -1;
 				try
 				{
-					responseCode = int.Parse(LM(fpn).Trim());
+					responseCode = int.Parse(LM(ResponseStatus).Trim());
 				}
 				catch (Exception)
 				{
@@ -340,10 +340,10 @@ namespace CloudStorage
 
 				// A 401 or 407 challenge fires the end event here, and the event after the finally
 				// block also fires when the code returns normally.
-				if ((responseCode == 401 || responseCode == 407) && fpe.Length == 0) FireEndTransfer(1);
+				if ((responseCode == 401 || responseCode == 407) && RedirectLocation.Length == 0) FireEndTransfer(1);
 			}
 
-			if (fpe.Length == 0) FireEndTransfer(1);
+			if (RedirectLocation.Length == 0) FireEndTransfer(1);
 		}
 	}
 }

@@ -46,19 +46,19 @@ internal partial class HttpRequestSender : FormUploader
         {
             // Counters and per request text are reset first so that nothing from an earlier
             // request carries over.
-            Owner.ggv[1].J = 0L;
-            Owner.fpn = "";
+            Owner.transferCounters[1].total = 0L;
+            Owner.ResponseStatus = "";
             Owner.fpu =  "";
             Owner.fpv = "";
             Owner.fqz .Clear();
             Owner.fqs.Reset();
-            if (!Owner.Am())
+            if (!Owner.HasConnection())
             {
                 Owner.Lq(Method);
             }
             else
             {
-                Owner.iT("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.fpo + ") to " + Owner.ew());
+                Owner.WriteInfo("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.HttpVersion + ") to " + Owner.ew());
             }
 
             // A nonempty fqn overrides the value passed in.
@@ -72,10 +72,10 @@ internal partial class HttpRequestSender : FormUploader
                 return;
             }
 
-            if (!Owner.Am())
+            if (!Owner.HasConnection())
             {
                 await Owner.p();
-                Owner.pJ("Remote Host IP: " + Owner.tu(), "Info");
+                Owner.WriteDebug("Remote Host IP: " + Owner.tu(), "Info");
             }
 
             CachedText = await Owner.LE(Method);
@@ -83,51 +83,51 @@ internal partial class HttpRequestSender : FormUploader
             CachedText = null;
             // The header text is encoded before any logging change, so the bytes sent are always
             // the unaltered headers.
-            Owner.c = Owner.awn.o(ResponseText);
-            Owner.pJ("Sending Headers", "Info");
-            if (Owner.frn >= 3)
+            Owner.c = Owner.awn.Encode(ResponseText);
+            Owner.WriteDebug("Sending Headers", "Info");
+            if (Owner.LogLevel >= 3)
             {
                 ResponseText = Owner.dL(ResponseText);
-                Owner.pJ(ResponseText, "RequestHeaders");
+                Owner.WriteDebug(ResponseText, "RequestHeaders");
             }
 
             PendingException = null;
             try
             {
-                await Owner.d(Owner.c, 1);
-                if (Owner.fos) Owner.@or(true);
+                await Owner.SendWholeAsync(Owner.c, 1);
+                if (Owner.ChunkedTransfer) Owner.@or(true);
                 BytesSent = 0;
                 // When compression is active the chunk count from eQ is used as the upload size;
                 // otherwise the size is D() plus the post data length, for example 1000 + 24 gives
                 // 1024.
-                if (HasBody && Owner.Y())
+                if (HasBody && Owner.HasRequestBody())
                 {
-                    if (Owner.fra.J())
+                    if (Owner.ContentCodec.J())
                     {
                         ChunkCount = await Owner.eQ();
                         BytesSent = ChunkCount;
                     }
                     else
                     {
-                        BytesSent = Owner.D() + Owner.fqk.Length;
+                        BytesSent = Owner.GetUploadLength() + Owner.postData.Length;
                     }
                 }
 
                 // A chunked request is still sent when the header text declares Transfer-Encoding
                 // chunked and no size is known, so a zero BytesSent does not skip the body in that
                 // case.
-                if (BytesSent > 0 || (Owner.fos && ResponseText.Contains("Transfer-Encoding: chunked")))
+                if (BytesSent > 0 || (Owner.ChunkedTransfer && ResponseText.Contains("Transfer-Encoding: chunked")))
                 {
-                    Owner.pp("Upload Size: "  + BytesSent, "Info");
-                    Owner.ggv [0].J = BytesSent;
+                    Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
+                    Owner.transferCounters [0].total = BytesSent;
                     Owner.ggu = 0;
-                    // Transfer events fire only when fpe is empty, unless fou forces them.
-                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    // Transfer events fire only when RedirectLocation is empty, unless TrackProgress forces them.
+                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
                     {
                         Owner.FireStartTransfer(0);
                     }
 
-                    if (Owner.fra.J())
+                    if (Owner.ContentCodec.J())
                     {
                         Payload = await Owner.et();
                         await Owner.D(Payload, "DeflateStream", true);
@@ -135,27 +135,27 @@ internal partial class HttpRequestSender : FormUploader
                     }
                     else
                     {
-                        if (Owner.fqk.Length > 0)
+                        if (Owner.postData.Length > 0)
                         {
-                            Owner.pp("Preparing PostData", "Info");
-                            await Owner.D(new BufferInputStream(Owner.fqk), "PostData", true);
+                            Owner.WriteVerbose("Preparing PostData", "Info");
+                            await Owner.D(new BufferInputStream(Owner.postData), "PostData", true);
                         }
 
-                        if (Owner.ggq != null)
+                        if (Owner.uploadStream != null)
                         {
                             // The upload stream is released only when X is true, so a stream that
                             // is not closed here stays attached to the owner for reuse.
-                            await Owner.D(Owner.ggq, "UploadStream", ((ChatSession)Owner).X);
-                            if (((ChatSession)Owner).X)
+                            await Owner.D(Owner.uploadStream, "UploadStream", Owner.AutoCloseStreams);
+                            if (Owner.AutoCloseStreams)
                             {
-                                Owner.ggq = null;
+                                Owner.uploadStream = null;
                             }
                         }
-                        else if (((FormUploader)Owner).k != null && ((FormUploader)Owner).k.Length > 0)
+                        else if (Owner.k != null && Owner.k.Length > 0)
                         {
                             try
                             {
-                                await Owner.D(new StreamAdapter(new FileUploadStream(((FormUploader)Owner).k)), "AttachedFile", true);
+                                await Owner.D(new StreamAdapter(new FileUploadStream(Owner.k)), "AttachedFile", true);
                             }
                             catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException(IoFailure, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(IoFailure)); }
                         }
@@ -163,27 +163,27 @@ internal partial class HttpRequestSender : FormUploader
 
                     // The zero-length chunk "0\r\n\r\n" ends a chunked body; it is written only in
                     // chunked mode and only after every body part has been sent.
-                    if (Owner.fos)
+                    if (Owner.ChunkedTransfer)
                     {
-                        await ((FormUploader)Owner).p("0\r\n\r\n", 1);
-                        Owner.pp("Sending Chunk: 0\r\n\r\n", "Info");
+                        await Owner.p("0\r\n\r\n", 1);
+                        Owner.WriteVerbose("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
-                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
                     {
                         Owner.FireEndTransfer(0);
                     }
                 }
                 else
                 {
-                    if (Owner.fou)
+                    if (Owner.TrackProgress)
                     {
                         Owner.FireStartTransfer(0);
                         Owner.FireEndTransfer(0);
                     }
                 }
 
-                Owner.pp("Request Sent", "Info");
+                Owner.WriteVerbose("Request Sent", "Info");
             }
             catch (Exception caught_e) {Failure = caught_e;PendingException = Failure;}
             finally
@@ -247,31 +247,31 @@ internal partial class HttpRequestSender : FormUploader
         {
             owner.fqz.Clear();
             owner.fqs.Reset();
-            if (!owner.Am())
+            if (!owner.HasConnection())
             {
                 owner.Lq(requestUrl);
             }
             else
             {
-                owner.iT("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.fpo + ") to " + owner.ew());
+                owner.WriteInfo("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.HttpVersion + ") to " + owner.ew());
             }
 
             if (owner.fqn.Length > 0) { requestUrl = owner.fqn; }
 
-            if (!owner.Am())
+            if (!owner.HasConnection())
             {
-                if (!SecureChannel.AlpnSupported) owner.aws = owner.aws | 4;
+                if (!SecureChannel.AlpnSupported) owner.SslOptions = owner.SslOptions | 4;
                 try
                 {
                     await owner.p();
-                    owner.pJ("Remote Host IP: " + owner.tu(), "Info");
-                    if (owner.foo) owner.fqf.mk();
+                    owner.WriteDebug("Remote Host IP: " + owner.tu(), "Info");
+                    if (owner.foo) owner.Http2Session.mk();
                 }
                 finally
                 {
-                    // Masking with ~4 clears only that one flag and leaves the other bits of aws
+                    // Masking with ~4 clears only that one flag and leaves the other bits of SslOptions
                     // unchanged.
-                    owner.aws = owner.aws & ~4;
+                    owner.SslOptions = owner.SslOptions & ~4;
                 }
             }
 
@@ -280,7 +280,7 @@ internal partial class HttpRequestSender : FormUploader
             // "h2" exactly.
             if (((ChatSession)owner).b().Length > 0)
             {
-                owner.pp("Received ALPN: " + ((ChatSession)owner).b(), "Info");
+                owner.WriteVerbose("Received ALPN: " + ((ChatSession)owner).b(), "Info");
                 protocols = StringUtil2.Split(((ChatSession)owner).b(), ",");
                 index = 0;
                 for (; index < protocols.Length ; index++)
@@ -297,7 +297,7 @@ internal partial class HttpRequestSender : FormUploader
             else
             {
                 // With no ALPN result, HTTP/2 is assumed only when frj is set and en() is false.
-                if (owner.frj && !((ChatSession)owner).en())
+                if (owner.frj && !owner.UsesTls())
                 {
                     negotiatedHttp2 = true;
                 }
@@ -308,7 +308,7 @@ internal partial class HttpRequestSender : FormUploader
             if (!negotiatedHttp2)
             {
                 if (!owner.fri) throw new ApiException(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
-                if (((ChatSession)owner).en()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
+                if (owner.UsesTls()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
                 // The version is set to "1.1" before W so that the fallback request is sent as
                 // HTTP/1.1.
                 owner.X = "1.1";
@@ -321,90 +321,90 @@ internal partial class HttpRequestSender : FormUploader
             uploadPending = false;
             try
             {
-                if (!owner.fqf.I())
+                if (!owner.Http2Session.I())
                 {
-                    await owner.fqf.mm();
+                    await owner.Http2Session.mm();
                 }
 
-                if (owner.fos) owner.@or(true);
+                if (owner.ChunkedTransfer) owner.@or(true);
                 uploadSize = 0;
-                if (hasBody && owner.Y())
+                if (hasBody && owner.HasRequestBody())
                 {
-                    uploadSize = owner.D() + owner.fqk.Length;
+                    uploadSize = owner.GetUploadLength() + owner.postData.Length;
                 }
 
                 responseStream = await owner.Lr(requestUrl);
                 requestBody = responseStream;
                 responseStream = null;
                 // The second argument is true only when there is no body to upload.
-                await owner.fqf.U(requestBody, uploadSize == 0 && !(owner.fos && owner.ggq != null));
+                await owner.Http2Session.U(requestBody, uploadSize == 0 && !(owner.ChunkedTransfer && owner.uploadStream != null));
                 // An upload also counts as pending for a chunked upload stream of unknown size,
                 // where uploadSize is zero.
-                uploadPending = uploadSize > 0 || (owner.fos && owner.ggq != null);
+                uploadPending = uploadSize > 0 || (owner.ChunkedTransfer && owner.uploadStream != null);
                 if (uploadPending)
                 {
-                    owner.pp("Upload Size: "  + uploadSize, "Info");
-                    owner.ggv [0].J = uploadSize;
+                    owner.WriteVerbose("Upload Size: "  + uploadSize, "Info");
+                    owner.transferCounters [0].total = uploadSize;
                     owner.ggu = 0;
-                    if (owner.fpe.Length == 0 || owner.fou)
+                    if (owner.RedirectLocation.Length == 0 || owner.TrackProgress)
                     {
                         owner.FireStartTransfer(0);
                     }
 
-                    if (owner.fqk.Length > 0)
+                    if (owner.postData.Length > 0)
                     {
-                        owner.pp("Preparing PostData", "Info");
-                        await owner.W(new BufferInputStream(owner.fqk), "PostData", true);
+                        owner.WriteVerbose("Preparing PostData", "Info");
+                        await owner.W(new BufferInputStream(owner.postData), "PostData", true);
                     }
 
-                    if (owner.ggq != null)
+                    if (owner.uploadStream != null)
                     {
-                        await owner.W(owner.ggq, "UploadStream", ((ChatSession)owner).X);
-                        if (((ChatSession)owner).X)
+                        await owner.W(owner.uploadStream, "UploadStream", owner.AutoCloseStreams);
+                        if (owner.AutoCloseStreams)
                         {
-                            owner.ggq = null;
+                            owner.uploadStream = null;
                         }
                     }
-                    else if (((FormUploader)owner).k != null && ((FormUploader)owner).k.Length > 0)
+                    else if (owner.k != null && owner.k.Length > 0)
                     {
                         try
                         {
-                            await owner.W(new StreamAdapter(new FileUploadStream(((FormUploader)owner).k)), "AttachedFile", true);
+                            await owner.W(new StreamAdapter(new FileUploadStream(owner.k)), "AttachedFile", true);
                         }
                         catch (IOException caught_e) {ioError = caught_e;throw new ApiException(ioError, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ioError)); }
                     }
 
                     // The empty write with the final flag set ends the request body.
-                    await owner.fqf.H(null, 0, 0, true);
+                    await owner.Http2Session.H(null, 0, 0, true);
                 }
                 else
                 {
-                    if (owner.fou) owner.FireStartTransfer(0);
+                    if (owner.TrackProgress) owner.FireStartTransfer(0);
                 }
 
-                owner.pp("Request Sent", "Info");
-                await owner.oh(true);
+                owner.WriteVerbose("Request Sent", "Info");
+                await owner.AcceptDataAsync(true);
                 // Loops on k until the connection closes or foj reaches gbr.
-                while (owner.Am() && owner.foj != ResponsePhases.Complete)
+                while (owner.HasConnection() && owner.foj != ResponsePhases.Complete)
                 {
-                    await owner.k();
+                    await owner.HandleNextEventAsync();
                 }
 
                 requestBody = null;
             }
-            catch (Exception caught_e) {failure = caught_e;owner.fqf.mg();throw new ApiException(failure);}
+            catch (Exception caught_e) {failure = caught_e;owner.Http2Session.mg();throw new ApiException(failure);}
 
             try
             {
-                await owner.fqf.mO();
-                if (!owner.foo) owner.fqf.mk();
+                await owner.Http2Session.mO();
+                if (!owner.foo) owner.Http2Session.mk();
                 owner.a();
             }
             finally
             {
-                // The end event runs in a finally block so it still fires when mO or the cleanup
+                // The end event runs in a finally block so it still fires when dataInBuffer or the cleanup
                 // after it throws.
-                if ((uploadPending && owner.fpe.Length == 0) || owner.fou) owner.FireEndTransfer(0);
+                if ((uploadPending && owner.RedirectLocation.Length == 0) || owner.TrackProgress) owner.FireEndTransfer(0);
             }
         }
 
@@ -430,11 +430,11 @@ internal partial class HttpRequestSender : FormUploader
         {
             try
             {
-                // Only the exact version string "3.0" takes the fqg path; every other version goes
+                // Only the exact version string "3.0" takes the Http3Session path; every other version goes
                 // through iz.
-                if (owner.fpo.Equals("3.0"))
+                if (owner.HttpVersion.Equals("3.0"))
                 {
-                    await owner.fqg.r(useAlternate);
+                    await owner.Http3Session.r(useAlternate);
                 }
                 else
                 {

@@ -7,9 +7,9 @@ namespace CloudStorage {
 	//Implementation of HTTP Connection
 	internal partial class HttpRequestSender : FormUploader
 	{
-		private int requestCount = 0;
+		private int activeAction = 0;
 		protected internal int ResponseCode = 0;
-		private int ResponseSize = 0;
+		private int bodyFraming = 0;
 		protected internal int RedirectCount = 0;
 		private long contentLength = 0L;
 		private long totalBytes = 0L;
@@ -24,9 +24,9 @@ namespace CloudStorage {
 		private bool isChunked = false;
 		private bool keepConnection = true;
 		private string proxyUrl = "";
-		private string host = "";
+		private string urlScheme = "";
 		private string serverHost = "";
-		private string referrer = "";
+		private string urlPath = "";
 		private CodecOptions authOptions = null;
 		private bool allowRedirect = false;
 		private bool allowPersistence = true;
@@ -34,20 +34,20 @@ namespace CloudStorage {
 		private bool isChunkedEncoding = false;
 		private int maxRedirects = 0;
 		private string redirectLocation = "";
-		private string referer = "";
-		private string acceptHeader = "";
+		private string authUser = "";
+		private string authPassword = "";
 		private string authorization = "";
 		private string cookieDomain = "";
 		private string acceptEncoding = "gzip, deflate";
-		private string accept = "";
+		private string userAgentHeader = "";
 		private string acceptLanguage = "";
 		private string contentType2 = "";
 		private string cookieHeader = "";
 		private string requestMethod = "";
-		protected internal string Cookies = "";
+		protected internal string ResponseStatusLine = "";
 		private string httpVersion = "1.1";
-		private string contentDisposition = "IPWorks HTTP Component - www.nsoftware.com";
-		private string responseBody = "";
+		private string firewallUserAgent = "IPWorks HTTP Component - www.nsoftware.com";
+		private string activeHttpVersion = "";
 		private bool bodyExpected = false;
 		private bool abortPending = false;
 		private bool useHttps = false;
@@ -64,7 +64,7 @@ namespace CloudStorage {
 		private bool keepDigestState = false;
 		private DigestAuth digestAuth = new DigestAuth();
 		private DigestAuth proxyDigestAuth = new DigestAuth();
-		private Http2ClientSession connectionPool = null;
+		private Http2ClientSession http2Session = null;
 		private Http3Connection http3Session = null;
 		private int port = 80;
 		private int defaultPort = 80;
@@ -76,12 +76,12 @@ namespace CloudStorage {
 		private string lastRequestHost = "";
 		private string encoding = "";
 		private string cacheKey = "";
-		private long contentLength2 = 0L;
+		private long maxResponseSize = 0L;
 		protected internal byte[] RequestBody = null;
 		protected internal ByteBuffer3 RequestStream = null;
 		private ObjectList2 cookieJar = new ObjectList2();
 		private string rawHeaders = "";
-		private ByteBuffer3 encodedBody = new ByteBuffer3();
+		private ByteBuffer3 responseHeaderBytes = new ByteBuffer3();
 		private ByteBuffer3 outputBuffer = new ByteBuffer3();
 		private byte[] lineBuffer = new byte[2];
 		protected internal ProxyData ProxySettings = new ProxyData();
@@ -90,7 +90,7 @@ namespace CloudStorage {
 		private int cookieIndex = -1;
 		private int lastCookieIndex = -1;
 		protected internal ObjectList2 ExtraHeaders = new ObjectList2();
-		private ContentDecoder chunkReader = new ContentDecoder();
+		private ContentDecoder contentCodec = new ContentDecoder();
 		private bool isAborted = false;
 		private int timeoutSeconds = 20;
 		private int chunkSize = 16384;
@@ -105,7 +105,7 @@ namespace CloudStorage {
 		private bool isBasicAuth = false;
 		private ConnectionPool connectionPool2 = null;
 		private string fileName = "";
-		private int connectionCount = 1;
+		private int httpLogLevel = 1;
 		private int sessionId = 0;
 		private bool sendProxyInfo = true;
 		private bool isCertCallbackSet = false;
@@ -124,9 +124,9 @@ namespace CloudStorage {
 
 		public void Reset()
 		{
-			requestCount = 0;
+			activeAction = 0;
 			ResponseCode = 0;
-			ResponseSize = 0;
+			bodyFraming = 0;
 			RedirectCount = 0;
 			contentLength = 0;
 			totalBytes = 0;
@@ -139,9 +139,9 @@ namespace CloudStorage {
 			closeAfterRequest = false;
 			isChunked = false;
 			proxyUrl = "";
-			host = "";
+			urlScheme = "";
 			serverHost = "";
-			referrer = "";
+			urlPath = "";
 			authOptions = null;
 			allowRedirect = false;
 			allowPersistence = true;
@@ -149,19 +149,19 @@ namespace CloudStorage {
 			isChunkedEncoding = false;
 			maxRedirects = 0;
 			redirectLocation = "";
-			referer = "";
-			acceptHeader = "";
+			authUser = "";
+			authPassword = "";
 			authorization = "";
 			cookieDomain = "";
 			acceptEncoding = "gzip, deflate";
-			accept = "";
+			userAgentHeader = "";
 			acceptLanguage = "";
 			contentType2 = "";
 			cookieHeader = "";
 			requestMethod = "";
-			Cookies = "";
+			ResponseStatusLine = "";
 			httpVersion = "1.1";
-			contentDisposition = "IPWorks HTTP Component - www.nsoftware.com";
+			firewallUserAgent = "IPWorks HTTP Component - www.nsoftware.com";
 			bodyExpected = false;
 			abortPending = false;
 			useHttps = false;
@@ -188,19 +188,19 @@ namespace CloudStorage {
 			lastRequestHost = "";
 			encoding = "";
 			cacheKey = "";
-			contentLength2 = 0;
+			maxResponseSize = 0;
 			RequestBody = null;
 			RequestStream = null;
 			cookieJar = new ObjectList2();
 			rawHeaders = "";
-			encodedBody = new ByteBuffer3();
+			responseHeaderBytes = new ByteBuffer3();
 			outputBuffer = new ByteBuffer3();
 			ProxySettings = new ProxyData();
 			cookieIndex = -1;
 			lastCookieIndex = -1;
 			ExtraHeaders = new ObjectList2();
-			// chunkReader is reset in place, not replaced.
-			chunkReader.Reset();
+			// contentCodec is reset in place, not replaced.
+			contentCodec.Reset();
 			isAborted = false;
 			timeoutSeconds = 20;
 			chunkSize = 16384;
@@ -216,12 +216,12 @@ namespace CloudStorage {
 			// The session is created only once and survives every Reset. Callers holding the old
 			// cookieJar, ExtraHeaders or ProxySettings see stale objects after a Reset, because
 			// those are replaced with new instances.
-			if (connectionPool == null) connectionPool = new Http2ClientSession(this);
-			AsyncHelper.RunSync(this.oh(false));
+			if (http2Session == null) http2Session = new Http2ClientSession(this);
+			AsyncHelper.RunSync(this.AcceptDataAsync(false));
 			ggw = 80;
 			ResetConnection();
 			connectionPool2 = new ConnectionPool(eventListener,awr,this);
-			connectionCount = 1;
+			httpLogLevel = 1;
 			sessionId = 0;
 		}
 		public override void ResetState()
@@ -230,16 +230,16 @@ namespace CloudStorage {
 		}
 		public override void Dispose(bool disposing)
 		{
-			if ((object)authOptions != null) {
+			if (authOptions != null) {
 				authOptions.Dispose();
 			}
-			if ((object)connectionPool2 != null) {
+			if (connectionPool2 != null) {
 				// v() is called on the pool before it is disposed.
-				connectionPool2.v();
+				connectionPool2.ClearToken();
 				connectionPool2.Dispose();
 			}
-			if ((object)connectionPool != null) connectionPool.DetachTransport();
-			if ((object)http3Session != null) http3Session.Detach();
+			if (http2Session != null) http2Session.DetachTransport();
+			if (http3Session != null) http3Session.Detach();
 			base.Dispose(disposing);
 		}
 		public override void SetKeepAlive(bool value)
@@ -303,8 +303,8 @@ namespace CloudStorage {
 			var headerList = new ObjectList2();
 			for (int index = 0; index < cookieJar.Count; index++) {
 				var header = (Cookie) cookieJar[index];
-				if (header.T()) {
-					headerList.I(header);
+				if (header.IsValid()) {
+					headerList.Push(header);
 				}
 			}
 			cookieJar = headerList;
@@ -318,7 +318,7 @@ namespace CloudStorage {
 		}
 		public virtual void PrepareRequest(IAuthMethod source)
 		{
-			((FormUploader)this).r(source);
+			this.SetResponseTarget(source);
 			// base.j is cleared only when a source is given.
 			if (source != null) base.j = "";
 		}
@@ -331,8 +331,8 @@ namespace CloudStorage {
 		{
 			if (lastRequestHost.Length != 0 && scheme.Length == 0) this.ResetState2();
 			this.lastRequestHost = scheme;
-			if ((this.bgs == null)) {
-				this.bgs = new FirewallData();
+			if ((this.firewallData == null)) {
+				this.firewallData = new FirewallData();
 			}
 			string proxyHost = this.FindProxyHost(scheme);
 			// While connected, if no https proxy is listed, the http entry is used instead.
@@ -341,48 +341,48 @@ namespace CloudStorage {
 				scheme = "http";
 				proxyHost = this.FindProxyHost(scheme);
 			}
-			this.bgs.v(proxyHost);
-			this.bgs.q(this.FindProxyPort(scheme));
+			this.firewallData.SetHost(proxyHost);
+			this.firewallData.SetPort(this.FindProxyPort(scheme));
 			if (CharsetHolder.X()) {
 				if (ChatSession.tV()) {
 					string detectedHost = "";
 					int detectedPort = -1;
 					ChatSession.v(proxyUrl, ref detectedHost, ref detectedPort);
 					if (detectedHost.Length > 0 && detectedPort > -1) {
-						this.bgs.v(detectedHost);
-						this.bgs.q(detectedPort);
+						this.firewallData.SetHost(detectedHost);
+						this.firewallData.SetPort(detectedPort);
 					}
 				}
 			}
-			string firewallHost = this.bgs.q();
-			int firewallPort = this.bgs.n();
+			string firewallHost = this.firewallData.GetFirewallHost();
+			int firewallPort = this.firewallData.GetFirewallPort();
 			if (((firewallHost.Length == 0) || (firewallPort == 0))) {
-				this.bgs.l(0);
+				this.firewallData.SetFirewallType(0);
 			}
 			else if (scheme.Equals("http")) {
-				this.bgs.l(7);
+				this.firewallData.SetFirewallType(7);
 			}
 			else if (scheme.Equals("https")) {
-				this.bgs.l(1);
+				this.firewallData.SetFirewallType(1);
 			}
 			else if (scheme.Equals("socks")) {
-				this.bgs.l(3);
+				this.firewallData.SetFirewallType(3);
 			}
 			else {
-				this.bgs.l(0);
+				this.firewallData.SetFirewallType(0);
 			}
 		}
 		private string FindProxyHost(String scheme)
 		{
 			string proxyList;
 			NtlmToken tokenizer;
-			if (!ProxyData.fC(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.SystemProxyList)) {
 				return "";
 			}
-			proxyList = ProxyData.ff(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
-			while (tokenizer.q()) {
-				string entry = tokenizer.I();
+			while (tokenizer.HasMoreTokens()) {
+				string entry = tokenizer.NextToken();
 				int separator = entry.IndexOf("=",StringComparison.Ordinal);
 				if (separator < 0) {
 					separator = entry.IndexOf("://",StringComparison.Ordinal);
@@ -396,7 +396,7 @@ namespace CloudStorage {
 				}
 				if (((((colon > -1) && entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal)))) ||((((colon > 0) && entry.StartsWith((string)((System.Object)(scheme + "://")),StringComparison.Ordinal)))))
 				{
-					return StringUtil2.Substring(entry,(int)((separator + 1)),colon);
+					return StringUtil2.Substring(entry, (separator + 1), colon);
 				}
 			}
 			return "";
@@ -410,19 +410,19 @@ namespace CloudStorage {
 			string proxyList;
 			NtlmToken tokenizer;
 			int result;
-			if (!ProxyData.fC(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.SystemProxyList)) {
 				return 0;
 			}
-			proxyList = ProxyData.ff(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
 			result = 0;
-			while (tokenizer.q()) {
-				string entry = tokenizer.I();
+			while (tokenizer.HasMoreTokens()) {
+				string entry = tokenizer.NextToken();
 				int separator = entry.IndexOf("=",StringComparison.Ordinal);
 				int colon = entry.LastIndexOf(":",StringComparison.Ordinal);
 				if (((colon > -1) && ((!((separator >= 0) || scheme.Equals("socks"))) || entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal))))
 				{
-					return int.Parse(StringUtil2.SubstringFrom(entry,(int)((colon + 1))).Trim());
+					return int.Parse(StringUtil2.SubstringFrom(entry, (colon + 1)).Trim());
 				}
 			}
 			return result;
@@ -435,13 +435,13 @@ namespace CloudStorage {
 		public void UseProxy(String scheme)
 		{
 			this.ConfigureProxy(scheme);
-			if (bgs.U() == 0) {
+			if (firewallData.GetFirewallKind() == 0) {
 				this.ConfigureProxy("socks");
 			}
 			else if (scheme.Equals("http") || scheme.Equals("https")) {
-				ProxySettings.Y(bgs.q());
-				ProxySettings.p(bgs.n());
-				bgs.l(0);
+				ProxySettings.SetServer(firewallData.GetFirewallHost());
+				ProxySettings.SetPort(firewallData.GetFirewallPort());
+				firewallData.SetFirewallType(0);
 			}
 		}
 		private void BeginRequest(string method)
@@ -450,21 +450,21 @@ namespace CloudStorage {
 			{
 				throw new ApiException(152,"No server specified in URL.");
 			}
-			bool isSslProduct = StringUtil2.EqualsIgnoreCase(((CharsetHolder)this).W(),"IPWorksSSL");
+			bool isSslProduct = StringUtil2.EqualsIgnoreCase(this.W(),"IPWorksSSL");
 			// When W() matches the checked string, only HTTPS is allowed; otherwise HTTP or HTTPS.
 			// The value in host is the URL scheme.
-			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(host, HttpScheme)) {
-				if (!StringUtil2.EqualsIgnoreCase(host, HttpsScheme)) {
-					throw new ApiException(153,"Specified URLScheme (" + host + ") is invalid.");
+			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(urlScheme, HttpScheme)) {
+				if (!StringUtil2.EqualsIgnoreCase(urlScheme, HttpsScheme)) {
+					throw new ApiException(153,"Specified URLScheme (" + urlScheme + ") is invalid.");
 				}
 			}
 			string requestInfo = "Sending Request: " + method + " (HTTP " + httpVersion + ") to " + this.GetRequestUrl();
 			string proxyInfo = "";
 			string proxyList = "";
-			if ((this.ProxySettings.F() || this.bgs.J()) && this.sendProxyInfo)
+			if ((this.ProxySettings.GetAutoDetect() || this.firewallData.GetAutoDetect()) && this.sendProxyInfo)
 			{
 				TextBuffer2 pacLog = new TextBuffer2();
-				proxyList = ProxyData.W(this.proxyUrl, pacLog);
+				proxyList = ProxyData.FindSystemProxy(this.proxyUrl, pacLog);
 				string[] logLines = StringUtil2.Split(pacLog.GetText(),"\r\n");
 				int lineIndex = 0;
 				while (lineIndex < logLines.Length)
@@ -476,67 +476,67 @@ namespace CloudStorage {
 				{
 					string[] proxyEntries = StringUtil2.Split(proxyList,";");
 					int colon = proxyEntries[0].LastIndexOf(":",StringComparison.Ordinal);
-					this.bgs.q(int.Parse(proxyEntries[0].Substring(((int)(colon + 1)))));
+					this.firewallData.SetPort(int.Parse(proxyEntries[0].Substring(colon + 1)));
 					if (proxyEntries[0].StartsWith("https://",StringComparison.Ordinal))
 					{
 						int prefixLength = "https://".Length;
-						this.bgs.v(proxyEntries[0].Substring(prefixLength,((int)(colon - prefixLength))));
-						this.bgs.l(1);
+						this.firewallData.SetHost(proxyEntries[0].Substring(prefixLength, colon - prefixLength));
+						this.firewallData.SetFirewallType(1);
 					}
 					else
 					{
-						this.bgs.v(proxyEntries[0].Substring(0,colon));
-						this.bgs.l(3);
+						this.firewallData.SetHost(proxyEntries[0].Substring(0,colon));
+						this.firewallData.SetFirewallType(3);
 					}
-					this.bgs.o(true);
+					this.firewallData.SetAutoDetect(true);
 				}
 			}
-			if ((proxyList.Length == 0) && this.ProxySettings.F())
+			if ((proxyList.Length == 0) && this.ProxySettings.GetAutoDetect())
 			{
-				if (!ProxyData.p(this.serverHost,(int)this.port, this.host)) {
-					this.UseProxy(this.host);
+				if (!ProxyData.IsSystemBypassed(this.serverHost, port, this.urlScheme)) {
+					this.UseProxy(this.urlScheme);
 				}
 				else {
-					if (this.bgs != null) this.bgs.l(0);
-					if (this.ProxySettings.D().Length > 0) this.ProxySettings.Y("");
+					if (this.firewallData != null) this.firewallData.SetFirewallType(0);
+					if (this.ProxySettings.GetProxyServer().Length > 0) this.ProxySettings.SetServer("");
 				}
 			}
 			// The bypass decision comes after proxy selection and is applied to both the firewall
 			// and ProxySettings. Every later proxy step checks it.
-			bool bypassProxy = ProxyData.C(base.ek(),this.serverHost,(int)this.port, this.host);
-			if ((this.bgs != null))
+			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost, port, this.urlScheme);
+			if ((this.firewallData != null))
 			{
-				this.bgs.e(!bypassProxy);
+				this.firewallData.SetEnabled(!bypassProxy);
 			}
 			if ((this.ProxySettings != null))
 			{
-				this.ProxySettings.n(!bypassProxy);
+				this.ProxySettings.SetEnabled(!bypassProxy);
 			}
 			// The connection goes to the proxy only when a proxy host is set, its type for this
 			// scheme is not 3, and it is not bypassed. Type 3 is handled below through the
 			// firewall. Otherwise the connection goes straight to the server host and port.
-			if (((this.ProxySettings.D().Length > 0) && (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
+			if (((this.ProxySettings.GetProxyServer().Length > 0) && (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.urlScheme, HttpsScheme)) != 3 && !bypassProxy)))
 			{
-				this.bgs.l(0);
-				this.oA(this.ProxySettings.D());
-				this.ou(this.ProxySettings.l());
+				this.firewallData.SetFirewallType(0);
+				this.oA(this.ProxySettings.GetProxyServer());
+				this.ou(this.ProxySettings.GetProxyPort());
 				// Passwords go through MaskPassword before anything reaches the log.
-				proxyInfo = " via proxy server '" + this.ProxySettings.D() + ":" + this.ProxySettings.l().ToString() + "' with credentials '" + this.ProxySettings.o() + "\\" + this.MaskPassword(this.ProxySettings.q()) + "' (" + this.ProxySettings.p() + ")";
+				proxyInfo = " via proxy server '" + this.ProxySettings.GetProxyServer() + ":" + this.ProxySettings.GetProxyPort().ToString() + "' with credentials '" + this.ProxySettings.GetProxyUser() + "\\" + this.MaskPassword(this.ProxySettings.GetProxyPassword()) + "' (" + this.ProxySettings.GetAuthSchemeName() + ")";
 			}
 			else
 			{
 				this.oA(this.serverHost);
-				this.ou((int)this.port);
+				this.ou(port);
 			}
-			if (!StringUtil2.IsNullOrEmpty(this.contentDisposition))
+			if (!StringUtil2.IsNullOrEmpty(this.firewallUserAgent))
 			{
-				this.bgs.T(this.contentDisposition);
+				this.firewallData.SetUserAgent(this.firewallUserAgent);
 			}
-			if (StringUtil2.EqualsIgnoreCase(this.host, HttpScheme))
+			if (StringUtil2.EqualsIgnoreCase(this.urlScheme, HttpScheme))
 			{
 				this.JA(3);
 			}
-			else if (StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme))
+			else if (StringUtil2.EqualsIgnoreCase(this.urlScheme, this.HttpsScheme))
 			{
 				this.JA(1);
 			}
@@ -544,9 +544,9 @@ namespace CloudStorage {
 			{
 				throw new ApiException(153,"Specified URLScheme is invalid.");
 			}
-			if ((this.ProxySettings.D().Length > 0) && !bypassProxy)
+			if ((this.ProxySettings.GetProxyServer().Length > 0) && !bypassProxy)
 			{
-				switch (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme)))
+				switch (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.urlScheme, this.HttpsScheme)))
 				{
 					case 1:
 						this.JA(1);
@@ -555,38 +555,38 @@ namespace CloudStorage {
 						this.JA(3);
 						break;
 					case 3:
-					switch (this.ProxySettings.v())
+					switch (this.ProxySettings.GetAuthScheme())
 					{
 						case 0:
 						case 3:
-							this.bgs.l(1);
+							this.firewallData.SetFirewallType(1);
 							break;
 						case 1:
-							this.bgs.l(8);
-							this.bgs.F(this.GetReferrer());
+							this.firewallData.SetFirewallType(8);
+							this.firewallData.SetTarget(this.GetUrlPath());
 							break;
 						case 4:
-							this.bgs.l(4);
+							this.firewallData.SetFirewallType(4);
 							break;
 						case 5:
-							this.bgs.l(5);
+							this.firewallData.SetFirewallType(5);
 							break;
 						default:
 							break;
 					}
-					this.bgs.v(this.ProxySettings.D());
-					this.bgs.q(this.ProxySettings.l());
-					this.bgs.D(this.ProxySettings.o());
-					this.bgs.a(this.ProxySettings.q());
+					this.firewallData.SetHost(this.ProxySettings.GetProxyServer());
+					this.firewallData.SetPort(this.ProxySettings.GetProxyPort());
+					this.firewallData.SetUser(this.ProxySettings.GetProxyUser());
+					this.firewallData.SetPassword(this.ProxySettings.GetProxyPassword());
 					break;
 					default:
 						break;
 				}
 			}
-			if ((((this.bgs.U() != 0) && !bypassProxy)))
+			if ((((this.firewallData.GetFirewallKind() != 0) && !bypassProxy)))
 			{
 				// When a firewall is active, this text replaces the proxy text built above.
-				proxyInfo = " via proxy server '" + this.bgs.q() + ":" + this.bgs.n().ToString() + "' with credentials '" + this.bgs.e() + "\\" + this.MaskPassword(this.bgs.a()) + "' (" + this.ProxySettings.p() + ")";
+				proxyInfo = " via proxy server '" + this.firewallData.GetFirewallHost() + ":" + this.firewallData.GetFirewallPort().ToString() + "' with credentials '" + this.firewallData.GetFirewallUser() + "\\" + this.MaskPassword(this.firewallData.GetFirewallPassword()) + "' (" + this.ProxySettings.GetAuthSchemeName() + ")";
 			}
 			this.LogInfo(requestInfo + proxyInfo);
 		}
@@ -644,8 +644,8 @@ namespace CloudStorage {
 				// colon, so 17 characters go to statusLine.
 				if ((lineEnd < colon))
 				{
-					statusLine = StringUtil2.Substring(message, 0, (int)((lineEnd + "\r\n".Length)));
-					headerText = StringUtil2.SubstringFrom(message,(int)(lineEnd + "\r\n".Length));
+					statusLine = StringUtil2.Substring(message, 0, (lineEnd + "\r\n".Length));
+					headerText = StringUtil2.SubstringFrom(message, lineEnd + "\r\n".Length);
 				}
 				ObjectList2 headers = new ObjectList2();
 				HeaderParser.v(headers, headerText);
@@ -655,9 +655,9 @@ namespace CloudStorage {
 					MetadataEntry header = (MetadataEntry) headers[headerIndex];
 					for (int patternIndex = 0; patternIndex < patterns.Length; patternIndex++)
 					{
-						if (header.S(patterns[patternIndex]))
+						if (header.NameMatches(patterns[patternIndex]))
 						{
-							header.v("******");
+							header.SetValue("******");
 							masked = true;
 							break;
 						}
@@ -696,8 +696,8 @@ namespace CloudStorage {
 				isCertCallbackSet = true;
 				serverCertValidationProperty = typeof(System.Net.HttpWebRequest).GetProperty("ServerCertificateValidationCallback");
 			}
-			if (serverCertValidationProperty != (System.Reflection.PropertyInfo)null) {
-				serverCertValidationProperty.SetValue((object)request, (object)new System.Net.Security.RemoteCertificateValidationCallback(this.ValidateServerCertificate), (object[])null);
+			if (serverCertValidationProperty != null) {
+				serverCertValidationProperty.SetValue(request, new System.Net.Security.RemoteCertificateValidationCallback(this.ValidateServerCertificate), null);
 				this.FireSSLStatus(".NET 4.5 or higher is present on this system. The SSLServerAuthentication event will be fired.");
 			} else {
 				this.FireSSLStatus(".NET 4.5 or higher is not present on this system. The SSLServerAuthentication event will not be fired.");
@@ -723,7 +723,7 @@ namespace CloudStorage {
 		{
 			if (this.abortPending) {
 				request.Abort();
-				((CharsetHolder)this).v();
+				this.v();
 			}
 		}
 
@@ -768,8 +768,8 @@ namespace CloudStorage {
 		{
 			try {
 				NtlmToken tokenizer = new NtlmToken(statusLine);
-				tokenizer.I();
-				return tokenizer.I();
+				tokenizer.NextToken();
+				return tokenizer.NextToken();
 			} catch (Exception) {
 				string message = "Http protocol error. Cannot parse status line";
 				if ((object)statusLine != null) {
@@ -784,8 +784,8 @@ namespace CloudStorage {
 		{
 			try {
 				NtlmToken tokenizer = new NtlmToken(statusLine);
-				tokenizer.I();
-				string code = tokenizer.I();
+				tokenizer.NextToken();
+				string code = tokenizer.NextToken();
 				// The message starts one character after the first occurrence of the code. For
 				// "HTTP/1.1 404 Not Found": 9 + 3 + 1 = 13, giving "Not Found". Any failure
 				// returns an empty string.
@@ -802,7 +802,7 @@ namespace CloudStorage {
 
 		protected internal int GetResponseSize()
 		{
-			return ResponseSize;
+			return bodyFraming;
 		}
 
 		protected internal virtual string TransformResponse(string response)

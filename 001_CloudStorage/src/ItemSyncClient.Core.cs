@@ -29,15 +29,15 @@ return base.ExecuteBaseAsync();
  private Task<string> GetBaseValueAsync(CommandRequest request) {
 return base.ExecuteBaseRequestAsync(request);
  }
- private void StoreBaseValue(string value) {
-base.GB(value);
+ private void ApplyAuthorization(string value) {
+base.SetAuthorizationValue(value);
  }
  private void BuildUrl(int operation, TextBuffer2 url) {
  AdditionalHeaders.Clear();
  int queryIndex;
  if (operation == 8) {
-  if (this.GetLength(primaryItemId.GetText()) != 0) {
-   url.Set(primaryItemId.GetText());
+  if (this.GetLength(resumeUrl.GetText()) != 0) {
+   url.Set(resumeUrl.GetText());
   }
   else {
    url.Set(fallbackItemId.GetText());
@@ -130,7 +130,7 @@ AddHeader("overwrite", this.Overwrite ? "true" : "false");
    case 10:
    case 29:
      url.Append("/Shares");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 13:
      url.Append("/Shares([LINKID])");
@@ -205,11 +205,11 @@ AddHeaderIfValue("type", userListType.GetText());
      break;
    case 30:
      url.Append("/Shares/Send");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 31:
      url.Append("/Shares/Request");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 33:
      url.Append("/Items([ITEMID])/BulkDelete");
@@ -451,9 +451,9 @@ AddHeaderIfValue("type", userListType.GetText());
  /// </summary>
  private void BuildPermissionBody(TextBuffer2 body, PermissionOptionsData permission, bool useCurrentIds) {
   body.Clear();
-  body.AppendFormat("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? itemId.GetText() : permission.b()});
-  body.AppendFormat("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.l() ? "true" : "false", permission.M() ? "true" : "false", permission.I() ? "true" : "false", permission.e() ? "true" : "false", permission.a() ? "true" : "false"});
-  body.AppendFormat(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.n() ? "true" : "false", permission.S() ? "true" : "false"});
+  body.AppendFormat("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.GetText() : permission.GetUserId(), useCurrentIds ? userId.GetText() : permission.GetUserId(), useCurrentIds ? itemId.GetText() : permission.GetItemId()});
+  body.AppendFormat("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.CanUpload() ? "true" : "false", permission.CanDownload() ? "true" : "false", permission.CanView() ? "true" : "false", permission.CanDelete() ? "true" : "false", permission.CanManagePermissions() ? "true" : "false"});
+  body.AppendFormat(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.NotifyOnUpload() ? "true" : "false", permission.NotifyOnDownload() ? "true" : "false"});
   // The message field is sent only while notification is on, even if a message has been set.
   if (notifyOnPermission) {
     body.Append(",\r\n\"Message\":\"");
@@ -469,7 +469,7 @@ AddHeaderIfValue("type", userListType.GetText());
  /// <summary>
  /// Reads or writes a named setting. In the read form the value comes back as "True"/"False" or
  /// text; in the write form the value is stored and an empty string is returned. Unknown names go
- /// to eue when it handles them, then to the base class.
+ /// to authorizer when it handles them, then to the base class.
  /// </summary>
  internal async Task<string> ResolveParameterAsync(CommandRequest request) {
  string result;
@@ -554,15 +554,15 @@ AddHeaderIfValue("type", userListType.GetText());
      result = "";
    }
  }
- else if (eue != null && eue.r(request)) {
-   result = await eue.p(request);
+ else if (authorizer != null && authorizer.r(request)) {
+   result = await authorizer.p(request);
  }
  else if (request.Matches("LogLevel")) {
    if (request.IsQuery()) {
      result = await this.GetBaseValueAsync(request);
    }
    else {
-     await eue.p(request);
+     await authorizer.p(request);
      result = await this.GetBaseValueAsync(request);
    }
  }
@@ -576,10 +576,10 @@ AddHeaderIfValue("type", userListType.GetText());
  }
  internal async Task CommitShareAsync() {
   // The share state is turned to text and stored through the base class.
-  await eue.v(true);
-  ExtraBuffer.Set(eue.M());
+  await authorizer.v(true);
+  ExtraBuffer.Set(authorizer.M());
   ExtraBuffer.UrlDecode();
-  StoreBaseValue(ExtraBuffer.GetText());
+  ApplyAuthorization(ExtraBuffer.GetText());
  }
  internal async Task<string> CopyItemAsync(string sourceItemId, string targetFolderId) {
   pd();
@@ -587,7 +587,7 @@ AddHeaderIfValue("type", userListType.GetText());
   itemId.Set(sourceItemId);
   folderId.Set(targetFolderId);
   await ExecuteCommandAsync(1);
-  return etp.GetText();
+  return answerId.GetText();
  }
  internal async Task<string> CreateFolderAsync(string folderName, string parentId) {
   pd();
@@ -598,7 +598,7 @@ AddHeaderIfValue("type", userListType.GetText());
   etq.Set(folderName);
   itemId.Set(parentId);
   await ExecuteCommandAsync(2);
-  return etp.GetText();
+  return answerId.GetText();
  }
  internal async Task<string> CreateLinkAsync(string ids) {
   pd();
@@ -612,7 +612,7 @@ AddHeaderIfValue("type", userListType.GetText());
   finally {
     itemIds.Clear();
   }
-  return etn.GetText();
+  return linkUri.GetText();
  }
 }
 }

@@ -13,25 +13,25 @@ namespace CloudStorage {
 		{
 			// Each field is read only when the response has that property, so absent properties
 			// leave the record unchanged.
-			if (await t(ItemId, "CreatorFirstName")) Record.x(GetResponseText());
-			if (await t(ItemId, "CreatorLastName")) Record.I(GetResponseText());
-			if (await t(ItemId, "CreationDate")) Record.M(GetResponseText());
-			if (await t(ItemId, "ItemID")) Record.K(GetResponseText());
-			if (await t(ItemId, "DisplayName")) Record.a(GetResponseText());
-			if (await t(ItemId, "Path")) Record.T(GetResponseText());
-			if (await t(ItemId, "ItemType")) Record.S(py(GetResponseText()));
-			if (await t(ItemId, "Size")) Record.n(GetResponseLong());
-			if (await t(ItemId, "ParentID")) Record.p(GetResponseText());
+			if (await t(ItemId, "CreatorFirstName")) Record.SetCreatorFirstName(GetResponseText());
+			if (await t(ItemId, "CreatorLastName")) Record.SetCreatorLastName(GetResponseText());
+			if (await t(ItemId, "CreationDate")) Record.SetCreationDate(GetResponseText());
+			if (await t(ItemId, "ItemID")) Record.SetId(GetResponseText());
+			if (await t(ItemId, "DisplayName")) Record.SetName(GetResponseText());
+			if (await t(ItemId, "Path")) Record.SetPath(GetResponseText());
+			if (await t(ItemId, "ItemType")) Record.SetItemType(py(GetResponseText()));
+			if (await t(ItemId, "Size")) Record.SetSize(GetResponseLong());
+			if (await t(ItemId, "ParentID")) Record.SetParentId(GetResponseText());
 		}
 
 		public async Task LoadContactPropertiesAsync(string ItemId, ContactFieldSink Record)
 		{
-			if (await t(ItemId, "Id")) Record.e(GetResponseText());
-			if (await t(ItemId, "FirstName")) Record.K(GetResponseText());
-			if (await t(ItemId, "LastName")) Record.H(GetResponseText());
-			if (await t(ItemId, "Company")) Record.v(GetResponseText());
-			if (await t(ItemId, "Email")) Record.p(GetResponseText());
-			if (await t(ItemId, "CreatedDate")) Record.r(GetResponseText());
+			if (await t(ItemId, "Id")) Record.SetId(GetResponseText());
+			if (await t(ItemId, "FirstName")) Record.SetFirstName(GetResponseText());
+			if (await t(ItemId, "LastName")) Record.SetLastName(GetResponseText());
+			if (await t(ItemId, "Company")) Record.SetCompany(GetResponseText());
+			if (await t(ItemId, "Email")) Record.SetEmail(GetResponseText());
+			if (await t(ItemId, "CreatedDate")) Record.SetCreationDate(GetResponseText());
 		}
 		
 		#endregion Methods 
@@ -44,11 +44,11 @@ namespace CloudStorage {
 			TextBuffer2 pathBuilder;
 			int index;
  
-			esu.Clear();
+			links.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -66,11 +66,11 @@ namespace CloudStorage {
 			int index;
 			TextBuffer2 pathBuilder;
 
-			est.Clear();
+			items.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -93,18 +93,18 @@ namespace CloudStorage {
 			int resultCount;
 			TextBuffer2 pathBuilder;
 
-			est.Clear();
+			items.Clear();
 			pathBuilder = new TextBuffer2();
 
 			// this is the number of items in the result page
 			SelectPath("/json/Results");
-			resultCount = C();
+			resultCount = GetChildCount();
 
 			// advance the search offset while partial results remain, otherwise reset it
 			SelectPath("/json/PartialResults");
 			// While partial results remain, the skip grows by the page size, e.g. 50 then 100;
 			// otherwise the next search starts from zero.
-			if (v())
+			if (IsSelectedTrue())
 			{
 				searchSkip = searchSkip + resultCount;
 			}
@@ -130,11 +130,11 @@ namespace CloudStorage {
 			TextBuffer2 pathBuilder;
 			int index;
 
-			esw.Clear();
+			userList.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -155,7 +155,7 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -187,14 +187,14 @@ namespace CloudStorage {
 				// prepare the temporary file unless a transfer is being resumed
 				if (!hasPendingData)
 				{
-					GenerateTempPath(jx);
+					GenerateTempPath(encryptedPath);
 
-					await ProcessFileAsync(jx.GetText(), true, bodyBuffer, UploadStream);
+					await ProcessFileAsync(encryptedPath.GetText(), true, bodyBuffer, UploadStream);
 				}
 				flushed = true;
 
 				// use the size of the temporary file
-				fileSize = GetFileSize(jx.GetText());
+				fileSize = GetFileSize(encryptedPath.GetText());
 			}
 
 			ClearLogs();
@@ -213,8 +213,8 @@ namespace CloudStorage {
 					// The whole-file hash is computed once and kept across resumed calls until it
 					// is cleared at the end.
 					if (fileHash.Length() == 0)
-						L(null, jx.GetText(), fileHash);
-					await TransferFileAsync(fileSize, bodyBuffer, jx.GetText());
+						L(null, encryptedPath.GetText(), fileHash);
+					await TransferFileAsync(fileSize, bodyBuffer, encryptedPath.GetText());
 				}
 				else
 				{
@@ -233,15 +233,15 @@ namespace CloudStorage {
 			{
 				// The temporary file is removed only after the transfer finished without throwing;
 				// an exception leaves it for a resume.
-				DeleteFileQuietly(jx.GetText());
-				jx.Clear();
+				DeleteFileQuietly(encryptedPath.GetText());
+				encryptedPath.Clear();
 			}
 
 			ResetRequestState();
 
 			// Per-upload state is reset so the next upload starts with empty hashes, size zero and
 			// no finished flag.
-			eth.Reset();
+			chunk.Reset();
 			chunkHash.Clear();
 			fileHash.Clear();
 
@@ -263,7 +263,7 @@ namespace CloudStorage {
 				uploadFinished = true;
 			}
 			L(Chunk, "", chunkHash);
-			eth.Load(Chunk.GetBytes());
+			chunk.Load(Chunk.GetBytes());
 			await ExecuteCommandAsync(8);
 			// The offset only advances after the send returns, so a failed send leaves StartByte
 			// at the start of the same chunk.

@@ -3,41 +3,41 @@ using System.Threading.Tasks;
 namespace CloudStorage {
   /// <summary>
   /// ItemSyncClient's other half: the second names under which its other files reach its fields and
-  /// methods. Lists: est the items (shareItems), esu the share links (entityList), esw the users (noteList), esv
-  /// the permissions (linkList); etp the id an answer gives (tempPath), etn the new link's URI (uploadId), eue the
-  /// OAuth state, ics the scratch text (ExtraBuffer), eth the chunk being sent (checksumBuffer), jx the encrypted
-  /// copy's path (resolvedPath); the user fields of UpdateUser (y/firstName, etl/lastName, V/company) and the new
-  /// folder's name (etq/folderName) are folderId2, emailAddress2, sessionToken and label. Each command's answer is
+  /// methods. Lists: items (shareItems), links the share links (shareLinks), userList the users (users), esv
+  /// the permissions (permissionList); answerId the id an answer gives (responseId), linkUri the new link's URI (newLinkUri), authorizer the
+  /// OAuth state, ics the scratch text (ExtraBuffer), chunk the chunk being sent (chunkData), encryptedPath the encrypted
+  /// copy's path (encryptedCopyPath); the user fields of UpdateUser (y/firstName, etl/lastName, V/company) and the new
+  /// folder's name (etq/folderName) are userFirstName, userLastName, userCompany and newFolderName. Each command's answer is
   /// read by the list readers below (pW/pI items, m links, pU users, pA permissions).
   /// </summary>
   internal partial class ItemSyncClient {
     private int permissionIndex;
 
-    private ObjectList2 est { get { return shareItems; } }
-    private ObjectList2 esu { get { return entityList; } }
-    private ObjectList2 esw { get { return noteList; } }
-    private ObjectList2 esv { get { return linkList; } }
-    private ObjectList2 permissions { get { return linkList; } }
+    private ObjectList2 items { get { return shareItems; } }
+    private ObjectList2 links { get { return shareLinks; } }
+    private ObjectList2 userList { get { return users; } }
+    private ObjectList2 esv { get { return permissionList; } }
+    private ObjectList2 permissions { get { return permissionList; } }
     private int ety { get { return permissionIndex; } set { permissionIndex = value; } }
-    private TextBuffer2 etp { get { return tempPath; } }
-    private TextBuffer2 etn { get { return uploadId; } }
-    private TextBuffer2 etq { get { return label; } }
-    private TextBuffer2 folderName { get { return label; } }
-    private new TextBuffer2 y { get { return folderId2; } }
-    private TextBuffer2 firstName { get { return folderId2; } }
-    private TextBuffer2 etl { get { return emailAddress2; } }
-    private TextBuffer2 lastName { get { return emailAddress2; } }
-    private new TextBuffer2 V { get { return sessionToken; } }
-    private TextBuffer2 company { get { return sessionToken; } }
-    private TextBuffer2 jx { get { return resolvedPath; } }
+    private TextBuffer2 answerId { get { return responseId; } }
+    private TextBuffer2 linkUri { get { return newLinkUri; } }
+    private TextBuffer2 etq { get { return newFolderName; } }
+    private TextBuffer2 folderName { get { return newFolderName; } }
+    private new TextBuffer2 y { get { return userFirstName; } }
+    private TextBuffer2 firstName { get { return userFirstName; } }
+    private TextBuffer2 etl { get { return userLastName; } }
+    private TextBuffer2 lastName { get { return userLastName; } }
+    private new TextBuffer2 V { get { return userCompany; } }
+    private TextBuffer2 company { get { return userCompany; } }
+    private TextBuffer2 encryptedPath { get { return encryptedCopyPath; } }
     private TextBuffer2 ics { get { return ExtraBuffer; } }
-    private ByteBuffer2 eth { get { return checksumBuffer; } }
+    private ByteBuffer2 chunk { get { return chunkData; } }
     private ByteBuffer2 uploadData { get { return bodyBuffer; } }
-    private OAuthAuthorizer eue { get { return oauthHelper; } }
+    private OAuthAuthorizer authorizer { get { return oauthHelper; } }
     private ContactFieldSink contact { get { return requestOptions; } }
-    private PermissionOptionsData newPermission { get { return sessionInfo; } }
+    private PermissionOptionsData newPermission { get { return createPermissionOptions; } }
     /// <summary>A resumable (chunked) upload is sent as a streamed one.</summary>
-    private bool ick { get { return AutoCloseFlag; } }
+    private bool streamedUpload { get { return AutoCloseFlag; } }
     private TextBuffer2 localFile { get { return new TextBuffer2(GetLocalFile()); } }
 
     private void pd() { EnsureSubdomainSet(); }
@@ -46,29 +46,29 @@ namespace CloudStorage {
     private void jy(string value, string message) { CheckNotEmpty(value, message); }
     private void Y(string id, int kind) { ValidateItemId(id, kind); }
     private ItemDetailWriter FindItem(string id) { return FindShareItem(id); }
-    private LinkOptionsData FindLink(string id) { return FindEntity(id); }
+    private LinkOptionsData FindLink(string id) { return FindShareLink(id); }
     private int py(string type) { return ParseItemType(type); }
     private string pB() { return GetTransferMode(); }
     private void L(ByteBuffer2 data, string file, TextBuffer2 hash) { ComputeMd5(data, file, hash); }
     /// <summary>SearchPageSize.</summary>
-    private int g() { return GetChunkSize(); }
-    private new void U(int value) { SetChunkSize(value); }
+    private int g() { return GetSearchPageSize(); }
+    private new void U(int value) { SetSearchPageSize(value); }
     private new void U(bool decrypt, long contentLength, bool startProgress) { BeginTransferCore(decrypt, contentLength, startProgress); }
     private Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
     private void ce(TextBuffer2 body) { ReadBodyText(body); }
     private Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }
-    private Task ExecuteCommandAsync(int operation) { return ProcessResponseAsync(operation); }
+    private Task ExecuteCommandAsync(int operation) { return RunCommandAsync(operation); }
     private Task pe() { return RunSyncAsync(); }
-    private Task SendBodyAsync(string path, string name, TextBuffer2 output) { return ReadCombinedAsync(path, name, output); }
+    private Task ReadJoinedPathAsync(string path, string name, TextBuffer2 output) { return ReadCombinedAsync(path, name, output); }
     /// <summary>True when the answer has a value at path followed by name.</summary>
     private Task<bool> t(string path, string name) { return TryReadAsync(path + name); }
 
     // The fields of one entry of an answer.
     private Task J(string path, ItemDetailWriter item) { return PrepareItemAsync(path, item); }
     private Task i(string path, ItemDetailWriter item) { return LoadItemPropertiesAsync(path, item); }
-    private Task n(string path, LinkOptionsData link) { return SaveEntityAsync(path, link); }
+    private Task n(string path, LinkOptionsData link) { return LoadLinkPropertiesAsync(path, link); }
     private Task f(string path, ContactFieldSink user) { return LoadContactPropertiesAsync(path, user); }
-    private Task a(string path, PermissionOptionsData permission) { return SaveSessionAsync(path, permission); }
+    private Task a(string path, PermissionOptionsData permission) { return LoadPermissionPropertiesAsync(path, permission); }
 
     // The entries of an answer, one reader a kind: each adds its entry to its list and raises its event.
     private Task pW(string path) { return AddItemAsync(path); }
@@ -77,7 +77,7 @@ namespace CloudStorage {
     private Task m(string path, bool notify) { return AddLinkAsync(path, notify); }
     private Task ProcessLinkAsync(string path, bool notify) { return AddLinkAsync(path, notify); }
     private Task pU(string path) { return AddUserAsync(path); }
-    private Task ProcessNotesAsync(string path) { return AddUserAsync(path); }
+    private Task ProcessUsersAsync(string path) { return AddUserAsync(path); }
     private Task pA(string path) { return AddPermissionAsync(path); }
     private Task ProcessEntitiesAsync(string path) { return AddPermissionAsync(path); }
 
@@ -92,7 +92,7 @@ namespace CloudStorage {
     private TextDecoder textEncoder { get { return awn; } }
     private JsonTextWriter jsonWriter { get { return RequestJson; } }
     private readonly JsonErrorReader jsonReader = new JsonErrorReader();
-    private void SetRequestBody(byte[] body) { LF(body); }
+    private void SetRequestBody(byte[] body) { SetPostData(body); }
     private void SetCustomMethod(string method) { iC(method); }
     private void ReadResponseBody(TextBuffer2 body) { ReadBodyText(body); }
     private string GetResponseContentType() { return GetHeaderValue("Content-Type"); }
@@ -110,8 +110,8 @@ namespace CloudStorage {
 
     /// <summary>Selects the answer's value at key; false when the answer has none.</summary>
     private Task<bool> TryReadAsync(string key) {
-      if (!ResponseJson.cU(key)) return Task.FromResult(false);
-      ResponseJson.cY(key);
+      if (!ResponseJson.HasXPath(key)) return Task.FromResult(false);
+      ResponseJson.SelectXPath(key);
       return Task.FromResult(true);
     }
 
@@ -124,7 +124,7 @@ namespace CloudStorage {
       }
       if (UploadStream == null) return false;
       System.IO.MemoryStream copy = new System.IO.MemoryStream();
-      await ((System.IO.Stream)UploadStream).CopyToAsync(copy);
+      await UploadStream.CopyToAsync(copy);
       bodyBuffer.Load(copy.ToArray());
       return true;
     }
@@ -135,10 +135,10 @@ namespace CloudStorage {
       private string input = "";
       private bool selected;
       public void SetInput(string text) { input = text ?? ""; }
-      public Task ParseAsync() { return reader.cM(input); }
+      public Task ParseAsync() { return reader.ParseAsync(input); }
       public void SetXPath(string path) {
-        selected = reader.cU(path);
-        if (selected) reader.cY(path);
+        selected = reader.HasXPath(path);
+        if (selected) reader.SelectXPath(path);
       }
       public string GetXText() { return selected ? reader.GetXText() : ""; }
     }
@@ -201,7 +201,7 @@ namespace CloudStorage {
   internal static class ShareFileRequests {
     /// <summary>Appends a number as text.</summary>
     public static void l(this ByteBuffer2 buffer, long number) { buffer.Append(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
-    public static byte[] Encode(this TextDecoder charset, string text) { return charset.o(text); }
+    public static byte[] Encode(this TextDecoder charset, string text) { return charset.Encode(text); }
     public static Task BeginObjectAsync(this JsonTextWriter writer) {
       writer.StartObject(null);
       return Task.FromResult(0);

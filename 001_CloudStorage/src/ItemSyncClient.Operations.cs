@@ -74,7 +74,7 @@ namespace CloudStorage {
 			await a(bodyBuffer, false);
 			// The response text is passed on through a fresh buffer only when this check passes;
 			// otherwise nothing beyond the body read is done.
-			if (((ClientBase)this).S())
+			if (this.IsResponseTrue())
 			{
 				TextBuffer2 buffer = new TextBuffer2();
 				ce(buffer);
@@ -111,21 +111,21 @@ namespace CloudStorage {
 			await ExecuteCommandAsync(22);
 		}
 
-		private async Task UpdateUserAsync(string userId, string name, string email, string company, string title)
+		private async Task UpdateUserAsync(string userId, string givenName, string familyName, string userEmail, string companyName)
 		{
 			pd();
 			jy(userId, "User id must be set before calling this method.");
 			this.userId.Set(userId);
-			y.Set(name);
-			etl.Set(email);
-			emailAddress.Set(company);
-			V.Set(title);
+			y.Set(givenName);
+			etl.Set(familyName);
+			emailAddress.Set(userEmail);
+			V.Set(companyName);
 			await ExecuteCommandAsync(18);
 		}
 
 		private async Task<string> CreateFileAsync(string fileName, string parentId)
 		{
-			// Starts as an empty string, but is overwritten by the value read from etp after pe()
+			// Starts as an empty string, but is overwritten by the value read from answerId after pe()
 			// completes.
 			string item_id = "";
 			pd();
@@ -134,7 +134,7 @@ namespace CloudStorage {
 			this.fileName.Set(fileName);
 			itemId.Set(parentId);
 			await pe();
-			item_id = etp.GetText();
+			item_id = answerId.GetText();
 			return item_id;
 		}
 
@@ -142,25 +142,25 @@ namespace CloudStorage {
 		{
 			ItemDetailWriter item = new ItemDetailWriter();
 			await J(itemId, item);
-			est.Add(item);
-			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+			items.Add(item);
+			FireItemList(item.GetId(), item.W(), item.U(), item.GetPath(), item.GetCreatorFirstName(), item.GetItemType(), item.GetCreatorLastName(), item.GetCreationDate(), item.H(), item.C(), item.GetSize());
 		}
 
 		private async Task AddLinkAsync(string linkId, bool notify)
 		{
 			LinkOptionsData link = new LinkOptionsData();
 			await n(linkId, link);
-			esu.Add(link);
+			links.Add(link);
 			// The link is always added to the list; the event fires only when notify is true.
-			if (notify) FireLinkList(link.J(), link.S(), link.x(), link.p(), link.q(), link.r(), link.n(), link.K(), link.v(), link.Y(), link.o());
+			if (notify) FireLinkList(link.GetId(), link.S(), link.GetUri(), link.GetShareType(), link.q(), link.r(), link.GetCreationDate(), link.K(), link.v(), link.GetTotalDownloads(), link.o());
 		}
 
 		private async Task AddUserAsync(string userId)
 		{
 			ContactFieldSink user = new ContactFieldSink();
 			await f(userId, user);
-			esw.Add(user);
-			FireUserList(user.Y(), user.S(), user.J(), user.e(), user.o(), user.b());
+			userList.Add(user);
+			FireUserList(user.GetId(), user.S(), user.J(), user.e(), user.o(), user.GetCreationDate());
 		}
 
 		private async Task AddPermissionAsync(string permissionId)
@@ -168,15 +168,15 @@ namespace CloudStorage {
 			PermissionOptionsData permission = new PermissionOptionsData();
 			await a(permissionId, permission);
 			esv.Add(permission);
-			FirePermissionList(permission.b(), permission.r(), permission.e(), permission.M(), permission.a(), permission.l(), permission.I(), permission.J(), permission.S(), permission.n());
+			FirePermissionList(permission.GetItemId(), permission.GetUserId(), permission.CanDelete(), permission.CanDownload(), permission.CanManagePermissions(), permission.CanUpload(), permission.CanView(), permission.IsOwner(), permission.NotifyOnDownload(), permission.NotifyOnUpload());
 		}
 
 		private async Task FetchItemAsync(string itemId)
 		{
 			ItemDetailWriter item = new ItemDetailWriter();
 			await i(itemId, item);
-			est.Add(item);
-			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+			items.Add(item);
+			FireItemList(item.GetId(), item.W(), item.U(), item.GetPath(), item.GetCreatorFirstName(), item.GetItemType(), item.GetCreatorLastName(), item.GetCreationDate(), item.H(), item.C(), item.GetSize());
 		}
 		#endregion
 	}

@@ -11,17 +11,17 @@ namespace CloudStorage
 		/// Sends the request, then reads this operation's reply; operation numbers without a case
 		/// only send.
 		/// </summary>
-		public async Task ProcessResponseAsync(int operation) {
+		public async Task RunCommandAsync(int operation) {
 			TextBuffer2 urlBuffer=new TextBuffer2();
 			TextBuffer2 methodBuffer=new TextBuffer2();
-			// Runs only while baseUrl.W() is 0, and v(false) is awaited first when I() is false.
-			if (oauthHelper.x() && baseUrl.Length()==0) {
+			// Runs only while authorizationText.Length() is 0, and v(false) is awaited first when I() is false.
+			if (oauthHelper.x() && authorizationText.Length()==0) {
 				if (!oauthHelper.I()) {
 					await oauthHelper.v(false);
 				}
 				ics.Set(oauthHelper.M());
 				ics.UrlDecode();
-				StoreBaseValue(ics.GetText());
+				ApplyAuthorization(ics.GetText());
 			}
 			ResetBuffersForStatus(operation);
 			BuildUrl(operation,urlBuffer);
@@ -31,10 +31,10 @@ namespace CloudStorage
 			int op=operation;
 			switch (op) {
 				case 1:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 2:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 5:
 					// Each list is cleared before parsing so entries from an earlier reply never
@@ -47,21 +47,21 @@ namespace CloudStorage
 					break;
 				case 7:
 					await ReadToBufferAsync("/json/ChunkUri",fallbackItemId);
-					// With ick set, the same ChunkUri is also stored in primaryItemId.
-					if (ick) {
-						await ReadToBufferAsync("/json/ChunkUri",primaryItemId);
+					// With streamedUpload set, the same ChunkUri is also stored in resumeUrl.
+					if (streamedUpload) {
+						await ReadToBufferAsync("/json/ChunkUri",resumeUrl);
 					}
 					break;
 				case 8:
-					await ReadToBufferAsync("/json/value/[1]/id",tempPath);
+					await ReadToBufferAsync("/json/value/[1]/id",responseId);
 					break;
 				case 10: case 29: case 30: case 31:
-					entityList.Clear(); 
+					shareLinks.Clear(); 
 					await ProcessLinkAsync("/json/",false);
-					await ReadToBufferAsync("/json/Uri",uploadId);
+					await ReadToBufferAsync("/json/Uri",newLinkUri);
 					break;
 				case 13:
-					entityList.Clear(); 
+					shareLinks.Clear(); 
 					await ProcessLinkAsync("/json/",true);
 					break;
 				case 14:
@@ -71,17 +71,17 @@ namespace CloudStorage
 					await ReadTokenAsync("/json/");
 					break;
 				case 16:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 19:
-					noteList.Clear();  
-					await ProcessNotesAsync("/json/");
+					users.Clear();  
+					await ProcessUsersAsync("/json/");
 					break;
 				case 20:
 					await ExchangeCodeAsync("/json/");
 					break;
 				case 23:
-					linkList.Clear();  
+					permissionList.Clear();  
 					await ProcessEntitiesAsync("/json/");
 					break;
 				case 24:

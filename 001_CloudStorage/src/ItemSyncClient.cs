@@ -4,16 +4,16 @@ namespace CloudStorage
 {
 	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
 	{
-		private LinkOptionsData shareSettings;
-		private PermissionOptionsData sessionInfo;
+		private LinkOptionsData createLinkOptions;
+		private PermissionOptionsData createPermissionOptions;
 		private bool notifyOnPermission;
 		private bool deletePermanently;
 		private bool deleteUserCompletely;
 		private ObjectList2 extraParams;
 		private ObjectList2 shareItems;
-		private ObjectList2 entityList;
-		private ObjectList2 linkList;
-		private ObjectList2 noteList;
+		private ObjectList2 shareLinks;
+		private ObjectList2 permissionList;
+		private ObjectList2 users;
 		private long totalBytes;
 		private bool forceSync;
 		private bool uploadFinished;
@@ -29,25 +29,25 @@ namespace CloudStorage
 		private TextBuffer2 permissionMessage;
 		private ByteBuffer2 bodyBuffer;
 		private TextBuffer2 userListType;
-		private TextBuffer2 primaryItemId;
+		private TextBuffer2 resumeUrl;
 		private TextBuffer2 subdomain;
 		private ByteBuffer2 shareBody;
-		private ByteBuffer2 checksumBuffer;
-		private TextBuffer2 baseUrl;
+		private ByteBuffer2 chunkData;
+		private TextBuffer2 authorizationText;
 		private TextBuffer2 fallbackItemId;
-		private TextBuffer2 folderId2;
+		private TextBuffer2 userFirstName;
 		private TextBuffer2 emailAddress;
 		private TextBuffer2 subject;
 		private TextBuffer2 messageBody;
-		private TextBuffer2 sessionToken;
+		private TextBuffer2 userCompany;
 		private TextBuffer2 itemId;
 		private TextBuffer2 folderId;
-		private TextBuffer2 emailAddress2;
+		private TextBuffer2 userLastName;
 		private TextBuffer2 linkId;
-		private TextBuffer2 uploadId;
+		private TextBuffer2 newLinkUri;
 		private TextBuffer2 userId;
-		private TextBuffer2 tempPath;
-		private TextBuffer2 resolvedPath;
+		private TextBuffer2 responseId;
+		private TextBuffer2 encryptedCopyPath;
 		private TextBuffer2 fileName;
 		private TextBuffer2 chunkHash;
 		private TextBuffer2 fileHash;
@@ -55,7 +55,7 @@ namespace CloudStorage
 		private TextBuffer2 itemPath;
 		private TextBuffer2 searchQuery;
 		private TextBuffer2 customPath;
-		private TextBuffer2 label;
+		private TextBuffer2 newFolderName;
 		private StringList2 itemIds;
 		private StringList2 emails;
 		private ContactFieldSink requestOptions;
@@ -63,35 +63,35 @@ namespace CloudStorage
 		public ItemSyncClient(object aa, object ab)
 			: base(aa, ab)
 		{
-			shareSettings = new LinkOptionsData();
-			sessionInfo = new PermissionOptionsData();
+			createLinkOptions = new LinkOptionsData();
+			createPermissionOptions = new PermissionOptionsData();
 			extraParams = new ObjectList2();
 			shareItems = new ObjectList2();
-			entityList = new ObjectList2();
-			linkList = new ObjectList2();
-			noteList = new ObjectList2();
+			shareLinks = new ObjectList2();
+			permissionList = new ObjectList2();
+			users = new ObjectList2();
 			permissionMessage = new TextBuffer2();
 			bodyBuffer = new ByteBuffer2();
 			userListType = new TextBuffer2();
-			primaryItemId = new TextBuffer2();
+			resumeUrl = new TextBuffer2();
 			subdomain = new TextBuffer2();
 			shareBody = new ByteBuffer2();
-			checksumBuffer = new ByteBuffer2();
-			baseUrl = new TextBuffer2();
+			chunkData = new ByteBuffer2();
+			authorizationText = new TextBuffer2();
 			fallbackItemId = new TextBuffer2();
-			folderId2 = new TextBuffer2();
+			userFirstName = new TextBuffer2();
 			emailAddress = new TextBuffer2();
 			subject = new TextBuffer2();
 			messageBody = new TextBuffer2();
-			sessionToken = new TextBuffer2();
+			userCompany = new TextBuffer2();
 			itemId = new TextBuffer2();
 			folderId = new TextBuffer2();
-			emailAddress2 = new TextBuffer2();
+			userLastName = new TextBuffer2();
 			linkId = new TextBuffer2();
-			uploadId = new TextBuffer2();
+			newLinkUri = new TextBuffer2();
 			userId = new TextBuffer2();
-			tempPath = new TextBuffer2();
-			resolvedPath = new TextBuffer2();
+			responseId = new TextBuffer2();
+			encryptedCopyPath = new TextBuffer2();
 			fileName = new TextBuffer2();
 			chunkHash = new TextBuffer2();
 			fileHash = new TextBuffer2();
@@ -99,7 +99,7 @@ namespace CloudStorage
 			itemPath = new TextBuffer2();
 			searchQuery = new TextBuffer2();
 			customPath = new TextBuffer2();
-			label = new TextBuffer2();
+			newFolderName = new TextBuffer2();
 			itemIds = new StringList2();
 			emails = new StringList2();
 			requestOptions = new ContactFieldSink();
@@ -130,66 +130,66 @@ namespace CloudStorage
 			searchSkip = 0;
 			maxResults = -1;
 			fileSize = 0L;
-			iS(1);
-			this.LX("application/json");
-			shareSettings.C();
+			SetRedirectLimit(1);
+			this.SetRequestContentType("application/json");
+			createLinkOptions.Clear();
 			permissionMessage.Clear();
-			sessionInfo.v();
-			requestOptions.C();
+			createPermissionOptions.Clear();
+			requestOptions.Clear();
 			subdomain.Clear();
 			shareItems.Clear();
-			entityList.Clear();
+			shareLinks.Clear();
 			userListType.Clear();
-			linkList.Clear();
-			primaryItemId.Clear();
-			noteList.Clear();
-			folderId2.Clear();
+			permissionList.Clear();
+			resumeUrl.Clear();
+			users.Clear();
+			userFirstName.Clear();
 			emailAddress.Clear();
 			subject.Clear();
 			this.messageBody.Clear();
-			sessionToken.Clear();
+			userCompany.Clear();
 			itemId.Clear();
 			folderId.Clear();
-			emailAddress2.Clear();
+			userLastName.Clear();
 			linkId.Clear();
-			uploadId.Clear();
+			newLinkUri.Clear();
 			userId.Clear();
-			tempPath.Clear();
+			responseId.Clear();
 			fallbackItemId.Clear();
-			resolvedPath.Clear();
+			encryptedCopyPath.Clear();
 			fileName.Clear();
 			shareBody.Reset();
 			bodyBuffer.Reset();
-			checksumBuffer.Reset();
+			chunkData.Reset();
 			chunkHash.Clear();
 			this.fileHash.Clear();
 			this.customMethod.Clear();
 			itemPath.Clear();
 			searchQuery.Clear();
 			customPath.Clear();
-			label.Clear();
-			baseUrl.Clear();
+			newFolderName.Clear();
+			authorizationText.Clear();
 			// The authorize endpoint is set again here, so a reset restores the same endpoint the
 			// constructor set.
 			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
 			itemIds.Clear();
 			emails.Clear();
 		}
-		public LinkOptionsData GetAccountInfo()
+		public LinkOptionsData GetCreateLinkOptions()
 		{
-			return shareSettings;
+			return createLinkOptions;
 		}
-		public void SetAccountInfo(LinkOptionsData aa)
+		public void SetCreateLinkOptions(LinkOptionsData aa)
 		{
-			shareSettings = aa;
+			createLinkOptions = aa;
 		}
-		public PermissionOptionsData GetSessionInfo()
+		public PermissionOptionsData GetCreatePermissionOptions()
 		{
-			return sessionInfo;
+			return createPermissionOptions;
 		}
-		public void SetSessionInfo(PermissionOptionsData aa)
+		public void SetCreatePermissionOptions(PermissionOptionsData aa)
 		{
-			sessionInfo = aa;
+			createPermissionOptions = aa;
 		}
 		public string GetAccountSubdomain()
 		{
@@ -199,64 +199,64 @@ namespace CloudStorage
 		{
 			subdomain.Set(aa);
 		}
-		public void SetBaseUrl(string aa)
+		public void SetAuthorizationText(string aa)
 		{
-			// GB receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
+			// SetAuthorizationValue receives the buffer after T() has run, not the raw argument. GetAuthorizationText returns
 			// that same processed value.
-			baseUrl.Set(aa);
-			baseUrl.UrlDecode();
-			GB(baseUrl.GetText());
+			authorizationText.Set(aa);
+			authorizationText.UrlDecode();
+			SetAuthorizationValue(authorizationText.GetText());
 		}
-		public string GetBaseUrl()
+		public string GetAuthorizationText()
 		{
-			return baseUrl.GetText();
+			return authorizationText.GetText();
 		}
-		public ObjectList2 GetShareItems()
+		public ObjectList2 GetItems()
 		{
 			return shareItems;
 		}
-		public ObjectList2 GetEntityList()
+		public ObjectList2 GetLinks()
 		{
-			return entityList;
+			return shareLinks;
 		}
-		public ObjectList2 GetLinkList()
+		public ObjectList2 GetPermissions()
 		{
-			return linkList;
+			return permissionList;
 		}
-		public ObjectList2 GetNoteList()
+		public ObjectList2 GetUsers()
 		{
-			return noteList;
+			return users;
 		}
 		/// <summary>
 		/// This list is never cleared by ResetState, so its contents survive a reset.
 		/// </summary>
-		public ObjectList2 GetItemList()
+		public ObjectList2 GetQueryParams()
 		{
 			return extraParams;
 		}
-		public string GetAuthorizeUrl()
+		public string GetResumeUrl()
 		{
-			// The value is held in primaryItemId, which status 7 and ResetState both clear.
-			return primaryItemId.GetText();
+			// The value is held in resumeUrl, which status 7 and ResetState both clear.
+			return resumeUrl.GetText();
 		}
-		public void SetAuthorizeUrl(string aa)
+		public void SetResumeUrl(string aa)
 		{
-			primaryItemId.Set(aa);
+			resumeUrl.Set(aa);
 		}
-		public int GetRetryCount()
+		public int GetSearchSkip()
 		{
 			// Backed by searchSkip, which ResetState sets back to 0.
 			return searchSkip;
 		}
-		public void SetRetryCount(int aa)
+		public void SetSearchSkip(int aa)
 		{
 			searchSkip = aa;
 		}
-		public int GetChunkSize()
+		public int GetSearchPageSize()
 		{
 			return maxResults;
 		}
-		public void SetChunkSize(int aa)
+		public void SetSearchPageSize(int aa)
 		{
 			// -1 is the only value below 1 that is accepted, and it is also the value ResetState
 			// restores. So 0 or -5 throws error 202, while -1 and 1 are both stored.
@@ -264,15 +264,15 @@ namespace CloudStorage
 				throw new ApiException(202, "Invalid values.");
 			maxResults = aa;
 		}
-		public byte[] GetUploadBuffer()
+		public byte[] GetItemData()
 		{
 			return bodyBuffer.GetBytes();
 		}
-		public void SetUploadBuffer(byte[] aa)
+		public void SetItemData(byte[] aa)
 		{
 			bodyBuffer.Load(aa);
 		}
-		public OAuthConfig GetConnectionInfo()
+		public OAuthConfig GetOAuth()
 		{
 			return oauthHelper.H();
 		}
@@ -291,7 +291,7 @@ namespace CloudStorage
 				}
 				break;
 			case 12:
-				if (FindEntity(aa) != null)
+				if (FindShareLink(aa) != null)
 				{
 					return;
 				}
@@ -317,23 +317,23 @@ namespace CloudStorage
 			for (int ad = 0; ad < shareItems.Count; ad++)
 			{
 				ItemDetailWriter af = (ItemDetailWriter)shareItems[ad];
-				if (base.CompareNames(aa, af.r()) == 0)
+				if (base.CompareNames(aa, af.GetId()) == 0)
 				{
 					return af;
 				}
 			}
 			return null;
 		}
-		private LinkOptionsData FindEntity(string aa)
+		private LinkOptionsData FindShareLink(string aa)
 		{
 			if (GetLength(aa) == 0)
 			{
 				return null;
 			}
-			for (int ad = 0; ad < entityList.Count; ad++)
+			for (int ad = 0; ad < shareLinks.Count; ad++)
 			{
-				LinkOptionsData af = (LinkOptionsData)entityList[ad];
-				if (base.CompareNames(aa, af.J()) == 0)
+				LinkOptionsData af = (LinkOptionsData)shareLinks[ad];
+				if (base.CompareNames(aa, af.GetId()) == 0)
 				{
 					return af;
 				}
@@ -362,11 +362,11 @@ namespace CloudStorage
 			case 2:
 			case 8:
 			case 16:
-				tempPath.Clear();
+				responseId.Clear();
 				return;
 			case 7:
 				fallbackItemId.Clear();
-				primaryItemId.Clear();
+				resumeUrl.Clear();
 				return;
 			case 9:
 				bodyBuffer.Reset();
@@ -375,7 +375,7 @@ namespace CloudStorage
 			case 29:
 			case 30:
 			case 31:
-				uploadId.Clear();
+				newLinkUri.Clear();
 				return;
 			case 28:
 				totalBytes = 0L;
@@ -452,7 +452,7 @@ namespace CloudStorage
 		}
 		private string GetTransferMode()
 		{
-			if (ick)
+			if (streamedUpload)
 			{
 				return "streamed";
 			}

@@ -9,7 +9,7 @@ namespace CloudStorage {
     /// </summary>
     internal async System.Threading.Tasks.Task LockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
-      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
+      long deadline = MonotonicClock.NowMilliseconds() + 2000;
       string lockError = null;
       // Each pass is followed by an awaited pause, so other work can run while the lock is
       // contended.
@@ -18,7 +18,7 @@ namespace CloudStorage {
         if (!lockFile.Y()) {
           try {
             if (lockFile.x()) {
-              iT("Locked file '" + filePath + "' successfully.");
+              WriteInfo("Locked file '" + filePath + "' successfully.");
               return;
             }
             // Only the first failure reason is kept, so the final exception reports the earliest
@@ -37,7 +37,7 @@ namespace CloudStorage {
           } catch (Exception) {
           }
         }
-        await k();
+        await HandleNextEventAsync();
       }
       // The generic "already locked" message is used only when no create attempt failed with its
       // own reason.
@@ -54,7 +54,7 @@ namespace CloudStorage {
     internal async System.Threading.Tasks.Task UnlockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
       string unlockError = null;
-      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
+      long deadline = MonotonicClock.NowMilliseconds() + 2000;
       while (MonotonicClock.NowMilliseconds() < deadline) {
         FileInfo lockFile = new FileInfo(lockFilePath);
         if (!lockFile.Y()) {
@@ -62,7 +62,7 @@ namespace CloudStorage {
         }
         try {
           if (lockFile.M()) {
-            iT("Unlocked file '" + filePath + "' successfully.");
+            WriteInfo("Unlocked file '" + filePath + "' successfully.");
             return;
           }
         } catch (Exception caughtError) {
@@ -70,7 +70,7 @@ namespace CloudStorage {
             unlockError = ApiException.ErrorMessage(caughtError);
           }
         }
-        await k();
+        await HandleNextEventAsync();
       }
       if (unlockError == null) {
         unlockError = "Unlocking file '" + filePath + "' failed.";
@@ -84,41 +84,41 @@ namespace CloudStorage {
     /// </summary>
     internal async System.Threading.Tasks.Task LoadTokenFieldsAsync(string[] tokens, string[] refreshTokens, long[] timestamps, long[] expiresIn) {
       // An empty cache triggers a load first, so the lookup below sees the stored entries.
-      if (hfc.Count == 0) {
+      if (cachedTokenKeys.Count == 0) {
         await fS();
       }
-      // hfd holds four strings per key in hfc: access token, refresh token, timestamp, expires-in.
-      // Key index 2 maps to hfd[8..11].
-      int index = hfc.IndexOf(fY());
+      // cachedTokenValues holds four strings per key in cachedTokenKeys: access token, refresh token, timestamp, expires-in.
+      // Key index 2 maps to cachedTokenValues[8..11].
+      int index = cachedTokenKeys.IndexOf(ClientKey());
       if (index >= 0) {
-        tokens[0] = hfd[index * 4];
-        refreshTokens[0] = hfd[index * 4 + 1];
+        tokens[0] = cachedTokenValues[index * 4];
+        refreshTokens[0] = cachedTokenValues[index * 4 + 1];
         // long.Parse throws on a non-numeric cached value.
-        timestamps[0] = long.Parse(hfd[index * 4 + 2]);
-        expiresIn[0] = long.Parse(hfd[index * 4 + 3]);
+        timestamps[0] = long.Parse(cachedTokenValues[index * 4 + 2]);
+        expiresIn[0] = long.Parse(cachedTokenValues[index * 4 + 3]);
       }
     }
 
     /// <summary>
-    /// Reloads the cache from file Xi, clearing both lists first; an empty Xi means no file is used
+    /// Reloads the cache from file cacheFile, clearing both lists first; an empty cacheFile means no file is used
     /// and the cache stays empty.
     /// </summary>
     protected async System.Threading.Tasks.Task ReadTokenFileAsync() {
-      hfc.Clear();
-      hfd.Clear();
-      if (Xi.Length > 0) {
+      cachedTokenKeys.Clear();
+      cachedTokenValues.Clear();
+      if (cacheFile.Length > 0) {
         bool needsRewrite = false;
-        iT("Reading OAuth token information from file '" + Xi + "'.");
+        WriteInfo("Reading OAuth token information from file '" + cacheFile + "'.");
         try {
           try {
-            FileInfo fileHandle = new FileInfo(Xi);
+            FileInfo fileHandle = new FileInfo(cacheFile);
             if (fileHandle.Y() && fileHandle.a()) {
-              await ar(Xi);
+              await ar(cacheFile);
               // needsRewrite marks the span between the two locked calls, so the finally block
               // repeats the second call if reading throws in between.
               needsRewrite = true;
-              byte[] fileBytes = ChainValidator.Qa(Xi);
-              await ab(Xi);
+              byte[] fileBytes = ChainValidator.ReadFile(cacheFile);
+              await ab(cacheFile);
               needsRewrite = false;
               string fileText = StringUtil2.GetString(fileBytes);
               string grantType = "";
@@ -139,11 +139,11 @@ namespace CloudStorage {
                 if (lines[lineIndex].Length > 0 && currentLine.EndsWith("=", StringComparison.Ordinal)) {
                   lines[lineIndex] += " ";
                 }
-                string[] keyValue = StringUtil2.J(lines[lineIndex], "=", true, true);
+                string[] keyValue = StringUtil2.SplitBy(lines[lineIndex], "=", true, true);
                 // Lines without exactly one key/value pair are logged and skipped instead of
                 // failing the whole load.
                 if (keyValue.Length != 2) {
-                  iT("Invalid OAuth cache file line '" + lines[lineIndex] + "', ignoring it.");
+                  WriteInfo("Invalid OAuth cache file line '" + lines[lineIndex] + "', ignoring it.");
                   continue;
                 }
                 if (keyValue[0].Equals("OauthGrantType")) {
@@ -202,19 +202,19 @@ namespace CloudStorage {
               if (accessToken.Length == 0 && refreshToken.Length == 0) {
                 throw new Exception("'OauthToken' and'OauthRefreshToken' is missing.");
               }
-              string oauthClient = r(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
+              string oauthClient = CacheRecordHeader(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
               await K(oauthClient, accessToken, refreshToken, long.Parse(timestamp), long.Parse(expiresIn), false);
-              iT("Loaded OAuth cache file '" + Xi + "' successfully.");
+              WriteInfo("Loaded OAuth cache file '" + cacheFile + "' successfully.");
             }
             else {
-              iT("File '" + Xi + "' doesn't exist.");
+              WriteInfo("File '" + cacheFile + "' doesn't exist.");
             }
           } catch (Exception caughtError) {
-            FireError(305, "Failed to read OAuth token information from file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
+            FireError(305, "Failed to read OAuth token information from file '" + cacheFile + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (needsRewrite) {
-            await ab(Xi);
+            await ab(cacheFile);
           }
         }
       }
@@ -225,26 +225,26 @@ namespace CloudStorage {
     /// "OauthToken=" line.
     /// </summary>
     protected async System.Threading.Tasks.Task WriteTokenFileAsync(string accountKey) {
-      if (Xi.Length != 0) {
+      if (cacheFile.Length != 0) {
         bool flag = false;
-        iT("Writing OAuth token information to file '" + Xi + "'.");
+        WriteInfo("Writing OAuth token information to file '" + cacheFile + "'.");
         try {
           try {
-            // IndexOf returns -1 for an unknown key, giving a negative index into hfd; the
+            // IndexOf returns -1 for an unknown key, giving a negative index into cachedTokenValues; the
             // resulting exception is wrapped as ApiException 304.
-            int count = hfc.IndexOf(accountKey);
-            string key = accountKey + "OauthToken=" + hfd[count * 4] + "\r\nOauthRefreshToken=" + hfd[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + hfd[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + hfd[count * 4 + 3];
-            await ar(Xi);
+            int count = cachedTokenKeys.IndexOf(accountKey);
+            string key = accountKey + "OauthToken=" + cachedTokenValues[count * 4] + "\r\nOauthRefreshToken=" + cachedTokenValues[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + cachedTokenValues[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + cachedTokenValues[count * 4 + 3];
+            await ar(cacheFile);
             flag = true;
-            await WriteFileAsync(StringUtil2.Vu(key), Xi);
-            await ab(Xi);
+            await WriteFileAsync(StringUtil2.RawBytes(key), cacheFile);
+            await ab(cacheFile);
             flag = false;
           } catch (Exception caughtError) {
-            throw new ApiException(304, "Failed to write OAuth token information to file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
+            throw new ApiException(304, "Failed to write OAuth token information to file '" + cacheFile + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (flag) {
-            await ab(Xi);
+            await ab(cacheFile);
           }
         }
       }
@@ -261,7 +261,7 @@ namespace CloudStorage {
             fileHandle.M();
           }
           fileStream = new FileStreamWriter(filePath, "w");
-          await fileStream.C(content, 0, content.Length);
+          await fileStream.WriteAsync(content, 0, content.Length);
         } catch (Exception writeError) {
           throw new ApiException(writeError);
         }
@@ -269,7 +269,7 @@ namespace CloudStorage {
         // IOException while closing is swallowed so it cannot hide an earlier write error.
         if (fileStream != null) {
           try {
-            fileStream.v();
+            fileStream.Close();
           } catch (System.IO.IOException) {
           }
         }
@@ -277,22 +277,22 @@ namespace CloudStorage {
     }
 
     public async System.Threading.Tasks.Task StartWebServerAsync() {
-      await hdt.K(WebServerHost, pN());
+      await webServer.K(WebServerHost, WebServerPort());
     }
 
     protected async System.Threading.Tasks.Task WaitForWebServerAsync() {
-      await hdt.I();
+      await webServer.I();
     }
 
     public async System.Threading.Tasks.Task GetOAuthAuthorizationURL() {
       pE();
-      LF(CharsetHolder.awa);
+      SetPostData(CharsetHolder.awa);
       await DelegateToBaseDelayAsync(4);
     }
 
     public async System.Threading.Tasks.Task OAuthConnect() {
-      // Setting hef before delegating changes how the shared completion path runs for a connect.
-      hef = true;
+      // Setting waitOver before delegating changes how the shared completion path runs for a connect.
+      waitOver = true;
       await ForwardBaseCompleteAsync();
     }
 
@@ -306,15 +306,15 @@ namespace CloudStorage {
       ApiException loginError = null;
       string responseText = null;
       try {
-        LF(CharsetHolder.awa);
-        LW(TokenInfoUrl + "?access_token=" + C());
-        await LY(1);
+        SetPostData(CharsetHolder.awa);
+        SetTargetUrl(TokenInfoUrl + "?access_token=" + ReadAccessToken());
+        await RunActionAsync(1);
       } catch (ApiException caughtError) {
         loginError = caughtError;
       }
       // The body is read even after a failed request, because the server's error JSON supplies the
       // message thrown at the end.
-      responseText = awn.Y(tb());
+      responseText = awn.Decode(GetResponseBytes());
       // When fD accepts the body, the original request error is rethrown without parsing.
       if (loginError != null && string.IsNullOrEmpty(responseText)) {
         throw loginError;
@@ -322,21 +322,21 @@ namespace CloudStorage {
       string errorDescription = "";
       responseText = responseText.Trim();
       if (responseText.StartsWith("{", StringComparison.Ordinal)) {
-        hdx.D();
-        hdx.b(true);
-        hdx.x(true);
-        await hdx.cM(responseText);
-        hdx.cY("/");
-        JsonNode jsonNode = hdx.v.S();
+        jsonReader.Clear();
+        jsonReader.SetJsonMode(true);
+        jsonReader.SetBuildTree(true);
+        await jsonReader.ParseAsync(responseText);
+        jsonReader.SelectXPath("/");
+        JsonNode jsonNode = jsonReader.Current.GetFirstChild();
         while (jsonNode != null) {
-          string key = jsonNode.M().ToLower(System.Globalization.CultureInfo.InvariantCulture);
-          string value = jsonNode.Z();
+          string key = jsonNode.GetName().ToLower(System.Globalization.CultureInfo.InvariantCulture);
+          string value = jsonNode.GetValue();
           if (key.Equals("error")) {
             errorDescription = value;
           }
           TokenInfoFields.Add(key);
           TokenInfoValues.Add(value);
-          jsonNode = jsonNode.n();
+          jsonNode = jsonNode.GetNext();
         }
       } else {
         // Any non-JSON body, including an empty one after trimming, is reported as error 811.

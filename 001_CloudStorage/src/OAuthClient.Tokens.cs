@@ -33,15 +33,15 @@ internal partial class OAuthClient: HttpRequestSender {
 
     // Names are matched case-insensitively by lowercasing with the invariant culture.
     name = name.ToLower(System.Globalization.CultureInfo.InvariantCulture);
-    index = Y(name, true);
-    if (index >= 0) ((HttpHeader)hdr[index]).SetValue(value);
-    else hdr.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
+    index = IndexOfField(name, true);
+    if (index >= 0) ((HttpHeader)responseFields[index]).SetValue(value);
+    else responseFields.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
   }
   private async Task CheckDeviceCodeAsync() {
     string url;
 
-    if (!string.IsNullOrEmpty(hdm)) return;
-    if (string.IsNullOrEmpty(hdn)) {
+    if (!string.IsNullOrEmpty(currentAccessToken)) return;
+    if (string.IsNullOrEmpty(authorizationCode)) {
       url = await fV();
       #pragma warning disable CS0618
       AuthorizationUrl = url;
@@ -57,21 +57,21 @@ internal partial class OAuthClient: HttpRequestSender {
     long[] lifetimes = new long[1];
 
     await e(tokens, refreshTokens, timestamps, lifetimes);
-    H(M(), x(), l(), K(), T(), b(), tokens, refreshTokens, timestamps, lifetimes);
+    ReadSharedToken(KeyGrantType(), KeyClientId(), KeyClientSecret(), KeyServerAuthUrl(), KeyServerTokenUrl(), KeyScope(), tokens, refreshTokens, timestamps, lifetimes);
     // A cached token is reused only while under 90% of its lifetime has passed; with a 3600 s
     // lifetime that is 3,240,000 ms after the timestamp.
     if ((0 < tokens[0].Length) && (MonotonicClock.NowMilliseconds() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
 
     if (interactive) {
-      if (fd()) {
-        g("https://oauth.nsoftware.example/oauth");
+      if (HasNoClientOrServer()) {
+        StoreServerAuthUrl("https://oauth.nsoftware.example/oauth");
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.ToBase64(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
-      else if (!o().Equals("")) {
+      else if (!ReadServerAuthUrl().Equals("")) {
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.ToBase64(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
     }
@@ -80,13 +80,13 @@ internal partial class OAuthClient: HttpRequestSender {
     // 90% mark; otherwise a full grant runs.
     if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.NowMilliseconds() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
       #pragma warning disable CS0618 // Type or member is obsolete
-      iT("Refreshing OAuth token.");
+      WriteInfo("Refreshing OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
-      T(refreshTokens[0]);
+      StoreRefreshToken(refreshTokens[0]);
     }
     else {
       #pragma warning disable CS0618 // Type or member is obsolete
-      iT("Getting OAuth token.");
+      WriteInfo("Getting OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
     }
 
@@ -95,37 +95,37 @@ internal partial class OAuthClient: HttpRequestSender {
     // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
     if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.SubstringFrom(token, "Bearer ".Length);
     timestamps[0] = MonotonicClock.NowMilliseconds();
-    lifetimes[0] = pC();
+    lifetimes[0] = GetExpiresIn();
     #pragma warning disable CS0618 // Type or member is obsolete
-    iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
+    WriteInfo(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
     #pragma warning restore CS0618 // Type or member is obsolete
     // The record is saved before the in-memory copy is updated.
-    await SaveTokenRecordAsync(fY(), token, S(), timestamps[0], lifetimes[0], true);
-    X(M(), x(), l(), K(), T(), b(), token, S(), timestamps[0], lifetimes[0]);
+    await SaveTokenRecordAsync(ClientKey(), token, ReadRefreshToken(), timestamps[0], lifetimes[0], true);
+    StoreSharedToken(KeyGrantType(), KeyClientId(), KeyClientSecret(), KeyServerAuthUrl(), KeyServerTokenUrl(), KeyScope(), token, ReadRefreshToken(), timestamps[0], lifetimes[0]);
 
-    if (interactive && hdt.M()) await fo();
+    if (interactive && webServer.M()) await fo();
     return token;
   }
   private async Task SaveTokenRecordAsync(string key, string accessToken, string refreshToken, long issuedAt, long expiresIn, bool save) {
-    // Each key in hfc owns four consecutive hfd entries (access token, refresh token, issue time,
-    // lifetime), so key index i maps to hfd slots i*4 through i*4+3.
-    int index = hfc.IndexOf(key);
+    // Each key in cachedTokenKeys owns four consecutive cachedTokenValues entries (access token, refresh token, issue time,
+    // lifetime), so key index i maps to cachedTokenValues slots i*4 through i*4+3.
+    int index = cachedTokenKeys.IndexOf(key);
     if (index >= 0) {
       // The four slots are removed highest first so earlier removals do not shift the positions
       // still to be removed.
-      hfc.RemoveAt(index);
-      hfd.RemoveAt(index * 4 + 3);
-      hfd.RemoveAt(index * 4 + 2);
-      hfd.RemoveAt(index * 4 + 1);
-      hfd.RemoveAt(index * 4);
+      cachedTokenKeys.RemoveAt(index);
+      cachedTokenValues.RemoveAt(index * 4 + 3);
+      cachedTokenValues.RemoveAt(index * 4 + 2);
+      cachedTokenValues.RemoveAt(index * 4 + 1);
+      cachedTokenValues.RemoveAt(index * 4);
     }
     // A re-saved key moves to the end of both lists, keeping the one-key-to-four-entries
     // alignment.
-    hfc.Add(key);
-    hfd.Add(accessToken);
-    hfd.Add(refreshToken);
-    hfd.Add(issuedAt.ToString() ?? "");
-    hfd.Add(expiresIn.ToString() ?? "");
+    cachedTokenKeys.Add(key);
+    cachedTokenValues.Add(accessToken);
+    cachedTokenValues.Add(refreshToken);
+    cachedTokenValues.Add(issuedAt.ToString() ?? "");
+    cachedTokenValues.Add(expiresIn.ToString() ?? "");
     if (save) await aa(key);
   }
   private async Task<string> BuildAuthorizationUrlAsync() {
@@ -134,43 +134,43 @@ internal partial class OAuthClient: HttpRequestSender {
     int index;
     HttpHeader header;
 
-    if (string.IsNullOrEmpty(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
+    if (string.IsNullOrEmpty(clientId)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
     if (grantMode != 4) {  // Not Admin Consent
-      if (string.IsNullOrEmpty(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
-      if (m == 2) {
+      if (string.IsNullOrEmpty(serverAuthUrl)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
+      if (clientProfile == 2) {
 
         await pR();
-        if (StringUtil2.IsNullOrEmpty(fK("verification_url"))) return fK("verification_uri");
-        return fK("verification_url");
+        if (StringUtil2.IsNullOrEmpty(FindResponseField("verification_url"))) return FindResponseField("verification_uri");
+        return FindResponseField("verification_url");
 
       }
-      buffer.Set(O);
+      buffer.Set(serverAuthUrl);
       // Parameters are appended with '&' when ServerAuthURL already carries a query string,
       // otherwise with '?'.
-      buffer.Append(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
-      M("client_id", P);
-      if (StringUtil2.IsNullOrEmpty(heg)) M("response_type", fg(1) ? "token" : "code");
-      else M("response_type", heg);
-      M("redirect_uri", redirectUri);
-      M("scope", f);
-      M("state", w);
+      buffer.Append(serverAuthUrl.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
+      SetParameter("client_id", clientId);
+      if (StringUtil2.IsNullOrEmpty(responseType)) SetParameter("response_type", IsGrantType(1) ? "token" : "code");
+      else SetParameter("response_type", responseType);
+      SetParameter("redirect_uri", redirectUri);
+      SetParameter("scope", authorizationScope);
+      SetParameter("state", authState);
       // The PKCE challenge is sent only for grant mode 0; the method name is added only for S256,
       // other non-zero methods send the challenge alone.
       if ((grantMode == 0) && (CodeChallengeMethod != 0)) {
-        M("code_challenge", fW());
-        if (CodeChallengeMethod == 2) M("code_challenge_method", "S256");
+        SetParameter("code_challenge", CodeChallenge());
+        if (CodeChallengeMethod == 2) SetParameter("code_challenge_method", "S256");
       }
     }
     else {
       // Admin consent uses a fixed endpoint and sends only client id, redirect and state plus
       // flagged extra parameters.
       buffer.Set("https://login.microsoftonline.com/common/adminconsent?");
-      M("client_id", P);
-      M("redirect_uri", redirectUri);
-      M("state", w);
+      SetParameter("client_id", clientId);
+      SetParameter("redirect_uri", redirectUri);
+      SetParameter("state", authState);
     }
-    for (index = 0; index < hdr.Count; index++) {
-      header = (HttpHeader)hdr[index];
+    for (index = 0; index < responseFields.Count; index++) {
+      header = (HttpHeader)responseFields[index];
       if (header.GetFlag()) {
         buffer.AppendUrlEncoded(header.x());
         buffer.Append('=');
@@ -186,18 +186,18 @@ internal partial class OAuthClient: HttpRequestSender {
   }
   private async Task<string> GetAuthorizationHeaderAsync() {
     string header;
-    hef = false;
-    if (string.IsNullOrEmpty(L)) {
-      if (m == 1) {
+    waitOver = false;
+    if (string.IsNullOrEmpty(currentRefreshToken)) {
+      if (clientProfile == 1) {
         await ff();
       }
-      else if (m == 2) {
+      else if (clientProfile == 2) {
         await fQ();
       }
-      else if (m == 4) {
+      else if (clientProfile == 4) {
         await fN();
       }
-      else if (m == 0 || m == 3) {
+      else if (clientProfile == 0 || clientProfile == 3) {
         if (grantMode == 1) {
           await fA();
         }
@@ -220,20 +220,20 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       await fm(true);
     }
-    if (pb() && string.IsNullOrEmpty(hdm)) throw new ApiException(801, "The server did not return an access token.");
+    if (ExpectsAccessToken() && string.IsNullOrEmpty(currentAccessToken)) throw new ApiException(801, "The server did not return an access token.");
     // Any non-zero token type is rejected; only Bearer is accepted.
-    if (hdz != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
+    if (tokenType != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)
-        header = "Bearer " + StringUtil2.W(3, hdm);
-    else header = "Bearer " + hdm;
+        header = "Bearer " + StringUtil2.EncodeString(3, currentAccessToken);
+    else header = "Bearer " + currentAccessToken;
     return header;
   }
   private async Task ClientCredentialsGrantAsync() {
     TextBuffer2 body = new TextBuffer2();
     body.Append("grant_type=client_credentials");
-    if (f.Length > 0) {
+    if (authorizationScope.Length > 0) {
       body.Append("&scope=");
-      body.AppendUrlEncoded(f);
+      body.AppendUrlEncoded(authorizationScope);
     }
     for (int index = 0; index < FormVarNames.Count(); index++) {
       body.Append("&");
@@ -244,12 +244,12 @@ internal partial class OAuthClient: HttpRequestSender {
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.
     try {
-      ir(P);
-      @in(hdq);
-      await e(hds, body.GetText(), true);
+      SetUser(clientId);
+      @in(clientSecret);
+      await e(serverTokenUrl, body.GetText(), true);
     }
     finally {
-      ir("");
+      SetUser("");
       @in("");
     }
   }

@@ -13,7 +13,7 @@ namespace CloudStorage
 			int pos;
 			string markup = null;
 
-			if (this.CachedTokenSource != null && !((object)CollectionUtil.i() == (object)this.CachedTokenSource))
+			if (this.CachedTokenSource != null && !(CollectionUtil.CurrentContext() == CachedTokenSource))
 			{
 				this.CleanupHandler.Enqueue(connectionId, request);
 				this.WaitUntilComplete();
@@ -32,21 +32,21 @@ namespace CloudStorage
 
 
 			StringList2 pairs = new StringList2();
-			this.v(query, "&", pairs);
-			this.hdr.Clear();
+			this.SplitList(query, "&", pairs);
+			this.responseFields.Clear();
 			{
 				StringList2 pair = new StringList2();
 				int pairIndex;
 				for (pairIndex = 0; pairIndex < pairs.Count(); pairIndex++)
 				{
 					pair.Clear();
-					this.v(pairs.Get(pairIndex), "=", pair);
+					this.SplitList(pairs.Get(pairIndex), "=", pair);
 
 					// The AS may return a "key" with no "value".
 					if (pair.Count() == 2)
 					{
-						pair.SetItem(1, StringUtil2.T(pair.Get(1)));
-						this.hdr.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
+						pair.SetItem(1, StringUtil2.UrlDecode(pair.Get(1)));
+						this.responseFields.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
 					}
 				}
 			}
@@ -55,7 +55,7 @@ namespace CloudStorage
 			{
 				
 				string key, value;
-				var headers = this.hdr;
+				var headers = this.responseFields;
 				int index;
 				for (index = 0; index < headers.Count; index++)
 				{
@@ -69,7 +69,7 @@ namespace CloudStorage
 					else if (key.Equals("admin_consent"))
 					{
 						succeeded = StringUtil2.EqualsIgnoreCase(value, "true");
-						this.hev = succeeded;
+						this.adminConsentGiven = succeeded;
 					}
 					else if (key.Equals("error"))
 					{
@@ -81,14 +81,14 @@ namespace CloudStorage
 					}
 				}
 			}
-			else if (this.fg(1))
+			else if (this.IsGrantType(1))
 			{
 				
 				if (path.Equals("/nsoftwareURLFragmentResolver"))
 				{
 					path = "/";
 					string key, value;
-					var headers = this.hdr;
+					var headers = this.responseFields;
 					int index;
 					for (index = 0; index < headers.Count; index++)
 					{
@@ -97,47 +97,47 @@ namespace CloudStorage
 						value = header.GetValue();
 						if (key.Equals("access_token"))
 						{
-							this.a(value);
+							this.StoreAccessToken(value);
 							succeeded = true;
 						}
 						else if (key.Equals("refresh_token"))
 						{
-							this.T(value);
+							this.StoreRefreshToken(value);
 						}
 						else if (key.Equals("token_type"))
 						{
-							this.n(value);
+							this.ParseTokenType(value);
 						}
 						else if (key.Equals("expires_in"))
 						{
-							this.Y(value);
+							this.SetExpiresIn(value);
 						}
 						else if (key.Equals("code"))
 						{
-							this.r(value);
+							this.StoreAuthorizationCode(value);
 						}
 					}
 				}
 				else
 				{
-					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.hdt.en() ? "https://" : "http://") + this.hdt.GetLocalHost() + ":" + this.hdt.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
+					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.webServer.en() ? "https://" : "http://") + this.webServer.GetLocalHost() + ":" + this.webServer.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
 					string reply = "HTTP/1.1 200 OK\r\nContent-Length: " + page.Length + "\r\nContent-Type: text/html\r\n";
 					reply = reply + "\r\n" + page;
-					await this.hdt.SendDataAsync(connectionId, StringUtil2.Vu(reply));
+					await this.webServer.SendDataAsync(connectionId, StringUtil2.RawBytes(reply));
 					return;
 				}
 			}
 			else
 			{
 				
-				var headers = this.hdr;
+				var headers = this.responseFields;
 				int index;
 				for (index = 0; index < headers.Count; index++)
 				{
 					HttpHeader header = ((HttpHeader)headers[index]);
 					if (StringUtil2.EqualsIgnoreCase((header.GetName()), "code"))
 					{
-						this.hdn = header.GetValue();
+						this.authorizationCode = header.GetValue();
 						succeeded = true;
 						break;
 					}
@@ -172,7 +172,7 @@ namespace CloudStorage
 				responseBodies[0] = "Not Found";
 			}
 
-			iT("Redirecting to the embedded web server with the QueryString: " + query);
+			WriteInfo("Redirecting to the embedded web server with the QueryString: " + query);
 			this.RaiseReturnUrl(path, query, responseHeaders, responseBodies);
 			var response = responseHeaders[0];
 
@@ -193,12 +193,12 @@ namespace CloudStorage
 
 			response += "\r\n" + responseBodies[0];
 
-			await this.hdt.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
-			await this.hdt.CloseConnectionAsync(connectionId);
+			await this.webServer.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
+			await this.webServer.CloseConnectionAsync(connectionId);
 			if (!isError)
 			{
-				this.hdt.SetEnabled2(false);
-				await this.hdt.RestartAsync();
+				this.webServer.SetEnabled2(false);
+				await this.webServer.RestartAsync();
 			}
 		}
 
@@ -258,7 +258,7 @@ namespace CloudStorage
 
 			while (!this.td())
 			{
-				await this.client.k();
+				await this.client.HandleNextEventAsync();
 				await this.ReapIdleConnectionsAsync(20);
 			}
 
@@ -329,7 +329,7 @@ namespace CloudStorage
 				this.values.Clear();
 				this.names.Clear();
 			}
-			CollectionUtil.i(this.lockObject);
+			CollectionUtil.Notify(this.lockObject);
 		}
 		internal bool IsEmpty()
 		{

@@ -6,15 +6,15 @@ namespace CloudStorage {
 
         private void WaitUntilComplete()
         {
-            CollectionUtil.i(this.awr);
+            CollectionUtil.Notify(this.awr);
             // Waits in steps of 20 until pollState is empty. CollectionUtil.i is called on awr
             // both before and after the wait.
             while (!(this.pollState.IsEmpty()))
             {
-                AsyncHelper.RunSync(CollectionUtil.n(this.awr, 20));
+                AsyncHelper.RunSync(CollectionUtil.WaitAsync(this.awr, 20));
             }
 
-            CollectionUtil.i(this.awr);
+            CollectionUtil.Notify(this.awr);
         }
 
         private void ResetPendingCodes()
@@ -151,7 +151,7 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task DelegateToBaseDelayAsync(int value)
         {
-            await base.LY(value);
+            await base.RunActionAsync(value);
         }
 
         private async System.Threading.Tasks.Task ForwardBaseCompleteAsync()
@@ -242,12 +242,12 @@ namespace CloudStorage {
                     // match is case-sensitive.
                     if (path.EndsWith(".svg", StringComparison.Ordinal))
                     {
-                        result = StringUtil2.Vm(imageBuffer.ToArray());
+                        result = StringUtil2.RawString(imageBuffer.ToArray());
                     }
                     else
                     {
                         string base64Data;
-                        base64Data = StringUtil2.o(imageBuffer.ToArray());
+                        base64Data = StringUtil2.ToBase64(imageBuffer.ToArray());
                         // Every other local file is labelled image/png whatever its real format.
                         result = ("<img src=\"data:image/png;base64," + (base64Data + "\" />"));
                     }
@@ -271,21 +271,21 @@ namespace CloudStorage {
         private async System.Threading.Tasks.Task PollUserStatus(int timeout)
         {
             PollEngine pollResult;
-            pollResult = new PollEngine().W(timeout);
-            while ((!this.hef && pollResult.I(PollEngine.Y()) > 0))
+            pollResult = new PollEngine().AddSeconds(timeout);
+            while ((!this.waitOver && pollResult.CompareTo(PollEngine.Now()) > 0))
             {
-                await this.k();
+                await this.HandleNextEventAsync();
             }
         }
 
         private async System.Threading.Tasks.Task ObtainUserCode()
         {
-            if ((string.IsNullOrEmpty(this.P) == true))
+            if ((string.IsNullOrEmpty(this.clientId) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.O) == true))
+            if ((string.IsNullOrEmpty(this.serverAuthUrl) == true))
             {
                 throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
             }
@@ -293,20 +293,20 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("client_id=");
-            body.AppendUrlEncoded(this.P);
-            if ((string.IsNullOrEmpty(this.f) == false))
+            body.AppendUrlEncoded(this.clientId);
+            if ((string.IsNullOrEmpty(this.authorizationScope) == false))
             {
                 body.Append("&scope=");
-                body.AppendUrlEncoded(this.f);
+                body.AppendUrlEncoded(this.authorizationScope);
             }
 
             // The reply fields read below must come from this request, so they are read only after
             // it completes.
-            await this.e(this.O, body.GetText(), true);
-            this.hdn = this.fK("device_code");
-            this.Y(this.fK("expires_in"));
+            await this.e(this.serverAuthUrl, body.GetText(), true);
+            this.authorizationCode = this.FindResponseField("device_code");
+            this.SetExpiresIn(this.FindResponseField("expires_in"));
             string interval;
-            interval = this.fK("interval");
+            interval = this.FindResponseField("interval");
             // When the reply has no interval, the current PollingInterval is kept.
             if ((string.IsNullOrEmpty(interval) == false))            //  interval is optional.
             {
@@ -316,17 +316,17 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task PollDeviceToken()
         {
-            if ((string.IsNullOrEmpty(this.P) == true))
+            if ((string.IsNullOrEmpty(this.clientId) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.serverTokenUrl) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.hdn) == true))
+            if ((string.IsNullOrEmpty(this.authorizationCode) == true))
             {
                 throw new ApiException(809, "No AuthorizationCode specified. Call GetAuthorizationURL first to populate AuthorizationCode automatically.");
             }
@@ -334,13 +334,13 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("code=");
-            body.AppendUrlEncoded(this.hdn);
+            body.AppendUrlEncoded(this.authorizationCode);
             body.Append("&client_id=");
-            body.AppendUrlEncoded(this.P);
-            if ((string.IsNullOrEmpty(this.hdq) == false))
+            body.AppendUrlEncoded(this.clientId);
+            if ((string.IsNullOrEmpty(this.clientSecret) == false))
             {
                 body.Append("&client_secret=");
-                body.AppendUrlEncoded(this.hdq);
+                body.AppendUrlEncoded(this.clientSecret);
             }
 
             body.Append("&grant_type=");
@@ -348,18 +348,18 @@ namespace CloudStorage {
             string error;
             error = "authorization_pending";
             // error starts as "authorization_pending" only so the first pass enters the loop.
-            // Polling stops on cancellation (hef), when the remaining time c runs out, once hdm is
-            // filled, or on any reply other than authorization_pending. For example, c = 600 with
+            // Polling stops on cancellation (waitOver), when the remaining time deviceSecondsLeft runs out, once currentAccessToken is
+            // filled, or on any reply other than authorization_pending. For example, deviceSecondsLeft = 600 with
             // PollingInterval = 5 allows at most 120 requests.
-            while ((!this.hef && this.c > 0 && string.IsNullOrEmpty(this.hdm) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
+            while ((!this.waitOver && this.deviceSecondsLeft > 0 && string.IsNullOrEmpty(this.currentAccessToken) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
             {
                 // The wait comes before each request, so even the first poll is delayed by one
                 // interval.
                 await this.fn(this.PollingInterval);
-                this.c = (this.c - this.PollingInterval);
+                this.deviceSecondsLeft = (this.deviceSecondsLeft - this.PollingInterval);
                 // The same body is sent on every poll.
-                await this.e(this.hds, body.GetText(), false);
-                error = this.fK("error");
+                await this.e(this.serverTokenUrl, body.GetText(), false);
+                error = this.FindResponseField("error");
             }
 
             // Any non-empty error fails here. That includes authorization_pending still being the
@@ -372,24 +372,24 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task GetToken(bool isRefresh)
         {
-            // The assertion flow (m == 4) skips the ClientId and AuthorizationCode checks, because
+            // The assertion flow (clientProfile == 4) skips the ClientId and AuthorizationCode checks, because
             // neither assertion body below uses the authorization code. ServerTokenURL is still
             // required for every flow.
-            if (!(this.m == 4))
+            if (!(this.clientProfile == 4))
             {
-                if ((string.IsNullOrEmpty(this.P) == true))
+                if ((string.IsNullOrEmpty(this.clientId) == true))
                 {
                     throw new ApiException(803, "The ClientId property must be set before calling this method.");
                 }
 
-                if ((isRefresh == false && string.IsNullOrEmpty(this.hdn) == true))
+                if ((isRefresh == false && string.IsNullOrEmpty(this.authorizationCode) == true))
                 {
                     throw new ApiException(809, "No AuthorizationCode specified.");
                 }
 
             }
 
-            if ((string.IsNullOrEmpty(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.serverTokenUrl) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
@@ -400,18 +400,18 @@ namespace CloudStorage {
             // client_assertion. JwtServiceProvider 0 sends a jwt-bearer grant with the assertion
             // as assertion. Any other value adds nothing here, so the body holds only the extra
             // form variables.
-            if ((this.m == 4))
+            if ((this.clientProfile == 4))
             {
                 if ((this.JwtServiceProvider == 1))
                 {
                     body.Append("scope=");
-                    body.AppendUrlEncoded(this.f);
+                    body.AppendUrlEncoded(this.authorizationScope);
                     body.Append("&client_id=");
-                    body.AppendUrlEncoded(this.P);
+                    body.AppendUrlEncoded(this.clientId);
                     body.Append("&client_assertion_type=");
                     body.AppendUrlEncoded("urn:ietf:params:oauth:client-assertion-type:jwt-bearer");
                     body.Append("&client_assertion=");
-                    body.AppendUrlEncoded(this.y);
+                    body.AppendUrlEncoded(this.jwtAssertion);
                     body.Append("&grant_type=client_credentials");
                 }
                 else if ((this.JwtServiceProvider == 0))
@@ -419,7 +419,7 @@ namespace CloudStorage {
                     body.Append("grant_type=");
                     body.AppendUrlEncoded("urn:ietf:params:oauth:grant-type:jwt-bearer");
                     body.Append("&assertion=");
-                    body.AppendUrlEncoded(this.y);
+                    body.AppendUrlEncoded(this.jwtAssertion);
                 }
 
             }
@@ -428,12 +428,12 @@ namespace CloudStorage {
                 if ((isRefresh == true))
                 {
                     body.Append("refresh_token=");
-                    body.AppendUrlEncoded(this.L);
+                    body.AppendUrlEncoded(this.currentRefreshToken);
                 }
                 else
                 {
                     body.Append("code=");
-                    body.AppendUrlEncoded(this.hdn);
+                    body.AppendUrlEncoded(this.authorizationCode);
                     // IncludeEmptyRedirectUri makes an empty redirect_uri= field go out. Without
                     // it an empty redirect URI is left out of the body altogether.
                     if ((this.redirectUri.Length > 0 || this.IncludeEmptyRedirectUri))
@@ -444,23 +444,23 @@ namespace CloudStorage {
 
                 }
 
-                // With AuthMethod 1 the client id and secret are handed to ig/ir/in rather than
+                // With AuthMethod 1 the client id and secret are handed to SelectAuthScheme/SetUser/in rather than
                 // written into the form body, so they never appear as client_id or client_secret
                 // fields.
                 if ((this.AuthMethod == 1))
                 {
-                    this.ig(0);
-                    this.ir(this.P);
-                    this.@in(this.hdq);
+                    this.SelectAuthScheme(0);
+                    this.SetUser(this.clientId);
+                    this.@in(this.clientSecret);
                 }
                 else
                 {
                     body.Append("&client_id=");
-                    body.AppendUrlEncoded(this.P);
-                    if ((string.IsNullOrEmpty(this.hdq) == false))
+                    body.AppendUrlEncoded(this.clientId);
+                    if ((string.IsNullOrEmpty(this.clientSecret) == false))
                     {
                         body.Append("&client_secret=");
-                        body.AppendUrlEncoded(this.hdq);
+                        body.AppendUrlEncoded(this.clientSecret);
                     }
 
                 }
@@ -471,17 +471,17 @@ namespace CloudStorage {
                 if ((this.grantMode == 0 && this.CodeChallengeMethod != 0))
                 {
                     body.Append("&code_verifier=");
-                    body.AppendUrlEncoded(this.XL);
+                    body.AppendUrlEncoded(this.codeVerifier);
                 }
 
                 body.Append(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
             }
 
-            // When both Office 365 settings are present and fh() is empty, the discovery address
-            // is passed to fv before the token request is sent.
-            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.fh()) == true))
+            // When both Office 365 settings are present and ReadOffice365Resource() is empty, the discovery address
+            // is passed to StoreOffice365Resource before the token request is sent.
+            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.ReadOffice365Resource()) == true))
             {
-                this.fv("https://api.office.com/discovery/");
+                this.StoreOffice365Resource("https://api.office.com/discovery/");
             }
 
             // Extra form variables are appended in index order after the grant fields.
@@ -496,10 +496,10 @@ namespace CloudStorage {
                 body.AppendUrlEncoded(this.FormVarValues.Get(index));
             }
 
-            await this.e(this.hds, body.GetText(), true);
+            await this.e(this.serverTokenUrl, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
-            // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
-            if ((isRefresh == false && string.IsNullOrEmpty(this.hdm) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
+            // non-empty currentAccessToken with both Office 365 settings present. A refresh never triggers it.
+            if ((isRefresh == false && string.IsNullOrEmpty(this.currentAccessToken) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
             {
                 await this.fC();
             }
@@ -511,14 +511,14 @@ namespace CloudStorage {
             string savedAuth;
             // The current authorization value is saved so the finally block can restore it. The
             // discovery call temporarily replaces it with a bearer token.
-            savedAuth = this.dy();
+            savedAuth = this.GetAuthorizationValue();
             string resourceId = null;
             try
             {
                 await this.uk();
-                this.GB(String.Concat("Bearer ", StringUtil2.W(3, this.hdm)));
-                this.LW("https://api.office.com/discovery/v2.0/me/services");
-                await this.LY(1);
+                this.SetAuthorizationValue(String.Concat("Bearer ", StringUtil2.EncodeString(3, this.currentAccessToken)));
+                this.SetTargetUrl("https://api.office.com/discovery/v2.0/me/services");
+                await this.RunActionAsync(1);
             }
             catch (ApiException caughtError)
             {
@@ -528,11 +528,11 @@ namespace CloudStorage {
             }
             finally
             {
-                this.GB(savedAuth);
+                this.SetAuthorizationValue(savedAuth);
             }
 
             string json;
-            json = this.awn.Y(this.tb());
+            json = this.awn.Decode(this.GetResponseBytes());
             // The held error is thrown straight away only when there is no response text to
             // inspect.
             if ((pendingError != null && string.IsNullOrEmpty(json) == true))
@@ -543,17 +543,17 @@ namespace CloudStorage {
             json = json.Trim();
             if ((json.StartsWith("{", StringComparison.Ordinal) == true))
             {
-                this.hdx.D();
-                this.hdx.b(true);
-                this.hdx.x(true);
-                await this.hdx.cM(json);
+                this.jsonReader.Clear();
+                this.jsonReader.SetJsonMode(true);
+                this.jsonReader.SetBuildTree(true);
+                await this.jsonReader.ParseAsync(json);
                 string valuePath;
                 valuePath = "/json/value";
-                if ((this.hdx.cU(valuePath) == true))
+                if ((this.jsonReader.HasXPath(valuePath) == true))
                 {
-                    this.hdx.cY(valuePath);
+                    this.jsonReader.SelectXPath(valuePath);
                     int count;
-                    count = this.hdx.Lm();
+                    count = this.jsonReader.GetChildCount();
                     int index;
                     index = 1;
                     // The array positions are 1-based, so the loop runs from 1 through count
@@ -562,17 +562,17 @@ namespace CloudStorage {
                     {
                         string itemPath;
                         itemPath = String.Concat(valuePath, ("/["), index.ToString(), ("]"));
-                        this.hdx.cY(itemPath);
+                        this.jsonReader.SelectXPath(itemPath);
                         string capability;
-                        capability = this.fj(("capability"));
+                        capability = this.GetJsonField(("capability"));
                         string apiVersion;
-                        apiVersion = this.fj(("serviceApiVersion"));
+                        apiVersion = this.GetJsonField(("serviceApiVersion"));
                         // The first entry whose capability and API version both match wins, and
                         // later entries are not examined.
                         if ((StringUtil2.EqualsIgnoreCase(capability, this.Office365ServiceCapability) == true && StringUtil2.EqualsIgnoreCase(apiVersion, this.Office365ServiceApiVersion) == true))
                         {
-                            this.Office365ServiceEndpoint = this.fj(("serviceEndpointUri"));
-                            resourceId = this.fj(("serviceResourceId"));
+                            this.Office365ServiceEndpoint = this.GetJsonField(("serviceEndpointUri"));
+                            resourceId = this.GetJsonField(("serviceResourceId"));
                             break;
                         }
 
@@ -602,8 +602,8 @@ namespace CloudStorage {
                 throw new ApiException(812, "An Office 365 service matching the specified capability and API version could not be found.");
             }
 
-            // The matched resource id is passed to fv before fm(true) is called.
-            this.fv(resourceId);
+            // The matched resource id is passed to StoreOffice365Resource before fm(true) is called.
+            this.StoreOffice365Resource(resourceId);
             await this.fm(true);
         }
     }

@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 
 namespace CloudStorage {
-	/// <summary>The async family's object list (also used as a stack: I pushes, l peeks, a(Count - 1) pops, v tests for empty).</summary>
+	/// <summary>The async family's object list (also used as a stack: Push pushes, Peek peeks, RemoveAt(Count - 1) pops, IsEmpty tests for empty).</summary>
 	internal sealed class ObjectList2 : IEnumerable {
 		private readonly ArrayList items = new ArrayList();
 
@@ -11,27 +11,27 @@ namespace CloudStorage {
 		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 
 		public void Add(object item) { items.Add(item); }
-		public void I(object item) { items.Add(item); }
-		public object H(int index) { return items[index]; }
+		public void Push(object item) { items.Add(item); }
+		public object GetAt(int index) { return items[index]; }
 		/// <summary>Inserts item at index.</summary>
-		public void C(object item, int index) { items.Insert(index, item); }
+		public void Insert(object item, int index) { items.Insert(index, item); }
 		/// <summary>Replaces the item at index.</summary>
-		public void v(object item, int index) { items[index] = item; }
-		public void a(int index) { items.RemoveAt(index); }
+		public void SetAt(object item, int index) { items[index] = item; }
+		public void RemoveAt(int index) { items.RemoveAt(index); }
 		public void Remove(object item) { items.Remove(item); }
 		public int IndexOf(object item) { return items.IndexOf(item); }
 		public void Clear() { items.Clear(); }
 		/// <summary>True when the list is empty.</summary>
-		public bool v() { return items.Count == 0; }
+		public bool IsEmpty() { return items.Count == 0; }
 		/// <summary>The last item (null when empty).</summary>
-		public object l() {
+		public object Peek() {
 			return items.Count == 0 ? null : items[items.Count - 1];
 		}
-		public int C() { return items.Count; }
-		public object C(int index) { return items[index]; }
+		public int GetCount() { return items.Count; }
+		public object ItemAt(int index) { return items[index]; }
 	}
 
-	/// <summary>The sync family's object list (also a stack: e pushes, p pops, C tests for empty).</summary>
+	/// <summary>The sync family's object list (also a stack: Push pushes, Peek peeks, IsEmpty tests for empty).</summary>
 	internal sealed class ObjectList : IEnumerable {
 		private readonly ArrayList items = new ArrayList();
 
@@ -40,14 +40,14 @@ namespace CloudStorage {
 		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 
 		public void Add(object item) { items.Add(item); }
-		public void e(object item) { items.Add(item); }
+		public void Push(object item) { items.Add(item); }
 		public void Insert(object item, int index) { items.Insert(index, item); }
 		public void RemoveAt(int index) { items.RemoveAt(index); }
-		public void J(int index) { items.RemoveAt(index); }
+		public void RemoveItemAt(int index) { items.RemoveAt(index); }
 		public void Clear() { items.Clear(); }
-		public bool C() { return items.Count == 0; }
-		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with J.</summary>
-		public object p() { return items.Count == 0 ? null : items[items.Count - 1]; }
+		public bool IsEmpty() { return items.Count == 0; }
+		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with RemoveItemAt.</summary>
+		public object Peek() { return items.Count == 0 ? null : items[items.Count - 1]; }
 		public Array ToArray(Type type) { return items.ToArray(type); }
 	}
 }

@@ -84,14 +84,14 @@ namespace CloudStorage
 		#region Async Methods
 		public ObjectList2 GetStreamList()
 		{
-			return streams.M();
+			return streams.GetStreams();
 		}
 
 		public async Task StartConnectionAsync(bool connect)
 		{
 			if (connect)
 			{
-				await SendControlAsync(GetRemoteHostName(), GetRemotePort());
+				await ConnectAsync(GetRemoteHostName(), GetRemotePort());
 			}
 			else
 			{
@@ -117,22 +117,22 @@ namespace CloudStorage
 
 		public long OpenStreamByConfig()
 		{
-			QuicStream stream = streams.C(useBidirectionalStreams, IsClient());
+			QuicStream stream = streams.OpenLocalStream(useBidirectionalStreams, IsClient());
 			if (stream == null) throw new ApiException(202, "The number of streams created exceeded the maximum allowed value");
-			return stream.W();
+			return stream.GetId();
 		}
 
 		public long OpenUnidirectionalStream()
 		{
-			QuicStream stream = streams.C(false, IsClient());
+			QuicStream stream = streams.OpenLocalStream(false, IsClient());
 			if (stream == null) throw new ApiException(202, "The number of streams created exceeded the maximum allowed value");
-			return stream.W();
+			return stream.GetId();
 		}
 
 		public async Task SendStringAsync(long streamId, string text)
 		{
 			if (StringUtil2.IsNullOrEmpty(text)) return;
-			byte[] data = awn.o(text);
+			byte[] data = awn.Encode(text);
 			await SendDataAsync(streamId, data, 0, data.Length);
 		}
 
@@ -165,14 +165,14 @@ namespace CloudStorage
 			}
 		}
 
-		public async Task SendMaxStreamDataAsync(long streamId, long code)
+		public async Task CloseStreamAsync(long streamId, long code)
 		{
 			currentStreamId = streamId;
 			errorCode = code;
 			await RunActionAsync(4);
 		}
 
-		public async Task SendControlAsync(string host, int port)
+		public async Task ConnectAsync(string host, int port)
 		{
 			if (IsConnected()) return;
 			SetRemoteHost(host);
@@ -208,8 +208,8 @@ namespace CloudStorage
 			}
 			if (request.Matches("IdleTimeout"))
 			{
-				if (request.IsQuery()) return localParams.H.ToString();
-				localParams.H = request.GetInt();
+				if (request.IsQuery()) return localParams.MaxIdleTimeout.ToString();
+				localParams.MaxIdleTimeout = request.GetInt();
 				return "";
 			}
 			if (request.Matches("KeepAlive"))
@@ -265,14 +265,14 @@ namespace CloudStorage
 				request.Matches("SSLNegotiatedKeySize") || request.Matches("SSLNegotiatedKeyExchange") ||
 				request.Matches("SSLNegotiatedKeyExchangeSize")))
 			{
-				var info = tls != null ? tls.e() : null;
+				var info = tls != null ? tls.GetNegotiatedSettings() : null;
 				if (info == null) return "";
 				if (request.Matches("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
 				{
-					return (string)CollectionUtil.D(info, "SSLNegotiatedCipher");
+					return (string)CollectionUtil.Lookup(info, "SSLNegotiatedCipher");
 				}
 				if (!info.ContainsKey(request.GetName())) return "";
-				return (string)CollectionUtil.D(info, request.GetName());
+				return (string)CollectionUtil.Lookup(info, request.GetName());
 			}
 			return await base.ExecuteCommandAsync(request);
 		}
@@ -301,16 +301,16 @@ namespace CloudStorage
 						// once the matching keys arrive.
 						if (!hasOneRttKeys)
 						{
-							int packetType = QuicPacket.v(reader);
-							if (packetType == 224 && !tls.J())
+							int packetType = QuicPacket.PeekType(reader);
+							if (packetType == 224 && !tls.HasHandshakeKeys())
 							{
-								pendingHandshakePackets.Add(StringUtil2.W(data));
+								pendingHandshakePackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing handshake packet (" + data.Length + "bytes) for later decryption");
 								break;
 							}
-							if (packetType == 64 && !tls.S())
+							if (packetType == 64 && !tls.HasOneRttKeys())
 							{
-								pendingAppPackets.Add(StringUtil2.W(data));
+								pendingAppPackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing app packet (" + data.Length + "bytes) for later decryption");
 								break;
 							}
@@ -319,7 +319,7 @@ namespace CloudStorage
 						QuicPacket packet = null;
 						try
 						{
-							packet = QuicPacket.p(reader, tls);
+							packet = QuicPacket.ReadProtected(reader, tls);
 						}
 						catch (Exception ex)
 						{
@@ -377,7 +377,7 @@ namespace CloudStorage
 				case 2:
 				{
 					if (!IsConnected()) throw new ApiException(1006, "Action impossible while not connected.");
-					QuicStream stream = streams.q(currentStreamId);
+					QuicStream stream = streams.GetStream(currentStreamId);
 					if (stream == null) throw new ApiException(202, "invalid stream id");
 					// Without a positive timeout, or when called through SendStreamSegmentAsync,
 					// data is handed to the stream at once without waiting for it to drain.
@@ -394,21 +394,21 @@ namespace CloudStorage
 				case 4:
 				{
 					LogInfo("Close stream: " + currentStreamId + ", Error: " + errorCode);
-					QuicStream stream = streams.q(currentStreamId);
+					QuicStream stream = streams.GetStream(currentStreamId);
 					if (stream == null) throw new ApiException(202, "invalid stream id");
 					// The stream is scheduled so the sender picks up its closing frames. The wait
 					// ends when the sender removes it from the stream manager after those frames
 					// go out.
-					if (stream.GY())
+					if (stream.IsSendOpen())
 					{
-						stream.C(errorCode);
+						stream.Reset(errorCode);
 						ScheduleStream(stream);
-						while (streams.q(stream.W()) != null)
+						while (streams.GetStream(stream.GetId()) != null)
 						{
 							await k();
 						}
 					}
-					streams.I(stream.W());
+					streams.Remove(stream.GetId());
 					break;
 				}
 				case 1:
@@ -428,16 +428,16 @@ namespace CloudStorage
 			while (true)
 			{
 				// Writes are repeated until the stream has accepted all of length. The count
-				// accepted per call comes from stream.r(). Once everything is written, the loop
-				// keeps yielding while the stream still has unsent data (GT), so the call returns
+				// accepted per call comes from stream.GetAcceptedCount(). Once everything is written, the loop
+				// keeps yielding while the stream still has unsent data (HasQueuedData), so the call returns
 				// only after the data has been handed to the sender.
-				if (written < length && !stream.F())
+				if (written < length && !stream.IsResetting())
 				{
 					ApiException error = null;
 					try
 					{
 						ScheduleStream(stream);
-						stream.C(data, offset + written, length - written, fin);
+						stream.Write(data, offset + written, length - written, fin);
 					}
 					catch (ApiException ex)
 					{
@@ -449,14 +449,14 @@ namespace CloudStorage
 						// until the stream reports Z and then retries. Every other error
 						// propagates to the caller.
 						if (error.GetCode() != 135) throw error;
-						while (!stream.Z())
+						while (!stream.HasBufferRoom())
 						{
 							await k();
 						}
 					}
-					written += stream.r();
+					written += stream.GetAcceptedCount();
 				}
-				else if (stream.GT())
+				else if (stream.HasQueuedData())
 				{
 					await k();
 				}
@@ -470,7 +470,7 @@ namespace CloudStorage
 		private void WriteStreamInline(QuicStream stream, byte[] data, int offset, int length, bool fin)
 		{
 			ScheduleStream(stream);
-			stream.C(data, offset, length, fin);
+			stream.Write(data, offset, length, fin);
 		}
 
 		private void OnRetryFailure(string message)
@@ -494,13 +494,13 @@ namespace CloudStorage
 				{
 					// A peer close received while connected surfaces to the caller as an
 					// ApiException carrying the peer's error code and reason.
-					if (IsConnected()) throw new ApiException((int)error.J, error.g());
+					if (IsConnected()) throw new ApiException((int)error.ErrorCode, error.GetReason());
 					return;
 				}
 				// The close delay is three PTO periods, capped at MaxCloseDelay seconds unless
 				// that setting is negative. For example, a PTO of 400 ms gives 1200 ms, and a PTO
 				// of 1500 ms gives 4500 ms, which is capped to 3000 ms by the default of 3.
-				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().O);
+				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().MaxAckDelay);
 				if (maxCloseDelaySeconds >= 0 && closeDelay > maxCloseDelaySeconds * 1000) closeDelay = maxCloseDelaySeconds * 1000;
 				long deadline = closeDelay + MonotonicClock.NowMilliseconds();
 				while (MonotonicClock.NowMilliseconds() < deadline)
@@ -514,7 +514,7 @@ namespace CloudStorage
 				// callback are still always reached.
 				try
 				{
-					streams.x();
+					streams.Clear();
 				}
 				catch (Exception)
 				{
@@ -527,7 +527,7 @@ namespace CloudStorage
 				{
 				}
 				connectionState = 7;
-				await SendCloseFrameAsync((int)error.J, StringUtil2.Vm(error.C));
+				await SendCloseFrameAsync((int)error.ErrorCode, StringUtil2.RawString(error.Reason));
 			}
 		}
 
@@ -538,7 +538,7 @@ namespace CloudStorage
 			{
 				// An Initial packet with no frames, or one that arrives after the Initial keys are
 				// discarded, is dropped before any state changes.
-				if (packet.D() == 0)
+				if (packet.GetFrameCount() == 0)
 				{
 					LogVerbose("Receive Initial packet without any frames, drop it");
 					return;
@@ -550,7 +550,7 @@ namespace CloudStorage
 				}
 				// The server's source connection id from its Initial becomes the destination id
 				// for later packets.
-				connectionIds.U(((InitialPacket)packet).v());
+				connectionIds.SetRemoteId(((InitialPacket)packet).GetSourceConnectionId());
 			}
 			else if (packet is RetryPacket)
 			{
@@ -563,19 +563,19 @@ namespace CloudStorage
 					return;
 				}
 				packetNumbers = new SendManager(this);
-				connectionIds.U(((LongHeaderPacket)retry).v());
-				var token = retry.C();
-				var tag = retry.v();
-				var originalId = connectionIds.H();
+				connectionIds.SetRemoteId(retry.GetSourceConnectionId());
+				var token = retry.GetToken();
+				var tag = retry.GetTag();
+				var originalId = connectionIds.GetOriginalId();
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
-				var expectedTag = tls.e(originalId, token);
+				var expectedTag = tls.CheckRetryIntegrity(originalId, token);
 				if (!ByteBuffer3.BytesEqual(tag, expectedTag))
 				{
 					OnRetryFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
 					return;
 				}
-				version = retry.l();
+				version = retry.GetVersion();
 				connectionState = 2;
 				// The ClientHello is rebuilt and sent again, now carrying the Retry's version and
 				// the new connection ids.
@@ -597,7 +597,7 @@ namespace CloudStorage
 				throw new ApiException(1999, "Unsupported QUIC version");
 			}
 
-			ObjectList2 frames = packet.x();
+			ObjectList2 frames = packet.GetFrames();
 			for (int index = 0; index < frames.Count; index++)
 			{
 				Frame2 frame = (Frame2)frames[index];
@@ -609,8 +609,8 @@ namespace CloudStorage
 					case 2:
 						// An ACK arriving in space 1 (Handshake) marks the handshake as
 						// acknowledged, which makes IsAppDataReady true before 1-RTT keys exist.
-						if (packet.uh() == 1) handshakeAcked = true;
-						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
+						if (packet.GetPacketNumberSpace() == 1) handshakeAcked = true;
+						packetNumbers.OnAckFrameReceived(packet.GetPacketNumberSpace(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
 						break;
 					case 3:
 						ReportError(1999, "Receive unsupported frame: ACK_ECN");
@@ -618,14 +618,14 @@ namespace CloudStorage
 					case 4:
 					{
 						ResetStreamFrame2 reset = (ResetStreamFrame2)frame;
-						QuicStream stream = streams.q(reset.StreamId);
+						QuicStream stream = streams.GetStream(reset.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a RESET_STREAM for an unknow stream: " + reset.StreamId);
 						}
 						else
 						{
-							stream.p(reset);
+							stream.OnPeerReset(reset);
 						}
 						break;
 					}
@@ -636,7 +636,7 @@ namespace CloudStorage
 						// manager and treated as acknowledged. This lets loss detection release
 						// their bytes and stops them from being resent.
 						ObjectList2 ackedPackets = packetNumbers.TakeAppPacketsForStream(stop.StreamId);
-						QuicStream stream = streams.q(stop.StreamId);
+						QuicStream stream = streams.GetStream(stop.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a STOP_SENDING for an unknow stream: " + stop.StreamId);
@@ -644,14 +644,14 @@ namespace CloudStorage
 						else
 						{
 							ProcessAckedPackets(ackedPackets);
-							stream.K(stop);
-							pendingStreamMap.Remove(stream.W());
+							stream.OnStopSending(stop);
+							pendingStreamMap.Remove(stream.GetId());
 							for (int i = 0; i < sendStreams.Count; i++)
 							{
 								QuicStream candidate = (QuicStream)sendStreams[i];
-								if (candidate.W() == stream.W())
+								if (candidate.GetId() == stream.GetId())
 								{
-									sendStreams.a(i);
+									sendStreams.RemoveAt(i);
 									break;
 								}
 							}
@@ -666,7 +666,7 @@ namespace CloudStorage
 							CryptoStream cryptoStream = packet is InitialPacket ? initialCrypto : handshakeCrypto;
 							// H returns -1 for data already consumed and 1 for data beyond a gap.
 							// Only a contiguous frame advances the TLS handshake.
-							int result = cryptoStream.H(crypto.Offset, crypto.Data);
+							int result = cryptoStream.Receive(crypto.Offset, crypto.Data);
 							if (result == -1)
 							{
 								LogVerbose("Duplicated Crypto frame: " + crypto);
@@ -677,12 +677,12 @@ namespace CloudStorage
 							}
 							else
 							{
-								var cryptoData = cryptoStream.b();
-								await tls.H(cryptoData);
+								var cryptoData = cryptoStream.ReadAvailable();
+								await tls.ProcessHandshakeDataAsync(cryptoData);
 								// When the Initial crypto data has been consumed in full, the
 								// handshake keys are ready. Any Handshake packets queued earlier
 								// are then replayed.
-								if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
+								if (packet is InitialPacket && initialCrypto.GetDeliveredLength() == cryptoData.Length)
 								{
 									await DecryptPendingAsync(1);
 								}
@@ -715,19 +715,19 @@ namespace CloudStorage
 					case 15:
 					{
 						StreamFrame2 streamFrame = (StreamFrame2)frame;
-						QuicStream stream = streams.q(streamFrame.StreamId);
+						QuicStream stream = streams.GetStream(streamFrame.StreamId);
 						if (stream == null)
 						{
 							// A frame for a stream that already existed and was removed is
 							// dropped. Note that return ends processing of the whole packet, so
 							// the ACK tracker does not record it.
-							if (streams.F(streamFrame.StreamId))
+							if (streams.WasRemoved(streamFrame.StreamId))
 							{
 								LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
 								return;
 							}
 							LogVerbose("Open stream: " + streamFrame.StreamId);
-							stream = streams.l(streamFrame.StreamId);
+							stream = streams.OpenPeerStream(streamFrame.StreamId);
 							if (stream == null)
 							{
 								LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
@@ -740,23 +740,23 @@ namespace CloudStorage
 						}
 						if (streamFrame.Data.Length != 0)
 						{
-							byte[] received = stream.e(streamFrame);
+							byte[] received = stream.Receive(streamFrame);
 							if (received != null)
 							{
 								await ReceiveStreamDataAsync(streamFrame.StreamId, received, 0, received.Length);
 							}
 							// Received bytes are counted against the stream's receive window so a
 							// later window update can be computed.
-							stream.D().uB(streamFrame.Data.Length);
+							stream.GetFlowController().OnReceived(streamFrame.Data.Length);
 						}
 						if (streamFrame.IsFinished())
 						{
 							// The stream is removed only when its state is 3. For other states,
 							// the FIN alone does not close it.
-							if (stream.U() == 3)
+							if (stream.GetStreamType() == 3)
 							{
 								OnStreamClosed(streamFrame.StreamId);
-								streams.I(streamFrame.StreamId);
+								streams.Remove(streamFrame.StreamId);
 							}
 						}
 						break;
@@ -764,20 +764,20 @@ namespace CloudStorage
 					case 16:
 					{
 						MaxDataFrame2 maxData = (MaxDataFrame2)frame;
-						flowController.H(maxData.MaxData);
+						flowController.RaiseSendLimit(maxData.MaxData);
 						break;
 					}
 					case 17:
 					{
 						MaxStreamDataFrame2 maxStreamData = (MaxStreamDataFrame2)frame;
-						QuicStream stream = streams.q(maxStreamData.StreamId);
+						QuicStream stream = streams.GetStream(maxStreamData.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamData.StreamId);
 						}
 						else
 						{
-							stream.D().H(maxStreamData.MaxStreamData);
+							stream.GetFlowController().RaiseSendLimit(maxStreamData.MaxStreamData);
 						}
 						break;
 					}
@@ -786,9 +786,9 @@ namespace CloudStorage
 						MaxStreamsFrame2 maxStreams = (MaxStreamsFrame2)frame;
 						// MAX_STREAMS may only raise a limit. Equal or lower values are logged and
 						// ignored.
-						if (maxStreams.MaxStreams > streams.n())
+						if (maxStreams.MaxStreams > streams.GetPeerBidiLimit())
 						{
-							streams.x(maxStreams.MaxStreams);
+							streams.SetPeerBidiLimit(maxStreams.MaxStreams);
 						}
 						else
 						{
@@ -799,9 +799,9 @@ namespace CloudStorage
 					case 19:
 					{
 						MaxStreamsFrame2 maxStreams = (MaxStreamsFrame2)frame;
-						if (maxStreams.MaxStreams > streams.D())
+						if (maxStreams.MaxStreams > streams.GetPeerUniLimit())
 						{
-							streams.o(maxStreams.MaxStreams);
+							streams.SetPeerUniLimit(maxStreams.MaxStreams);
 						}
 						else
 						{
@@ -812,7 +812,7 @@ namespace CloudStorage
 					case 20:
 						// The peer is blocked on connection-level credit, so a MAX_DATA frame is
 						// queued only when the local window is due for an update.
-						if (flowController.T())
+						if (flowController.IsMaxDataDue())
 						{
 							QueueFlowBlocked(false, -1L);
 						}
@@ -824,12 +824,12 @@ namespace CloudStorage
 					case 21:
 					{
 						StreamDataBlockedFrame2 blocked = (StreamDataBlockedFrame2)frame;
-						QuicStream stream = streams.q(blocked.StreamId);
+						QuicStream stream = streams.GetStream(blocked.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blocked.StreamId);
 						}
-						else if (stream.D().x())
+						else if (stream.GetFlowController().IsWindowUpdateDue())
 						{
 							QueueFlowBlocked(true, blocked.StreamId);
 						}
@@ -846,7 +846,7 @@ namespace CloudStorage
 					case 24:
 					{
 						NewConnectionIdFrame2 newId = (NewConnectionIdFrame2)frame;
-						connectionIds.g(newId.ConnectionId, newId.SequenceNumber);
+						connectionIds.AddSpareId(newId.ConnectionId, newId.SequenceNumber);
 						break;
 					}
 					case 25:
@@ -1009,7 +1009,7 @@ namespace CloudStorage
 					int delay = GetIdleDelay();
 					if (delay > 0)
 					{
-						await CollectionUtil.n(awr, delay);
+						await CollectionUtil.WaitAsync(awr, delay);
 					}
 				}
 			}
@@ -1064,7 +1064,7 @@ namespace CloudStorage
 				if (frame is AckFrame2)
 				{
 					ack = (AckFrame2)frame;
-					pendingFrames.a(index);
+					pendingFrames.RemoveAt(index);
 					break;
 				}
 			}
@@ -1085,12 +1085,12 @@ namespace CloudStorage
 				SentPacketInfo unacked = packetNumbers.TakeFirstAckElicitingPacket(space);
 				if (unacked == null) return false;
 				index = sentPackets.Count;
-				ObjectList2 frames = unacked.v().x();
+				ObjectList2 frames = unacked.GetPacket().GetFrames();
 				for (int i = frames.Count - 1; i >= 0; i--)
 				{
 					if (frames[i] is AckFrame2)
 					{
-						frames.a(i);
+						frames.RemoveAt(i);
 						break;
 					}
 				}
@@ -1099,13 +1099,13 @@ namespace CloudStorage
 				else resent = BuildInitialPacket(frames);
 				if (ShouldLogLoss())
 				{
-					LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.v());
+					LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.GetPacket());
 				}
 				sentPackets.Add(resent);
 			}
 
 			QuicPacket packet = (QuicPacket)sentPackets[index];
-			sentPackets.a(index);
+			sentPackets.RemoveAt(index);
 			await TransmitPacketAsync(packet);
 			return true;
 		}
@@ -1127,7 +1127,7 @@ namespace CloudStorage
 			int size = 0;
 			ObjectList2 frames = new ObjectList2();
 			bool ackOnly = false;
-			long window = lossDetector.p();
+			long window = lossDetector.GetAvailableWindow();
 			if (!(window > 0L))
 			{
 				ackOnly = true;
@@ -1147,13 +1147,13 @@ namespace CloudStorage
 				if (size + frameSize > maxSize) break;
 				frames.Add(frame);
 				size += frameSize;
-				pendingFrames.a(index);
+				pendingFrames.RemoveAt(index);
 				if (ackOnly) break;
 			}
 
 			// Stream data is added only when connection flow credit remains and the packet is not
 			// ACK-only.
-			if (flowController.ui() > 0L && !ackOnly && sendStreams.Count > 0)
+			if (flowController.GetSendCredit() > 0L && !ackOnly && sendStreams.Count > 0)
 			{
 				while (sendStreams.Count > 0)
 				{
@@ -1164,9 +1164,9 @@ namespace CloudStorage
 					QuicStream stream = (QuicStream)sendStreams[streamIndex];
 					// Streams with no flow credit are skipped in favour of the first one that has
 					// some. If none have credit, stream filling stops for this packet.
-					if (stream.D().ui() == 0L)
+					if (stream.GetFlowController().GetSendCredit() == 0L)
 					{
-						while (stream.D().ui() == 0L)
+						while (stream.GetFlowController().GetSendCredit() == 0L)
 						{
 							streamIndex++;
 							if (streamIndex >= sendStreams.Count) break;
@@ -1177,36 +1177,36 @@ namespace CloudStorage
 
 					// The chosen stream is moved out of the rotation and re-added at the end
 					// below, which gives round-robin order across streams.
-					sendStreams.a(streamIndex);
-					StreamFrame2 streamFrame = stream.T(maxSize - size);
+					sendStreams.RemoveAt(streamIndex);
+					StreamFrame2 streamFrame = stream.TakeFrame(maxSize - size);
 					if (streamFrame != null)
 					{
 						frames.Add(streamFrame);
 						size += ((Frame2)streamFrame).GetEncodedLength();
 					}
-					else if (stream.F())
+					else if (stream.IsResetting())
 					{
-						ObjectList2 closingFrames = stream.M();
+						ObjectList2 closingFrames = stream.GetResetFrames();
 						for (int i = 0; i < closingFrames.Count; i++)
 						{
 							Frame2 closingFrame = (Frame2)closingFrames[i];
 							frames.Add(closingFrame);
 							size += closingFrame.GetEncodedLength();
 						}
-						OnStreamClosed(stream.W());
-						streams.I(stream.W());
+						OnStreamClosed(stream.GetId());
+						streams.Remove(stream.GetId());
 					}
 
 					// A stream stays scheduled while it has more to send and is not closing, or
 					// when it is closing and still produced data this time. Otherwise it leaves
 					// the schedule map so ScheduleStream can add it again later.
-					if ((!stream.F() && stream.Y()) || (stream.F() && streamFrame != null))
+					if ((!stream.IsResetting() && stream.HasDataToSend()) || (stream.IsResetting() && streamFrame != null))
 					{
 						sendStreams.Add(stream);
 					}
 					else
 					{
-						pendingStreamMap.Remove(stream.W());
+						pendingStreamMap.Remove(stream.GetId());
 					}
 				}
 			}
@@ -1242,16 +1242,16 @@ namespace CloudStorage
 
 		private void QueueBlockedFrames()
 		{
-			if (flowController.b())
+			if (flowController.TakeBlocked())
 			{
-				EnqueueFrame(new DataBlockedFrame2(flowController.U()));
+				EnqueueFrame(new DataBlockedFrame2(flowController.GetBlockedLimit()));
 			}
 			for (int i = 0; i < sendStreams.Count; i++)
 			{
 				QuicStream stream = (QuicStream)sendStreams[i];
-				if (stream.D().b())
+				if (stream.GetFlowController().TakeBlocked())
 				{
-					EnqueueFrame(new StreamDataBlockedFrame2(stream.W(), stream.D().U()));
+					EnqueueFrame(new StreamDataBlockedFrame2(stream.GetId(), stream.GetFlowController().GetBlockedLimit()));
 				}
 			}
 		}
@@ -1298,9 +1298,9 @@ namespace CloudStorage
 				case 2:
 				{
 					ObjectList2 frames = new ObjectList2();
-					localParams.hos = connectionIds.x();
+					localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
 					LogVerbose("Transport Parameter: " + localParams);
-					byte[] clientHello = await tls.C(localParams);
+					byte[] clientHello = await tls.BuildClientHelloAsync(localParams);
 					CryptoFrame2 crypto = new CryptoFrame2(0L, clientHello);
 					frames.Add(crypto);
 					AckFrame2 ack = ackTracker.BuildAckFrameFor(0, true);
@@ -1314,7 +1314,7 @@ namespace CloudStorage
 					InitialPacket initial = BuildInitialPacket(frames);
 					// The built Initial is handed to TLS before sending, so later steps such as
 					// Retry verification see the packet that was actually sent.
-					tls.n(initial.e());
+					tls.SetInitialKeys(initial.GetDestinationConnectionId());
 					sentPackets.Add(initial);
 					break;
 				}
@@ -1338,9 +1338,9 @@ namespace CloudStorage
 				case 4:
 				{
 					OneRttPacket packet = new OneRttPacket();
-					packet.x(connectionIds.I());
-					packet.C(packetNumbers.bytesInFlight++);
-					packet.x(connectionIds.I());
+					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+					packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 					await TransmitPacketAsync(packet);
 					break;
 				}
@@ -1352,7 +1352,7 @@ namespace CloudStorage
 			try
 			{
 				packetWriter.ResetBuffer();
-				packet.Ad(packetWriter, tls);
+				packet.WriteProtected(packetWriter, tls);
 				packetNumbers.OnPacketReceived(packet);
 				if (GetLogLevel() >= 2)
 				{
@@ -1364,7 +1364,7 @@ namespace CloudStorage
 				if (options != null)
 				{
 					var data = packetWriter.ToArray();
-					await options.x(data, GetRemoteHost(), GetRemotePort());
+					await options.SendAsync(data, GetRemoteHost(), GetRemotePort());
 				}
 				else
 				{
@@ -1397,7 +1397,7 @@ namespace CloudStorage
 
 				// Only the first ack-eliciting packet sent after a receive restarts the idle
 				// period. Clearing the marker keeps later sends from extending it.
-				if (lastAckElicitingTicks > 0L && packet.b())
+				if (lastAckElicitingTicks > 0L && packet.IsAckEliciting())
 				{
 					lastActivity = MonotonicClock.NowMilliseconds();
 					lastAckElicitingTicks = 0L;
@@ -1451,15 +1451,15 @@ namespace CloudStorage
 		private InitialPacket BuildInitialPacket(ObjectList2 frames)
 		{
 			InitialPacket packet = new InitialPacket();
-			packet.J(sendSequence);
-			((LongHeaderPacket)packet).C(connectionIds.x());
-			packet.q(connectionIds.I());
-			((QuicPacket)packet).C(packetNumbers.totalSent++);
-			packet.C(version);
+			packet.SetVersion(sendSequence);
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			packet.SetPacketNumber(packetNumbers.totalSent++);
+			packet.SetRetryVersion(version);
 			for (int i = 0; i < frames.Count; i++)
 			{
 				Frame2 frame = (Frame2)frames[i];
-				packet.l(frame);
+				packet.AddFrame(frame);
 			}
 			return packet;
 		}
@@ -1474,16 +1474,16 @@ namespace CloudStorage
 		private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
 		{
 			HandshakePacket packet = new HandshakePacket();
-			packet.J(sendSequence);
-			packet.C(connectionIds.x());
-			packet.q(connectionIds.I());
-			((QuicPacket)packet).C(packetNumbers.totalAcked++);
-			packet.C(connectionIds.x());
-			packet.q(connectionIds.I());
+			packet.SetVersion(sendSequence);
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			packet.SetPacketNumber(packetNumbers.totalAcked++);
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
 				Frame2 frame = (Frame2)frames[i];
-				packet.l(frame);
+				packet.AddFrame(frame);
 			}
 			return packet;
 		}
@@ -1504,12 +1504,12 @@ namespace CloudStorage
 				frames.Add(ack);
 			}
 			OneRttPacket packet = new OneRttPacket();
-			packet.x(connectionIds.I());
-			packet.C(packetNumbers.bytesInFlight++);
-			packet.x(connectionIds.I());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
-				packet.l((Frame2)frames[i]);
+				packet.AddFrame((Frame2)frames[i]);
 			}
 			return packet;
 		}
@@ -1517,8 +1517,8 @@ namespace CloudStorage
 
 		#region Properties
 		public bool IsConnected() { return connectionState == 4; }
-		public void LogHandshake(string message) { tls.b(message); }
-		public int GetLocalStreamLimit() { return localParams.i; }
+		public void LogHandshake(string message) { tls.Log(message); }
+		public int GetLocalStreamLimit() { return localParams.AckDelayExponent; }
 		public long GetStreamWindow() { return initialStreamWindow; }
 		public long GetMaxWindow() { return maxStreamWindow; }
 
@@ -1542,7 +1542,7 @@ namespace CloudStorage
 			if (!CanSendPackets()) return 0L;
 			// The usable window is the smaller of the congestion window and connection flow
 			// credit, and zero while sends are paused.
-			return Math.Min(lossDetector.p(), flowController.ui());
+			return Math.Min(lossDetector.GetAvailableWindow(), flowController.GetSendCredit());
 		}
 
 		public bool IsSendingPaused()
@@ -1554,29 +1554,29 @@ namespace CloudStorage
 		#region Recovery Methods
 		public void OnPacketAcked(SentPacketInfo info)
 		{
-			lossDetector.J(info.m);
+			lossDetector.OnPacketSent(info.size);
 		}
 
 		public void ProcessAckedPackets(ObjectList2 ackedPackets)
 		{
-			lossDetector.C(ackedPackets);
+			lossDetector.OnPacketsAcked(ackedPackets);
 			for (int i = 0; i < ackedPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)ackedPackets[i];
-				QuicPacket packet = info.v();
+				QuicPacket packet = info.GetPacket();
 				if (packet is OneRttPacket)
 				{
-					ObjectList2 frames = packet.x();
+					ObjectList2 frames = packet.GetFrames();
 					for (int j = 0; j < frames.Count; j++)
 					{
 						Frame2 frame = (Frame2)frames[j];
 						if (frame is StreamFrame2)
 						{
 							StreamFrame2 streamFrame = (StreamFrame2)frame;
-							QuicStream stream = streams.q(streamFrame.StreamId);
+							QuicStream stream = streams.GetStream(streamFrame.StreamId);
 							if (stream != null)
 							{
-								stream.H(streamFrame);
+								stream.OnFrameAcked(streamFrame);
 							}
 							else
 							{
@@ -1585,7 +1585,7 @@ namespace CloudStorage
 						}
 						else if (frame is AckFrame2)
 						{
-							ackTracker.LogAckFrame(packet.uh(), (AckFrame2)frame);
+							ackTracker.LogAckFrame(packet.GetPacketNumberSpace(), (AckFrame2)frame);
 						}
 					}
 				}
@@ -1596,37 +1596,37 @@ namespace CloudStorage
 		{
 			// Lost Initial and Handshake packets are resent whole under new numbers. For 1-RTT
 			// packets, stream data is handed back to its stream and other frames are requeued.
-			lossDetector.r(lostPackets);
+			lossDetector.OnPacketsLost(lostPackets);
 			for (int i = 0; i < lostPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)lostPackets[i];
-				QuicPacket packet = info.v();
-				long oldNumber = packet.r();
+				QuicPacket packet = info.GetPacket();
+				long oldNumber = packet.GetPacketNumber();
 				if (packet is InitialPacket)
 				{
-					packet.C(packetNumbers.totalSent++);
+					packet.SetPacketNumber(packetNumbers.totalSent++);
 					sentPackets.Add(packet);
-					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.r() + ")");
+					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
 				else if (packet is HandshakePacket)
 				{
-					packet.C(packetNumbers.totalAcked++);
+					packet.SetPacketNumber(packetNumbers.totalAcked++);
 					sentPackets.Add(packet);
-					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.r() + ")");
+					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
 				else if (packet is OneRttPacket)
 				{
-					ObjectList2 frames = packet.x();
+					ObjectList2 frames = packet.GetFrames();
 					for (int j = 0; j < frames.Count; j++)
 					{
 						Frame2 frame = (Frame2)frames[j];
 						if (frame is StreamFrame2)
 						{
 							StreamFrame2 streamFrame = (StreamFrame2)frame;
-							QuicStream stream = streams.q(streamFrame.StreamId);
+							QuicStream stream = streams.GetStream(streamFrame.StreamId);
 							if (stream != null)
 							{
-								stream.r(streamFrame);
+								stream.OnFrameLost(streamFrame);
 								ScheduleStream(stream);
 							}
 							else
@@ -1642,7 +1642,7 @@ namespace CloudStorage
 				}
 				else
 				{
-					ReportError(-1, "Unhandled loss packet for: " + packet.K());
+					ReportError(-1, "Unhandled loss packet for: " + packet.GetTypeName());
 				}
 			}
 		}
@@ -1678,11 +1678,11 @@ namespace CloudStorage
 			// Discarding a space drops its send state, its loss accounting and any queued packets
 			// of that space, so none of them are sent later.
 			ObjectList2 discarded = packetNumbers.DiscardPacketNumberSpace(space);
-			lossDetector.e(discarded);
+			lossDetector.OnPacketsDiscarded(discarded);
 			for (int i = sentPackets.Count - 1; i >= 0; i--)
 			{
 				QuicPacket packet = (QuicPacket)sentPackets[i];
-				if (packet.uh() == space) sentPackets.a(i);
+				if (packet.GetPacketNumberSpace() == space) sentPackets.RemoveAt(i);
 			}
 
 			if (space == 0)
@@ -1703,27 +1703,27 @@ namespace CloudStorage
 		{
 			if (!forStream)
 			{
-				EnqueueFrame(new MaxDataFrame2(flowController.uR()));
+				EnqueueFrame(new MaxDataFrame2(flowController.UpdateReceiveLimit()));
 			}
 			else
 			{
-				QuicStream stream = streams.q(streamId);
-				EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.D().uR()));
+				QuicStream stream = streams.GetStream(streamId);
+				EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.GetFlowController().UpdateReceiveLimit()));
 			}
 		}
 
 		public void ApplyPeerTransportParameters()
 		{
-			peerParams = tls.H();
+			peerParams = tls.GetPeerParameters();
 			LogVerbose("Transport Parameter (Peer): " + peerParams);
-			flowController.H(peerParams.f);
+			flowController.RaiseSendLimit(peerParams.MaxData);
 			// The idle timeout is the smaller of the two advertised values. For example, 30000
 			// locally and 10000 from the peer gives 10000. When both are zero, the timeout is
 			// disabled. When only one is non-zero, the minimum is zero, which also leaves the
 			// timeout disabled.
-			if (peerParams.H != 0 || localParams.H != 0)
+			if (peerParams.MaxIdleTimeout != 0 || localParams.MaxIdleTimeout != 0)
 			{
-				idleTimeoutMs = peerParams.H < localParams.H ? peerParams.H : localParams.H;
+				idleTimeoutMs = peerParams.MaxIdleTimeout < localParams.MaxIdleTimeout ? peerParams.MaxIdleTimeout : localParams.MaxIdleTimeout;
 			}
 			else
 			{
@@ -1731,10 +1731,10 @@ namespace CloudStorage
 			}
 			// Local limits govern streams the peer opens, and the peer's limits govern streams
 			// opened here.
-			streams.g(localParams.n);
-			streams.D((long)localParams.L);
-			streams.x((long)peerParams.n);
-			streams.o(peerParams.L);
+			streams.SetLocalBidiLimit(localParams.MaxStreamsBidi);
+			streams.SetLocalUniLimit(localParams.MaxStreamsUni);
+			streams.SetPeerBidiLimit(peerParams.MaxStreamsBidi);
+			streams.SetPeerUniLimit(peerParams.MaxStreamsUni);
 		}
 
 		public async Task FinishHandshakeAsync()
@@ -1749,8 +1749,8 @@ namespace CloudStorage
 		public void MarkHandshakeComplete()
 		{
 			hasOneRttKeys = true;
-			initialCrypto.T();
-			handshakeCrypto.T();
+			initialCrypto.Reset();
+			handshakeCrypto.Reset();
 			DiscardKeySpace(1);
 		}
 
@@ -1774,7 +1774,7 @@ namespace CloudStorage
 						try
 						{
 							await ProcessPacketAsync((byte[])pendingHandshakePackets[index], GetRemoteAddressString(), GetRemotePort());
-							((CharsetHolder)this).v();
+							this.v();
 						}
 						catch (Exception ex)
 						{
@@ -1795,7 +1795,7 @@ namespace CloudStorage
 						try
 						{
 							await ProcessPacketAsync((byte[])pendingAppPackets[index], GetRemoteAddressString(), GetRemotePort());
-							((CharsetHolder)this).v();
+							this.v();
 						}
 						catch (Exception ex)
 						{
@@ -1810,9 +1810,9 @@ namespace CloudStorage
 		private void ScheduleStream(QuicStream stream)
 		{
 			// The map keeps each stream in the send rotation at most once.
-			if (CollectionUtil.D(pendingStreamMap, stream.W()) == null)
+			if (CollectionUtil.Lookup(pendingStreamMap, stream.GetId()) == null)
 			{
-				CollectionUtil.j(pendingStreamMap, stream.W(), stream.W());
+				CollectionUtil.Store(pendingStreamMap, stream.GetId(), stream.GetId());
 				sendStreams.Add(stream);
 			}
 		}
@@ -1832,7 +1832,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				tls.VD();
+				tls.Reset();
 			}
 			peerParams = null;
 			connectionIds = new ConnectionIdSource();
@@ -1855,8 +1855,8 @@ namespace CloudStorage
 			lastAckElicitingTicks = -1L;
 			lastActivity = -1L;
 			version = ConnectionBase3.awa;
-			initialCrypto.T();
-			handshakeCrypto.T();
+			initialCrypto.Reset();
+			handshakeCrypto.Reset();
 			pendingHandshakePackets.Clear();
 			pendingAppPackets.Clear();
 		}

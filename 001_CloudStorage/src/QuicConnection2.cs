@@ -125,19 +125,19 @@ namespace CloudStorage
         }
         public ObjectList2 GetStreams()
         {
-            return streams.M();
+            return streams.GetStreams();
         }
         public bool IsConnected()
         {
             return state == 4;
         }
-        public void SetServerName(string serverName)
+        public void LogHandshake(string serverName)
         {
-            this.tls.b(serverName);
+            this.tls.Log(serverName);
         }
-        public int GetMaxPacketSize()
+        public int GetAckDelayExponent()
         {
-            return localParams.i;
+            return localParams.AckDelayExponent;
         }
         public long GetStreamReceiveWindow()
         {
@@ -163,21 +163,21 @@ namespace CloudStorage
         public long OpenBidirectionalStream()
         {
             QuicStream stream;
-            stream = streams.C(useBidirectionalStream, this.IsServerRole());
+            stream = streams.OpenLocalStream(useBidirectionalStream, this.IsClient());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.W();
+            return stream.GetId();
         }
         public long OpenUnidirectionalStream()
         {
-            QuicStream stream = streams.C(false, this.IsServerRole());
+            QuicStream stream = streams.OpenLocalStream(false, this.IsClient());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.W();
+            return stream.GetId();
         }
         public void SendOnStream(long streamId, byte[] data, int offset, int length)
         {
@@ -216,8 +216,8 @@ namespace CloudStorage
         {
             if (this.IsConnected())
                 return;
-            jV(host);
-            this.jy(port);
+            SetRemoteHost(host);
+            this.SetRemotePort(port);
             PerformAction(0);
         }
         internal override void CheckIdleTimeout(int timeout)
@@ -227,7 +227,7 @@ namespace CloudStorage
             // is reset to 0 before throwing so the error is raised once.
             if (idleTimeoutMs > 0 && this.lastActivityTick > 0)
             {
-                if (idleTimeoutMs + this.lastActivityTick < ArrayUtil.p())
+                if (idleTimeoutMs + this.lastActivityTick < ArrayUtil.NowMilliseconds())
                 {
                     this.lastActivityTick = 0;
                     throw new ServiceException(1005, "Idle timeout");
@@ -245,8 +245,8 @@ namespace CloudStorage
             else if (setting.Is("IdleTimeout"))
             {
                 if (setting.IsGet())
-                    return localParams.H.ToString() ?? "";
-                localParams.H = setting.IntValue();
+                    return localParams.MaxIdleTimeout.ToString() ?? "";
+                localParams.MaxIdleTimeout = setting.IntValue();
             }
             else if (setting.Is("KeepAlive"))
             {
@@ -309,14 +309,14 @@ namespace CloudStorage
                 {
                     System.Collections.Hashtable sessionInfo = null;
                     if (this.tls != null)
-                        sessionInfo = this.tls.e();
+                        sessionInfo = this.tls.GetNegotiatedSettings();
                     if (sessionInfo == null)
                         return "";
                     if (setting.Is("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
-                        return (string)ObjectHelper.n(sessionInfo, "SSLNegotiatedCipher");
+                        return (string)ObjectHelper.Lookup(sessionInfo, "SSLNegotiatedCipher");
                     if (!sessionInfo.ContainsKey(setting.GetName()))
                         return "";
-                    return (string)ObjectHelper.n(sessionInfo, setting.GetName());
+                    return (string)ObjectHelper.Lookup(sessionInfo, setting.GetName());
                 }
 
                 return base.GetOrSetOption(setting);
@@ -324,7 +324,7 @@ namespace CloudStorage
 
             return "";
         }
-        protected internal bool IsServerRole()
+        protected internal bool IsClient()
         {
             return transport == null;
         }
@@ -333,9 +333,9 @@ namespace CloudStorage
             try
             {
                 PacketBuffer2 buffer = new PacketBuffer2(datagram);
-                jV(remoteHost);
-                this.jy(remotePort);
-                if (this.IsServerRole())
+                SetRemoteHost(remoteHost);
+                this.SetRemotePort(remotePort);
+                if (this.IsClient())
                 {
                     // Packets are processed one at a time from a datagram that may hold several.
                     // Parsing stops at the first failure or queued packet, and the rest of the
@@ -345,20 +345,20 @@ namespace CloudStorage
                         QuicPacket packet;
                         if (!this.handshakeDone)
                         {
-                            int packetType = QuicPacket.v(buffer);
+                            int packetType = QuicPacket.PeekType(buffer);
                             // Packets whose keys are not ready yet are saved whole and replayed by
                             // OnKeyAvailable. The queued copy is the entire datagram, not just the
                             // remaining bytes.
-                            if (packetType == 224 && !this.tls.J())
+                            if (packetType == 224 && !this.tls.HasHandshakeKeys())
                             {
-                                queuedHandshakePackets.Add(ByteArrayHelper.b(datagram));
+                                queuedHandshakePackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing handshake packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
 
-                            if (packetType == 64 && !this.tls.S())
+                            if (packetType == 64 && !this.tls.HasOneRttKeys())
                             {
-                                queuedAppPackets.Add(ByteArrayHelper.b(datagram));
+                                queuedAppPackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing app packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
@@ -367,11 +367,11 @@ namespace CloudStorage
                         packet = null;
                         try
                         {
-                            packet = QuicPacket.p(buffer, this.tls);
+                            packet = QuicPacket.ReadProtected(buffer, this.tls);
                         }
                         catch (System.Exception parseError)
                         {
-                            RaiseError(ServiceException.p(parseError), "Failed to parse the received packet: " + ServiceException.C(parseError));
+                            RaiseError(ServiceException.ErrorCode(parseError), "Failed to parse the received packet: " + ServiceException.ErrorMessage(parseError));
                             break;
                         }
 
@@ -381,14 +381,14 @@ namespace CloudStorage
             }
             catch (System.Exception error)
             {
-                J(error);
+                SetPendingError(error);
             }
         }
         private void PerformAction(int action)
         {
             lock (syncLock)
             {
-                Vt();
+                ClearPendingError();
                 switch (action)
                 {
                     case 0:
@@ -398,24 +398,24 @@ namespace CloudStorage
                         ResetState();
                         // Connect deadline: ConnectionTimeout first, then the base timeout
                         // setting, otherwise 60 s.
-                        long deadline = ArrayUtil.p() + 60000;
+                        long deadline = ArrayUtil.NowMilliseconds() + 60000;
                         if (connectionTimeoutSeconds > 0)
-                            deadline = ArrayUtil.p() + connectionTimeoutSeconds * 1000;
-                        else if (((ITimeoutSettings)this).C() > 0)
-                            deadline = ArrayUtil.p() + ((ITimeoutSettings)this).C() * 1000;
+                            deadline = ArrayUtil.NowMilliseconds() + connectionTimeoutSeconds * 1000;
+                        else if (this.C() > 0)
+                            deadline = ArrayUtil.NowMilliseconds() + this.C() * 1000;
                         state = 1;
                         // The sender thread is started only when the base lifecycle check reports
                         // false.
-                        if (!((ConnectionLifecycle)this).a())
+                        if (!this.IsActive())
                         {
-                            this.C(true);
+                            this.SetSocketOpen(true);
                             this.StartSenderThread();
                         }
 
                         SendHandshakeData(null);
                         // Blocks inside syncLock while the sender thread and receive path drive
                         // the handshake. Ok() is relied on to yield so other work can progress.
-                        while (!this.IsConnected() && ArrayUtil.p() < deadline)
+                        while (!this.IsConnected() && ArrayUtil.NowMilliseconds() < deadline)
                             this.Ok();
                         if (!this.IsConnected())
                             throw new ServiceException(201, "Connection timeout");
@@ -424,13 +424,13 @@ namespace CloudStorage
                     case 2:
                         if (!this.IsConnected())
                             throw new ServiceException(1006, "Action impossible while not connected.");
-                        QuicStream sendStream = streams.q(this.pendingStreamId);
+                        QuicStream sendStream = streams.GetStream(this.pendingStreamId);
                         if (sendStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // Non-blocking writes are used for inline sends or when no timeout is
                         // configured. Otherwise the write loops until the stream accepts all
                         // bytes.
-                        if (sendingInline || !(((ITimeoutSettings)this).C() > 0))
+                        if (sendingInline || !(this.C() > 0))
                         {
                             this.WriteStream(sendStream, pendingData, pendingOffset, pendingLength, pendingFin);
                         }
@@ -442,20 +442,20 @@ namespace CloudStorage
                         break;
                     case 4:
                         LogInfo("Close stream: " + this.pendingStreamId + ", Error: " + this.pendingErrorCode);
-                        QuicStream closingStream = streams.q(this.pendingStreamId);
+                        QuicStream closingStream = streams.GetStream(this.pendingStreamId);
                         if (closingStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // When the stream is still open, a reset is sent and the call waits until
                         // the stream leaves the table. It is then removed here either way.
-                        if (closingStream.GY())
+                        if (closingStream.IsSendOpen())
                         {
-                            closingStream.C(pendingErrorCode);
+                            closingStream.Reset(pendingErrorCode);
                             ScheduleStream(closingStream);
-                            while (streams.q(closingStream.W()) != null)
+                            while (streams.GetStream(closingStream.GetId()) != null)
                                 this.Ok();
                         }
 
-                        streams.I(closingStream.W());
+                        streams.Remove(closingStream.GetId());
                         break;
                     case 1:
                         LogInfo("Start to disconnect from the remote server");
@@ -471,12 +471,12 @@ namespace CloudStorage
             int written = 0;
             while (true)
             {
-                if (written < length && !stream.F())
+                if (written < length && !stream.IsResetting())
                 {
                     try
                     {
                         ScheduleStream(stream);
-                        stream.C(data, offset + written, length - written, fin);
+                        stream.Write(data, offset + written, length - written, fin);
                     }
                     catch (ServiceException error)
                     {
@@ -487,15 +487,15 @@ namespace CloudStorage
                             throw error;
                         }
 
-                        while (!stream.Z())
+                        while (!stream.HasBufferRoom())
                             this.Ok();
                     }
 
-                    // stream.r() is taken as the count accepted by the last U call, so written
+                    // stream.GetAcceptedCount() is taken as the count accepted by the last U call, so written
                     // advances by partial writes.
-                    written = written + stream.r();
+                    written = written + stream.GetAcceptedCount();
                 }
-                else if (stream.GT())
+                else if (stream.HasQueuedData())
                 {
                     this.Ok();
                 }
@@ -508,7 +508,7 @@ namespace CloudStorage
         private void WriteStream(QuicStream stream, byte[] data, int offset, int length, bool fin)
         {
             ScheduleStream(stream);
-            stream.C(data, offset, length, fin);
+            stream.Write(data, offset, length, fin);
         }
         private void NotifyFailure(string message)
         {
@@ -521,7 +521,7 @@ namespace CloudStorage
                 this.StopSenderThread();
                 if (local)
                 {
-                    this.SendPacket((QuicPacket)BuildSingleFrameAppPacket(closeFrame));
+                    this.SendPacket(BuildSingleFrameAppPacket(closeFrame));
                     state = 5;
                 }
                 else
@@ -534,17 +534,17 @@ namespace CloudStorage
                     // A close from the peer on a connected connection surfaces as an exception
                     // carrying the peer's error code. The finally block still tears down and
                     // reports OnClosed.
-                    throw new ServiceException((int)closeFrame.J, closeFrame.g());
+                    throw new ServiceException((int)closeFrame.ErrorCode, closeFrame.GetReason());
                 }
 
                 // The close delay is three times the RTT estimate, capped at maxCloseDelaySeconds.
                 // Example: an estimate of 2000 ms gives 6000 ms, which a cap of 3 s cuts to 3000
                 // ms. A negative setting removes the cap.
-                long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().O);
+                long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().MaxAckDelay);
                 if (maxCloseDelaySeconds >= 0 && delay > maxCloseDelaySeconds * 1000)
                     delay = maxCloseDelaySeconds * 1000;
-                long deadline = delay + ArrayUtil.p();
-                while (ArrayUtil.p() < deadline)
+                long deadline = delay + ArrayUtil.NowMilliseconds();
+                while (ArrayUtil.NowMilliseconds() < deadline)
                     this.Ok();
             }
             finally
@@ -553,7 +553,7 @@ namespace CloudStorage
                 // reached.
                 try
                 {
-                    streams.x();
+                    streams.Clear();
                 }
                 catch (System.Exception)
                 {
@@ -561,27 +561,27 @@ namespace CloudStorage
 
                 try
                 {
-                    this.C(false);
+                    this.SetSocketOpen(false);
                 }
                 catch (System.Exception)
                 {
                 }
 
                 state = 7;
-                this.OnClosed((int)closeFrame.J, ByteArrayHelper.pd(closeFrame.C));
+                this.OnClosed((int)closeFrame.ErrorCode, ByteArrayHelper.DecodeText(closeFrame.Reason));
             }
         }
 
         private void ProcessPacket(QuicPacket packet)
         {
-            if (!(VX() < 2))
+            if (!(GetLogLevel() < 2))
             {
                 LogVerbose("<==" + packet.ToString());
             }
 
             if (packet is InitialPacket)
             {
-                if (packet.D() == 0)
+                if (packet.GetFrameCount() == 0)
                 {
                     LogVerbose("Receive Initial packet without any frames, drop it");
                     return;
@@ -596,7 +596,7 @@ namespace CloudStorage
                 InitialPacket initial = (InitialPacket)packet;
 
                 // The connection id from the peer's Initial is recorded before frame processing.
-                connectionIds.U(initial.v());
+                connectionIds.SetRemoteId(initial.GetSourceConnectionId());
             }
             else if (packet is RetryPacket)
             {
@@ -611,22 +611,22 @@ namespace CloudStorage
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
                 ackTracker = new SendManager(this);
-                connectionIds.U(((LongHeaderPacket)retry).v());
+                connectionIds.SetRemoteId(retry.GetSourceConnectionId());
 
-                byte[] retryToken = retry.C();
-                byte[] integrityTag = retry.v();
-                byte[] originalConnectionId = connectionIds.H();
-                byte[] expectedTag = this.tls.e(originalConnectionId, retryToken);
+                byte[] retryToken = retry.GetToken();
+                byte[] integrityTag = retry.GetTag();
+                byte[] originalConnectionId = connectionIds.GetOriginalId();
+                byte[] expectedTag = this.tls.CheckRetryIntegrity(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
-                if (!ByteComparer.o(integrityTag, expectedTag))
+                if (!ByteComparer.BytesEqual(integrityTag, expectedTag))
                 {
                     NotifyFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
                     return;
                 }
 
                 // After a valid Retry, the new destination id is used and the Initial is resent.
-                version = retry.l();
+                version = retry.GetVersion();
                 state = 2;
                 SendHandshakeData(null);
                 return;
@@ -647,7 +647,7 @@ namespace CloudStorage
                 throw new ServiceException(1999, "Unsupported QUIC version");
             }
 
-            ObjectList2 frames = packet.x();
+            ObjectList2 frames = packet.GetFrames();
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
@@ -661,33 +661,33 @@ namespace CloudStorage
                     case 2:
                         // An ACK carried in a Handshake-level packet (level 1) marks the handshake
                         // as acknowledged, which IsReadyForData checks.
-                        if (packet.uh() == 1)
+                        if (packet.GetPacketNumberSpace() == 1)
                         {
                             handshakeAcked = true;
                         }
 
-                        ackTracker.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, ArrayUtil.p());
+                        ackTracker.OnAckFrameReceived(packet.GetPacketNumberSpace(), (AckFrame2)frame, ArrayUtil.NowMilliseconds());
                         break;
                     case 3:
                         RaiseError(1999, "Receive unsupported frame: ACK_ECN");
                         break;
                     case 4:
                         ResetStreamFrame2 resetFrame = (ResetStreamFrame2)frame;
-                        QuicStream resetStream = streams.q(resetFrame.StreamId);
+                        QuicStream resetStream = streams.GetStream(resetFrame.StreamId);
                         if (resetStream == null)
                         {
                             RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.StreamId);
                         }
                         else
                         {
-                            resetStream.p(resetFrame);
+                            resetStream.OnPeerReset(resetFrame);
                         }
 
                         break;
                     case 5:
                         StopSendingFrame2 stopFrame = (StopSendingFrame2)frame;
                         ObjectList2 ackedPackets = ackTracker.TakeAppPacketsForStream(stopFrame.StreamId);
-                        QuicStream stoppedStream = streams.q(stopFrame.StreamId);
+                        QuicStream stoppedStream = streams.GetStream(stopFrame.StreamId);
                         if (stoppedStream == null)
                         {
                             RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.StreamId);
@@ -695,14 +695,14 @@ namespace CloudStorage
                         else
                         {
                             OnPacketsAcked(ackedPackets);
-                            stoppedStream.K(stopFrame);
-                            pendingStreamIds.Remove(stoppedStream.W());
+                            stoppedStream.OnStopSending(stopFrame);
+                            pendingStreamIds.Remove(stoppedStream.GetId());
                             for (int k = 0; k < streamsToSend.Count; k++)
                             {
                                 QuicStream queuedStream = (QuicStream)streamsToSend[k];
-                                if (queuedStream.W() == stoppedStream.W())
+                                if (queuedStream.GetId() == stoppedStream.GetId())
                                 {
-                                    streamsToSend.a(k);
+                                    streamsToSend.RemoveAt(k);
                                     break;
                                 }
                             }
@@ -716,7 +716,7 @@ namespace CloudStorage
                             CryptoStream reassembler = (packet is InitialPacket ? initialCrypto : handshakeCrypto);
                             // Crypto reassembly returns -1 for a duplicate and 1 for a gap.
                             // Otherwise contiguous bytes are handed to TLS.
-                            int result = reassembler.H(cryptoFrame.Offset, cryptoFrame.Data);
+                            int result = reassembler.Receive(cryptoFrame.Offset, cryptoFrame.Data);
                             if (result == -1)
                             {
                                 LogVerbose("Duplicated Crypto frame: " + cryptoFrame);
@@ -727,11 +727,11 @@ namespace CloudStorage
                             }
                             else
                             {
-                                byte[] cryptoData = reassembler.b();
-                                this.tls.H(cryptoData).GetAwaiter().GetResult();
+                                byte[] cryptoData = reassembler.ReadAvailable();
+                                this.tls.ProcessHandshakeDataAsync(cryptoData).GetAwaiter().GetResult();
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
-                                if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
+                                if (packet is InitialPacket && initialCrypto.GetDeliveredLength() == cryptoData.Length)
                                     OnKeyAvailable(1);
                                 // Peer transport parameters are applied after Handshake crypto
                                 // data reaches TLS.
@@ -744,7 +744,7 @@ namespace CloudStorage
                             FireError(1001, "Ignore CRYPTO frame in the 0RTT packet.");
                         break;
                     case 7:
-                        if (this.IsServerRole())
+                        if (this.IsClient())
                         {
                             LogVerbose("Receive NEW_TOKEN frame, ignore it");
                         }
@@ -763,20 +763,20 @@ namespace CloudStorage
                     case 14:
                     case 15:
                         StreamFrame2 streamFrame = (StreamFrame2)frame;
-                        QuicStream dataStream = streams.q(streamFrame.StreamId);
+                        QuicStream dataStream = streams.GetStream(streamFrame.StreamId);
                         if (dataStream == null)
                         {
                             // STREAM frames for a stream that already existed and was closed end
                             // processing of this whole packet. The remaining frames and the
                             // loss-detector update are skipped.
-                            if (streams.F(streamFrame.StreamId))
+                            if (streams.WasRemoved(streamFrame.StreamId))
                             {
                                 LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
                                 return;
                             }
 
                             LogVerbose("Open stream: " + streamFrame.StreamId);
-                            dataStream = streams.l(streamFrame.StreamId);
+                            dataStream = streams.OpenPeerStream(streamFrame.StreamId);
                             if (dataStream == null)
                             {
                                 LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
@@ -793,7 +793,7 @@ namespace CloudStorage
 
                         if (streamFrame.Data.Length != 0)
                         {
-                            byte[] received = dataStream.e(streamFrame);
+                            byte[] received = dataStream.Receive(streamFrame);
                             if (received != null)
                             {
                                 this.OnStreamData(streamFrame.StreamId, received, 0, received.Length);
@@ -801,35 +801,35 @@ namespace CloudStorage
 
                             // Received bytes are credited to the stream's flow control after
                             // delivery.
-                            dataStream.D().uB(streamFrame.Data.Length);
+                            dataStream.GetFlowController().OnReceived(streamFrame.Data.Length);
                         }
 
                         if (streamFrame.IsFinished())
                         {
                             // A FIN closes the stream only when its state is 3; the stream is then
                             // dropped from the table.
-                            if (dataStream.U() == 3)
+                            if (dataStream.GetStreamType() == 3)
                             {
                                 this.OnStreamFinished(streamFrame.StreamId);
-                                streams.I(streamFrame.StreamId);
+                                streams.Remove(streamFrame.StreamId);
                             }
                         }
 
                         break;
                     case 16:
                         MaxDataFrame2 maxDataFrame = (MaxDataFrame2)frame;
-                        flowControl.H(maxDataFrame.MaxData);
+                        flowControl.RaiseSendLimit(maxDataFrame.MaxData);
                         break;
                     case 17:
                         MaxStreamDataFrame2 maxStreamDataFrame = (MaxStreamDataFrame2)frame;
-                        QuicStream limitedStream = streams.q(maxStreamDataFrame.StreamId);
+                        QuicStream limitedStream = streams.GetStream(maxStreamDataFrame.StreamId);
                         if (limitedStream == null)
                         {
                             RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.StreamId);
                         }
                         else
                         {
-                            limitedStream.D().H(maxStreamDataFrame.MaxStreamData);
+                            limitedStream.GetFlowController().RaiseSendLimit(maxStreamDataFrame.MaxStreamData);
                         }
 
                         break;
@@ -837,9 +837,9 @@ namespace CloudStorage
                         MaxStreamsFrame2 maxBidiStreamsFrame = (MaxStreamsFrame2)frame;
                         // MAX_STREAMS can only raise a limit; a value that is not larger is
                         // ignored.
-                        if (maxBidiStreamsFrame.MaxStreams > streams.n())
+                        if (maxBidiStreamsFrame.MaxStreams > streams.GetPeerBidiLimit())
                         {
-                            streams.x(maxBidiStreamsFrame.MaxStreams);
+                            streams.SetPeerBidiLimit(maxBidiStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -849,9 +849,9 @@ namespace CloudStorage
                         break;
                     case 19:
                         MaxStreamsFrame2 maxUniStreamsFrame = (MaxStreamsFrame2)frame;
-                        if (maxUniStreamsFrame.MaxStreams > streams.D())
+                        if (maxUniStreamsFrame.MaxStreams > streams.GetPeerUniLimit())
                         {
-                            streams.o(maxUniStreamsFrame.MaxStreams);
+                            streams.SetPeerUniLimit(maxUniStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -860,7 +860,7 @@ namespace CloudStorage
 
                         break;
                     case 20:
-                        if (flowControl.T())
+                        if (flowControl.IsMaxDataDue())
                         {
                             QueueFlowControlUpdate(false, -1);
                         }
@@ -872,12 +872,12 @@ namespace CloudStorage
                         break;
                     case 21:
                         StreamDataBlockedFrame2 blockedFrame = (StreamDataBlockedFrame2)frame;
-                        QuicStream blockedStream = streams.q(blockedFrame.StreamId);
+                        QuicStream blockedStream = streams.GetStream(blockedFrame.StreamId);
                         if (blockedStream == null)
                         {
                             RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.StreamId);
                         }
-                        else if (blockedStream.D().x())
+                        else if (blockedStream.GetFlowController().IsWindowUpdateDue())
                         {
                             QueueFlowControlUpdate(true, blockedFrame.StreamId);
                         }
@@ -895,7 +895,7 @@ namespace CloudStorage
                         break;
                     case 24:
                         NewConnectionIdFrame2 newIdFrame = (NewConnectionIdFrame2)frame;
-                        connectionIds.g(newIdFrame.ConnectionId, newIdFrame.SequenceNumber);
+                        connectionIds.AddSpareId(newIdFrame.ConnectionId, newIdFrame.SequenceNumber);
                         break;
                     case 25:
                         RaiseError(1999, "Receive unsupported frame: RETIRE_CONN_ID");
@@ -914,7 +914,7 @@ namespace CloudStorage
                     case 30:
                         // HANDSHAKE_DONE completes the handshake and moves to connected. Here the
                         // role check is true only when no shared transport was given.
-                        if (this.IsServerRole())
+                        if (this.IsClient())
                         {
                             this.CompleteHandshake();
                             state = 4;
@@ -934,7 +934,7 @@ namespace CloudStorage
             // only when an idle timeout was negotiated.
             if (idleTimeoutMs > 0)
             {
-                this.lastActivityTick = ArrayUtil.p();
+                this.lastActivityTick = ArrayUtil.NowMilliseconds();
                 lastSendTick = this.lastActivityTick;
             }
         }
@@ -945,21 +945,21 @@ namespace CloudStorage
         }
         public void LogDebug(string message)
         {
-            if (!(VX() < 3))
+            if (!(GetLogLevel() < 3))
             {
                 this.WriteLog(3, message, "DEBUG");
             }
         }
         public void LogVerbose(string message)
         {
-            if (!(VX() < 2))
+            if (!(GetLogLevel() < 2))
             {
                 this.WriteLog(2, message, "VERB");
             }
         }
         public void LogInfo(string message)
         {
-            if (!(VX() < 1))
+            if (!(GetLogLevel() < 1))
             {
                 this.WriteLog(1, message, "INFO");
             }
@@ -1052,7 +1052,7 @@ namespace CloudStorage
                     // remaining 500 → probe sent.
                     if (!sent && idleTimeoutMs > 0 && this.lastActivityTick > 0 && keepAlive)
                     {
-                        long remaining = idleTimeoutMs + this.lastActivityTick - ArrayUtil.p();
+                        long remaining = idleTimeoutMs + this.lastActivityTick - ArrayUtil.NowMilliseconds();
                         if (remaining > 0 && remaining < 1000)
                         {
                             sent = this.SendForLevel(2, true);
@@ -1063,7 +1063,7 @@ namespace CloudStorage
                     {
                         int waitTime = this.GetSenderWaitTime();
                         if (waitTime > 0)
-                            ObjectHelper.H(syncLock, waitTime);
+                            ObjectHelper.Wait(syncLock, waitTime);
                     }
                 }
             }
@@ -1085,7 +1085,7 @@ namespace CloudStorage
 
             // Waits until the loss-detection timer, capped at 20 ms; with no timer armed it waits
             // 20 ms. Before the handshake is done it returns 0, so the loop spins without waiting.
-            return System.Math.Min(20, (int)(ArrayUtil.p() - timer));
+            return System.Math.Min(20, (int)(ArrayUtil.NowMilliseconds() - timer));
         }
         private bool SendForLevel(int level, bool force)
         {
@@ -1116,7 +1116,7 @@ namespace CloudStorage
                 if (frame is AckFrame2)
                 {
                     ack = (AckFrame2)frame;
-                    pendingFrames.a(index);
+                    pendingFrames.RemoveAt(index);
                     break;
                 }
             }
@@ -1142,13 +1142,13 @@ namespace CloudStorage
                 if (unacked == null)
                     return false;
                 index = pendingPackets.Count;
-                ObjectList2 frames = unacked.v().x();
+                ObjectList2 frames = unacked.GetPacket().GetFrames();
                 QuicPacket resent;
                 for (int k = frames.Count - 1; !(k < 0); k--)
                 {
                     if (frames[k] is AckFrame2)
                     {
-                        frames.a(k);
+                        frames.RemoveAt(k);
                         break;
                     }
                 }
@@ -1159,14 +1159,14 @@ namespace CloudStorage
                     resent = this.BuildInitialPacket(frames);
                 if (IsLossLogEnabled())
                 {
-                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.v());
+                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.GetPacket());
                 }
 
                 pendingPackets.Add(resent);
             }
 
             packet = (QuicPacket)pendingPackets[index];
-            pendingPackets.a(index);
+            pendingPackets.RemoveAt(index);
             SendPacket(packet);
             return true;
         }
@@ -1175,7 +1175,7 @@ namespace CloudStorage
             OneRttPacket packet = BuildNextAppPacket();
             if (packet == null)
                 return false;
-            SendPacket((QuicPacket)packet);
+            SendPacket(packet);
             return true;
         }
         private OneRttPacket BuildNextAppPacket()
@@ -1187,7 +1187,7 @@ namespace CloudStorage
             int size = 0;
             ObjectList2 frames = new ObjectList2();
             bool ackOnly = false;
-            long window = congestion.p();
+            long window = congestion.GetAvailableWindow();
             if (window <= 0)
             {
                 ackOnly = true;
@@ -1215,14 +1215,14 @@ namespace CloudStorage
 
                 frames.Add(frame);
                 size = size + frameSize;
-                pendingFrames.a(index);
+                pendingFrames.RemoveAt(index);
                 if (ackOnly)
                 {
                     break;
                 }
             }
 
-            if (flowControl.ui() > 0 && !ackOnly && streamsToSend.Count > 0)
+            if (flowControl.GetSendCredit() > 0 && !ackOnly && streamsToSend.Count > 0)
             {
                 while (streamsToSend.Count > 0)
                 {
@@ -1236,12 +1236,12 @@ namespace CloudStorage
 
                     int streamIndex = 0;
                     QuicStream stream = (QuicStream)streamsToSend[streamIndex];
-                    if (stream.D().ui() == 0)
+                    if (stream.GetFlowController().GetSendCredit() == 0)
                     {
                         // Skips streams whose own flow-control credit is zero and takes the first
                         // stream that can still send. If every queued stream is blocked, nothing
                         // is taken from the stream list this round.
-                        while (stream.D().ui() == 0)
+                        while (stream.GetFlowController().GetSendCredit() == 0)
                         {
                             streamIndex++;
                             if (!(streamIndex < streamsToSend.Count))
@@ -1261,17 +1261,17 @@ namespace CloudStorage
                     // The stream is removed before its frame is built. It is added back at the
                     // tail only if it still has data or close frames left, which rotates streams
                     // round-robin.
-                    streamsToSend.a(streamIndex);
+                    streamsToSend.RemoveAt(streamIndex);
                     int available = maxSize - size;
-                    StreamFrame2 streamFrame = stream.T(available);
+                    StreamFrame2 streamFrame = stream.TakeFrame(available);
                     if (streamFrame != null)
                     {
                         frames.Add(streamFrame);
                         size = size + ((Frame2)streamFrame).GetEncodedLength();
                     }
-                    else if (stream.F())
+                    else if (stream.IsResetting())
                     {
-                        ObjectList2 closeFrames = stream.M();
+                        ObjectList2 closeFrames = stream.GetResetFrames();
                         for (int k = 0; k < closeFrames.Count; k++)
                         {
                             Frame2 closeFrame = (Frame2)closeFrames[k];
@@ -1279,20 +1279,20 @@ namespace CloudStorage
                             size = size + closeFrame.GetEncodedLength();
                         }
 
-                        this.OnStreamFinished(stream.W());
-                        streams.I(stream.W());
+                        this.OnStreamFinished(stream.GetId());
+                        streams.Remove(stream.GetId());
                     }
 
                     // A stream stays scheduled while it is not finished and still has data, or
                     // when it finished but just produced a frame. Otherwise its id is dropped from
                     // pendingStreamIds so ScheduleStream can queue it again later.
-                    if (!(stream.F() || !stream.Y()) || (stream.F() && streamFrame != null))
+                    if (!(stream.IsResetting() || !stream.HasDataToSend()) || (stream.IsResetting() && streamFrame != null))
                     {
                         streamsToSend.Add(stream);
                     }
                     else
                     {
-                        pendingStreamIds.Remove(stream.W());
+                        pendingStreamIds.Remove(stream.GetId());
                     }
                 }
             }
@@ -1328,17 +1328,17 @@ namespace CloudStorage
         }
         private void QueueBlockedFrames()
         {
-            if (flowControl.b())
+            if (flowControl.TakeBlocked())
             {
-                EnqueueFrame(new DataBlockedFrame2(flowControl.U()));
+                EnqueueFrame(new DataBlockedFrame2(flowControl.GetBlockedLimit()));
             }
 
             for (int index = 0; index < streamsToSend.Count; index++)
             {
                 QuicStream stream = (QuicStream)streamsToSend[index];
-                if (stream.D().b())
+                if (stream.GetFlowController().TakeBlocked())
                 {
-                    EnqueueFrame(new StreamDataBlockedFrame2(stream.W(), stream.D().U()));
+                    EnqueueFrame(new StreamDataBlockedFrame2(stream.GetId(), stream.GetFlowController().GetBlockedLimit()));
                 }
             }
         }
@@ -1367,7 +1367,7 @@ namespace CloudStorage
         private void CheckAckTimer()
         {
             long deadline = ackTracker.lossDetectionTimer;
-            if (deadline > 0 && ArrayUtil.p() > deadline)
+            if (deadline > 0 && ArrayUtil.NowMilliseconds() > deadline)
             {
                 ackTracker.OnLossDetectionTimeout();
             }
@@ -1380,9 +1380,9 @@ namespace CloudStorage
                 case 1:
                 case 2:
                     ObjectList2 initialFrames = new ObjectList2();
-                    localParams.hos = connectionIds.x();
+                    localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
                     LogVerbose("Transport Parameter: " + localParams);
-                    byte[] clientHello = this.tls.C(localParams).GetAwaiter().GetResult();
+                    byte[] clientHello = this.tls.BuildClientHelloAsync(localParams).GetAwaiter().GetResult();
                     CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
                     initialFrames.Add(helloFrame);
                     AckFrame2 initialAck = lossDetector.BuildAckFrameFor(0, true);
@@ -1397,7 +1397,7 @@ namespace CloudStorage
                     InitialPacket initialPacket = this.BuildInitialPacket(initialFrames);
                     // The encoded Initial packet is passed back into the TLS session before it is
                     // queued, so this ordering must stay ahead of sending.
-                    this.tls.n(initialPacket.e());
+                    this.tls.SetInitialKeys(initialPacket.GetDestinationConnectionId());
                     pendingPackets.Add(initialPacket);
                     return;
                 case 3:
@@ -1415,14 +1415,14 @@ namespace CloudStorage
                     handshakeFrames.Add(new PaddingFrame2(1200 - data.Length - (handshakeAck == null ? 0 : handshakeAck.GetEncodedLength())));
                     HandshakePacket handshakePacket = BuildHandshakePacket(handshakeFrames);
                     pendingPackets.Add(handshakePacket);
-                    if (this.IsServerRole())
+                    if (this.IsClient())
                         DiscardKeys(0);
                     return;
                 case 4:
                     OneRttPacket appPacket = new OneRttPacket();
-                    appPacket.x(connectionIds.I());
-                    appPacket.C(ackTracker.bytesInFlight++);
-                    appPacket.x(connectionIds.I());
+                    appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
+                    appPacket.SetPacketNumber(ackTracker.bytesInFlight++);
+                    appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
                     packet = appPacket;
                     break;
                 default:
@@ -1436,9 +1436,9 @@ namespace CloudStorage
             try
             {
                 sendBuffer.ResetBuffer();
-                packet.Ad(sendBuffer, this.tls);
+                packet.WriteProtected(sendBuffer, this.tls);
                 ackTracker.OnPacketReceived(packet);
-                if (!(VX() < 2))
+                if (!(GetLogLevel() < 2))
                 {
                     LogVerbose("==>" + packet.ToString());
                 }
@@ -1446,7 +1446,7 @@ namespace CloudStorage
                 if (transport != null)
                 {
                     byte[] bytes = sendBuffer.ToArray();
-                    transport.x(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
+                    transport.SendAsync(bytes, this.jC(), GetLocalPort()).GetAwaiter().GetResult();
                 }
                 else
                 {
@@ -1480,9 +1480,9 @@ namespace CloudStorage
 
                 // The first ack-eliciting send after a receive also refreshes the activity time.
                 // lastSendTick is then cleared so later sends do not.
-                if (lastSendTick > 0 && packet.b())
+                if (lastSendTick > 0 && packet.IsAckEliciting())
                 {
-                    this.lastActivityTick = ArrayUtil.p();
+                    this.lastActivityTick = ArrayUtil.NowMilliseconds();
                     lastSendTick = 0;
                 }
             }
@@ -1541,15 +1541,15 @@ namespace CloudStorage
         private InitialPacket BuildInitialPacket(ObjectList2 frames)
         {
             InitialPacket packet = new InitialPacket();
-            packet.J(initialPacketNumber);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
-            ((QuicPacket)packet).C(ackTracker.totalSent++);
-            packet.C(version);
+            packet.SetVersion(initialPacketNumber);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            packet.SetPacketNumber(ackTracker.totalSent++);
+            packet.SetRetryVersion(version);
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
-                packet.l(frame);
+                packet.AddFrame(frame);
             }
 
             return packet;
@@ -1563,16 +1563,16 @@ namespace CloudStorage
         private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
         {
             HandshakePacket packet = new HandshakePacket();
-            packet.J(initialPacketNumber);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
-            ((QuicPacket)packet).C(ackTracker.totalAcked++);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
+            packet.SetVersion(initialPacketNumber);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            packet.SetPacketNumber(ackTracker.totalAcked++);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
-                packet.l(frame);
+                packet.AddFrame(frame);
             }
 
             return packet;
@@ -1592,19 +1592,19 @@ namespace CloudStorage
             }
 
             OneRttPacket packet = new OneRttPacket();
-            packet.x(connectionIds.I());
-            packet.C(ackTracker.bytesInFlight++);
-            packet.x(connectionIds.I());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            packet.SetPacketNumber(ackTracker.bytesInFlight++);
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
-                packet.l((Frame2)frames[index]);
+                packet.AddFrame((Frame2)frames[index]);
             }
 
             return packet;
         }
         public bool IsReadyForData()
         {
-            if (this.IsServerRole())
+            if (this.IsClient())
             {
                 return this.handshakeDone || handshakeAcked;
             }
@@ -1641,32 +1641,32 @@ namespace CloudStorage
                 return 0;
             // Sendable bytes are the lesser of the congestion window and the connection flow
             // credit, or 0 while sending is paused.
-            return System.Math.Min(congestion.p(), flowControl.ui());
+            return System.Math.Min(congestion.GetAvailableWindow(), flowControl.GetSendCredit());
         }
         public void OnPacketSent(SentPacketInfo sentPacket)
         {
-            congestion.J(sentPacket.m);
+            congestion.OnPacketSent(sentPacket.size);
         }
         public void OnPacketsAcked(ObjectList2 ackedPackets)
         {
-            congestion.C(ackedPackets);
+            congestion.OnPacketsAcked(ackedPackets);
             for (int index = 0; index < ackedPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)ackedPackets[index];
-                QuicPacket packet = sentPacket.v();
+                QuicPacket packet = sentPacket.GetPacket();
                 if (packet is OneRttPacket)
                 {
-                    ObjectList2 frames = packet.x();
+                    ObjectList2 frames = packet.GetFrames();
                     for (int k = 0; k < frames.Count; k++)
                     {
                         Frame2 frame = (Frame2)frames[k];
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream stream = streams.q(streamFrame.StreamId);
+                            QuicStream stream = streams.GetStream(streamFrame.StreamId);
                             if (stream != null)
                             {
-                                stream.H(streamFrame);
+                                stream.OnFrameAcked(streamFrame);
                             }
                             else
                             {
@@ -1675,7 +1675,7 @@ namespace CloudStorage
                         }
                         else if (frame is AckFrame2)
                         {
-                            lossDetector.LogAckFrame(packet.uh(), (AckFrame2)frame);
+                            lossDetector.LogAckFrame(packet.GetPacketNumberSpace(), (AckFrame2)frame);
                         }
                     }
                 }
@@ -1683,41 +1683,41 @@ namespace CloudStorage
         }
         public void OnPacketsLost(ObjectList2 lostPackets)
         {
-            congestion.r(lostPackets);
+            congestion.OnPacketsLost(lostPackets);
             for (int index = 0; index < lostPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)lostPackets[index];
-                QuicPacket packet = sentPacket.v();
-                long oldPacketNumber = packet.r();
+                QuicPacket packet = sentPacket.GetPacket();
+                long oldPacketNumber = packet.GetPacketNumber();
                 if (packet is InitialPacket)
                 {
                     // Lost Initial and Handshake packets are requeued whole under a fresh packet
                     // number from their own space. Lost app packets are split up: stream data is
                     // rescheduled and every other frame is queued again.
-                    packet.C(ackTracker.totalSent++);
+                    packet.SetPacketNumber(ackTracker.totalSent++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }
                 else if (packet is HandshakePacket)
                 {
-                    packet.C(ackTracker.totalAcked++);
+                    packet.SetPacketNumber(ackTracker.totalAcked++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }
                 else if (packet is OneRttPacket)
                 {
-                    ObjectList2 frames = packet.x();
+                    ObjectList2 frames = packet.GetFrames();
                     for (int k = 0; k < frames.Count; k++)
                     {
                         Frame2 frame = (Frame2)frames[k];
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream stream = streams.q(streamFrame.StreamId);
+                            QuicStream stream = streams.GetStream(streamFrame.StreamId);
                             // A lost frame of a stream that was closed or reset is dropped.
                             if (stream != null)
                             {
-                                stream.r(streamFrame);
+                                stream.OnFrameLost(streamFrame);
                                 ScheduleStream(stream);
                             }
                             else
@@ -1733,7 +1733,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    RaiseError(-1, "Unhandled loss packet for: " + packet.K());
+                    RaiseError(-1, "Unhandled loss packet for: " + packet.GetTypeName());
                 }
             }
         }
@@ -1769,14 +1769,14 @@ namespace CloudStorage
         public void DiscardKeys(int level)
         {
             ObjectList2 discarded = ackTracker.DiscardPacketNumberSpace(level);
-            congestion.e(discarded);
+            congestion.OnPacketsDiscarded(discarded);
             // Dropping keys also drops queued packets of that level, walking backwards so removal
             // keeps indices valid.
             for (int index = pendingPackets.Count - 1; !(index < 0); index--)
             {
                 QuicPacket packet = (QuicPacket)pendingPackets[index];
-                if (packet.uh() == level)
-                    pendingPackets.a(index);
+                if (packet.GetPacketNumberSpace() == level)
+                    pendingPackets.RemoveAt(index);
             }
 
             if (level == 0)
@@ -1798,25 +1798,25 @@ namespace CloudStorage
         {
             if (!forStream)
             {
-                EnqueueFrame(new MaxDataFrame2(flowControl.uR()));
+                EnqueueFrame(new MaxDataFrame2(flowControl.UpdateReceiveLimit()));
             }
             else
             {
-                QuicStream stream = streams.q(streamId);
-                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.D().uR()));
+                QuicStream stream = streams.GetStream(streamId);
+                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.GetFlowController().UpdateReceiveLimit()));
             }
         }
         public void ApplyPeerParams()
         {
-            peerParams = this.tls.H();
+            peerParams = this.tls.GetPeerParameters();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
-            flowControl.H(peerParams.f);
+            flowControl.RaiseSendLimit(peerParams.MaxData);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
             // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
             // 10000 → 10000.
-            if (peerParams.H != 0 || localParams.H != 0)
+            if (peerParams.MaxIdleTimeout != 0 || localParams.MaxIdleTimeout != 0)
             {
-                idleTimeoutMs = (peerParams.H < localParams.H ? peerParams.H : localParams.H);
+                idleTimeoutMs = (peerParams.MaxIdleTimeout < localParams.MaxIdleTimeout ? peerParams.MaxIdleTimeout : localParams.MaxIdleTimeout);
             }
             else
             {
@@ -1824,15 +1824,15 @@ namespace CloudStorage
             }
 
             // Local limits bound incoming streams and peer limits bound the streams we open.
-            streams.g(localParams.n);
-            streams.D(localParams.L);
-            streams.x(peerParams.n);
-            streams.o(peerParams.L);
+            streams.SetLocalBidiLimit(localParams.MaxStreamsBidi);
+            streams.SetLocalUniLimit(localParams.MaxStreamsUni);
+            streams.SetPeerBidiLimit(peerParams.MaxStreamsBidi);
+            streams.SetPeerUniLimit(peerParams.MaxStreamsUni);
         }
         public void OnHandshakeConfirmed()
         {
             OnKeyAvailable(2);
-            if (!this.IsServerRole())
+            if (!this.IsClient())
             {
                 this.CompleteHandshake();
             }
@@ -1840,8 +1840,8 @@ namespace CloudStorage
         public void CompleteHandshake()
         {
             handshakeDone = true;
-            initialCrypto.T();
-            handshakeCrypto.T();
+            initialCrypto.Reset();
+            handshakeCrypto.Reset();
             DiscardKeys(1);
         }
         public void EnqueueFrame(Frame2 frame)
@@ -1862,12 +1862,12 @@ namespace CloudStorage
                         {
                             // Replays queued datagrams with the stored remote host and port. A
                             // failing packet is reported, and the remaining ones are still tried.
-                            ProcessDatagram((byte[])queuedHandshakePackets[index], ja(), jB());
-                            ((StringUtil)this).S();
+                            ProcessDatagram((byte[])queuedHandshakePackets[index], GetRemoteHost(), GetRemotePort());
+                            this.S();
                         }
                         catch (System.Exception error)
                         {
-                            RaiseError(ServiceException.p(error), "Failed to parse the queued handshake packet: " + ServiceException.C(error));
+                            RaiseError(ServiceException.ErrorCode(error), "Failed to parse the queued handshake packet: " + ServiceException.ErrorMessage(error));
                         }
                     }
 
@@ -1884,12 +1884,12 @@ namespace CloudStorage
                     {
                         try
                         {
-                            ProcessDatagram((byte[])queuedAppPackets[index], ja(), jB());
-                            ((StringUtil)this).S();
+                            ProcessDatagram((byte[])queuedAppPackets[index], GetRemoteHost(), GetRemotePort());
+                            this.S();
                         }
                         catch (System.Exception error)
                         {
-                            RaiseError(ServiceException.p(error), "Failed to parse the queued App packet: " + ServiceException.C(error));
+                            RaiseError(ServiceException.ErrorCode(error), "Failed to parse the queued App packet: " + ServiceException.ErrorMessage(error));
                         }
                     }
 
@@ -1900,9 +1900,9 @@ namespace CloudStorage
         private void ScheduleStream(QuicStream stream)
         {
             // pendingStreamIds guards streamsToSend against scheduling the same stream twice.
-            if (ObjectHelper.n(pendingStreamIds, stream.W()) == null)
+            if (ObjectHelper.Lookup(pendingStreamIds, stream.GetId()) == null)
             {
-                ObjectHelper.U(pendingStreamIds, stream.W(), stream.W());
+                ObjectHelper.Store(pendingStreamIds, stream.GetId(), stream.GetId());
                 streamsToSend.Add(stream);
             }
         }
@@ -1918,7 +1918,7 @@ namespace CloudStorage
             }
             else
             {
-                tls.VD();
+                tls.Reset();
             }
 
             peerParams = null;
@@ -1942,8 +1942,8 @@ namespace CloudStorage
             lastSendTick = -1;
             lastActivityTick = -1;
             version = ConnectionBase3.awa;
-            initialCrypto.T();
-            handshakeCrypto.T();
+            initialCrypto.Reset();
+            handshakeCrypto.Reset();
             queuedHandshakePackets.Clear();
             queuedAppPackets.Clear();
         }
@@ -1981,7 +1981,7 @@ namespace CloudStorage
         public virtual void OnDebugMessage(string message)
         {
         }
-        public virtual void OnRequestHeader(byte[] data, string name, string value, string extra, bool[] flags)
+        public virtual void OnServerAuthentication(byte[] data, string name, string value, string extra, bool[] flags)
         {
         }
         public virtual void OnHeadersReceived(string id, byte[] data, string name, string value, string extra, bool[] flags)

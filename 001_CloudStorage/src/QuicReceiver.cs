@@ -26,18 +26,18 @@ namespace CloudStorage
 
 		public void OnPacketSent(QuicPacket c)
 		{
-			long u = c.r();
+			long u = c.GetPacketNumber();
 			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.NowMilliseconds());
-			this.SentPackets.Insert(u, (object)p1);
+			this.SentPackets.Insert(u, p1);
 			if (u > this.LargestSent)
 			{
 				this.LargestSent = u;
 			}
-			if (p1.j)
+			if (p1.inFlight)
 			{
-				if (p1.x)
+				if (p1.ackEliciting)
 				{
-					this.LastAckElicitingSentTime = p1.l;
+					this.LastAckElicitingSentTime = p1.timeSent;
 				}
 				this.sendManager.C.OnPacketAcked(p1);
 			}
@@ -56,15 +56,15 @@ namespace CloudStorage
 				return false;
 			}
 			SentPacketInfo p1 = (SentPacketInfo)l1[l1.Count - 1];
-			if ((l1.Count > 0) && p1.W == p.GetLargestAcked() && this.HasAckEliciting(l1))
+			if ((l1.Count > 0) && p1.packetNumber == p.GetLargestAcked() && this.HasAckEliciting(l1))
 			{
 				int i = 0;
-				if (p1.g())
+				if (p1.IsApplicationData())
 				{
-					long s = AckFrame2.ScaleDelayFromWire((long)p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
-					i = (int)Math.Min(s, (long)this.sendManager.C.GetPeerParameters().O);
+					long s = AckFrame2.ScaleDelayFromWire(p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
+					i = (int)Math.Min(s, sendManager.C.GetPeerParameters().MaxAckDelay);
 				}
-				this.sendManager.congestionController.e((int)(l - p1.l), i);
+				this.sendManager.congestionController.e((int)(l - p1.timeSent), i);
 				if (this.sendManager.C.ShouldLogRtt())
 				{
 					this.sendManager.C.LogDebug(this.sendManager.congestionController.ToString());
@@ -88,7 +88,7 @@ namespace CloudStorage
 			while (node != null)
 			{
 				SentPacketInfo pO1 = (SentPacketInfo)node.Value;
-				if (!pO1.x)
+				if (!pO1.ackEliciting)
 				{
 					node = node.Next;
 					continue;
@@ -119,13 +119,13 @@ namespace CloudStorage
 			{
 				long rangeStart = p.AckRanges[i];
 				long rangeEnd = p.AckRanges[i + 1];
-				if (pO1.W <= rangeEnd && !(pO1.W < rangeStart))
+				if (pO1.packetNumber <= rangeEnd && !(pO1.packetNumber < rangeStart))
 				{
 					KeyOrderedList.PacketNode first = node;
 					KeyOrderedList.PacketNode last = node;
-					while (node != null && !(pO1.W > rangeEnd))
+					while (node != null && !(pO1.packetNumber > rangeEnd))
 					{
-						this.ackedPackets.Add((object)pO1);
+						this.ackedPackets.Add(pO1);
 						last = node;
 						node = node.Next;
 						if (node != null)
@@ -136,13 +136,13 @@ namespace CloudStorage
 					this.SentPackets.RemoveRange(first, last);
 					i -= 2;
 				}
-				else if (pO1.W > rangeEnd)
+				else if (pO1.packetNumber > rangeEnd)
 				{
 					i -= 2;
 				}
 				else
 				{
-					while (node != null && pO1.W < rangeStart)
+					while (node != null && pO1.packetNumber < rangeStart)
 					{
 						node = node.Next;
 						if (node != null)
@@ -169,26 +169,26 @@ namespace CloudStorage
 				KeyOrderedList.PacketNode pO1 = node;
 				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
 				node = node.Next;
-				if (pV.W > this.LargestAcked)
+				if (pV.packetNumber > this.LargestAcked)
 				{
 					break;
 				}
-				if (!(pV.l > lossTime) || !(this.LargestAcked < pV.W + 3))
+				if (!(pV.timeSent > lossTime) || !(this.LargestAcked < pV.packetNumber + 3))
 				{
 					this.SentPackets.Remove(pO1);
-					this.lostPackets.Add((object)pV);
-					if (!(pV.l > lossTime))
+					this.lostPackets.Add(pV);
+					if (!(pV.timeSent > lossTime))
 					{
 						if (this.sendManager.C.ShouldLogLoss())
 						{
-							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.W.ToString() + "), Reason: Time threshold exceed. SendTime(" + pV.l.ToString() + "), LossTime(" + lossTime.ToString() + ")");
+							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.packetNumber.ToString() + "), Reason: Time threshold exceed. SendTime(" + pV.timeSent.ToString() + "), LossTime(" + lossTime.ToString() + ")");
 						}
 					}
 					else
 					{
 						if (this.sendManager.C.ShouldLogLoss())
 						{
-							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.W.ToString() + "), Reason: Packet threshold exceed. CurrentAckedPacketNum(" + this.LargestAcked.ToString() + ")");
+							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.packetNumber.ToString() + "), Reason: Packet threshold exceed. CurrentAckedPacketNum(" + this.LargestAcked.ToString() + ")");
 						}
 					}
 				}
@@ -196,11 +196,11 @@ namespace CloudStorage
 				{
 					if (this.LossTime2 == 0)
 					{
-						this.LossTime2 = pV.l + timeThreshold;
+						this.LossTime2 = pV.timeSent + timeThreshold;
 					}
 					else
 					{
-						this.LossTime2 = Math.Min(this.LossTime2, pV.l + timeThreshold);
+						this.LossTime2 = Math.Min(this.LossTime2, pV.timeSent + timeThreshold);
 					}
 				}
 			}
@@ -222,7 +222,7 @@ namespace CloudStorage
 				KeyOrderedList.PacketNode pO1 = node;
 				node = node.Next;
 				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
-				ObjectList2 x1 = pV.v().x();
+				ObjectList2 x1 = pV.GetPacket().GetFrames();
 				for (int i = 0; i < x1.Count; i++)
 				{
 					Frame2 pX1 = (Frame2)x1[i];
@@ -231,7 +231,7 @@ namespace CloudStorage
 						StreamFrame2 pL1 = (StreamFrame2)pX1;
 						if (pL1.StreamId == l)
 						{
-							involved.Add((object)pV);
+							involved.Add(pV);
 							this.SentPackets.Remove(pO1);
 							break;
 						}
@@ -246,7 +246,7 @@ namespace CloudStorage
 			for (int i = 0; i < c.Count; i++)
 			{
 				SentPacketInfo p = (SentPacketInfo)c[i];
-				if (p.x)
+				if (p.ackEliciting)
 				{
 					return true;
 				}
@@ -281,7 +281,7 @@ namespace CloudStorage
 				{
 					c = c + ",";
 				}
-				c = c + p.W.ToString();
+				c = c + p.packetNumber.ToString();
 			}
 			return c;
 		}
@@ -323,12 +323,12 @@ namespace CloudStorage
 
 		public void OnPacketReceived(QuicPacket c)
 		{
-			if (!c.b() || c.uh() < 0)
+			if (!c.IsAckEliciting() || c.GetPacketNumberSpace() < 0)
 			{
 				return;
 			}
-			this.spaces[c.uh()].OnPacketSent(c);
-			if (c.Y())
+			this.spaces[c.GetPacketNumberSpace()].OnPacketSent(c);
+			if (c.IsInFlight())
 			{
 				this.UpdateLossDetectionTimer();
 			}
@@ -341,7 +341,7 @@ namespace CloudStorage
 			{
 				return;
 			}
-			this.C.GetTls().v(n, true, this.spaces[n].LargestAcked);
+			this.C.GetTls().UpdateLargestPacketNumber(n, true, this.spaces[n].LargestAcked);
 			if (this.C.IsAppDataReady())
 			{
 				this.ptoCount = 0;
@@ -487,13 +487,13 @@ namespace CloudStorage
 					return new long[]
 					{
 						MonotonicClock.NowMilliseconds() + dur,
-						(long)1
+						1
 					};
 				}
 				return new long[]
 				{
 					MonotonicClock.NowMilliseconds() + dur,
-					(long)0
+					0
 				};
 			}
 			else
@@ -520,7 +520,7 @@ namespace CloudStorage
 				}
 				if (this.C.IsOneRttKeyReady() && z.HasUnackedPackets())
 				{
-					long w = z.LastAckElicitingSentTime + dur + this.C.GetPeerParameters().O * (1 << this.ptoCount);
+					long w = z.LastAckElicitingSentTime + dur + this.C.GetPeerParameters().MaxAckDelay * (1 << this.ptoCount);
 					if ((y1 == 0) || ((w > 0) && (w < y1)))
 					{
 						y1 = w;
@@ -537,7 +537,7 @@ namespace CloudStorage
 
 		private bool HasHandshakeKeys()
 		{
-			return this.C.GetTls().x() != null || this.C.GetTls().I() != null;
+			return this.C.GetTls().GetHandshakeWriteKeys() != null || this.C.GetTls().GetHandshakeReadKeys() != null;
 		}
 
 		public bool HasAckElicitingInFlight()
@@ -588,7 +588,7 @@ namespace CloudStorage
 
 		public void OnPacketReceived(QuicPacket a)
 		{
-			long packetNumber = a.r();
+			long packetNumber = a.GetPacketNumber();
 			if (packetNumber < this.ignoreBelow)
 			{
 				return;
@@ -600,7 +600,7 @@ namespace CloudStorage
 				this.largestReceivedTime = MonotonicClock.NowMilliseconds();
 			}
 			bool added = this.ackRanges.C(packetNumber);
-			bool h = a.b();
+			bool h = a.IsAckEliciting();
 			if ((added & h))
 			{
 				this.ackNeeded = true;
@@ -614,7 +614,7 @@ namespace CloudStorage
 		public void LogAckRanges(long[] t)
 		{
 			ObjectList2 ranges = this.ackRanges.l(t);
-			if (this.receiveManager.W.ShouldLogReceived())
+			if (this.receiveManager.connection.ShouldLogReceived())
 			{
 				System.Text.StringBuilder b1 = new System.Text.StringBuilder();
 				b1.Append("Acked Packets: ");
@@ -654,7 +654,7 @@ namespace CloudStorage
 				}
 				else if (this.ackTimerDeadline == 0)
 				{
-					this.ackTimerDeadline = l + (long)this.maxAckDelay;
+					this.ackTimerDeadline = l + maxAckDelay;
 					this.receiveManager.LogReceiveManager("Set ACK Alarm to " + this.ackTimerDeadline.ToString());
 				}
 				if (this.HasNewGap())
@@ -751,7 +751,7 @@ namespace CloudStorage
 
 		private void LogState(string a)
 		{
-			if (!this.receiveManager.W.ShouldLogReceived())
+			if (!this.receiveManager.connection.ShouldLogReceived())
 			{
 				return;
 			}
@@ -780,8 +780,8 @@ namespace CloudStorage
 		public ReceiveManager(IQuicConnection a)
 		{
 			this.ackStates = new AckState[3];
-			this.W = null;
-			this.W = a;
+			this.connection = null;
+			this.connection = a;
 			this.ackStates[0] = new AckState(this);
 			this.ackStates[1] = new AckState(this);
 			this.ackStates[2] = new AckState(this);
@@ -789,12 +789,12 @@ namespace CloudStorage
 
 		public void ReceivePacket(QuicPacket a)
 		{
-			if (a.uh() < 0)
+			if (a.GetPacketNumberSpace() < 0)
 			{
 				return;
 			}
-			this.ackStates[a.uh()].OnPacketReceived(a);
-			this.W.GetTls().v(a.uh(), false, this.ackStates[a.uh()].largestReceivedPacket);
+			this.ackStates[a.GetPacketNumberSpace()].OnPacketReceived(a);
+			this.connection.GetTls().UpdateLargestPacketNumber(a.GetPacketNumberSpace(), false, this.ackStates[a.GetPacketNumberSpace()].largestReceivedPacket);
 		}
 
 		public AckFrame2 BuildAckFrameFor(int a, bool c)
@@ -831,7 +831,7 @@ namespace CloudStorage
 
 		public void LogReceiveManager(string a)
 		{
-			this.W.LogDebug("[Receive Manager] " + a);
+			this.connection.LogDebug("[Receive Manager] " + a);
 		}
 	}
 	internal sealed class PacketBuffer2 : ByteReader
@@ -927,7 +927,7 @@ namespace CloudStorage
 			{
 				throw new ApiException(-1, "Invalid variable length integer.");
 			}
-			this.WriteVarInt((long)r);
+			this.WriteVarInt(r);
 			this.WriteVarInt(d);
 		}
 
@@ -987,7 +987,7 @@ namespace CloudStorage
 
 		public void WriteBytesWithLength(byte[] d)
 		{
-			this.WriteVarInt((long)d.Length);
+			this.WriteVarInt(d.Length);
 			if (d.Length != 0)
 			{
 				this.Write(d);
@@ -1126,7 +1126,7 @@ namespace CloudStorage
 				int c = b.ReadUInt8();
 				Frame2 e = Frame2.CreateFrame(c);
 				e.ReadFrom(b);
-				d.Add((object)e);
+				d.Add(e);
 			}
 			return d;
 		}
@@ -1224,7 +1224,7 @@ namespace CloudStorage
 			this.AckDelay = (int)a.ReadVarInt();
 			long rangeCount = a.ReadVarInt();
 			int k = (int)a.ReadVarInt();
-			if (rangeCount < 0L || rangeCount > (long)(a.GetRemaining() / 2))
+			if (rangeCount < 0L || rangeCount > a.GetRemaining() / 2)
 			{
 				throw new ApiException(-1, "Failed to decode ACK frame.");
 			}
@@ -1254,9 +1254,9 @@ namespace CloudStorage
 		{
 			a.WriteUInt8(2);
 			a.WriteVarInt(this.AckRanges[1]);
-			a.WriteVarInt((long)this.AckDelay);
-			a.WriteVarInt((long)(this.AckRanges.Length / 2 - 1));
-			a.WriteVarInt((long)((int)(this.AckRanges[1] - this.AckRanges[0])));
+			a.WriteVarInt(AckDelay);
+			a.WriteVarInt(this.AckRanges.Length / 2 - 1);
+			a.WriteVarInt((int)(this.AckRanges[1] - this.AckRanges[0]));
 			for (int i = 2; i < this.AckRanges.Length; i += 2)
 			{
 				long g = this.AckRanges[i - 2] - this.AckRanges[i + 1] - 2L;
@@ -1281,7 +1281,7 @@ namespace CloudStorage
 
 		public static int CountAckRangesFitting(long[] a, long c)
 		{
-			int l = 1 + PacketBuffer2.GetVarIntLength(a[1]) + PacketBuffer2.GetVarIntLength(c) + 8 + PacketBuffer2.GetVarIntLength((long)((int)(a[1] - a[0])));
+			int l = 1 + PacketBuffer2.GetVarIntLength(a[1]) + PacketBuffer2.GetVarIntLength(c) + 8 + PacketBuffer2.GetVarIntLength((int)(a[1] - a[0]));
 			int i = 1;
 			for (int n = 2; n < a.Length; n += 2)
 			{
@@ -1430,7 +1430,7 @@ namespace CloudStorage
 		{
 			this.Offset = a.ReadVarInt();
 			long length = a.ReadVarInt();
-			if (length < 0L || length > (long)a.GetRemaining())
+			if (length < 0L || length > a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode CRYPTO frame.");
 			}
@@ -1461,7 +1461,7 @@ namespace CloudStorage
 		public override void ReadFrom(PacketBuffer2 a)
 		{
 			long tokenLength = a.ReadVarInt();
-			if (tokenLength < 0L || tokenLength > (long)a.GetRemaining())
+			if (tokenLength < 0L || tokenLength > a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode NEW_TOKEN frame.");
 			}
@@ -1477,7 +1477,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "NEW_TOKEN: (TokenLen: " + this.Token.Length.ToString() + ", Token: " + PacketHeaderFactory.o(this.Token) + ")";
+			return "NEW_TOKEN: (TokenLen: " + this.Token.Length.ToString() + ", Token: " + PacketHeaderFactory.ToHex(this.Token) + ")";
 		}
 	}
 	internal sealed class StreamFrame2 : Frame2
@@ -1550,7 +1550,7 @@ namespace CloudStorage
 			if (this.GetEncodedLength())
 			{
 				long length = a.ReadVarInt();
-				if (length < 0L || length > (long)a.GetRemaining())
+				if (length < 0L || length > a.GetRemaining())
 				{
 					throw new ApiException(-1, "Failed to decode STREAM frame.");
 				}
@@ -1580,7 +1580,7 @@ namespace CloudStorage
 			}
 			if (!(this.DataLength < 0))
 			{
-				a.WriteVarInt((long)this.DataLength);
+				a.WriteVarInt(DataLength);
 			}
 			a.Write(this.Data);
 		}
@@ -1810,7 +1810,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "NEW_CONN_ID: (SeqNum: " + this.SequenceNumber.ToString() + ", RetirePriorTo: " + this.RetirePriorTo.ToString() + ", ConnId: " + PacketHeaderFactory.o(this.ConnectionId) + ")";
+			return "NEW_CONN_ID: (SeqNum: " + this.SequenceNumber.ToString() + ", RetirePriorTo: " + this.RetirePriorTo.ToString() + ", ConnId: " + PacketHeaderFactory.ToHex(this.ConnectionId) + ")";
 		}
 	}
 	internal sealed class RetireConnectionIdFrame : Frame2
@@ -1860,7 +1860,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "PATH_CHALLENGE: (Data: " + PacketHeaderFactory.o(this.Data) + ")";
+			return "PATH_CHALLENGE: (Data: " + PacketHeaderFactory.ToHex(this.Data) + ")";
 		}
 	}
 	internal sealed class PathResponseFrame : Frame2
@@ -1885,7 +1885,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "PATH_RESPONSE: (Data: " + PacketHeaderFactory.o(this.Data) + ")";
+			return "PATH_RESPONSE: (Data: " + PacketHeaderFactory.ToHex(this.Data) + ")";
 		}
 	}
 }

@@ -66,12 +66,12 @@ namespace CloudStorage {
         const long SP_PROT_PCT1 = 0x3;
 
         /// <summary>
-        /// resuming means the handshake is done and received data goes through DecryptReceived.
+        /// decrypting means the handshake is done and received data goes through DecryptReceived.
         /// encrypting means outgoing data and the close notify go through the security context.
         /// Both are set together when the handshake finishes, and are cleared separately on
         /// shutdown.
         /// </summary>
-        bool resuming = false, encrypting = false;
+        bool decrypting = false, encrypting = false;
         bool shutting_down = false;
         bool handshaking = false;
         bool client_mode1 = true;
@@ -79,17 +79,17 @@ namespace CloudStorage {
         /// Set by DecryptReceived when the peer asks to renegotiate. ProcessReceived reads it to
         /// restart the handshake.
         /// </summary>
-        bool reset_cli_auth = false;
-        bool policy1 = false;
-        bool verify1 = true;
+        bool renegotiate_requested = false;
+        bool resume_session = false;
+        bool verify_cert = true;
         bool scheckrev1 = false;
         bool return_full_chain = false;
         bool renegotiate_allowed = true;
         CertificateOptions cert_options = new CertificateOptions();
-        int prot1 = 0, proto = 0, schannel_checkmode = 0;
+        int store_type = 0, protocols = 0, schannel_checkmode = 0;
         /// <summary>
         /// uExtraOfs counts the decrypted bytes at the start of recv_buf. total_received counts all
-        /// buffered bytes, decrypted and still encrypted. While resuming, uExtraOfs &lt;=
+        /// buffered bytes, decrypted and still encrypted. While decrypting, uExtraOfs &lt;=
         /// total_received.
         /// </summary>
         int uExtraOfs = 0, total_received = 0;
@@ -104,7 +104,7 @@ namespace CloudStorage {
         Hashtable ht = new Hashtable(6);
         string ca_file = "";
         byte[] recv_buf = null;
-        byte[] tx1 = null;
+        byte[] send_buf = null;
         object outlock = new object();
         object inlock = new object();
         CredentialHandle cred = null;
@@ -122,10 +122,10 @@ namespace CloudStorage {
             bool set_alpn) : base(new object()) {
             client_mode1 = client_mode;
             scheckrev1 = check_server_cert;
-            prot1 = prot;
+            store_type = prot;
             host_for_SSL = smtpserver;
             schannel_checkmode = options;
-            policy1 = resumesession;
+            resume_session = resumesession;
             chain_mode = alpn_type;
             return_full_chain = set_alpn;
         }
@@ -150,7 +150,7 @@ namespace CloudStorage {
         }
 
         public void SetVerifyCertificate(bool a) {
-            verify1 = a;
+            verify_cert = a;
         }
 
         public void SetClientCertificate(Certificate2 c) {
@@ -166,7 +166,7 @@ namespace CloudStorage {
         }
 
         public void SetProtocolFlags(int a) {
-            proto = a;
+            protocols = a;
         }
 
         public void SetCallback(ISslCallback a) {
@@ -179,7 +179,7 @@ namespace CloudStorage {
         }
 
         public void SetResumeSession(bool a) {
-            policy1 = a;
+            resume_session = a;
         }
 
         public void SetReturnFullChain(bool a) {
@@ -224,7 +224,7 @@ namespace CloudStorage {
             my_storage = obj;
             recv_buf = new byte[65536];
             shutting_down = false;
-            resuming = encrypting = false;
+            decrypting = encrypting = false;
             alpn_selected = "";
             handshaking = true;
             try {
@@ -233,27 +233,27 @@ namespace CloudStorage {
                 // The cached credential is reused only when resuming is enabled and cred.j accepts
                 // the current settings. Otherwise it is disposed, so new credentials are acquired
                 // below.
-                if (policy1 && cred != null) {
-                    if (!cred.j(proto, client_mode1, verify1, scheckrev1, prot1,
+                if (resume_session && cred != null) {
+                    if (!cred.j(protocols, client_mode1, verify_cert, scheckrev1, store_type,
                     target_host, host_for_SSL, p)) {
                         cred.Dispose();
                         cred = null;
                     }
                 }
-                if (!policy1 || cred == null) {
+                if (!resume_session || cred == null) {
                     try {
                         SecHandle dh1 = null;
                         if (cred != null) {
                             cred.Dispose();
                             cred = null;
                         }
-                        dh1 = CertLib.AcquireCredentials(proto,
-                        client_mode1, verify1, scheckrev1, prot1,
+                        dh1 = CertLib.AcquireCredentials(protocols,
+                        client_mode1, verify_cert, scheckrev1, store_type,
                         target_host, host_for_SSL, p, null);
                         cred = new CredentialHandle(dh1);
-                        cred.R(proto, client_mode1, verify1, scheckrev1, prot1,
+                        cred.R(protocols, client_mode1, verify_cert, scheckrev1, store_type,
                             target_host, host_for_SSL, p);
-                        event_target.FireSSLStatus(DescribeProtocols(proto));
+                        event_target.FireSSLStatus(DescribeProtocols(protocols));
                     } catch (NSSystemException e1) {
                         throw new ServiceException(e1, 273, e1.Message);
                     }
@@ -274,12 +274,12 @@ namespace CloudStorage {
         }
 
         /// <summary>
-        /// While resuming, only decrypted bytes count as readable. Before the first handshake, or
+        /// While decrypting, only decrypted bytes count as readable. Before the first handshake, or
         /// after a shutdown, all buffered bytes count. During a handshake nothing counts.
         /// </summary>
         public bool HasBufferedData()
         {
-            if (resuming) {
+            if (decrypting) {
                 return uExtraOfs > 0;
             } else if (!handshaking) {
                 return total_received > 0;
@@ -295,7 +295,7 @@ namespace CloudStorage {
         /// </summary>
         public int ReadDecrypted(byte[] sz, int _StartI, int l) {
             l = Math.Min(sz.Length - _StartI, l);
-            if (resuming) {
+            if (decrypting) {
                 l = Math.Min(uExtraOfs, l);
             } else {
                 l = Math.Min(total_received, l);
@@ -303,7 +303,7 @@ namespace CloudStorage {
             Array.Copy(recv_buf, 0, sz, _StartI, l);
             Array.Copy(recv_buf, l, recv_buf, 0, total_received - l);
             total_received -= l;
-            if (resuming) {
+            if (decrypting) {
                 uExtraOfs -= l;
             }
             // Once a shutdown has started and the last buffered byte has been read, the close
@@ -349,43 +349,43 @@ namespace CloudStorage {
                         Convert.ToString(receivedbytes) + " bytes of handshake data.");
                 }
                 bool _boolRWTemp;
-                _boolRWTemp = resuming || handshaking;
+                _boolRWTemp = decrypting || handshaking;
                 // Keeps processing while records can still be completed from the buffer. A
-                // handshake step that finishes can turn handshaking off and resuming on, so
+                // handshake step that finishes can turn handshaking off and decrypting on, so
                 // leftover application data is then decrypted in the same pass.
                 while (_boolRWTemp) {
                     // On the server side, a renegotiation request from DecryptReceived switches
                     // straight back to handshake processing inside the loop.
-                    if (reset_cli_auth && !client_mode1) {
+                    if (renegotiate_requested && !client_mode1) {
                         handshaking = true;
-                        reset_cli_auth = false;
+                        renegotiate_requested = false;
                     }
                     if (handshaking) {
                         _boolRWTemp = ProcessHandshake();
-                    } else if (resuming) {
+                    } else if (decrypting) {
                         _boolRWTemp = DecryptReceived();
                     }
                 }
             }
             // On the client side, renegotiation sends a new hello after the loop ends, and
             // incoming data is then treated as handshake data.
-            if (reset_cli_auth) {
+            if (renegotiate_requested) {
                 if (client_mode1) {
                     InitiateHandshake();
                 }
                 handshaking = true;
-                reset_cli_auth = false;
+                renegotiate_requested = false;
             }
-            // Outside a handshake, buffered bytes are offered to the transport. While resuming
+            // Outside a handshake, buffered bytes are offered to the transport. While decrypting
             // only decrypted bytes are offered; otherwise all bytes are offered. AL returns how
             // many it took, and that many are removed from the front of the buffer.
             if (!handshaking) {
-                _Retcode = resuming ? (int) uExtraOfs : (int) total_received;
+                _Retcode = decrypting ? uExtraOfs : total_received;
                 _Retcode = my_storage.AL(recv_buf, 0, _Retcode);
-                if (resuming) {
-                    uExtraOfs = (int) (uExtraOfs - _Retcode);
+                if (decrypting) {
+                    uExtraOfs = uExtraOfs - _Retcode;
                 }
-                total_received = (int) (total_received - _Retcode);
+                total_received = total_received - _Retcode;
                 Array.Copy(recv_buf, _Retcode, recv_buf, 0, total_received);
             }
             if (shutting_down && total_received == 0) {
@@ -400,7 +400,7 @@ namespace CloudStorage {
         /// </summary>
         public void SendData(byte[] sz, int _StartI, int l, int params1) {
             lock (outlock) {
-                ((StringUtil)this).S();
+                this.S();
                 if (handshaking) {
                     throw new SocketException(10035);
                 }
@@ -408,20 +408,20 @@ namespace CloudStorage {
                 if (encrypting) {
                     int _nextchunk, _encrlen;
                     // Data is split into chunks of max_message bytes. Each chunk is encrypted in
-                    // place in tx1 between the header and trailer space that QueryStreamSizes
+                    // place in send_buf between the header and trailer space that QueryStreamSizes
                     // reserved. For example, with max_message 16384, a 40000-byte write becomes
                     // three records: 16384, 16384 and 7232 bytes.
                     while (l > 0) {
                         _nextchunk = Math.Min(l, max_message);
-                        Array.Copy(sz, _StartI, tx1, headers, _nextchunk);
+                        Array.Copy(sz, _StartI, send_buf, headers, _nextchunk);
                         _encrlen = 0;
                         try {
-                            _encrlen = SSLSockFilter.Encrypt(tx1, headers,
+                            _encrlen = SSLSockFilter.Encrypt(send_buf, headers,
                             trailers, _nextchunk, hSA);
                         } catch (NSSystemException e2) {
                             throw new ServiceException(e2, 283, e2.Message);
                         }
-                        my_storage.Au(tx1, 0, _encrlen, 1, _nextchunk);
+                        my_storage.Au(send_buf, 0, _encrlen, 1, _nextchunk);
                         // params1 selects what is passed to sX for each chunk: 2 passes a copy of
                         // the plaintext chunk, 3 passes null, and any other value calls nothing.
                         if (params1 == 2) {
@@ -501,7 +501,7 @@ namespace CloudStorage {
             bool server_side = !client_mode1;
             string calling = client_mode1 ? "server" : "client";
             // A server asks for a client certificate only when verification is on.
-            bool mutual_auth = server_side && verify1;
+            bool mutual_auth = server_side && verify_cert;
             if (mutual_auth) {
                 reqattr = reqattr | ASC_REQ_MUTUAL_AUTH;
             }
@@ -578,7 +578,7 @@ namespace CloudStorage {
             if (_Retcode == SEC_E_OK) {
                 // A client always checks the server certificate. A server checks the client
                 // certificate only when verification is on.
-                bool check_cert = server_side ? verify1 : true;
+                bool check_cert = server_side ? verify_cert : true;
                 if (check_cert) {
                     IntPtr server_cert_ctx = IntPtr.Zero;
                     string status_text = null;
@@ -611,12 +611,12 @@ namespace CloudStorage {
                             // set.
                             if (_Retcode == CERT_E_CN_NO_MATCH &&
                                     (schannel_checkmode & NO_SERVERNAME_FLAG) == 0) {
-                                recheck_name = !ByteArrayHelper.pR(local_host_name);
+                                recheck_name = !ByteArrayHelper.IsNullOrEmpty(local_host_name);
                             }
                             if (recheck_name) {
                                 try {
                                     Certificate2 peer_cert = new Certificate2(
-                                        ByteArrayHelper.pY(server_cert_str));
+                                        ByteArrayHelper.EncodeText(server_cert_str));
                                     if (NameMatcher.M(peer_cert.GetSubjectName(), local_host_name)
                                         || NameMatcher.a(peer_cert.GetSubjectAltNamesDecoded(), local_host_name)) {
                                         // The name matched, so the chain is verified again with
@@ -631,7 +631,7 @@ namespace CloudStorage {
                                                 ref issuer,
                                                 ref server_cert_str,
                                                 ref chain_str);
-                                        schannel_checkmode = (int) (schannel_checkmode & 0x7FFFFFFF);
+                                        schannel_checkmode = schannel_checkmode & 0x7FFFFFFF;
                                     }
                                 } catch (Exception) {
                                 }
@@ -642,11 +642,11 @@ namespace CloudStorage {
                             if (_Retcode == 0 &&
                                     (cert_options.W > 0 || cert_options.l > 0)) {
                                 int check_flags = cert_options.v();
-                                string[] pa1 = CertHelper.Qe(chain_str);
+                                string[] pa1 = CertHelper.SplitPem(chain_str);
                                 Certificate2 leaf_cert = new Certificate2(7, pa1[0], "", subject);
                                 string[] dummyS1 = new string[1];
                                 string[] dummyS2 = new string[1];
-                                uint err_chain1 = CertHelper.n(leaf_cert, new ObjectList(),
+                                uint err_chain1 = CertHelper.Verify(leaf_cert, new ObjectList(),
                                         chain_str, "", 0, "", "", dummyS1,
                                         dummyS2, check_flags);
                                 if (err_chain1 == 0) {
@@ -666,11 +666,11 @@ namespace CloudStorage {
                             // revocation still checked. The leaf is the first PEM block, and the
                             // remaining blocks are the intermediates.
                             if (_Retcode == unchecked((int) 0x800B0109) || _Retcode == unchecked((int) 0x800B010A)) {
-                                check_ca_file = !ByteArrayHelper.pR(ca_file);
+                                check_ca_file = !ByteArrayHelper.IsNullOrEmpty(ca_file);
                             }
                             if (check_ca_file) {
                                 int i;
-                                string[] vd2 = CertHelper.Qe(chain_str);
+                                string[] vd2 = CertHelper.SplitPem(chain_str);
                                 Certificate2 leaf_cert = new Certificate2(7, vd2[0], "", "*");
                                 ObjectList ca_list = new ObjectList();
                                 for (i = 1; i < vd2.Length; i++) {
@@ -678,13 +678,13 @@ namespace CloudStorage {
                                 }
                                 string[] dummyS1 = new string[1];
                                 string[] dummyS2 = new string[1];
-                                uint err_chain1 = CertHelper.n(leaf_cert, ca_list,
+                                uint err_chain1 = CertHelper.Verify(leaf_cert, ca_list,
                                         ca_file, "", 0, "", "", dummyS1,
                                         dummyS2,
                                         cert_options.v());
                                 bool name_ok = !client_mode1 ||
                                     (schannel_checkmode & NO_SERVERNAME_FLAG) != 0 ||
-                                    ByteArrayHelper.pR(local_host_name) ||
+                                    ByteArrayHelper.IsNullOrEmpty(local_host_name) ||
                                     NameMatcher.M(leaf_cert.GetSubjectName(), local_host_name) ||
                                     NameMatcher.a(leaf_cert.GetSubjectAltNamesDecoded(), local_host_name);
                                 if (err_chain1 == 0 && name_ok) {
@@ -709,7 +709,7 @@ namespace CloudStorage {
                         // the handshake.
                         bool[] secbax = new bool[1] { _Retcode == 0 };
                         event_target.FireSSLServerAuthentication(
-                            ByteArrayHelper.pY(server_cert_str), subject,
+                            ByteArrayHelper.EncodeText(server_cert_str), subject,
                             issuer, status_text, secbax);
                         if (!secbax[0]) {
                             event_target.FireSSLStatus(calling +
@@ -729,7 +729,7 @@ namespace CloudStorage {
                 // This point is reached only on SEC_E_OK. Buffer sizes must be queried before
                 // CompleteHandshake lets the caller send encrypted data.
                 handshaking = false;
-                resuming = encrypting = true;
+                decrypting = encrypting = true;
                 event_target.FireSSLStatus(GetConnectionInfo());
                 QueryStreamSizes();
                 CompleteHandshake(null);
@@ -756,8 +756,8 @@ namespace CloudStorage {
                 throw new Exception();
             }
             // The DER bytes are wrapped as a PEM CERTIFICATE block.
-            byte[] rev = ByteArrayHelper.b(ByteArrayHelper.b(encbytes), "CERTIFICATE");
-            return ByteArrayHelper.pV(rev);
+            byte[] rev = ByteArrayHelper.PemEncode(ByteArrayHelper.CopyOf(encbytes), "CERTIFICATE");
+            return ByteArrayHelper.GetUtf8String(rev);
         }
 
         /// <summary>
@@ -792,7 +792,7 @@ namespace CloudStorage {
             // drained.
             if (_Retcode == SEC_I_CONTEXT_EXPIRED) {
                 shutting_down = true;
-                resuming = false;
+                decrypting = false;
                 event_target.FireSSLStatus("Remote end signaled end of session.");
                 if (encrypting) {
                     SendCloseNotify();
@@ -801,7 +801,7 @@ namespace CloudStorage {
                 // Renegotiation is either accepted by setting the flag that ProcessReceived acts
                 // on, or refused with a NO_RENEGOTIATION alert while keeping the connection open.
                 if (renegotiate_allowed) {
-                    reset_cli_auth = true;
+                    renegotiate_requested = true;
                 } else {
                     event_target.FireSSLStatus(
                         "Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
@@ -817,7 +817,7 @@ namespace CloudStorage {
             }
             SSLSockFilter.LocateData(recv_buf, BuffInfoList, ref uExtraOfs, ref total_received);
             // Loops only while still decrypting and undecrypted bytes remain.
-            return resuming && total_received > uExtraOfs;
+            return decrypting && total_received > uExtraOfs;
         }
 
         /// <summary>
@@ -966,12 +966,12 @@ namespace CloudStorage {
                         _Retcode.ToString("x")));
                 return;
             }
-            headers = (int) Sizes.cbHeader;
-            max_message = (int) Sizes.cbMaximumMessage;
-            trailers = (int) Sizes.cbTrailer;
+            headers = Sizes.cbHeader;
+            max_message = Sizes.cbMaximumMessage;
+            trailers = Sizes.cbTrailer;
             try {
                 // The send buffer holds one full record: header, maximum message and trailer.
-                tx1 = new byte[headers + max_message + trailers];
+                send_buf = new byte[headers + max_message + trailers];
             } catch (SystemException e4) {
                 Fail(e4);
             }
@@ -1140,15 +1140,15 @@ namespace CloudStorage {
 
             str = str + kx + " Key exchange strength: " +
             ((int) ci.dwExchStrength).ToString();
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedVersion", protocol);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedCipher", cipher);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedKeySize", ((int) ci.dwCipherStrength).ToString());
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedKeyExchange", kx);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                         "SSLNegotiatedKeyExchangeSize",
                             ((int) ci.dwExchStrength).ToString());
             return str;
@@ -1191,9 +1191,9 @@ namespace CloudStorage {
         /// = 9.
         /// </summary>
         private byte[] BuildAlpnExtension() {
-            if (!ByteArrayHelper.pR(alpn)) {
+            if (!ByteArrayHelper.IsNullOrEmpty(alpn)) {
                 ByteBuilder ext_builder = new ByteBuilder();
-                string[] prts = ByteArrayHelper.ev(alpn, ",");
+                string[] prts = ByteArrayHelper.SplitOn(alpn, ",");
                 if (prts.Length == 0) {
                     return null;
                 }
@@ -1203,7 +1203,7 @@ namespace CloudStorage {
                         continue;
                     }
                     list_builder.H((byte) (prts[i].Length & 0xFF));
-                    list_builder.M(ByteArrayHelper.pY(prts[i]));
+                    list_builder.M(ByteArrayHelper.EncodeText(prts[i]));
                 }
                 byte[] ce = list_builder.K();
                 ext_builder.fE(ce.Length + 4 + 2);
@@ -1234,7 +1234,7 @@ namespace CloudStorage {
                     event_target.FireSSLStatus("Error in response record: The server returned a record larger than the maximum supported size (16K).");
                 }
                 reader.n();
-                record_data_length = (int) reader.I();
+                record_data_length = reader.I();
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
@@ -1248,8 +1248,8 @@ namespace CloudStorage {
                     return false;
                 }
                 while (ext_len > 0) {
-                    int cur_type = (int) reader.D();
-                    int length = (int) reader.D();
+                    int cur_type = reader.D();
+                    int length = reader.D();
                     if (cur_type == 16) {
                         int ucProtocol;
                         for (ucProtocol = reader.D(); ucProtocol > 0;) {
@@ -1257,7 +1257,7 @@ namespace CloudStorage {
                             if (alpn_selected.Length > 0) {
                                 alpn_selected = alpn_selected + ",";
                             }
-                            alpn_selected = alpn_selected + ByteArrayHelper.pV(reader.fj(pL));
+                            alpn_selected = alpn_selected + ByteArrayHelper.GetUtf8String(reader.fj(pL));
                             ucProtocol -= pL + 1;
                         }
                     } else {
@@ -1289,7 +1289,7 @@ namespace CloudStorage {
                     event_target.FireSSLStatus("Error in response record: The client returned a record larger than the maximum supported size (16K).");
                 }
                 reader.n();
-                record_data_length = (int) reader.I();
+                record_data_length = reader.I();
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
@@ -1301,7 +1301,7 @@ namespace CloudStorage {
                 }
                 while (ext_len > 0) {
                     reader.D();
-                    int length = (int) reader.D();
+                    int length = reader.D();
                     reader.fj(length);
                     ext_len -= 4 + length;
                 }
@@ -1325,7 +1325,7 @@ namespace CloudStorage {
                 reader.n();
                 reader.D();
                 reader.D();
-                return (int) reader.n();
+                return reader.n();
             } catch {
                 return -1;
             }
@@ -1345,10 +1345,10 @@ namespace CloudStorage {
                 reader.fj(32);
                 reader.fj(reader.n());
                 // The cipher suite list length is in bytes, and each suite is 2 bytes.
-                int count = (int) reader.D() / 2;
+                int count = reader.D() / 2;
                 text.Append("Cipher Suites:\r\n    ");
                 for (int i = 0; i < count; ++i) {
-                    int cipher = (int) reader.D() & 0xFFFF;
+                    int cipher = reader.D() & 0xFFFF;
                     if (i > 0) {
                         text.Append(";\r\n    ");
                     }
@@ -1374,7 +1374,7 @@ namespace CloudStorage {
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
-                int suite = (int) reader.D() & 0xFFFF;
+                int suite = reader.D() & 0xFFFF;
                 text.Append("Selected Cipher Suite: ");
                 text.Append(CipherSuiteNames2.H(suite));
                 string suite_name = CipherSuiteNames2.H(suite);
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
                     // Keeps the name before " (". If there is no parenthesis, Substring throws and
                     // the entry is skipped.
                     suite_name = suite_name.Substring(0, suite_name.IndexOf("(") - 1);
-                    ObjectHelper.U(ht,
+                    ObjectHelper.Store(ht,
                         "SSLNegotiatedCipherSuite", suite_name);
                 } catch (Exception) {
                 }
@@ -1398,7 +1398,7 @@ namespace CloudStorage {
                 SshWriter reader = new SshWriter();
                 reader.C(rv);
                 reader.n();
-                int version = (int) reader.D();
+                int version = reader.D();
                 text.Append("Selected TLS Version: ");
                 switch (version) {
                     case TLS1_2_VERSION:

@@ -154,7 +154,7 @@ namespace CloudStorage {
             // downloads by default.
             this.session.createLinkAllowDownloads = true;
             this.session.downloadType = 0;
-            ((TransferBase)this.session).FragmentBufferSize = -1;
+            session.FragmentBufferSize = -1;
             // This is read and written as HashSimpleUploads, and it defaults to off.
             this.session.hashSimpleUploads = false;
             this.session.isAuthorized = false;
@@ -167,9 +167,9 @@ namespace CloudStorage {
             this.session.isDisposed = false;
             this.session.thumbnailFormat = 0;
             this.session.thumbnailSize = 0;
-            this.session.LX("application/json");
-            this.session.iS(1);
-            this.session.pageMetadata.U();
+            this.session.SetRequestContentType("application/json");
+            this.session.SetRedirectLimit(1);
+            this.session.accountInfo.U();
             this.session.createLinkExpiration.Clear();
             this.session.createLinkPassword.Clear();
             this.session.defaultAccountFields.Set("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
@@ -202,7 +202,7 @@ namespace CloudStorage {
           this.session.sessionEndpointsStatus.Clear();
           this.session.retryAfter.Clear();
           this.session.description.Clear();
-          this.session.pendingBuilder.Clear();
+          this.session.uploadTempFile.Clear();
           this.session.clientCreatedTime.Clear();
           this.session.clientModifiedTime.Clear();
           this.session.sessionExpiresAt.Clear();
@@ -360,7 +360,7 @@ namespace CloudStorage {
             // is true. A write to them is not rejected here; it falls through to tokenManager or
             // the base class.
             if(this.query.Matches("AccountMaxFileSize") && this.query.IsQuery()) {
-              result = this.session.pageMetadata.S().ToString() ?? "";
+              result = this.session.accountInfo.S().ToString() ?? "";
             } else if(this.query.Matches("ClientCreatedTime")) {
               if(this.query.IsQuery()) {
                 result = this.session.clientCreatedTime.GetText();
@@ -514,16 +514,16 @@ namespace CloudStorage {
               result = this.session.sessionExpiresAt.GetText();
             } else if(this.query.Matches("UploadFragmentSize") || this.query.Matches("FragmentSize")) {
               if(this.query.IsQuery()) {
-                result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
+                result = session.FragmentBufferSize.ToString() ?? "";
               } else {
-                ((TransferBase)this.session).FragmentBufferSize = this.query.GetInt();
+                session.FragmentBufferSize = this.query.GetInt();
                 result = "";
               }
             } else if(this.query.Matches("UploadTempFile")) {
               if(this.query.IsQuery()) {
-                result = this.session.pendingBuilder.GetText();
+                result = this.session.uploadTempFile.GetText();
               } else {
-                this.session.pendingBuilder.Set(this.query.GetValue());
+                this.session.uploadTempFile.Set(this.query.GetValue());
                 result = "";
               }
             } else if(this.query.Matches("VersionId")) {
@@ -644,7 +644,7 @@ namespace CloudStorage {
           this.session.sessionEndpointsStatus.Clear();
           this.session.sessionExpiresAt.Clear();
           this.session.StartByte = 0L;
-          ((TransferBase)this.session).FragmentBufferSize = -1;
+          session.FragmentBufferSize = -1;
         } catch(Exception exception) {
           this.state = -2;
           this.builder.SetException(exception);

@@ -125,7 +125,7 @@ namespace CloudStorage
                         // These calls receive the header values saved at the start of the
                         // transfer, so headers changed during the chunked steps are put back on
                         // exit.
-                        Owner.LX(HeaderBuilder.GetText());
+                        Owner.SetRequestContentType(HeaderBuilder.GetText());
                         Owner.SetOtherHeaders(ExtraHeaders.GetText());
                         Owner.LogRequestResponse = false;
                         Owner.ResetRequestState();
@@ -146,7 +146,7 @@ namespace CloudStorage
                     switch (step)
                     {
                         case StepStart:
-                            HeaderBuilder.Set(Owner.eV());
+                            HeaderBuilder.Set(Owner.GetRequestContentType());
                             ExtraHeaders.Set(Owner.GetOtherHeaders());
                             Owner.ClearLogs();
                             Owner.LogRequestResponse = true;
@@ -158,7 +158,7 @@ namespace CloudStorage
                                 step = StepUploadUrl;
                                 break;
                             }
-                            Owner.K();
+                            Owner.StartNewRequest();
                             if (Suspend(Owner.JsonBody.BeginObjectAsync(), 1, ref state, ref step)) return false;
                             break;
                         case 1:
@@ -184,7 +184,7 @@ namespace CloudStorage
                                 step = StepTimestamps;
                                 break;
                             }
-                            if (Suspend(Owner.m("file_size", FileSize), 3, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonValueAsync("file_size", FileSize), 3, ref state, ref step)) return false;
                             break;
                         case 3:
                             Resume(ref state);
@@ -206,7 +206,7 @@ namespace CloudStorage
                         case StepTimestamps:
                             // This timestamp is written for both new files and new versions; the
                             // created time below is only set for new files.
-                            if (Suspend(Owner.f("content_modified_at", Owner.clientModifiedTime.GetText(), 2), 5, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonPropertyAsync("content_modified_at", Owner.clientModifiedTime.GetText(), 2), 5, ref state, ref step)) return false;
                             break;
                         case 5:
                             Resume(ref state);
@@ -215,7 +215,7 @@ namespace CloudStorage
                                 step = StepCloseBody;
                                 break;
                             }
-                            if (Suspend(Owner.f("content_created_at", Owner.clientCreatedTime.GetText(), 2), 6, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonPropertyAsync("content_created_at", Owner.clientCreatedTime.GetText(), 2), 6, ref state, ref step)) return false;
                             break;
                         case 6:
                             Resume(ref state);
@@ -307,12 +307,12 @@ namespace CloudStorage
                                 RequestHeaders.AppendFormat("If-Match: %s\r\n", new object[] { Request.v() });
                             }
                             Owner.SetOtherHeaders(RequestHeaders.GetText());
-                            Owner.LX("application/json");
+                            Owner.SetRequestContentType("application/json");
                             if (Suspend(Owner.ListUploadedFragmentsAsync(DigestBuilder), 14, ref state, ref step)) return false;
                             break;
                         case 14:
                             Resume(ref state);
-                            Owner.K();
+                            Owner.StartNewRequest();
                             if (Suspend(Owner.JsonBody.BeginObjectAsync(), 15, ref state, ref step)) return false;
                             break;
                         case 15:

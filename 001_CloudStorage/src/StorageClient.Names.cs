@@ -19,9 +19,9 @@ namespace CloudStorage {
 		private bool ddb;
 		private bool isDownload;
 
-		private TransferState dca { get { return pageMetadata; } }
+		private TransferState dca { get { return accountInfo; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
-		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
+		private TextBuffer2 tempFilePath { get { return uploadTempFile; } }
 		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }
 		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
 		private ByteBuffer2 transferStream { get { return thumbnailBytes; } }
@@ -47,14 +47,14 @@ namespace CloudStorage {
 		private ItemFilter GetMetadataItem(int index, string parent, string scope, string template, bool allowAnyMode) { return FindMetadataItem(index, parent, scope, template, allowAnyMode); }
 		private void GetOperationName(int operation, TextBuffer2 target) { AppendPatchOperation(operation, target); }
 		private void FormatAccessLevel(int value, TextBuffer2 target) { AppendCollaborationRole(value, target); }
-		private void PrepareJsonBody() { K(); }
-		private void PrepareRequest() { K(); }
+		private void PrepareJsonBody() { StartNewRequest(); }
+		private void PrepareRequest() { StartNewRequest(); }
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
-		private void SetContentType(string value) { LX(value); }
-		private void SetRequestUrl(string url) { LW(url); }
-		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
-		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
-		private void ResetResponse() { r(); }
+		private void SetContentType(string value) { SetRequestContentType(value); }
+		private void SetRequestUrl(string url) { SetTargetUrl(url); }
+		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
+		private void SetUploadFile(string path) { this.SetAttachedFilePath(path); }
+		private void ResetResponse() { ClearResponse(); }
 		private string GetNodeValue() { return GetResponseText(); }
 		private Task<bool> HasNodeAsync(string path) { return TrySelectAsync(path); }
 		private Task<bool> HasJsonValueAsync(string path) { return TrySelectAsync(path); }
@@ -78,15 +78,15 @@ namespace CloudStorage {
 		private Task SendRequestAsync(string url, int method, string body) { return SendCommandAsync(url, method, body); }
 		private Task WritePropertyAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
-		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }
-		private Task WriteValuePropertyAsync(string name, string value, int type) { return f(name, value, type); }
-		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }
-		private Task WriteBoolPropertyAsync(string name, bool value) { return R(name, value); }
-		private Task WriteNullAsync(string name) { return f(name, "null", 1); }
+		private Task WriteValueAsync(string name, string value, int type) { return WriteJsonPropertyAsync(name, value, type); }
+		private Task WriteValuePropertyAsync(string name, string value, int type) { return WriteJsonPropertyAsync(name, value, type); }
+		private Task WriteBoolAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
+		private Task WriteBoolPropertyAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
+		private Task WriteNullAsync(string name) { return WriteJsonPropertyAsync(name, "null", 1); }
 		private Task WriteArrayAsync(string name, StringList2 values, int type) { return JsonBody.WriteArrayAsync(name, values, type); }
 		/// <summary>The selected JSON array's values.</summary>
 		private void M(StringList2 values) {
-			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.Add(node.Z());
+			for (JsonNode node = ResponseJson.Current == null ? null : ResponseJson.Current.GetFirstChild(); node != null; node = node.GetNext()) values.Add(node.GetValue());
 		}
 		/// <summary>A content digest of data (or the file): SHA-1, base64 unless hex, as Box's Digest and Content-MD5 take it.</summary>
 		private void ComputeDigest(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) {

@@ -8,7 +8,7 @@ private async Task<string> CreateFolderAsync(string folderName, string parentId)
 {
 CheckNotEmpty(folderName, "FolderName must be specified when calling this method.");
 this.ValidateParameter("ParentId", parentId, false, true, true);
-K();
+StartNewRequest();
 await this.JsonBody.BeginObjectAsync();
 await WriteJsonStringAsync("name", folderName);
 await this.JsonBody.WriteNameAsync("parent");
@@ -29,15 +29,15 @@ this.ValidateParameter("ParentId", parentId, false, true, true);
 TextBuffer2 request = new TextBuffer2();
 bool hasFile = this.IsFileId(resourceId);
 AppendResourcePath("/copy", resourceId, request);
-K();
+StartNewRequest();
 await this.JsonBody.BeginObjectAsync();
-await this.f("name", name, 2);
+await this.WriteJsonPropertyAsync("name", name, 2);
 await this.JsonBody.WriteNameAsync("parent");
 await this.JsonBody.BeginObjectAsync();
 await WriteJsonStringAsync("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.JsonBody.EndObjectAsync();
 // Only files send a version; for folders the value is empty.
-await this.f("version", hasFile ? this.versionId.GetText() : "", 2);
+await this.WriteJsonPropertyAsync("version", hasFile ? this.versionId.GetText() : "", 2);
 await this.JsonBody.EndObjectAsync();
 await this.SendCommandAsync(request.GetText(), 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(hasFile);
@@ -49,7 +49,7 @@ private async Task<string> CreateSharedLinkAsync(string resourceId)
 this.ValidateParameter("ResourceId", resourceId, true, true, true);
 await SetFolderAsync(GetLength(resourceId) > 0 ? resourceId : "d:0", false);
 SelectPath("/json/shared_link/url");
-return ((ClientBase)this).GetResponseText();
+return this.GetResponseText();
 }
 
 private async Task RemoveMetadataAsync(string resourceId, string scope, string template)

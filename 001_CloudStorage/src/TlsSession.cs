@@ -17,9 +17,9 @@ namespace CloudStorage {
 	internal sealed class TlsSession {
 		private const string Hash = "SHA256";
 		private const int KeyLength = 16;
-		private static readonly byte[] InitialSalt = StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a");
-		private static readonly byte[] RetryKey = StringUtil2.Vx("be0c690b9f66575a1d766b54e368c84e");
-		private static readonly byte[] RetryNonce = StringUtil2.Vx("461599d35d632bf2239825bb");
+		private static readonly byte[] InitialSalt = StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a");
+		private static readonly byte[] RetryKey = StringUtil2.FromHex("be0c690b9f66575a1d766b54e368c84e");
+		private static readonly byte[] RetryNonce = StringUtil2.FromHex("461599d35d632bf2239825bb");
 
 		private readonly IQuicConnection connection;
 		/// <summary>The ALPN protocol offered ("h3" for HTTP/3).</summary>
@@ -47,11 +47,11 @@ namespace CloudStorage {
 
 		public TlsSession(IQuicConnection connection) {
 			this.connection = connection;
-			VD();
+			Reset();
 		}
 
 		/// <summary>Forgets the keys and the handshake, for a new connection.</summary>
-		public void VD() {
+		public void Reset() {
 			writeKeys = new PacketKeys[3];
 			readKeys = new PacketKeys[3];
 			largestReceived = new long[] { -1, -1, -1 };
@@ -68,14 +68,14 @@ namespace CloudStorage {
 			finished = false;
 		}
 
-		public void b(string message) { connection.LogDebug("[TLS] " + message); }
+		public void Log(string message) { connection.LogDebug("[TLS] " + message); }
 
 		// ---- keys ----
 		/// <summary>The destination id of the client's Initial: the Initial keys come from it (RFC 9001 5.2).</summary>
-		public void n(byte[] destinationId) {
+		public void SetInitialKeys(byte[] destinationId) {
 			if (initialDestination != null && ByteBuffer3.BytesEqual(initialDestination, destinationId)) return;
 			initialDestination = destinationId;
-			byte[] initialSecret = CipherSuiteNames.l(Hash, InitialSalt, destinationId);
+			byte[] initialSecret = CipherSuiteNames.HkdfExtract(Hash, InitialSalt, destinationId);
 			writeKeys[0] = new PacketKeys(Hash, ExpandLabel(initialSecret, "client in", 32), KeyLength);
 			readKeys[0] = new PacketKeys(Hash, ExpandLabel(initialSecret, "server in", 32), KeyLength);
 		}
@@ -83,15 +83,15 @@ namespace CloudStorage {
 		public PacketKeys GetWriteKeys(int space) { return writeKeys[space]; }
 		public PacketKeys GetReadKeys(int space) { return readKeys[space]; }
 		/// <summary>The Handshake keys (null until the ServerHello).</summary>
-		public PacketKeys x() { return writeKeys[1]; }
-		public PacketKeys I() { return readKeys[1]; }
+		public PacketKeys GetHandshakeWriteKeys() { return writeKeys[1]; }
+		public PacketKeys GetHandshakeReadKeys() { return readKeys[1]; }
 		/// <summary>True once Handshake packets can be decrypted.</summary>
-		public bool J() { return readKeys[1] != null; }
+		public bool HasHandshakeKeys() { return readKeys[1] != null; }
 		/// <summary>True once 1-RTT packets can be decrypted.</summary>
-		public bool S() { return readKeys[2] != null; }
+		public bool HasOneRttKeys() { return readKeys[2] != null; }
 
 		/// <summary>The largest packet number received (sent false) or acknowledged by the peer (sent true) in a space.</summary>
-		public void v(int space, bool sent, long number) {
+		public void UpdateLargestPacketNumber(int space, bool sent, long number) {
 			if (space < 0) return;
 			long[] target = sent ? largestAcked : largestReceived;
 			if (number > target[space]) target[space] = number;
@@ -104,7 +104,7 @@ namespace CloudStorage {
 
 		/// <summary>The Retry integrity tag (RFC 9001 5.8) of the last Retry, for the original destination id;
 		/// the Retry's token goes into the later Initials.</summary>
-		public byte[] e(byte[] originalId, byte[] token) {
+		public byte[] CheckRetryIntegrity(byte[] originalId, byte[] token) {
 			if (lastRetry == null) return CharsetHolder.Empty;
 			byte[] pseudo = Asn1Node.Concat(new byte[] { (byte)originalId.Length }, originalId, lastRetry.Pseudo);
 			byte[] tag = new GcmCipher(RetryKey).Encrypt(RetryNonce, pseudo, CharsetHolder.Empty);
@@ -114,11 +114,11 @@ namespace CloudStorage {
 
 		// ---- handshake ----
 		/// <summary>The ClientHello with the transport parameters: it starts the transcript (again after a Retry).</summary>
-		public Task<byte[]> C(TransportParameters parameters) {
+		public Task<byte[]> BuildClientHelloAsync(TransportParameters parameters) {
 			transcript = new MemoryStream();
 			incoming = new MemoryStream();
 			// The limits given to the peer are the windows the connection's flow controllers start from.
-			parameters.f = connection.GetInitialMaxData();
+			parameters.MaxData = connection.GetInitialMaxData();
 			parameters.StreamData = connection.GetStreamWindow();
 			privateKey = new byte[32];
 			using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(privateKey);
@@ -134,7 +134,7 @@ namespace CloudStorage {
 				PutExtension(extensions, 0, Asn1Node.Concat(U16(name.Length + 3), new byte[] { 0 }, U16(name.Length), name));
 			}
 			PutExtension(extensions, 10, Asn1Node.Concat(U16(2), U16(0x001d)));
-			byte[] schemes = StringUtil2.Vx("0804040308050503080605030401050106010201");
+			byte[] schemes = StringUtil2.FromHex("0804040308050503080605030401050106010201");
 			PutExtension(extensions, 13, Asn1Node.Concat(U16(schemes.Length), schemes));
 			if (!string.IsNullOrEmpty(Alpn)) {
 				byte[] protocol = Encoding.ASCII.GetBytes(Alpn);
@@ -147,12 +147,12 @@ namespace CloudStorage {
 			byte[] body = Asn1Node.Concat(new byte[] { 3, 3 }, random, new byte[] { 0 }, U16(2), U16(0x1301), new byte[] { 1, 0 }, U16(ext.Length), ext);
 			byte[] message = Message(1, body);
 			transcript.Write(message, 0, message.Length);
-			b("ClientHello sent");
+			Log("ClientHello sent");
 			return Task.FromResult(message);
 		}
 
 		/// <summary>Takes the server's handshake bytes of a CRYPTO stream and handles each whole message.</summary>
-		public async Task H(byte[] data) {
+		public async Task ProcessHandshakeDataAsync(byte[] data) {
 			incoming.Write(data, 0, data.Length);
 			while (true) {
 				byte[] buffered = incoming.ToArray();
@@ -173,7 +173,7 @@ namespace CloudStorage {
 					ReadServerHello(body);
 					transcript.Write(message, 0, message.Length);
 					DeriveHandshakeKeys();
-					b("ServerHello received, Handshake keys ready");
+					Log("ServerHello received, Handshake keys ready");
 					break;
 				case 8:
 					ReadEncryptedExtensions(body);
@@ -204,7 +204,7 @@ namespace CloudStorage {
 		private void ReadServerHello(PacketBuffer2 body) {
 			body.Skip(2);
 			byte[] random = body.ReadBytes(32);
-			if (ByteBuffer3.BytesEqual(random, HashFactory.I(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
+			if (ByteBuffer3.BytesEqual(random, HashFactory.CreateHash(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
 				throw new ApiException(1999, "TLS HelloRetryRequest is not supported.");
 			}
 			body.Skip(body.ReadUInt8());
@@ -220,14 +220,14 @@ namespace CloudStorage {
 			}
 			if (serverShare == null) throw new ApiException(1999, "The ServerHello has no key share.");
 			byte[] shared = X25519.Multiply(privateKey, serverShare);
-			byte[] early = CipherSuiteNames.l(Hash, null, new byte[32]);
-			handshakeSecret = CipherSuiteNames.l(Hash, DeriveSecret(early, "derived", CharsetHolder.Empty), shared);
+			byte[] early = CipherSuiteNames.HkdfExtract(Hash, null, new byte[32]);
+			handshakeSecret = CipherSuiteNames.HkdfExtract(Hash, DeriveSecret(early, "derived", CharsetHolder.Empty), shared);
 		}
 
 		private void DeriveHandshakeKeys() {
 			byte[] hash = TranscriptHash();
-			clientHandshakeSecret = CipherSuiteNames.e(Hash, handshakeSecret, Encoding.ASCII.GetBytes("c hs traffic"), hash, 0);
-			serverHandshakeSecret = CipherSuiteNames.e(Hash, handshakeSecret, Encoding.ASCII.GetBytes("s hs traffic"), hash, 0);
+			clientHandshakeSecret = CipherSuiteNames.DeriveSecret(Hash, handshakeSecret, Encoding.ASCII.GetBytes("c hs traffic"), hash, 0);
+			serverHandshakeSecret = CipherSuiteNames.DeriveSecret(Hash, handshakeSecret, Encoding.ASCII.GetBytes("s hs traffic"), hash, 0);
 			writeKeys[1] = new PacketKeys(Hash, clientHandshakeSecret, KeyLength);
 			readKeys[1] = new PacketKeys(Hash, serverHandshakeSecret, KeyLength);
 		}
@@ -248,25 +248,25 @@ namespace CloudStorage {
 			if (!ByteBuffer3.BytesEqual(expected, body.ReadRest())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
 			transcript.Write(message, 0, message.Length);
 			byte[] hash = TranscriptHash();
-			byte[] master = CipherSuiteNames.l(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);
-			byte[] clientApp = CipherSuiteNames.e(Hash, master, Encoding.ASCII.GetBytes("c ap traffic"), hash, 0);
-			byte[] serverApp = CipherSuiteNames.e(Hash, master, Encoding.ASCII.GetBytes("s ap traffic"), hash, 0);
+			byte[] master = CipherSuiteNames.HkdfExtract(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);
+			byte[] clientApp = CipherSuiteNames.DeriveSecret(Hash, master, Encoding.ASCII.GetBytes("c ap traffic"), hash, 0);
+			byte[] serverApp = CipherSuiteNames.DeriveSecret(Hash, master, Encoding.ASCII.GetBytes("s ap traffic"), hash, 0);
 			byte[] verify = HashFactory.HMAC(Hash, ExpandLabel(clientHandshakeSecret, "finished", 32), hash);
 			byte[] clientFinished = Message(20, verify);
 			transcript.Write(clientFinished, 0, clientFinished.Length);
 			writeKeys[2] = new PacketKeys(Hash, clientApp, KeyLength);
 			readKeys[2] = new PacketKeys(Hash, serverApp, KeyLength);
 			finished = true;
-			b("Server Finished verified, 1-RTT keys ready");
+			Log("Server Finished verified, 1-RTT keys ready");
 			await connection.SendClientHelloAsync(clientFinished);
 			await connection.FinishHandshakeAsync();
 		}
 
 		/// <summary>The server's transport parameters.</summary>
-		public TransportParameters H() { return peerParameters; }
+		public TransportParameters GetPeerParameters() { return peerParameters; }
 
 		/// <summary>The SSLNegotiated* settings (empty before the handshake ends).</summary>
-		public Hashtable e() {
+		public Hashtable GetNegotiatedSettings() {
 			Hashtable info = new Hashtable();
 			if (!finished) return info;
 			info["SSLNegotiatedVersion"] = "TLS1.3";
@@ -315,22 +315,22 @@ namespace CloudStorage {
 			byte[] signature = body.ReadBytes(body.ReadUInt16());
 			byte[] content = Asn1Node.Concat(Encoding.ASCII.GetBytes(new string(' ', 64) + "TLS 1.3, server CertificateVerify"), new byte[] { 0 }, TranscriptHash());
 			TlsContext context = new TlsContext();
-			context.iij = 772;
-			context.iiu = scheme;
-			context.iin = new CertificateHandle(serverCertificate);
-			if (!context.Ay(content, signature, "")) throw new ApiException(1999, "The server's TLS CertificateVerify signature does not verify.");
+			context.Version = 772;
+			context.PeerSignatureScheme = scheme;
+			context.PeerCertificate = new CertificateHandle(serverCertificate);
+			if (!context.VerifyCertificateVerify(content, signature, "")) throw new ApiException(1999, "The server's TLS CertificateVerify signature does not verify.");
 		}
 
 		/// <summary>The server's certificate (DER), once received.</summary>
 		public byte[] GetServerCertificate() { return serverCertificate; }
 
 		// ---- helpers ----
-		private byte[] TranscriptHash() { return HashFactory.I(Hash).ComputeHash(transcript.ToArray()); }
+		private byte[] TranscriptHash() { return HashFactory.CreateHash(Hash).ComputeHash(transcript.ToArray()); }
 		private static byte[] ExpandLabel(byte[] secret, string label, int length) {
-			return CipherSuiteNames.J(Hash, secret, Encoding.ASCII.GetBytes(label), CharsetHolder.Empty, length, 0);
+			return CipherSuiteNames.HkdfExpandLabel(Hash, secret, Encoding.ASCII.GetBytes(label), CharsetHolder.Empty, length, 0);
 		}
 		private static byte[] DeriveSecret(byte[] secret, string label, byte[] messages) {
-			return CipherSuiteNames.e(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.I(Hash).ComputeHash(messages), 0);
+			return CipherSuiteNames.DeriveSecret(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.CreateHash(Hash).ComputeHash(messages), 0);
 		}
 		private static byte[] U16(int value) { return new byte[] { (byte)(value >> 8), (byte)value }; }
 		private static byte[] Message(int type, byte[] body) {

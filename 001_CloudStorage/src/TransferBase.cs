@@ -89,10 +89,10 @@ namespace CloudStorage {
       RangeHeader.Clear();
       ExtraBuffer.Clear();
       TempPathBuffer.Clear();
-      await ((CharsetHolder)this).J("AlwaysFireStartTransfer=True");
+      await this.J("AlwaysFireStartTransfer=True");
       AllowTransferEventOnly = false;
-      awn.D("utf-8");
-      awn.W("utf-8");
+      awn.SetCharset("utf-8");
+      awn.SetName("utf-8");
     }
 
     // ——— get methods ————————————————————————————
@@ -418,11 +418,11 @@ namespace CloudStorage {
           }
           else if (fileName.Length > 0) {
             fileStream = new FileUploadStream(fileName);
-            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+            hash = CachedHash.ComputeHash(fileStream);
           }
           else if (UploadStream != null) {
             long position = GetUploadPosition();
-            hash = CachedHash.ComputeHash((System.IO.Stream)UploadStream);
+            hash = CachedHash.ComputeHash(UploadStream);
             SeekUploadStream(position);
             if (closeStream) {
               UploadStream.CloseStream();
@@ -431,7 +431,7 @@ namespace CloudStorage {
           }
           else if (LocalFileStore.uz() > 0) {
             fileStream = new FileUploadStream(this.GetLocalFilePath());
-            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+            hash = CachedHash.ComputeHash(fileStream);
           }
           else {
             hash = CachedHash.ComputeHash(fallback.GetBuffer(), 0, fallback.GetLength());
@@ -451,7 +451,7 @@ namespace CloudStorage {
         }
       }
       if (hexOutput) {
-        output.Set(StringUtil2.GetString(StringUtil2.g(hash, false)));
+        output.Set(StringUtil2.GetString(StringUtil2.Base64Lines(hash, false)));
       }
       else {
         output.Clear();
@@ -539,7 +539,7 @@ namespace CloudStorage {
         }
 
         if (inputStream != null) {
-          closeInput = ((ChatSession)this).eo();
+          closeInput = this.eo();
           input = inputStream;
         }
         else if (data != null && data.GetLength() > 0) {
@@ -603,7 +603,7 @@ namespace CloudStorage {
         if (encrypt) transform = cryptor.CreateEncryptor(); else transform = cryptor.CreateDecryptor();
       }
       catch (CryptographicException ex) {
-        throw new ApiException((System.Exception)ex);
+        throw new ApiException(ex);
       }
 
       try {
@@ -666,7 +666,7 @@ namespace CloudStorage {
             input = null;
           }
           if (closeOutput && output != null) {
-            if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
+            if (output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
               data.Load(((ByteBuffer3)(object)output).ToArray());
             }
             output.CloseStream();
@@ -680,7 +680,7 @@ namespace CloudStorage {
     }
 
     private void FinishDecryption(IAuthMethod stream) {
-      if (stream != null && (object)stream is CryptoWrapperStream && !((ChatSession)this).eo()) {
+      if (stream != null && stream is CryptoWrapperStream && !this.eo()) {
         try {
           stream.Flush();
         }
@@ -725,8 +725,8 @@ namespace CloudStorage {
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
             KeyDerivation derivation = new KeyDerivation();
-            derivation.p(EncryptionPasswordBuffer.GetText());
-            derivation.J(10, keyBytes, ivBytes, false);
+            derivation.SetPassword(EncryptionPasswordBuffer.GetText());
+            derivation.Derive(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
             byte[] salt = TransferCrypto.ComputeHash("sha256", EncryptionPasswordBuffer.GetText());
@@ -754,11 +754,11 @@ namespace CloudStorage {
       catch (ApiException) {
         output.AppendBytes(CharsetHolder.awa);
       }
-      output.AppendBytes(codec.J());
+      output.AppendBytes(codec.InputBytes());
     }
 
     protected internal void CreateLocalFile() {
-      if (ggv[1].J == 0L) {
+      if (transferCounters[1].total == 0L) {
         try {
           new FileInfo(this.GetLocalFilePath()).x();
         }
@@ -849,13 +849,13 @@ namespace CloudStorage {
       if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-")) {
         if (!encrypted || !IsEncryptionConfigured()) {
           if (LocalFileStore.uz() > 0) {
-            r(true);
+            SetResponseTarget(true);
           }
         }
         else {
           if (DownloadStream != null) throw new ApiException(609, "Resuming a download of an encrypted file to a stream is not supported.");
           if (DownloadTempFile.Length() > 0) {
-            r(true);
+            SetResponseTarget(true);
           }
         }
       }
@@ -875,7 +875,7 @@ namespace CloudStorage {
       }
       ApplyDataLimit(true);
       if (decrypt && IsEncryptionConfigured()) {
-        if (DownloadStream != null) base.W((IAuthMethod)new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
+        if (DownloadStream != null) base.W(new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
         else {
           if (DownloadTempFile.Length() == 0) {
             if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-"))
@@ -895,7 +895,7 @@ namespace CloudStorage {
 
     protected internal void FinishTransfer() {
       EndProgress();
-      r(false);
+      SetResponseTarget(false);
       ApplyDataLimit(false);
       ResetRequestState();
     }
@@ -916,7 +916,7 @@ namespace CloudStorage {
 
     protected internal async System.Threading.Tasks.Task<bool> CanSkipUploadAsync(string remotePath) {
       if (GetLength(remotePath) > 0) {
-        ((FormUploader)this).U(remotePath);
+        this.SetAttachedFilePath(remotePath);
         return false;
       }
       if (UploadStream != null) {
@@ -924,7 +924,7 @@ namespace CloudStorage {
         return false;
       }
       if (LocalFileStore.uz() > 0) {
-        ((FormUploader)this).U(this.GetLocalFilePath());
+        this.SetAttachedFilePath(this.GetLocalFilePath());
         return false;
       }
       return true;
@@ -1005,7 +1005,7 @@ namespace CloudStorage {
           try {
             ByteBuffer2 chunk = new ByteBuffer2();
             while (StartByte < totalLength) {
-              await ReadChunkAsync(ownsFile ? (IAuthMethod)fileStream : UploadStream, data, ownsFile, totalLength, chunk);
+              await ReadChunkAsync(ownsFile ? fileStream : UploadStream, data, ownsFile, totalLength, chunk);
               await SendFragmentAsync(chunk, totalLength);
               FragmentIndex++;
               bool[] aborted = new bool[1];
@@ -1033,7 +1033,7 @@ namespace CloudStorage {
 
       StartByte = 0L;
       FragmentIndex = FragmentCount = 0;
-      if (UploadStream != null && ((ChatSession)this).eo()) {
+      if (UploadStream != null && this.eo()) {
         try {
           UploadStream.CloseStream();
         }
@@ -1061,7 +1061,7 @@ namespace CloudStorage {
         if (ProgressTotal == 0L && (ProgressState == 2 || ProgressState == 4)) return 100; else return 0;
       }
       else if (done == ProgressTotal) return 100;
-      else return (int)((double)done / (double)ProgressTotal * 100d);
+      else return (int)(done / (double)ProgressTotal * 100d);
     }
 
     protected internal void BeginProgress(long total) {
@@ -1156,7 +1156,7 @@ namespace CloudStorage {
               ProgressTotal = -1L;
             }
             else {
-              ProgressTotal = ggv[1].J;
+              ProgressTotal = transferCounters[1].total;
               if (ProgressAbsolute) ProgressTotal += StartByte;
             }
           }
@@ -1193,31 +1193,31 @@ namespace CloudStorage {
     }
 
     protected internal async System.Threading.Tasks.Task SendRequestAsync2(string command, int expectedCode, string body, bool flag) {
-      await SendChunkAsync(command, expectedCode, awn.o(body), -1, flag);
+      await SendChunkAsync(command, expectedCode, awn.Encode(body), -1, flag);
     }
 
     protected internal virtual void ResetRequestState() {
       RequestHeaders.Clear();
       AdditionalHeaders.Clear();
       base.a("");
-      ((FormUploader)this).U("");
+      this.SetAttachedFilePath("");
       IAuthMethod stream = x();
-      base.W((IAuthMethod)null);
-      base.Y((IAuthMethod)null);
+      base.W(null);
+      base.Y(null);
       FinishDecryption(stream);
     }
 
     protected internal void ReadBodyText(TextBuffer2 output) {
-      byte[] body = tb();
-      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
-      else output.Set(awn.Y(body));
+      byte[] body = GetResponseBytes();
+      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.Decode(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      else output.Set(awn.Decode(body));
     }
 
     protected internal virtual void OnRetryRequired() {
     }
 
     protected internal void ReadBodyBytes(ByteBuffer2 data) {
-      data.Load(tb());
+      data.Load(GetResponseBytes());
     }
 
     protected internal async System.Threading.Tasks.Task SendWithRetryAsync(int action, bool readBody) {
@@ -1231,7 +1231,7 @@ namespace CloudStorage {
           iC("MOVE");
           action = 5;
         }
-        await LY(action);
+        await RunActionAsync(action);
       }
       catch (ApiException ex) {
         error = ex;
@@ -1262,19 +1262,19 @@ namespace CloudStorage {
 
     private void WriteRawRequest(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.ToArray()));
+      output.Append((c != null ? StringUtil2.GetUtf8String(c) : "") + StringUtil2.GetUtf8String(fqq.ToArray()));
     }
 
     private void WriteRawResponse(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(tb()));
+      output.Append(ReadStatusLine() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(GetResponseBytes()));
     }
 
     protected internal string GetHeaderValue(string name) {
       ObjectList2 headers = tw();
       for (int i = 0; i < headers.Count; i++) {
         MetadataEntry entry = (MetadataEntry)headers[i];
-        if (entry.S(name)) return entry.p();
+        if (entry.NameMatches(name)) return entry.p();
       }
       return "";
     }
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
 
     protected internal void RemoveHeader(ObjectList2 headers, string name) {
       int index = FindHeaderIndex(headers, name);
-      if (index >= 0) headers.a(index);
+      if (index >= 0) headers.RemoveAt(index);
     }
 
     protected internal bool HasFlag(int value, int flag) {
@@ -1390,7 +1390,7 @@ namespace CloudStorage {
     }
 
     protected internal void WriteBoundary(TextBuffer2 output) {
-      output.Set(StringUtil2.r());
+      output.Set(StringUtil2.NewBoundary());
     }
 
     protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {

@@ -29,7 +29,7 @@ namespace CloudStorage {
 			authMechanism = 0;
 			readLength = -1L;
 			recursiveDelete = true;
-			QM(3);
+			SetAuthScheme(3);
 			this.createPermission.Clear();
 			contentSummary.Reset(); // GetContentSummary results
 			delegationToken.Clear();
@@ -103,8 +103,8 @@ namespace CloudStorage {
 				this.createPermission.Set(line.GetValue());
 			}
 			else if (line.Is("HomeDir") && line.IsGet()) {
-				this.GetHomeDirectory(rdf);
-				return rdf.GetText();
+				this.GetHomeDirectory(scratchText);
+				return scratchText.GetText();
 			}
 			else if (line.Is("RecursiveDelete")) {
 				if (line.IsGet()) return recursiveDelete ? "True" : "False";
@@ -116,7 +116,7 @@ namespace CloudStorage {
 			return "";
 		}
 		public void AppendPath(string name, string value) {
-			this.Aj(customParams, name, value, false);
+			this.SetNameValue(customParams, name, value, false);
 		}
 		public void Append(string filePath) {
 			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
@@ -126,7 +126,7 @@ namespace CloudStorage {
 			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("DELETE", path, url);
-			Jm("recursive", recursiveDelete ? "true" : "false");
+			AddParam("recursive", recursiveDelete ? "true" : "false");
 			SendTextRequest(url.GetText(), 6, ""); // DELETE
 		}
 		public void OpenFile(string filePath) {
@@ -141,15 +141,15 @@ namespace CloudStorage {
 		}
 		public void InvokeOperation(string httpMethod, string path, string op) {
 			RequireValue(op, "Op must be specified when calling this method.");
-			int method = Y(httpMethod, 1);
+			int method = GetMethodCode(httpMethod, 1);
 			if (method != 1 && method != 2 && method != 5 && method != 6) throw new ServiceException(202, "HttpMethod must be GET, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl(op, path, url);
 			SendTextRequest(url.GetText(), method, "");
 			if (base.IsJsonContent()) {
 				TextBuffer response = new TextBuffer();
-				eb(response);
-				PV(response);
+				ReadBodyText(response);
+				OnResponseText(response);
 			}
 		}
 		public void PathExists(string path) {
@@ -171,24 +171,24 @@ namespace CloudStorage {
 			this.RequireValue(sourcePaths, "SourceFilePaths must be specified when calling this method", true);
 			TextBuffer target = new TextBuffer();
 			StringList sources = new StringList();
-			if (Y("/", targetPath, 1) != 0) {
+			if (CompareStart("/", targetPath, 1) != 0) {
 				target.Append('/');
 			}
 			target.Append(targetPath);
-			g(sourcePaths, ",", sources, true, false, true);
+			SplitText(sourcePaths, ",", sources, true, false, true);
 			if (sources.GetCount() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
 			for (int i = 0; i < sources.GetCount(); i++) {
-				if (Y("/", sources.Get(i), 1) != 0) {
-					rdf.Set("/");
-					rdf.Append(sources.Get(i));
-					sources.Insert(i, rdf.GetText());
+				if (CompareStart("/", sources.Get(i), 1) != 0) {
+					scratchText.Set("/");
+					scratchText.Append(sources.Get(i));
+					sources.Insert(i, scratchText.GetText());
 				}
 			}
-			T(sources, ",", rdf);
+			T(sources, ",", scratchText);
 			TextBuffer url;
 			url = new TextBuffer();
 			BuildUrl("CONCAT", target.GetText(), url);
-			Jm("sources", rdf.GetText());
+			AddParam("sources", scratchText.GetText());
 			SendTextRequest(url.GetText(), 2, ""); // POST
 		}
 		public void ListStatus(string path) {
@@ -200,20 +200,20 @@ namespace CloudStorage {
 		}
 		public string CreateDirectory(string dirPath) {
 			this.RequireValue(dirPath, "NewDirPath must be specified when calling this method.", true);
-			NormalizePath(dirPath, rdf);
+			NormalizePath(dirPath, scratchText);
 			TextBuffer url = new TextBuffer();
-			BuildUrl("MKDIRS", rdf.GetText(), url);
-			JV("permission", this.createPermission.GetText());
+			BuildUrl("MKDIRS", scratchText.GetText(), url);
+			AddParamIfSet("permission", this.createPermission.GetText());
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
-			return rdf.GetText();
+			return scratchText.GetText();
 		}
 		public void Rename(string fromPath, string toPath) {
 			this.RequireValue(fromPath, "FromPath must be specified when calling this method.", true);
 			this.RequireValue(toPath, "ToPath must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("RENAME", fromPath, url);
-			Jm("destination", toPath);
+			AddParam("destination", toPath);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
@@ -223,7 +223,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETREPLICATION", filePath, url);
 			if (replication > 0) {
-				JJ("replication", replication);
+				AddParamInt("replication", replication);
 			}
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
@@ -233,15 +233,15 @@ namespace CloudStorage {
 			if (GetLength(owner) == 0 && GetLength(group) == 0) return; // no change
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETOWNER", path, url);
-			JV("owner", owner);
-			JV("group", group);
+			AddParamIfSet("owner", owner);
+			AddParamIfSet("group", group);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetPermission(string path, string permission) {
 			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETPERMISSION", path, url);
-			JV("permission", permission);
+			AddParamIfSet("permission", permission);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetTimes(string path, long modificationTime, long accessTime) {
@@ -250,10 +250,10 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETTIMES", path, url);
 			if (modificationTime >= 0L) {
-				Jo("modificationtime", modificationTime);
+				AddParamLong("modificationtime", modificationTime);
 			}
 			if (accessTime >= 0L) {
-				Jo("accesstime", accessTime);
+				AddParamLong("accesstime", accessTime);
 			}
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
@@ -262,29 +262,29 @@ namespace CloudStorage {
 			if (newSize < 0L) throw new ServiceException(202, "NewSize must be greater than or equal to 0.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl("TRUNCATE", filePath, url);
-			Jo("newlength", newSize);
+			AddParamLong("newlength", newSize);
 			SendTextRequest(url.GetText(), 2, ""); // POST
 			this.SetPath("/json/boolean");
 			return IsTrue();
 		}
 		public string CreateFile(string filePath) {
 			this.RequireValue(filePath, "NewFilePath must be specified when calling this method.", true);
-			NormalizePath(filePath, rdf);
-			UploadFile(rdf.GetText(), false, true);
-			return rdf.GetText();
+			NormalizePath(filePath, scratchText);
+			UploadFile(scratchText.GetText(), false, true);
+			return scratchText.GetText();
 		}
 		private void BuildUrl(string op, string path, TextBuffer url) {
 			TextBuffer encodedPath = new TextBuffer();
 			encodedPath.Set(path);
 			url.Set(baseUrl.GetText());
-			if (Y("/", path, 1) != 0) url.Append('/');
+			if (CompareStart("/", path, 1) != 0) url.Append('/');
 			url.AppendUrlEncoded(encodedPath.GetText());
 			url.Replace("%2F", "/");
-			Jm("op", op);
+			AddParam("op", op);
 		}
 		private void NormalizePath(string path, TextBuffer result) {
 			result.Clear();
-			if (Y("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				result.Append('/');
 			}
 			result.Append(path);
@@ -297,10 +297,10 @@ namespace CloudStorage {
 				TextBuffer url = new TextBuffer();
 				BuildUrl("OPEN", filePath, url);
 				SetDownloadMode(true);
-				if (transferOffset > 0L) Jo("offset", transferOffset);
-				if (readLength > -1L) Jo("length", readLength);
+				if (transferOffset > 0L) AddParamLong("offset", transferOffset);
+				if (readLength > -1L) AddParamLong("length", readLength);
 				SetFollowRedirects(true);
-				Qy(1);
+				SetResponseMode(1);
 				this.SendTextRequest(url.GetText(), 1, "", false); // GET
 			}
 			finally {
@@ -380,7 +380,7 @@ namespace CloudStorage {
 		}
 		private void ParseFileStatuses(string path) {
 			TextBuffer prefix = new TextBuffer();
-			if (Y("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				prefix.Append('/');
 			}
 			prefix.Append(path);
@@ -454,33 +454,33 @@ namespace CloudStorage {
 			if (Compare(op, "CREATE") == 0) method = 5; else if (Compare(op, "OPEN") == 0) method = 1;
 			BuildUrl(op, path, location);
 			if (Compare(op, "CREATE") == 0) {
-				Jm("overwrite", this.rcr ? "true" : "false");
-				JV("permission", this.createPermission.GetText());
+				AddParam("overwrite", this.overwriteAllowed ? "true" : "false");
+				AddParamIfSet("permission", this.createPermission.GetText());
 			}
-			Jm("noredirect", "true");
+			AddParam("noredirect", "true");
 			SendTextRequest(location.GetText(), method, "");
 			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
 		private void UploadFile(string path, bool append, bool allowTempFile) {
-			this.my();
+			this.ForgetUploadFile();
 			TextBuffer tempPath = new TextBuffer();
 			bool tempCreated = false;
-			long contentLength = eI(fileData);
-			if (allowTempFile && (contentLength > 0L || this.rcy != null) && this.mk()) {
-				ea(tempPath);
-				AB(tempPath.GetText(), true, fileData, this.rcy);
+			long contentLength = GetUploadSize(fileData);
+			if (allowTempFile && (contentLength > 0L || this.CurrentUploadStream != null) && this.EncryptionEnabled()) {
+				MakeTempFile(tempPath);
+				ApplyEncryption(tempPath.GetText(), true, fileData, this.CurrentUploadStream);
 				tempCreated = true;
-				contentLength = el(tempPath.GetText());
+				contentLength = GetFileSize(tempPath.GetText());
 			}
 			try {
 				this.N = true;
 				TextBuffer location = new TextBuffer();
-				this.mR();
+				this.ClearParams();
 				GetWriteLocation(path, append ? "APPEND" : "CREATE", location);
-				bool useFile = eh(tempPath.GetText());
+				bool useFile = SendsBufferedData(tempPath.GetText());
 				int method = (append ? 2 : 5);
 				this.redirected = true;
-				eS(contentLength);
+				SetUploadLength(contentLength);
 				if (useFile) {
 					WriteBody(location.GetText(), method, fileData.ToArray(), fileData.Length(), true);
 				}
@@ -490,8 +490,8 @@ namespace CloudStorage {
 			}
 			finally {
 				this.N = false;
-				this.mH();
-				if (tempCreated) this.eM(tempPath.GetText());
+				this.ClearUploadFile();
+				if (tempCreated) this.RemoveTempFile(tempPath.GetText());
 				EndWrite();
 			}
 		}
@@ -501,34 +501,34 @@ namespace CloudStorage {
 		}
 		private void ApplyAuthMechanism() {
 			if (authMechanism == 0 || authMechanism == 1) {
-				QM(3);
+				SetAuthScheme(3);
 			}
 			else if (authMechanism == 5) {
-				QM(6);
-				base.Nj(delegationToken.GetText());
+				SetAuthScheme(6);
+				base.SetAuthToken(delegationToken.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
-					QM(0);
+					SetAuthScheme(0);
 				}
 				else if (authMechanism == 3) {
-					QM(4);
+					SetAuthScheme(4);
 				}
 				else if (authMechanism == 4) {
-					QM(5);
+					SetAuthScheme(5);
 				}
 				else {
 					throw new ServiceException(202, "Unknown AuthMechanism.");
 				}
-				base.QQ(this.userName.GetText());
-				base.Qd(password.GetText());
+				base.SetAuthUser(this.userName.GetText());
+				base.SetAuthPassword(password.GetText());
 			}
 		}
 		private void AddCustomParams(bool skipExisting) {
 			int i = 0;
 			while (i < customParams.Count) {
 				NameValuePair param = (NameValuePair) customParams[i];
-				if (!skipExisting || !JX(rda, param.GetName())) Jm(param.GetName(), param.GetValue());
+				if (!skipExisting || !HasParam(pendingParams, param.GetName())) AddParam(param.GetName(), param.GetValue());
 				i++;
 			}
 		}
@@ -537,7 +537,7 @@ namespace CloudStorage {
 			result.Trim();
 			if (this.redirected) return; // Redirected to DataNode URL, rather than NameNode.
 			if (authMechanism == 1 && this.userName.Length() > 0) {
-				this.Jm("user.name", this.userName.GetText());
+				this.AddParam("user.name", this.userName.GetText());
 			}
 			this.AddCustomParams(false);
 			int queryStart = result.IndexOf('?');
@@ -560,12 +560,12 @@ namespace CloudStorage {
 						value.Set(name.SubstringFrom(separator + 1));
 						name.KeepRange(0, separator);
 					} else value.Clear();
-					Jm(name.GetText(), value.GetText());
+					AddParam(name.GetText(), value.GetText());
 					i++;
 				}
 			}
-			for (int j = 0; j < rda.Count; j++) {
-				NameValuePair param = (NameValuePair) rda[j];
+			for (int j = 0; j < pendingParams.Count; j++) {
+				NameValuePair param = (NameValuePair) pendingParams[j];
 				result.Append(j > 0 ? '&' : '?');
 				result.AppendUrlEncoded(param.GetName());
 				result.Append('=');
@@ -577,20 +577,20 @@ namespace CloudStorage {
 			TextBuffer requestUrl = new TextBuffer();
 			try {
 				BuildRequestUrl(url, requestUrl);
-				((StringUtil) this).C(ByteArrayHelper.fC(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
-				et(requestUrl.GetText());
-				C(data, 0, length);
-				D(method, finish);
+				this.ApplyConfig(ByteArrayHelper.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				SetRequestUrl(requestUrl.GetText());
+				SetPostData(data, 0, length);
+				PerformRequest(method, finish);
 			}
 			finally {
-				if (!this.N) mR();
-				this.mS();
+				if (!this.N) ClearParams();
+				this.ClearPostData();
 				EndWrite();
 			}
 		}
 		protected internal override void EndWrite() {
 			this.redirected = false;
-			Qy(0);
+			SetResponseMode(0);
 			base.EndWrite();
 		}
 		protected internal override void ThrowRemoteException(TextBuffer response) {

@@ -35,7 +35,7 @@ namespace CloudStorage
 			authMechanism = 0;
 			readLength = -1L;
 			recursiveDelete = true;
-			this.ig(3);
+			this.SelectAuthScheme(3);
 			createPermission.Clear();
 			this.contentSummary.C();
 			userName.Clear();
@@ -227,7 +227,7 @@ namespace CloudStorage
 			BuildOperationUrl(op, path, url);
 			await this.SendCommandAsync(url.GetText(), method, "");
 
-			if (this.S()) {
+			if (this.IsResponseTrue()) {
 				TextBuffer2 body = new TextBuffer2();
 				ReadBodyText(body);
 				await SendBodyAsync(body);
@@ -261,7 +261,7 @@ namespace CloudStorage
 			TextBuffer2 target = new TextBuffer2();
 			StringList2 sources = new StringList2();
 
-			if (l("/", targetFilePath, 1) != 0) {
+			if (CompareStart("/", targetFilePath, 1) != 0) {
 				target.Append('/');
 			}
 
@@ -274,7 +274,7 @@ namespace CloudStorage
 			}
 
 			for (int index = 0; index < sources.Count(); index++) {
-				if (l("/", sources.Get(index), 1) != 0) {
+				if (CompareStart("/", sources.Get(index), 1) != 0) {
 					ExtraBuffer.Set("/");
 					ExtraBuffer.Append(sources.Get(index));
 					sources.SetItem(index, ExtraBuffer.GetText());
@@ -387,7 +387,7 @@ namespace CloudStorage
 			AddHeaderLong("newlength", newSize);
 			await SendCommandAsync(url.GetText(), 2, "");
 			SelectPath("/json/boolean");
-			return v();
+			return IsSelectedTrue();
 		}
 
 		public async Task<String> PrepareUploadAsync(String newFilePath) {
@@ -405,7 +405,7 @@ namespace CloudStorage
 
 			url.Set(basePath.GetText());
 
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				url.Append('/');
 			}
 
@@ -417,7 +417,7 @@ namespace CloudStorage
 
 		private void NormalizePath(String path, TextBuffer2 result) {
 			result.Clear();
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				result.Append('/');
 			}
 
@@ -445,7 +445,7 @@ namespace CloudStorage
 				}
 
 				BeginTransfer(true);
-				iS(1);
+				SetRedirectLimit(1);
 				await SendRequestAsync2(url.GetText(), 1, "", false);
 			}
 			finally
@@ -534,16 +534,16 @@ namespace CloudStorage
 			String typeQuotaPath = "/json/ContentSummary/typeQuota";
 			if (await TrySelectAsync(typeQuotaPath))
 			{
-				int count = C();
+				int count = GetChildCount();
 				int index = 1;
 				while (index <= count)
 				{
 					TextBuffer2 item = new TextBuffer2();
-					X(typeQuotaPath, index);
+					SelectChild(typeQuotaPath, index);
 					item.Set(GetResponseText());
-					q(typeQuotaPath, index, "/quota");
+					SelectUnderChild(typeQuotaPath, index, "/quota");
 					long quota = GetResponseLong();
-					q(typeQuotaPath, index, "/consumed");
+					SelectUnderChild(typeQuotaPath, index, "/consumed");
 					long consumed = GetResponseLong();
 
 					summary.R(quota, item.GetText(), consumed);
@@ -558,7 +558,7 @@ namespace CloudStorage
 			TextBuffer2 parentPath = new TextBuffer2();
 
 			int count;
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				parentPath.Append('/');
 			}
 			parentPath.Append(path);
@@ -567,7 +567,7 @@ namespace CloudStorage
 			}
 
 			SelectPath("/json/FileStatuses/FileStatus");
-			count = C();
+			count = GetChildCount();
 
 			TextBuffer2 itemPath = new TextBuffer2();
 
@@ -664,7 +664,7 @@ namespace CloudStorage
 			AddHeader("noredirect", "true");
 			await SendCommandAsync(location.GetText(), method, "");
 
-			bool found = await c("/json/Location", location);
+			bool found = await TryReadValueAsync("/json/Location", location);
 			if (!found || location.Length() == 0) {
 				throw new ApiException(600, "Server didn't redirect to a data node.");
 			}
@@ -715,33 +715,33 @@ namespace CloudStorage
 
 		private void CheckBooleanResult() {
 			SelectPath("/json/boolean");
-			if (!v()) {
+			if (!IsSelectedTrue()) {
 				throw new ApiException(600, "The operation failed for an unspecified reason (the server returned 'false')");
 			}
 		}
 
 		private void ApplyAuthMechanism() {
 			if (authMechanism == 0 || authMechanism == 1) {
-				ig(3);
+				SelectAuthScheme(3);
 			}
 			else if (authMechanism == 5) {
-				ig(6);
-				base.GB(userName.GetText());
+				SelectAuthScheme(6);
+				base.SetAuthorizationValue(userName.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
-					ig(0);
+					SelectAuthScheme(0);
 				}
 				else if (authMechanism == 3) {
-					ig(4);
+					SelectAuthScheme(4);
 				}
 				else if (authMechanism == 4) {
-					ig(5);
+					SelectAuthScheme(5);
 				}
 				else {
 					throw new ApiException(202, "Unknown AuthMechanism.");
 				}
-				base.ir(servicePrincipal.GetText());
+				base.SetUser(servicePrincipal.GetText());
 				base.@in(password.GetText());
 			}
 		}
@@ -808,10 +808,10 @@ namespace CloudStorage
 			try
 			{
 				BuildRequestUrl(url, requestUrl);
-				await J(StringUtil2.VS(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				await J(StringUtil2.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 
-				base.LW(requestUrl.GetText());
-				x(data, 0, length);
+				base.SetTargetUrl(requestUrl.GetText());
+				SetBodyBytes(data, 0, length);
 				await SendWithRetryAsync(method, retry);
 			}
 			finally
@@ -825,13 +825,13 @@ namespace CloudStorage
 
 		protected internal override void ResetTransfer() {
 			useLocationUrl = false;
-			iS(0);
+			SetRedirectLimit(0);
 			base.ResetTransfer();
 		}
 
 		protected internal override async Task HandleRemoteErrorAsync(TextBuffer2 response) {
 			TextBuffer2 message = new TextBuffer2();
-			r();
+			ClearResponse();
 
 			try
 			{

@@ -195,12 +195,12 @@ namespace CloudStorage
             }
             else
             {
-                inflater.x(data, offset, count);
+                inflater.Feed(data, offset, count);
                 do
                 {
-                    read = inflater.I(chunk, 0, chunk.Length);
+                    read = inflater.Read(chunk, 0, chunk.Length);
                     output.Append(chunk, 0, read);
-                } while (inflater.C() > 0);
+                } while (inflater.GetLastRead() > 0);
             }
 
             return true;
@@ -342,10 +342,10 @@ namespace CloudStorage
         public override int ReadByte()
         {
             int result;
-            if (chunks.C() <= 0)
+            if (chunks.GetCount() <= 0)
                 result = -1;
             else
-                result = ((byte[])chunks.C(0))[0];
+                result = ((byte[])chunks.ItemAt(0))[0];
             return result;
         }
 
@@ -382,19 +382,19 @@ namespace CloudStorage
             {
                 lock (syncRoot)
                 {
-                    if (chunks.C() > 0)
+                    if (chunks.GetCount() > 0)
                     {
-                        byte[] chunk = (byte[])chunks.C(0);
-                        chunks.a(0);
+                        byte[] chunk = (byte[])chunks.ItemAt(0);
+                        chunks.RemoveAt(0);
                         queued = queued - chunk.Length;
-                        byte[] sizeLine = StringUtil2.Vu(StringUtil2.Va(chunk.Length) + "\r\n");
+                        byte[] sizeLine = StringUtil2.RawBytes(StringUtil2.HexOf(chunk.Length) + "\r\n");
                         connection.d(sizeLine, 0, sizeLine.Length, 1);
                         connection.d(chunk, 0, chunk.Length, 2);
                         connection.d(CharsetHolder.awe, 0, 2, 1);
                     }
                     else
                     {
-                        CollectionUtil.n(syncRoot, 20);
+                        CollectionUtil.WaitAsync(syncRoot, 20);
                     }
                 }
             }
@@ -432,7 +432,7 @@ namespace CloudStorage
             {
                 chunks.Add(StringUtil2.Copy(buffer, offset, count));
                 buffered = buffered + count;
-                while (buffered > 8388608) { CollectionUtil.n(syncRoot, 20); }
+                while (buffered > 8388608) { CollectionUtil.WaitAsync(syncRoot, 20); }
             }
         }
 
@@ -450,13 +450,13 @@ namespace CloudStorage
             {
                 while (!closed && total < count)
                 {
-                    if (chunks.C() > 0)
+                    if (chunks.GetCount() > 0)
                     {
-                        byte[] chunk = (byte[])chunks.C(0);
+                        byte[] chunk = (byte[])chunks.ItemAt(0);
                         int remaining = count - total;
                         if (!(chunk.Length > remaining))
                         {
-                            chunks.a(0);
+                            chunks.RemoveAt(0);
                             MonotonicClock.BlockCopy(chunk, 0, buffer, offset, chunk.Length);
                             total += chunk.Length;
                             offset += chunk.Length;
@@ -466,12 +466,12 @@ namespace CloudStorage
                             MonotonicClock.BlockCopy(chunk, 0, buffer, offset, remaining);
                             total += remaining;
                             offset += remaining;
-                            chunks.v(StringUtil2.Copy(chunk, remaining, chunk.Length - remaining), 0);
+                            chunks.SetAt(StringUtil2.Copy(chunk, remaining, chunk.Length - remaining), 0);
                         }
                     }
                     else
                     {
-                        CollectionUtil.n(syncRoot, 20);
+                        CollectionUtil.WaitAsync(syncRoot, 20);
                         connection.GG();
                     }
                 }
@@ -498,7 +498,7 @@ namespace CloudStorage
                 {
                     if (buffered < 8388608)
                         connection.GG();
-                    CollectionUtil.n(syncRoot, 20);
+                    CollectionUtil.WaitAsync(syncRoot, 20);
                 }
             }
         }
@@ -817,7 +817,7 @@ namespace CloudStorage
                         break;
                     }
                 }
-                tableIndex = table.v(new HeaderField(name, value));
+                tableIndex = table.IndexOf(new HeaderField(name, value));
                 if (tableIndex != -1)
                 {
                     byte[] prefix = EncodeInteger(tableIndex, 7);
@@ -826,7 +826,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    tableIndex = table.I(name);
+                    tableIndex = table.IndexOfName(name);
                     if (tableIndex != -1)
                     {
                         byte[] prefix = null;
@@ -845,13 +845,13 @@ namespace CloudStorage
                     else
                     {
                         if (neverIndex)
-                            output.WriteByte((byte)0);
+                            output.WriteByte(0);
                         else
-                            output.WriteByte((byte)64);
+                            output.WriteByte(64);
 
                         if (huffman)
                         {
-                            byte[] encoded = HuffmanCoder.C(name);
+                            byte[] encoded = HuffmanCoder.Encode(name);
                             int length = encoded.Length;
                             byte[] prefix = EncodeInteger(length, 7);
                             prefix[0] |= 128;
@@ -868,7 +868,7 @@ namespace CloudStorage
 
                     if (huffman)
                     {
-                        byte[] encoded = HuffmanCoder.C(value);
+                        byte[] encoded = HuffmanCoder.Encode(value);
                         int length = encoded.Length;
                         byte[] prefix = EncodeInteger(length, 7);
                         prefix[0] |= 128;
@@ -884,8 +884,8 @@ namespace CloudStorage
 
                     if (!neverIndex)
                     {
-                        table.e(name, value);
-                        table.l(4096);
+                        table.Add(name, value);
+                        table.SetMaxSize(4096);
                     }
                 }
             }
@@ -898,9 +898,9 @@ namespace CloudStorage
             bool huffman = (first & 128) == 128;
             int length = DecodeInteger(reader, 7);
             if (huffman)
-                return HuffmanCoder.q(reader.ReadBytes(length));
+                return HuffmanCoder.Decode(reader.ReadBytes(length));
             else
-                return StringUtil2.Vm(reader.ReadBytes(length));
+                return StringUtil2.RawString(reader.ReadBytes(length));
         }
 
         public static ObjectList2 DecodeHeaders(byte[] block, int offset, int end, ConnectionContext context)
@@ -916,15 +916,15 @@ namespace CloudStorage
                 if ((first & 128) == 128)
                 {
                     index = DecodeInteger(reader, 7);
-                    name = table.C(index).b();
-                    value = table.C(index).n();
+                    name = table.GetEntry(index).b();
+                    value = table.GetEntry(index).n();
                 }
                 else if ((first & 64) == 64)
                 {
                     if (first != 64)
                     {
                         index = DecodeInteger(reader, 6);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -932,15 +932,15 @@ namespace CloudStorage
                         name = ReadString(reader);
                     }
                     value = ReadString(reader);
-                    table.e(name, value);
-                    table.l(context.Y().S());
+                    table.Add(name, value);
+                    table.SetMaxSize(context.Y().S());
                 }
                 else if ((first & 48) == 16)
                 {
                     if (first != 16)
                     {
                         index = DecodeInteger(reader, 4);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -954,7 +954,7 @@ namespace CloudStorage
                     if (first != 0)
                     {
                         index = DecodeInteger(reader, 4);
-                        name = table.C(index).b();
+                        name = table.GetEntry(index).b();
                     }
                     else
                     {
@@ -967,7 +967,7 @@ namespace CloudStorage
                 {
                     int size = DecodeInteger(reader, 5);
                     context.Y().U(size);
-                    table.l(size);
+                    table.SetMaxSize(size);
                     context.Y().T("HTTP/2 Headers frame received. SETTINGS_HEADER_TABLE_SIZE : " + size.ToString() + ".", "Info");
                     continue;
                 }

@@ -3,7 +3,7 @@ namespace CloudStorage {
         private bool busy;
         private bool pendingAuthorization;
         private bool legacyMode;
-        private UploadState requestOptions = new UploadState();
+        private UploadState accountInfo = new UploadState();
         private int createLinkVisibility;
         private int downloadType;
         private bool includeMediaInfo;
@@ -12,7 +12,7 @@ namespace CloudStorage {
         private int maxResults;
         private int maxRevisionResults;
         private int maxSearchResults;
-        private bool includeDeleted;
+        private bool renameIfExists;
         private bool includeExplicitShared;
         private bool includePropertyGroups;
         private bool deleteEnabled;
@@ -40,8 +40,8 @@ namespace CloudStorage {
         private TextBuffer2 lastResponse = new TextBuffer2();
         private TextBuffer2 destinationPath = new TextBuffer2();
         private OAuthAuthorizer oauthFlow;
-        private bool uploadStarted;
-        private bool uploadFinished;
+        private bool omitAuthorization;
+        private bool omitContentType;
         private bool rawRequest;
         private int selectedIndex;
         private IDropboxListing listener = null;
@@ -60,8 +60,8 @@ namespace CloudStorage {
             legacyMode = false;
             createLinkVisibility = 0;
             downloadType = 0;
-            uploadStarted = false;
-            uploadFinished = false;
+            omitAuthorization = false;
+            omitContentType = false;
             rawRequest = false;
             this.includeMediaInfo = false;
             // Unlike the other include flags, this one defaults to true.
@@ -73,7 +73,7 @@ namespace CloudStorage {
             this.maxResults = -1;
             maxRevisionResults = -1;
             maxSearchResults = -1;
-            includeDeleted = false;
+            renameIfExists = false;
             includeExplicitShared = false;
             includePropertyGroups = false;
             deleteEnabled = false;
@@ -84,8 +84,8 @@ namespace CloudStorage {
             // 1 is the default size. FormatThumbnailSize has no case for it and writes it through
             // its default branch as "w64h64".
             thumbnailSize = 1;
-            this.LX("application/json");
-            requestOptions.J();
+            this.SetRequestContentType("application/json");
+            accountInfo.J();
             filePath.Clear();
             workBuffer.Clear();
             tokenBuffer.Clear();
@@ -114,8 +114,8 @@ namespace CloudStorage {
         /// <summary>
         /// Returns the live object, not a copy; ResetProperties resets this same instance.
         /// </summary>
-        public UploadState GetRequestOptions() {
-            return requestOptions;
+        public UploadState GetAccountInfo() {
+            return accountInfo;
         }
         public override void SetAccessToken(string value) {
             // The token is kept in a local buffer as well as in the base class. GetAccessToken
@@ -452,7 +452,7 @@ namespace CloudStorage {
             if (this.GetLength(key) == 0) return null; else {
                 for (int index = 0; index < previewEntries.Count; index++) {
                     UploadPlan entry = (UploadPlan)previewEntries[index];
-                    if (!(CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).CompareNamesExact(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
+                    if (!(CompareNames(key, entry.g()) != 0 && this.CompareNamesExact(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
                 }
                 return null;
             }
@@ -570,23 +570,23 @@ namespace CloudStorage {
             // An empty value counts as valid. Otherwise the value must be longer than one
             // character, so "/" alone fails. It must also begin with "/" and contain "id:"
             // nowhere, which keeps Id forms off the plain-path route.
-            return length == 0 || length > 1 && l("/", value, 1) == 0 && !value.Contains("id:");
+            return length == 0 || length > 1 && CompareStart("/", value, 1) == 0 && !value.Contains("id:");
         }
         private bool IsIdPath(string value) {
             // The length test has to run first, because string.IndexOf(char, int) throws when the
             // start index lies past the end of the string. IndexOf from index 4 returns -1 or a
             // position of 4 or more, so the last test holds only when a '/' follows the prefix.
             // For example "id:abc/x" passes, while "id:abc" does not and is left to IsId.
-            return this.GetLength(value) > 6 && l("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
+            return this.GetLength(value) > 6 && CompareStart("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
         }
         private bool IsId(string value) {
             // Counterpart of IsIdPath: here the value may contain no '/' at all, so a value passes
             // at most one of the two tests.
-            return this.GetLength(value) > 3 && l("id:", value, 3) == 0 && value.IndexOf('/') == -1;
+            return this.GetLength(value) > 3 && CompareStart("id:", value, 3) == 0 && value.IndexOf('/') == -1;
         }
         private bool IsRevision(string value) {
             // Used by SetRevisionId and ValidatePath. "rev:" on its own fails the length test.
-            return this.GetLength(value) > 4 && l("rev:", value, 4) == 0;
+            return this.GetLength(value) > 4 && CompareStart("rev:", value, 4) == 0;
         }
         private System.Threading.Tasks.Task ListFolderInternalAsync(int mode, string path, string query) {
             return ListFolder(mode, path, query);
@@ -658,8 +658,8 @@ namespace CloudStorage {
         protected internal override void ResetTransferState() {
             // Clears the per-transfer flags before the base reset. rawRequest matters most here,
             // since while it stays set BuildRequestUrl skips all query handling.
-            uploadStarted = false;
-            uploadFinished = false;
+            omitAuthorization = false;
+            omitContentType = false;
             rawRequest = false;
             base.ResetTransferState();
         }

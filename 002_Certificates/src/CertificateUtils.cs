@@ -12,7 +12,7 @@ namespace Certificates {
                 return "";
             }
             // Known OIDs are mapped to short names. Any other OID is returned unchanged.
-            return OidToAlgorithmName(new string((sbyte*) (*(*context).pCertInfo).SignatureAlgorithm.pszObjId));
+            return OidToAlgorithmName(new string((*(*context).pCertInfo).SignatureAlgorithm.pszObjId));
         }
 
         internal static unsafe string GetVersion(nint certContext) {
@@ -39,7 +39,7 @@ namespace Certificates {
             if (context == null || (*context).pCertInfo == null) {
                 return "";
             }
-            return OidToAlgorithmName(new string((sbyte*) (*(*context).pCertInfo).SubjectPublicKeyInfo.Algorithm.pszObjId));
+            return OidToAlgorithmName(new string((*(*context).pCertInfo).SubjectPublicKeyInfo.Algorithm.pszObjId));
         }
 
         internal static unsafe string GetSubjectName(nint certContext) {
@@ -49,7 +49,7 @@ namespace Certificates {
             fixed (char* chars = buffer) {
                 // Formats the name into a 1001-char buffer. It returns "" if formatting fails.
                 // This method does not check context for null, unlike the getters above.
-                if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, chars, buffer.Length) != 0) {
+                if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, chars, buffer.Length) != 0) {
                     name = new string(chars);
                 }
             }
@@ -71,7 +71,7 @@ namespace Certificates {
             string name = "";
             char[] buffer = new char[1001];
             fixed (char* chars = buffer) {
-                if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, chars, buffer.Length) != 0) {
+                if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, chars, buffer.Length) != 0) {
                     name = new string(chars);
                 }
             }
@@ -93,7 +93,7 @@ namespace Certificates {
             }
             // The date is rendered with two-digit day, then month, then four-digit year and a
             // 24-hour time. For example, a day of 5 and a year of 2030 come out as "05-…-2030".
-            return NativeUtil.d((*(*context).pCertInfo).NotBefore, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
+            return NativeUtil.FormatLocalTime((*(*context).pCertInfo).NotBefore, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
         }
 
         internal static unsafe string GetNotAfter(nint certContext) {
@@ -101,13 +101,13 @@ namespace Certificates {
             if (context == null || (*context).pCertInfo == null) {
                 return "";
             }
-            return NativeUtil.d((*(*context).pCertInfo).NotAfter, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
+            return NativeUtil.FormatLocalTime((*(*context).pCertInfo).NotAfter, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
         }
 
         internal static unsafe void AddCertificateToStore(nint store, nint certContext, int disposition) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
-            if (!CertApi.A(store, context, disposition, null)) {
-                throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store: " + ErrorText.A(ErrorText.y()));
+            if (!CertApi.CertAddCertificateContextToStore(store, context, disposition, null)) {
+                throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store: " + ErrorText.MessageFor(ErrorText.LastError()));
             }
         }
 
@@ -118,7 +118,7 @@ namespace Certificates {
         internal static unsafe void AddEncodedCertificate(nint store, byte[] encoded, int disposition, ref nint added) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) added;
             fixed (byte* data = encoded) {
-                if (!CertApi.j(store, 65537, data, encoded.Length, disposition, ref context)) {
+                if (!CertApi.CertAddEncodedCertificateToStore(store, 65537, data, encoded.Length, disposition, ref context)) {
                     throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store.");
                 }
             }
@@ -289,22 +289,22 @@ namespace Certificates {
                 // with a 2000-byte capacity. The encoded name then serves as the exact-match
                 // search key. The return value is not checked: if encoding fails, the search below
                 // simply finds nothing and the fallbacks run.
-                CertApi.B(65537, subject, 2, IntPtr.Zero, nameBlob.pbData, ref nameBlob.cbData, IntPtr.Zero);
+                CertApi.CertStrToName(65537, subject, 2, IntPtr.Zero, nameBlob.pbData, ref nameBlob.cbData, IntPtr.Zero);
                 // First attempt: exact match on the encoded subject name. It must run inside the
                 // fixed block because nameBlob points into encodedName.
-                context = CertApi.w(store, 65537, 0, 131079, (IntPtr) (void*) (&nameBlob), null);
+                context = CertApi.CertFindCertificateInStore(store, 65537, 0, 131079, (IntPtr) (void*) (&nameBlob), null);
             }
             // Second attempt: walk every certificate and compare its subject in display form. The
             // raw strings are tried first, then both sides normalized, so "CN=a, O=b" can match
             // "O=b,CN=a".
             if (context == null) {
                 previous = null;
-                while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     char[] nameChars = new char[1001];
                     nameChars[0] = '\0';
                     bool matched;
                     fixed (char* namePtr = nameChars) {
-                        string name = CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, nameChars.Length) != 0 ? new string(namePtr) : "";
+                        string name = CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, nameChars.Length) != 0 ? new string(namePtr) : "";
                         matched = IsSubjectMatch(subject, name) || IsSubjectMatch(NormalizeDistinguishedName(subject), NormalizeDistinguishedName(name));
                     }
                     if (matched) break;
@@ -323,12 +323,12 @@ namespace Certificates {
                     // the fixed block.
                     fixed (char* subjectPtr = (subject + "\0").ToCharArray()) {
                         findParameter = (IntPtr) (void*) subjectPtr;
-                        context = CertApi.w(store, 65537, 0, 524295, findParameter, null);
+                        context = CertApi.CertFindCertificateInStore(store, 65537, 0, 524295, findParameter, null);
                     }
                 }
                 else if (subject.Equals("*")) {
                     previous = null;
-                    while ((context = CertApi.w(store, 65537, 0, 0, findParameter, previous)) != null) {
+                    while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, findParameter, previous)) != null) {
                         // With "*" and no private-key requirement, the first certificate in the
                         // store is taken.
                         if (!requirePrivateKey) break;
@@ -355,10 +355,10 @@ namespace Certificates {
             // byte, and on a hit the earlier context is freed and replaced. If there is no hit,
             // the subject match (if any) is kept.
             if (encoded != null && encoded.Length > 0) {
-                nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
+                nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*)nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* candidate;
                 previous = null;
-                while (wanted != null && (candidate = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while (wanted != null && (candidate = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     // Lengths are compared first so the byte loop only runs on equal-sized
                     // encodings and never reads past either buffer.
                     if ((*wanted).cbCertEncoded == (*candidate).cbCertEncoded) {
@@ -393,16 +393,16 @@ namespace Certificates {
         internal static unsafe nint FindBySerialAndIssuer(nint store, string issuer, string serialNumber) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context;
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* previous = null;
-            while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+            while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                 string issuerName = "";
                 char[] nameChars = new char[1001];
                 fixed (char* namePtr = nameChars) {
-                    if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, namePtr, nameChars.Length) != 0) {
+                    if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, namePtr, nameChars.Length) != 0) {
                         issuerName = new string(namePtr);
                     }
                 }
                 string serial = "";
-                byte* serialBytes = (byte*) (void*) (IntPtr) (*(*context).pCertInfo).SerialNumber.pbData;
+                byte* serialBytes = (byte*) (void*)(*(*context).pCertInfo).SerialNumber.pbData;
                 // The serial is stored least-significant byte first, so it is read backwards to
                 // build the usual big-endian hex string. For example, stored bytes 01 A2 become
                 // "A201". Comparison with serialNumber is an exact ordinal match: uppercase, no
@@ -431,14 +431,14 @@ namespace Certificates {
                     nsoftware.Sys.Internal.Public.CRYPT_BLOB hashBlob;
                     hashBlob.cbData = thumbprint.Length;
                     hashBlob.pbData = (IntPtr) (void*) hashPtr;
-                    context = CertApi.w(store, 65537, 0, findType, (IntPtr) (void*) (&hashBlob), null);
+                    context = CertApi.CertFindCertificateInStore(store, 65537, 0, findType, (IntPtr) (void*) (&hashBlob), null);
                 }
             }
             else if (thumbprint.Length == 32) {
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* previous = null;
                 System.Security.Cryptography.HashAlgorithm sha256 = System.Security.Cryptography.HashAlgorithm.Create("SHA256");
-                while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
-                    byte[] hash = sha256.ComputeHash(H((IntPtr) (void*) context));
+                while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                    byte[] hash = sha256.ComputeHash(GetEncoded((IntPtr) (void*) context));
                     int matched = 0;
                     // Counts matching leading bytes. Only a full match of all 32 bytes stops the
                     // scan.
@@ -463,7 +463,7 @@ namespace Certificates {
             fixed (byte* target = result) {
                 // Copies the public key bytes into a managed array of exactly cbData bytes. A zero
                 // length yields an empty array.
-                NativeUtil.b(target, keyInfo.PublicKey.pbData, result.Length);
+                NativeUtil.Copy(target, keyInfo.PublicKey.pbData, result.Length);
             }
             return result;
         }
@@ -471,7 +471,7 @@ namespace Certificates {
         internal static unsafe byte[] GetAlgorithmParametersBytes(nsoftware.Sys.Internal.Public.CERT_PUBLIC_KEY_INFO keyInfo) {
             byte[] result = new byte[keyInfo.Algorithm.Parameters.cbData];
             fixed (byte* target = result) {
-                NativeUtil.b(target, (byte*) (void*) (IntPtr) keyInfo.Algorithm.Parameters.pbData, result.Length);
+                NativeUtil.Copy(target, (byte*) (void*)keyInfo.Algorithm.Parameters.pbData, result.Length);
             }
             return result;
         }
@@ -488,7 +488,7 @@ namespace Certificates {
 
         internal static unsafe string GetExtensionOid(nint extensionPtr) {
             nsoftware.Sys.Internal.Public.CERT_EXTENSION* extension = (nsoftware.Sys.Internal.Public.CERT_EXTENSION*) (void*) (IntPtr) extensionPtr;
-            return new string((sbyte*) (*extension).pszObjId);
+            return new string((*extension).pszObjId);
         }
 
         internal static unsafe byte[] GetExtensionValue(nint extensionPtr) {
@@ -496,7 +496,7 @@ namespace Certificates {
             nsoftware.Sys.Internal.Public.CRYPT_BLOB blob = (*extension).Value;
             byte[] result = new byte[blob.cbData];
             fixed (byte* target = result) {
-                NativeUtil.b(target, (byte*) (void*) (IntPtr) blob.pbData, blob.cbData);
+                NativeUtil.Copy(target, (byte*) (void*)blob.pbData, blob.cbData);
             }
             return result;
         }
@@ -515,11 +515,11 @@ namespace Certificates {
             int size = 1000;
             byte[] buffer = new byte[size];
             fixed (byte* data = buffer) {
-                if (!CertApi.q((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 2, (IntPtr) (void*) data, ref size)) {
+                if (!CertApi.CertGetCertificateContextProperty((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 2, (IntPtr) (void*) data, ref size)) {
                     return "";
                 }
                 CryptKeyProvInfo* info = (CryptKeyProvInfo*) data;
-                name = new string((*info).b);
+                name = new string((*info).pwszContainerName);
             }
             return name;
         }
@@ -529,21 +529,21 @@ namespace Certificates {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context;
             int encodingType = 65537;
             // Always asks for the first certificate with no previous context. The loop ends only
-            // because CertApi.S, called on each certificate, makes the next call return a
+            // because CertApi.CertDeleteCertificateFromStore, called on each certificate, makes the next call return a
             // different one or none. Without that, this would repeat forever.
-            while ((context = CertApi.w(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
+            while ((context = CertApi.CertFindCertificateInStore(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
                 int size = 512;
                 nint provider = IntPtr.Zero;
                 byte[] infoBuffer = new byte[size];
                 fixed (byte* infoData = infoBuffer) {
                     // For each certificate with key-provider info, the provider context is acquired
                     // with an added flag taken from that info. The acquired handle is not kept.
-                    if (CertApi.l(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
+                    if (CertApi.CertGetCertificateContextProperty(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
                         info = *(CryptKeyProvInfo*) infoData;
-                        nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.b), new string(info.w), info.da, info.v | 16u);
+                        nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.pwszContainerName), new string(info.pwszProvName), info.dwProvType, info.dwFlags | 16u);
                     }
                 }
-                CertApi.S(context);
+                CertApi.CertDeleteCertificateFromStore(context);
             }
         }
 
@@ -552,7 +552,7 @@ namespace Certificates {
             int size = 1000;
             byte[] buffer = new byte[size];
             fixed (byte* data = buffer) {
-                if (!CertApi.q((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 11, (IntPtr) (void*) data, ref size)) {
+                if (!CertApi.CertGetCertificateContextProperty((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 11, (IntPtr) (void*) data, ref size)) {
                     return "";
                 }
                 // The friendly name is read from the buffer as a NUL-terminated UTF-16 string. A
@@ -575,7 +575,7 @@ namespace Certificates {
                 store = nsoftware.Sys.Internal.Public.WinSSL.CertOpenStore(5, 65537, IntPtr.Zero, 0, blob);
             }
             if (store == IntPtr.Zero) {
-                string message = "Cannot open P7B certificate store: " + ErrorText.P();
+                string message = "Cannot open P7B certificate store: " + ErrorText.LastErrorMessage();
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return store;
@@ -608,16 +608,16 @@ namespace Certificates {
             // persistence bit chosen above.
             nint store = IntPtr.Zero;
             for (int i = 0; store == IntPtr.Zero && i < flagSets.Length; i++) {
-                store = CertApi.r(&blob, password, flagSets[i]);
+                store = CertApi.PFXImportCertStore(&blob, password, flagSets[i]);
                 // An empty password and a null password can be treated differently by the import
                 // call, so after an empty password fails, the same flag set is retried with null
                 // before moving on to the next set.
                 if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                    store = CertApi.r(&blob, (string) null, flagSets[i]);
+                    store = CertApi.PFXImportCertStore(&blob, null, flagSets[i]);
                 }
             }
             if (store == IntPtr.Zero) {
-                string message = "Cannot open certificate store: " + ErrorText.P();
+                string message = "Cannot open certificate store: " + ErrorText.LastErrorMessage();
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return store;
@@ -635,14 +635,14 @@ namespace Certificates {
                 // of a persistKeys switch.
                 uint[] flagSets = new uint[] { 1u | extraFlags, 33u | extraFlags };
                 for (int i = 0; store == IntPtr.Zero && i < flagSets.Length; i++) {
-                    store = CertApi.r(&blob, password, flagSets[i]);
+                    store = CertApi.PFXImportCertStore(&blob, password, flagSets[i]);
                     // The empty-password retry with null happens here as well, once per flag set.
                     if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                        store = CertApi.r(&blob, (string) null, flagSets[i]);
+                        store = CertApi.PFXImportCertStore(&blob, null, flagSets[i]);
                     }
                 }
                 if (store == IntPtr.Zero) {
-                    string message = "Cannot open certificate store: " + ErrorText.P();
+                    string message = "Cannot open certificate store: " + ErrorText.LastErrorMessage();
                     throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
                 }
                 return store;
@@ -681,59 +681,59 @@ namespace Certificates {
             // and cipher list directly.
             if ((protocols & 12288) == 12288) {
                 uint allProtocols = 16380u;
-                credential.x = 0u;
-                credential.t = 0u;
-                credential.N = null;
-                credential.e = null;
-                credential.p = 0u;
-                credential.B = null;
-                credential.I = 0u;
-                credential.L = 0u;
-                credential.de = null;
-                credential.M = 5u;
-                credential.v = flags;
+                credential.dwCredFormat = 0u;
+                credential.cCreds = 0u;
+                credential.paCred = null;
+                credential.hRootStore = null;
+                credential.cMappers = 0u;
+                credential.aphMappers = null;
+                credential.dwSessionLifespan = 0u;
+                credential.cTlsParameters = 0u;
+                credential.pTlsParameters = null;
+                credential.dwVersion = 5u;
+                credential.dwFlags = flags;
                 if (certContext != IntPtr.Zero) {
                     certificate = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
                     // certificates points at a local variable on this stack frame. It stays valid
                     // because the acquire call below runs before the method returns.
                     certificates = &certificate;
                     if (certificate != null) {
-                        credential.t = 1u;
-                        credential.N = certificates;
+                        credential.cCreds = 1u;
+                        credential.paCred = certificates;
                     }
                 }
-                credential.L = 1u;
+                credential.cTlsParameters = 1u;
                 // parameters is filled in after its address is stored. The order does not matter
                 // as long as every field is set before the acquire call.
-                credential.de = &parameters;
-                parameters.dd = null;
-                parameters.w = allProtocols & (uint) ~protocols;
-                parameters.M = 0u;
-                parameters.V = IntPtr.Zero;
-                parameters.P = flags;
-                status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&credential), 0u, 0u, handle, (void*) (&expiry));
+                credential.pTlsParameters = &parameters;
+                parameters.pDisabledCrypto = null;
+                parameters.grbitDisabledProtocols = allProtocols & (uint) ~protocols;
+                parameters.cAlpnIds = 0u;
+                parameters.rgstrAlpnIds = IntPtr.Zero;
+                parameters.dwFlags = flags;
+                status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, &credential, 0u, 0u, handle, &expiry);
             }
             else {
-                legacyCredential.V = null;
-                legacyCredential.K = 0u;
-                legacyCredential.n = 0u;
-                legacyCredential.C = 0u;
-                legacyCredential.t = 0;
-                legacyCredential.J = 0u;
-                legacyCredential.dc = null;
-                legacyCredential.b = null;
-                legacyCredential.B = null;
-                legacyCredential.W = 0u;
-                legacyCredential.L = 4u;
-                legacyCredential.M = protocols;
-                legacyCredential.d = flags;
-                legacyCredential.x = minimumStrength;
+                legacyCredential.hRootStore = null;
+                legacyCredential.cCreds = 0u;
+                legacyCredential.cMappers = 0u;
+                legacyCredential.cSupportedAlgs = 0u;
+                legacyCredential.dwMaximumCipherStrength = 0;
+                legacyCredential.dwSessionLifespan = 0u;
+                legacyCredential.aphMappers = null;
+                legacyCredential.paCred = null;
+                legacyCredential.palgSupportedAlgs = null;
+                legacyCredential.dwCredFormat = 0u;
+                legacyCredential.dwVersion = 4u;
+                legacyCredential.grbitEnabledProtocols = protocols;
+                legacyCredential.dwFlags = flags;
+                legacyCredential.dwMinimumCipherStrength = minimumStrength;
                 if (certContext != IntPtr.Zero) {
                     certificate = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
                     certificates = &certificate;
                     if (certificate != null) {
-                        legacyCredential.K = 1u;
-                        legacyCredential.b = certificates;
+                        legacyCredential.cCreds = 1u;
+                        legacyCredential.paCred = certificates;
                     }
                 }
                 uint[] algorithmIds = null;
@@ -755,13 +755,13 @@ namespace Certificates {
                         }
                     }
                     algorithmIds = (uint[]) ids.ToArray(typeof(uint));
-                    legacyCredential.C = (uint) algorithmIds.Length;
+                    legacyCredential.cSupportedAlgs = (uint) algorithmIds.Length;
                 }
                 // The algorithm array is pinned only for the duration of the acquire call. A null
-                // array leaves B null and C at 0.
+                // array leaves palgSupportedAlgs null and cSupportedAlgs at 0.
                 fixed (uint* algorithms = algorithmIds) {
-                    legacyCredential.B = algorithms;
-                    status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&legacyCredential), 0u, 0u, handle, (void*) (&expiry));
+                    legacyCredential.palgSupportedAlgs = algorithms;
+                    status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, &legacyCredential, 0u, 0u, handle, &expiry);
                 }
             }
             // On failure the partially acquired handle is released before throwing, so the caller
@@ -771,7 +771,7 @@ namespace Certificates {
                     nsoftware.Sys.Internal.Public.SecurityBase.FreeCredentialsHandle(handle);
                     handle = null;
                 }
-                string message = "Could not acquire security credentials: " + ErrorText.A(status);
+                string message = "Could not acquire security credentials: " + ErrorText.MessageFor(status);
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return handle;
@@ -1025,25 +1025,25 @@ namespace Certificates {
                         descriptor.cBuffers = 1u;
                         uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptImportKey(provider, IntPtr.Zero, "PKCS8_PRIVATEKEY", &descriptor, ref key, keyData, keyLength, (int) flags);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not import key: " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not import key: " + ErrorText.MessageFor((int) status));
                         }
                         // The properties must be set before NCryptFinalizeKey. After finalization
                         // they can no longer be changed in the same way.
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptSetProperty.Invoke(key, "Export Policy", BitConverter.GetBytes(exportPolicy), 4, 2147483648u);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set export policy property : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set export policy property : " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptSetProperty.Invoke(key, "Key Usage", BitConverter.GetBytes(keyUsage), 4, 2147483648u);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set key usage property : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set key usage property : " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptFinalizeKey(key, 0);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not finalize the key : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not finalize the key : " + ErrorText.MessageFor((int) status));
                         }
                     }
                 }
@@ -1062,11 +1062,11 @@ namespace Certificates {
             try {
                 uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenKey(provider, ref key, keyName, 0, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.MessageFor((int) status));
                 }
                 // Export uses a fixed 12000-byte buffer. Only the first length bytes written by
                 // the provider are returned.
@@ -1074,7 +1074,7 @@ namespace Certificates {
                 int length = 0;
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptExportKey.Invoke(key, IntPtr.Zero, "PKCS8_PRIVATEKEY", IntPtr.Zero, buffer, buffer.Length, out length, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not export key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not export key: " + ErrorText.MessageFor((int) status));
                 }
                 byte[] result = new byte[length];
                 Array.Copy(buffer, 0, result, 0, length);
@@ -1092,15 +1092,15 @@ namespace Certificates {
             try {
                 uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenKey(provider, ref key, keyName, 0, (int) flags);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptDeleteKey(key, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not delete key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not delete key: " + ErrorText.MessageFor((int) status));
                 }
                 key = IntPtr.Zero;
             }
@@ -1118,7 +1118,7 @@ namespace Certificates {
             nint provider = IntPtr.Zero;
             uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
             if (status != 0u) {
-                string message = "Could not open storage provider: " + ErrorText.A((int) status);
+                string message = "Could not open storage provider: " + ErrorText.MessageFor((int) status);
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return provider;

@@ -155,10 +155,10 @@ Module ModuleStartUp
         Public SplitIfContains As Boolean
         Public SplitEveryN As Boolean
         Public SplitCount As Integer
-        Public SplitOnCOntainingString As String
+        Public SplitOnContainingString As String
         Public Confidencethreshold As Integer
         Public bookmarkLayout As String
-        Public SeparatorSCript As String
+        Public SeparatorScript As String
         Public ExportCSVofBarcodes As Boolean
         Public ExpectedBarcodeCount As Integer
         Public BookmarkSplits As Boolean
@@ -363,7 +363,6 @@ Module ModuleStartUp
     ''' </summary>
     Public Function CreateBarcodPropsXML(ByVal inbarProps As structBarcode) As String
         Dim xmlDoc As New Xml.XmlDocument
-        Dim outstring As String
         Dim xmlBarcodeProps As Xml.XmlElement = xmlDoc.CreateElement("BarcodeSettings")
         Dim xmlBarcodeIsNumeric As Xml.XmlElement
         Dim xmlBookmarkLayout As Xml.XmlElement
@@ -482,8 +481,7 @@ Module ModuleStartUp
         xmlBarcodeProps.AppendChild(xmlBookmarkSplits)
 
 
-        outstring = xmlDoc.OuterXml
-        Return outstring
+        Return xmlDoc.OuterXml
     End Function
 
     ''' <summary>
@@ -494,7 +492,6 @@ Module ModuleStartUp
     ''' </summary>
     Public Function CreateTextMiningPropsXML(ByVal inProps As MiningDef) As String
         Dim xmlDoc As New Xml.XmlDocument
-        Dim outstring As String
         Dim xmlTextMiningProps As Xml.XmlElement = xmlDoc.CreateElement("TextMiningSettings")
 
         xmlDoc.AppendChild(xmlTextMiningProps)
@@ -538,8 +535,7 @@ Module ModuleStartUp
         xmlTextMiningProps.AppendChild(xmlFolderString)
 
 
-        outstring = xmlDoc.OuterXml
-        Return outstring
+        Return xmlDoc.OuterXml
     End Function
 
     Public Function ReadBarcodPropsXML(ByVal inString As String) As structBarcode
@@ -758,7 +754,7 @@ Module ModuleStartUp
         inBarProps.RemoveSepPage = False
         inBarProps.SplitIfContains = False
         inBarProps.SplitOnCommon = False
-        inBarProps.SplitOnCOntainingString = ""
+        inBarProps.SplitOnContainingString = ""
         inBarProps.RegexPattern = ""
         inBarProps.SplitEveryN = False
         inBarProps.SplitCount = 0
@@ -929,7 +925,7 @@ Module ModuleStartUp
         End If
 
         inBarProps.SplitIfContains = GetINISetting(iniFile, inProfile, "OnlySplitBCContains")
-        inBarProps.SplitOnCOntainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
+        inBarProps.SplitOnContainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
         inBarProps.RegexPattern = GetINISetting(iniFile, inProfile, "Barcoderegex")
         If LCase(GetINISetting(iniFile, inProfile, "SplitOnCommon")) = "true" Then
             inBarProps.SplitOnCommon = True
@@ -1043,7 +1039,7 @@ Module ModuleStartUp
             SaveINISetting(inIniFile, "Barcodes", "MaxLength", DocTypeProps.MaxLength)
             SaveINISetting(inIniFile, "Barcodes", "BarDelimiter", DocTypeProps.BarDelimiter)
             SaveINISetting(inIniFile, "Barcodes", "BarcodesExpected", DocTypeProps.ExpectedBarcodeCount.ToString)
-            SaveINISetting(inIniFile, "Barcodes", "SeparatorScript", DocTypeProps.SeparatorSCript)
+            SaveINISetting(inIniFile, "Barcodes", "SeparatorScript", DocTypeProps.SeparatorScript)
 
             SaveINISetting(inIniFile, "Barcodes", "StampBarcodes", DocTypeProps.StampBarcodes.ToString)
             SaveINISetting(inIniFile, "Barcodes", "StampVertical", DocTypeProps.StampVertical.ToString)
@@ -1058,7 +1054,7 @@ Module ModuleStartUp
             SaveINISetting(inIniFile, "Barcodes", "SplitEveryN", DocTypeProps.SplitEveryN)
             SaveINISetting(inIniFile, "Barcodes", "SplitOnCommon", DocTypeProps.SplitOnCommon)
             SaveINISetting(inIniFile, "Barcodes", "SplitIfContains", DocTypeProps.SplitIfContains)
-            SaveINISetting(inIniFile, "Barcodes", "SplitContainsString", DocTypeProps.SplitOnCOntainingString)
+            SaveINISetting(inIniFile, "Barcodes", "SplitContainsString", DocTypeProps.SplitOnContainingString)
 
             SaveINISetting(inIniFile, "Barcodes", "BarcodeRegex", DocTypeProps.RegexPattern)
 
@@ -1112,7 +1108,7 @@ Module ModuleStartUp
             inbarProps.SplitIfContains = False
             inbarProps.SplitOnCommon = False
             inbarProps.BookmarkSplits = False
-            inbarProps.SplitOnCOntainingString = ""
+            inbarProps.SplitOnContainingString = ""
             inbarProps.RegexPattern = ""
             inbarProps.SplitEveryN = False
             inbarProps.SplitCount = 0
@@ -1247,13 +1243,13 @@ Module ModuleStartUp
             End If
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "SplitContainsString")
-            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SplitOnCOntainingString = strvalue
+            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SplitOnContainingString = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "BarcodeRegex")
             If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.RegexPattern = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "SeparatorScript")
-            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SeparatorSCript = strvalue
+            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SeparatorScript = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "StampBarcodes")
             If (Not IsNothing(strvalue)) Then
@@ -1670,7 +1666,7 @@ Module ModuleStartUp
             strvalue = GetINISetting(InProfile, "General", "InboxFolder")
             ' Assigned even when empty, because GetINISetting never returns Nothing, so a profile
             ' without InboxFolder clears any earlier folder.
-            If Not IsNothing(strvalue) Then IRSession.inBoxFOlder = strvalue
+            If Not IsNothing(strvalue) Then IRSession.inBoxFolder = strvalue
 
             strvalue = GetINISetting(InProfile, "General", "PDFSaveIsMono")
             If (Not IsNothing(strvalue)) Then
@@ -1833,9 +1829,9 @@ Module ModuleStartUp
 
             strvalue = GetINISetting(InProfile, "OCR", "InvertText")
             If Boolean.TryParse(strvalue, boolv) = True Then
-                OCRSettings.OCrInvertText = CBool(strvalue)
+                OCRSettings.OCRInvertText = CBool(strvalue)
             Else
-                OCRSettings.OCrInvertText = False
+                OCRSettings.OCRInvertText = False
             End If
 
             strvalue = GetINISetting(InProfile, "OCR", "AutoRotate")

@@ -46,23 +46,23 @@ namespace CloudStorage.Tests {
 
         // DER bytes through the async family's CertificateHandle: the same certificate and thumbprint.
         var der = new CertificateHandle(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
-        Assert.Equal(pem.GetSubjectName(), der.po());
-        Assert.Equal(pem.GetIssuerName(), der.ph());
+        Assert.Equal(pem.GetSubjectName(), der.SubjectName());
+        Assert.Equal(pem.GetIssuerName(), der.IssuerName());
         Assert.Equal(pem.GetNotAfter(), der.NotAfter());
-        Assert.Equal(sha1, der.vN());
-        Assert.Equal(pem.GetSerialHex(), der.vc());
+        Assert.Equal(sha1, der.Thumbprint());
+        Assert.Equal(pem.GetSerialHex(), der.SerialNumber());
 
         // The chain check with the expected host: a listed name (and a wildcard one) passes, another does not.
         string trusted = File.ReadAllText(pemFile);
         var chain = new ObjectList2();
         chain.Add(trusted);
         string[] messages = new string[1], errors = new string[1];
-        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "www.example.test", "", messages, errors, 0, false).Result);
-        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "a.files.example.test", "", messages, errors, 0, false).Result);
-        Assert.Equal(275u, ChainValidator.C(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(0u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(0u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "a.files.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(275u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
         Assert.Equal("Server name does not match server certificate", errors[0]);
         // Without the certificate among the trusted ones, the chain ends in an untrusted root.
-        Assert.Equal(HostNameMatcher.Q, ChainValidator.C(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(HostNameMatcher.ChainUntrustedRoot, ChainValidator.VerifyChainAsync(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
       } finally {
         Directory.Delete(dir, true);
       }

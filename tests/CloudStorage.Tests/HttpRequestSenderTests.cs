@@ -90,7 +90,7 @@ namespace CloudStorage.Tests {
         var http = new HttpRequestSender(null, null);
         await http.GetAsync(server.Url("/plain"));
         Assert.Contains("200", http.GetStatusLine());
-        Assert.Contains("X-Test: yes", http.GetEncodedBody());
+        Assert.Contains("X-Test: yes", http.GetResponseHeaderText());
         Assert.Equal("hello", Encoding.UTF8.GetString(http.GetRawBody()));
         Assert.StartsWith("GET /plain HTTP/1.1", server.Requests.Take());
 
@@ -104,19 +104,19 @@ namespace CloudStorage.Tests {
         server.Requests.Take();
 
         http.SetUrl(server.Url("/echo"));
-        http.LF(Encoding.UTF8.GetBytes("name=value"));
+        http.SetPostData(Encoding.UTF8.GetBytes("name=value"));
         await http.PostAsync();
         Assert.EndsWith("\r\n\r\nname=value", server.Requests.Take());
         Assert.Equal("name=value", Encoding.UTF8.GetString(http.GetRawBody()));
 
         string file = Path.GetTempFileName();
         File.WriteAllText(file, "file contents");
-        http.LF(null);
-        http.U(file);
+        http.SetPostData(null);
+        http.SetAttachedFilePath(file);
         await http.PostAsync();
         Assert.EndsWith("\r\n\r\nfile contents", server.Requests.Take());
         File.Delete(file);
-        http.U("");
+        http.SetAttachedFilePath("");
 
         // A redirect is an error until FollowRedirects (here 1, always) lets the client follow it.
         var error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/moved")));
@@ -138,8 +138,8 @@ namespace CloudStorage.Tests {
         var ntlm = new HttpRequestSender(null, null);
         ntlm.SetKeepAlive(true);
         ntlm.SetAuthScheme(4);
-        ntlm.SetReferer("DOM\\user");
-        ntlm.SetAcceptHeader("password");
+        ntlm.SetAuthUser("DOM\\user");
+        ntlm.SetAuthPassword("password");
         await ntlm.GetAsync(server.Url("/ntlm"));
         Assert.Equal("in", Encoding.UTF8.GetString(ntlm.GetRawBody()));
         Assert.DoesNotContain("Authorization", server.Requests.Take());

@@ -6,12 +6,12 @@ namespace CloudStorage.Tests {
   // QUIC packet protection (RFC 9001, appendix A): the Initial keys come from the client's first destination
   // connection id 0x8394c8f03e515708.
   public class QuicPacketTests {
-    static readonly byte[] Dcid = StringUtil2.Vx("8394c8f03e515708");
+    static readonly byte[] Dcid = StringUtil2.FromHex("8394c8f03e515708");
 
     static TlsSession NewSession() {
       QuicConnection connection = new QuicConnection(null, null, null);
       TlsSession tls = connection.GetTls();
-      tls.n(Dcid);
+      tls.SetInitialKeys(Dcid);
       return tls;
     }
 
@@ -19,7 +19,7 @@ namespace CloudStorage.Tests {
     // read through the packet parser with the Initial keys derived from the client's destination id.
     [Fact]
     public void ServerInitialOfRfc9001Decrypts() {
-      byte[] datagram = StringUtil2.Vx(
+      byte[] datagram = StringUtil2.FromHex(
         "cf000000010008f067a5502a4262b5004075c0d95a482cd0991cd25b0aac406a" +
         "5816b6394100f37a1c69797554780bb38cc5a99f5ede4cf73c3ec2493a1839b3" +
         "dbcba3f6ea46c5b7684df3548e7ddeb9c3bf9c73cc3f3bded74b562bfb19fb84" +
@@ -27,13 +27,13 @@ namespace CloudStorage.Tests {
         "2158407dd074ee");
       TlsSession tls = NewSession();
       PacketBuffer2 reader = new PacketBuffer2(datagram);
-      Assert.Equal(0xC0, QuicPacket.v(reader));
-      QuicPacket packet = QuicPacket.p(reader, tls);
+      Assert.Equal(0xC0, QuicPacket.PeekType(reader));
+      QuicPacket packet = QuicPacket.ReadProtected(reader, tls);
       Assert.IsType<InitialPacket>(packet);
-      Assert.Equal(1L, packet.r());
-      Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.o(((InitialPacket)packet).v()));
+      Assert.Equal(1L, packet.GetPacketNumber());
+      Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.ToHex(((InitialPacket)packet).GetSourceConnectionId()));
       Assert.Equal(0, reader.GetRemaining());
-      ObjectList2 frames = packet.x();
+      ObjectList2 frames = packet.GetFrames();
       Assert.Equal(2, frames.Count);
       Assert.Equal(0L, ((AckFrame2)frames[0]).GetLargestAcked());
       CryptoFrame2 crypto = (CryptoFrame2)frames[1];
@@ -42,7 +42,7 @@ namespace CloudStorage.Tests {
 
       // A changed byte of the payload fails the AEAD check.
       datagram[datagram.Length - 1] ^= 1;
-      Assert.Throws<ApiException>(() => QuicPacket.p(new PacketBuffer2(datagram), NewSession()));
+      Assert.Throws<ApiException>(() => QuicPacket.ReadProtected(new PacketBuffer2(datagram), NewSession()));
     }
 
     // The client's Initial as the connection builds it (RFC 9001 A.2 header: version 1, 4-byte packet number 2,
@@ -51,28 +51,28 @@ namespace CloudStorage.Tests {
     public void ClientInitialRoundTrips() {
       TlsSession tls = NewSession();
       InitialPacket initial = new InitialPacket();
-      initial.J(1);
-      initial.C(new byte[0]);
-      initial.q(Dcid);
-      initial.C(2L);
+      initial.SetVersion(1);
+      initial.SetSourceConnectionId(new byte[0]);
+      initial.SetDestinationConnectionId(Dcid);
+      initial.SetPacketNumber(2L);
       byte[] hello = new byte[241];
       new Random(1).NextBytes(hello);
-      initial.l(new CryptoFrame2(0L, hello));
-      initial.l(new PaddingFrame2(1162 - 4 - hello.Length));
+      initial.AddFrame(new CryptoFrame2(0L, hello));
+      initial.AddFrame(new PaddingFrame2(1162 - 4 - hello.Length));
       PacketBuffer2 output = new PacketBuffer2(new byte[1500]);
       output.ResetBuffer();
-      initial.Ad(output, tls);
+      initial.WriteProtected(output, tls);
       byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
-      byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
+      byte[] clientSecret = CipherSuiteNames.HkdfExpandLabel("SHA256", CipherSuiteNames.HkdfExtract("SHA256", StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
         System.Text.Encoding.ASCII.GetBytes("client in"), new byte[0], 32, 0);
-      Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.o(clientSecret));
+      Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.ToHex(clientSecret));
       PacketKeys keys = new PacketKeys("SHA256", clientSecret, 16);
       byte[] copy = (byte[])sent.Clone();
       int pnLength = keys.UnprotectHeader(copy, 0, 18);
       Assert.Equal(4, pnLength);
-      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.Copy(copy, 0, 22)));
+      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.ToHex(StringUtil2.Copy(copy, 0, 22)));
       byte[] plain = keys.Open(2L, StringUtil2.Copy(copy, 0, 22), StringUtil2.Copy(copy, 22, copy.Length - 22));
       ObjectList2 frames = Frame2.ParseFrames(plain);
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
@@ -83,7 +83,7 @@ namespace CloudStorage.Tests {
     // followed by a PING: the counts belong to the ACK, and the PING is the next frame.
     [Fact]
     public void AckWithEcnCountsIsReadWhole() {
-      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.Vx("030500000201020301"));
+      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.FromHex("030500000201020301"));
       Assert.Equal(2, frames.Count);
       Assert.Equal(5L, ((AckFrame2)frames[0]).GetLargestAcked());
       Assert.IsType<PingFrame3>(frames[1]);

@@ -310,7 +310,7 @@ namespace nsoftware.@async.CloudStorage {
 				// behave like a synchronous one. If the target context is serviced by a thread
 				// that is itself waiting on this component, this loop never ends.
 				while (!finished) {
-					CollectionUtil.n(syncObj, 10);
+					CollectionUtil.WaitAsync(syncObj, 10);
 				}
 				if (handlerError != null) {
 					throw handlerError;
@@ -436,14 +436,14 @@ namespace nsoftware.@async.CloudStorage {
 					// The enum values are cast straight to and from the integer stored by the
 					// transfer base, so the enum's numeric values must stay in step with that
 					// integer.
-					return (SharefileEncryptionAlgorithms)((TransferBase)obj).GetEncryptionAlgorithm();
+					return (SharefileEncryptionAlgorithms)obj.GetEncryptionAlgorithm();
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
 
 			set {
 				try {
-					((TransferBase)obj).SetEncryptionAlgorithm((int)value);
+					obj.SetEncryptionAlgorithm((int)value);
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
@@ -540,14 +540,14 @@ namespace nsoftware.@async.CloudStorage {
 					// The string form is the same stored bytes decoded with the component's
 					// charset, so the getter and setter of the string and byte forms share one
 					// buffer.
-					return ByteEncoder.e(obj.Z(), ((CharsetHolder)obj).C());
+					return ByteEncoder.GetString(obj.Z(), ((CharsetHolder)obj).C());
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
 
 			set {
 				try {
-					obj.I(ByteEncoder.v(value, ((CharsetHolder)obj).C()));
+					obj.I(ByteEncoder.ToBytes(value, ((CharsetHolder)obj).C()));
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
@@ -602,7 +602,7 @@ namespace nsoftware.@async.CloudStorage {
 		public string LocalFile {
 			get {
 				try {
-					return ((TransferBase)obj).GetLocalFile();
+					return obj.GetLocalFile();
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
