@@ -27,7 +27,7 @@ namespace CloudStorage {
 		bool ShouldLogLoss();
 		bool ShouldLogReceived();
 		bool IsClient();
-		int GetLocalStreamLimit();
+		int GetAckDelayExponent();
 		long GetMaxWindow();
 		bool IsAppDataReady();
 		bool IsOneRttKeyReady();
@@ -44,7 +44,7 @@ namespace CloudStorage {
 		/// <summary>Asks the sender for a send in a packet number space (a PTO probe when isPto).</summary>
 		void SetPtoState(int space, bool isPto);
 		/// <summary>Queues a MAX_DATA (forStream false) or MAX_STREAM_DATA frame.</summary>
-		void QueueFlowBlocked(bool forStream, long streamId);
+		void QueueFlowControlUpdate(bool forStream, long streamId);
 		void OnStreamCreated(long streamId);
 	}
 

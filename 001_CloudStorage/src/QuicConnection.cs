@@ -15,7 +15,7 @@ namespace CloudStorage
 	{
 		#region Fields
 		private ConnectionOptions options = null;
-		private long sendSequence = 1L;
+		private long initialVersion = 1L;
 		private bool hasPendingClose = false;
 		private TlsSession tls = null;
 		private TransportParameters localParams = new TransportParameters();
@@ -814,7 +814,7 @@ namespace CloudStorage
 						// queued only when the local window is due for an update.
 						if (flowController.IsMaxDataDue())
 						{
-							QueueFlowBlocked(false, -1L);
+							QueueFlowControlUpdate(false, -1L);
 						}
 						else
 						{
@@ -831,7 +831,7 @@ namespace CloudStorage
 						}
 						else if (stream.GetFlowController().IsWindowUpdateDue())
 						{
-							QueueFlowBlocked(true, blocked.StreamId);
+							QueueFlowControlUpdate(true, blocked.StreamId);
 						}
 						else
 						{
@@ -1339,7 +1339,7 @@ namespace CloudStorage
 				{
 					OneRttPacket packet = new OneRttPacket();
 					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-					packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+					packet.SetPacketNumber(packetNumbers.nextAppNumber++);
 					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 					await TransmitPacketAsync(packet);
 					break;
@@ -1451,10 +1451,10 @@ namespace CloudStorage
 		private InitialPacket BuildInitialPacket(ObjectList2 frames)
 		{
 			InitialPacket packet = new InitialPacket();
-			packet.SetVersion(sendSequence);
+			packet.SetVersion(initialVersion);
 			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-			packet.SetPacketNumber(packetNumbers.totalSent++);
+			packet.SetPacketNumber(packetNumbers.nextInitialNumber++);
 			packet.SetRetryVersion(version);
 			for (int i = 0; i < frames.Count; i++)
 			{
@@ -1474,10 +1474,10 @@ namespace CloudStorage
 		private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
 		{
 			HandshakePacket packet = new HandshakePacket();
-			packet.SetVersion(sendSequence);
+			packet.SetVersion(initialVersion);
 			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-			packet.SetPacketNumber(packetNumbers.totalAcked++);
+			packet.SetPacketNumber(packetNumbers.nextHandshakeNumber++);
 			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
@@ -1505,7 +1505,7 @@ namespace CloudStorage
 			}
 			OneRttPacket packet = new OneRttPacket();
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-			packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+			packet.SetPacketNumber(packetNumbers.nextAppNumber++);
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
@@ -1518,7 +1518,7 @@ namespace CloudStorage
 		#region Properties
 		public bool IsConnected() { return connectionState == 4; }
 		public void LogHandshake(string message) { tls.Log(message); }
-		public int GetLocalStreamLimit() { return localParams.AckDelayExponent; }
+		public int GetAckDelayExponent() { return localParams.AckDelayExponent; }
 		public long GetStreamWindow() { return initialStreamWindow; }
 		public long GetMaxWindow() { return maxStreamWindow; }
 
@@ -1604,13 +1604,13 @@ namespace CloudStorage
 				long oldNumber = packet.GetPacketNumber();
 				if (packet is InitialPacket)
 				{
-					packet.SetPacketNumber(packetNumbers.totalSent++);
+					packet.SetPacketNumber(packetNumbers.nextInitialNumber++);
 					sentPackets.Add(packet);
 					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
 				else if (packet is HandshakePacket)
 				{
-					packet.SetPacketNumber(packetNumbers.totalAcked++);
+					packet.SetPacketNumber(packetNumbers.nextHandshakeNumber++);
 					sentPackets.Add(packet);
 					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
@@ -1699,7 +1699,7 @@ namespace CloudStorage
 		#endregion
 
 		#region Flow Control and Handshake
-		public void QueueFlowBlocked(bool forStream, long streamId)
+		public void QueueFlowControlUpdate(bool forStream, long streamId)
 		{
 			if (!forStream)
 			{

@@ -27,7 +27,7 @@ namespace CloudStorage {
 		bool IQuicConnection.ShouldLogLoss() { return IsLossLogEnabled(); }
 		bool IQuicConnection.ShouldLogReceived() { return IsReceivedLogEnabled(); }
 		bool IQuicConnection.IsClient() { return IsClient(); }
-		int IQuicConnection.GetLocalStreamLimit() { return GetAckDelayExponent(); }
+		int IQuicConnection.GetAckDelayExponent() { return GetAckDelayExponent(); }
 		long IQuicConnection.GetMaxWindow() { return GetConnectionReceiveWindow(); }
 		bool IQuicConnection.IsAppDataReady() { return IsReadyForData(); }
 		bool IQuicConnection.IsOneRttKeyReady() { return IsHandshakeDone(); }
@@ -44,6 +44,6 @@ namespace CloudStorage {
 		void IQuicConnection.ProcessAckedPackets(ObjectList2 ackedPackets) { OnPacketsAcked(ackedPackets); }
 		void IQuicConnection.ProcessLostPackets(ObjectList2 lostPackets) { OnPacketsLost(lostPackets); }
 		void IQuicConnection.SetPtoState(int space, bool isPto) { RequestSend(space, isPto); }
-		void IQuicConnection.QueueFlowBlocked(bool forStream, long streamId) { QueueFlowControlUpdate(forStream, streamId); }
+		void IQuicConnection.QueueFlowControlUpdate(bool forStream, long streamId) { QueueFlowControlUpdate(forStream, streamId); }
 	}
 }

@@ -9,7 +9,7 @@ namespace CloudStorage
     internal partial class QuicConnection2 : ConnectionBase2
     {
         private ConnectionOptions transport;
-        private long initialPacketNumber;
+        private long initialVersion;
         private bool reservedFlag;
         internal TlsSession tls;
         private TransportParameters localParams;
@@ -66,7 +66,7 @@ namespace CloudStorage
         public QuicConnection2(object owner, object context, ConnectionOptions sharedTransport) : base(owner, context)
         {
             transport = null;
-            initialPacketNumber = 1;
+            initialVersion = 1;
             reservedFlag = false;
             this.tls = null;
             localParams = new TransportParameters();
@@ -131,9 +131,9 @@ namespace CloudStorage
         {
             return state == 4;
         }
-        public void LogHandshake(string serverName)
+        public void LogHandshake(string message)
         {
-            this.tls.Log(serverName);
+            this.tls.Log(message);
         }
         public int GetAckDelayExponent()
         {
@@ -1421,7 +1421,7 @@ namespace CloudStorage
                 case 4:
                     OneRttPacket appPacket = new OneRttPacket();
                     appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
-                    appPacket.SetPacketNumber(ackTracker.bytesInFlight++);
+                    appPacket.SetPacketNumber(ackTracker.nextAppNumber++);
                     appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
                     packet = appPacket;
                     break;
@@ -1541,10 +1541,10 @@ namespace CloudStorage
         private InitialPacket BuildInitialPacket(ObjectList2 frames)
         {
             InitialPacket packet = new InitialPacket();
-            packet.SetVersion(initialPacketNumber);
+            packet.SetVersion(initialVersion);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-            packet.SetPacketNumber(ackTracker.totalSent++);
+            packet.SetPacketNumber(ackTracker.nextInitialNumber++);
             packet.SetRetryVersion(version);
             for (int index = 0; index < frames.Count; index++)
             {
@@ -1563,10 +1563,10 @@ namespace CloudStorage
         private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
         {
             HandshakePacket packet = new HandshakePacket();
-            packet.SetVersion(initialPacketNumber);
+            packet.SetVersion(initialVersion);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-            packet.SetPacketNumber(ackTracker.totalAcked++);
+            packet.SetPacketNumber(ackTracker.nextHandshakeNumber++);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
@@ -1593,7 +1593,7 @@ namespace CloudStorage
 
             OneRttPacket packet = new OneRttPacket();
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-            packet.SetPacketNumber(ackTracker.bytesInFlight++);
+            packet.SetPacketNumber(ackTracker.nextAppNumber++);
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
@@ -1694,13 +1694,13 @@ namespace CloudStorage
                     // Lost Initial and Handshake packets are requeued whole under a fresh packet
                     // number from their own space. Lost app packets are split up: stream data is
                     // rescheduled and every other frame is queued again.
-                    packet.SetPacketNumber(ackTracker.totalSent++);
+                    packet.SetPacketNumber(ackTracker.nextInitialNumber++);
                     pendingPackets.Add(packet);
                     LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }
                 else if (packet is HandshakePacket)
                 {
-                    packet.SetPacketNumber(ackTracker.totalAcked++);
+                    packet.SetPacketNumber(ackTracker.nextHandshakeNumber++);
                     pendingPackets.Add(packet);
                     LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }

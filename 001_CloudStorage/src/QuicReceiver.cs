@@ -61,7 +61,7 @@ namespace CloudStorage
 				int i = 0;
 				if (p1.IsApplicationData())
 				{
-					long s = AckFrame2.ScaleDelayFromWire(p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
+					long s = AckFrame2.ScaleDelayFromWire(p.AckDelay, this.sendManager.C.GetAckDelayExponent());
 					i = (int)Math.Min(s, sendManager.C.GetPeerParameters().MaxAckDelay);
 				}
 				this.sendManager.congestionController.e((int)(l - p1.timeSent), i);
@@ -292,11 +292,11 @@ namespace CloudStorage
 	{
 		private PacketNumberSpace[] spaces = null;
 
-		public long totalSent = 0;
+		public long nextInitialNumber = 0;
 
-		public long totalAcked = 0;
+		public long nextHandshakeNumber = 0;
 
-		public long bytesInFlight = 0;
+		public long nextAppNumber = 0;
 
 		internal RttEstimator congestionController = null;
 
@@ -307,9 +307,9 @@ namespace CloudStorage
 		public SendManager(IQuicConnection a)
 		{
 			this.spaces = new PacketNumberSpace[3];
-			this.totalSent = 0;
-			this.totalAcked = 0;
-			this.bytesInFlight = 0;
+			this.nextInitialNumber = 0;
+			this.nextHandshakeNumber = 0;
+			this.nextAppNumber = 0;
 			this.C = null;
 			this.congestionController = null;
 			this.ptoCount = 0;

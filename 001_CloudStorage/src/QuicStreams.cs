@@ -71,7 +71,7 @@ namespace CloudStorage {
 		public void OnReceived(long count) {
 			received += count;
 			if (parent != null) parent.OnReceived(count);
-			if (IsWindowUpdateDue()) connection.QueueFlowBlocked(streamId >= 0, streamId);
+			if (IsWindowUpdateDue()) connection.QueueFlowControlUpdate(streamId >= 0, streamId);
 		}
 
 		/// <summary>True when half the window given to the peer is used.</summary>
