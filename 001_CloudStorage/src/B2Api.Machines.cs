@@ -1744,21 +1744,21 @@ namespace CloudStorage {
 					fileId = await c.StartLargeFileAsync(remoteName, contentType);
 					c.resumableUploadId.Set(fileId);
 					c.resumablePartNumber = 1;
-					c.resumableFileName.Clear();
-					c.resumableUploadHash.Clear();
+					c.partUploadToken.Clear();
+					c.partUploadUrl.Clear();
 				}
 				if (c.FragmentBufferSize <= 0) {
 					long recommended = c.accountState.GetRecommendedPartSize();
 					c.FragmentBufferSize = (int)Math.Min(int.MaxValue, Math.Max(5242880L, recommended > 0 ? recommended : 104857600L));
 				}
-				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.RunFetchUploadUrlAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
+				if (c.partUploadUrl.Length() == 0 || c.partUploadToken.Length() == 0) await c.RunFetchUploadUrlAsync(fileId, true, c.partUploadUrl, c.partUploadToken);
 				c.StartByte = (long)(c.resumablePartNumber - 1) * c.FragmentBufferSize;
 				await c.TransferFileAsync(partOffset, c.bufferedData, "");
 				await c.FinishLargeFileAsync(fileId);
 				c.resumablePartNumber = 0;
 				c.resumableUploadId.Clear();
-				c.resumableFileName.Clear();
-				c.resumableUploadHash.Clear();
+				c.partUploadToken.Clear();
+				c.partUploadUrl.Clear();
 				return fileId;
 			}
 
@@ -1860,7 +1860,7 @@ namespace CloudStorage {
 					} catch (ApiException error) {
 						if (error.GetCode() != 702 || attempt >= 3) throw;
 					}
-					await c.RunFetchUploadUrlAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
+					await c.RunFetchUploadUrlAsync(c.resumableUploadId.GetText(), true, c.partUploadUrl, c.partUploadToken);
 				}
 			}
 

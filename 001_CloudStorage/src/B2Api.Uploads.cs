@@ -8,15 +8,15 @@ namespace CloudStorage
     internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, ICloudClient
     {
         //---------------------------------------------------------------
-        private async Task WriteBytesAsync(ByteBuffer2 Options, string fileName)
+        private async Task WriteBytesAsync(ByteBuffer2 Options, string contentSha1)
         {
             // Stage 3 makes an auth-token error clear the resumable name and hash and raise 702.
             authStage = 3;
-            SetUploadAuthorization(resumableFileName.GetText());
+            SetUploadAuthorization(partUploadToken.GetText());
             AddRequestHeaderInt("X-Bz-Part-Number", resumablePartNumber);
-            AddRequestHeader("X-Bz-Content-Sha1", fileName);
+            AddRequestHeader("X-Bz-Content-Sha1", contentSha1);
             await UploadPartAsync(
-                resumableUploadHash.GetText(),
+                partUploadUrl.GetText(),
                 2,
                 Options.GetBytes(),
                 Options.GetLength(),
@@ -106,8 +106,8 @@ namespace CloudStorage
                     errorCode = 701;
                     break;
                 case 3:
-                    resumableFileName.Clear();
-                    resumableUploadHash.Clear();
+                    partUploadToken.Clear();
+                    partUploadUrl.Clear();
                     errorCode = 702;
                     break;
                 case 2:

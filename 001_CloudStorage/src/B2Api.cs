@@ -28,9 +28,9 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private ObjectList2 headers2 = new ObjectList2();
 	private TextBuffer2 remoteFileId = new TextBuffer2();
 	private TextBuffer2 targetPath = new TextBuffer2();
-	private TextBuffer2 resumableFileName = new TextBuffer2();
+	private TextBuffer2 partUploadToken = new TextBuffer2();
 	private TextBuffer2 resumableUploadId = new TextBuffer2();
-	private TextBuffer2 resumableUploadHash = new TextBuffer2();
+	private TextBuffer2 partUploadUrl = new TextBuffer2();
 	private bool listWithMetadata;
 	/// <summary>
 	/// Here and in the next two fields, -1 is the value Reset gives. The setters accept -1 next to
@@ -98,9 +98,9 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		applicationKey.Clear();
 		applicationKeyId.Clear();
 		authorizationToken.Clear();
-		resumableFileName.Clear();
+		partUploadToken.Clear();
 		resumableUploadId.Clear();
-		resumableUploadHash.Clear();
+		partUploadUrl.Clear();
 		files.Clear();
 		clientModifiedTime.Clear();
 		uploadUrl.Clear();
@@ -265,11 +265,11 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 			ExtraBuffer.AppendInt(resumablePartNumber);
 			// Hash and file name are written together or not at all, so the result always has two
 			// or four fields. Those are exactly the two counts SetResumableUploadState accepts.
-			if (resumableUploadHash.Length() > 0 && resumableFileName.Length() > 0) {
+			if (partUploadUrl.Length() > 0 && partUploadToken.Length() > 0) {
 				ExtraBuffer.Append("<#[|]#>");
-				ExtraBuffer.Append(resumableUploadHash.GetText());
+				ExtraBuffer.Append(partUploadUrl.GetText());
 				ExtraBuffer.Append("<#[|]#>");
-				ExtraBuffer.Append(resumableFileName.GetText());
+				ExtraBuffer.Append(partUploadToken.GetText());
 			}
 			return ExtraBuffer.GetText();
 		}
@@ -289,8 +289,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		if (!(resumablePartNumber > 0)) throw new ApiException(202, "Invalid ResumableUploadState value.");
 		// Only a four-field value touches the hash and file name.
 		if (parts.Count() == 4) {
-			resumableUploadHash.Set(parts.Get(2));
-			resumableFileName.Set(parts.Get(3));
+			partUploadUrl.Set(parts.Get(2));
+			partUploadToken.Set(parts.Get(3));
 		}
 	}
 	public long GetSimpleUploadLimit() {

@@ -433,9 +433,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   /// </summary>
   private void AppendSasQuery(TextBuffer2 url)
   {
-    if (base.GetLength(this.GetEtagCondition()) > 0) {
+    if (base.GetLength(this.GetSharedAccessSignature()) > 0) {
       TextBuffer2 signature = new TextBuffer2();
-      signature.Set(this.GetEtagCondition());
+      signature.Set(this.GetSharedAccessSignature());
       int pos = signature.IndexOf('?');
       // A signature that contains '?' is cut at the character after it, so only its query part is
       // appended.

@@ -176,7 +176,7 @@ namespace CloudStorage {
       public int State;
       public AsyncTaskMethodBuilder Builder;
       public string blobName;
-      public string id;
+      public string blockId;
       public TextBuffer2 blockList;
       public ByteBuffer2 source;
       public BlobContainerClient owner;
@@ -195,9 +195,9 @@ namespace CloudStorage {
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
-              blockList.Z(id, owner.GetLength(id));
+              blockList.Z(blockId, owner.GetLength(blockId));
             } else {
-              blockList.Set(id);
+              blockList.Set(blockId);
             }
             owner.AddHeader("blockid", blockList.GetText());
             // The lease header is added only when a lease id is held.
@@ -216,7 +216,7 @@ namespace CloudStorage {
           if (state < 2) {
             TakeResult();
             committing = owner.clr;
-            if (committing && Suspend(owner.f(id, 1), 2)) return;
+            if (committing && Suspend(owner.f(blockId, 1), 2)) return;
           }
           if (committing) {
             TakeResult();

@@ -121,7 +121,7 @@ namespace CloudStorage {
       BlockListCommitMachine machine = new BlockListCommitMachine();
       machine.owner = this;
       machine.blobName = blobName;
-      machine.id = blockId;
+      machine.blockId = blockId;
       machine.blockList = blockList;
       machine.source = source;
       machine.Builder = AsyncTaskMethodBuilder.Create();

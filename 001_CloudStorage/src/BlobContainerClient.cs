@@ -246,7 +246,7 @@ namespace CloudStorage {
     public void SetSasToken(string value) {
       RangeHeader.Set(value);
     }
-    public string GetEtagCondition() {
+    public string GetSharedAccessSignature() {
       return sharedAccessSignature.GetText();
     }
     public long GetSimpleUploadLimit() {

@@ -2205,7 +2205,7 @@ namespace CloudStorage {
 			try {
 				message.Format ("Server Error [%s]: ", new object[] {
 					errorCode});
-				message.Append (GetReasonPhrase (GetStatusText ()));
+				message.Append (GetReasonPhrase (GetStatusCodeText ()));
 			} catch (Exception) {
 			}
 

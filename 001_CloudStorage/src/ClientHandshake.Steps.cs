@@ -178,7 +178,7 @@ namespace CloudStorage
             if (!cipher.IsAead())
             {
                 summary = summary + " Hash: " + cipher.GetMacHash();
-                summary = summary + " Hash Strength: " + StringUtil2.ToHexBytes(cipher.GetMacLength(), 4);
+                summary = summary + " Hash Strength: " + StringUtil2.ToHexPadded(cipher.GetMacLength(), 4);
             }
             string keyExchangeName = "";
             if (bvp)

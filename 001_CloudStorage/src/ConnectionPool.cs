@@ -30,7 +30,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True while a Kerberos token is held for the session (the user and referer survive a reset).</summary>
-		public bool HasToken() { return token.Length > 0 && autoRefresh; }
+		public bool HasAutoRefreshToken() { return token.Length > 0 && autoRefresh; }
 		/// <summary>Drops the token.</summary>
 		public void ClearToken() { token = new byte[0]; }
 		public void Dispose() { ClearToken(); u(true); }

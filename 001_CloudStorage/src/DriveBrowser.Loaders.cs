@@ -10,10 +10,10 @@ namespace CloudStorage {
 internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder, ICloudClient
   {
     /// <summary>
-    /// Builds the request for one page of the listing named by chunkSize: 0 is changes since the
+    /// Builds the request for one page of the listing named by listingKind: 0 is changes since the
     /// last sync, 1 is a folder's children, 2 is a search, 3 is items shared with the user.
     /// </summary>
-    private async Task PagedDeltaSyncMachine(int chunkSize, string searchText)
+    private async Task PagedDeltaSyncMachine(int listingKind, string searchText)
     {
       TextBuffer2 buffer;
       bool flagA;
@@ -26,7 +26,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       buffer = new TextBuffer2();
       flagA = true;
-      indexA = chunkSize;
+      indexA = listingKind;
       switch(indexA)
       {
         case 0:
@@ -109,7 +109,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       // When accumulateResults is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
-      if(((accumulateResults && (lastListingKind == chunkSize)) && flagA))
+      if(((accumulateResults && (lastListingKind == listingKind)) && flagA))
       {}
       else
       { ds(); }
@@ -117,7 +117,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       await jz();
 
 
-      indexB = chunkSize;
+      indexB = listingKind;
       switch(indexB)
       {
         case 0:
@@ -148,7 +148,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       // Records the listing kind so that the next call can tell whether it continues the same
       // listing.
-      lastListingKind = chunkSize;
+      lastListingKind = listingKind;
     }
 
     private async Task ItemListLoader()

@@ -1326,7 +1326,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendRequestBody(resumeUrl.GetText(), 5, fragment.ToArray(), fragment.Length(), true);
     transferOffset = total;
     TextBuffer status = new TextBuffer();
-    status.Set(GetStatusText());
+    status.Set(GetStatusCodeText());
     if (status.Contains("202")) ParseUploadStatus();
   }
 

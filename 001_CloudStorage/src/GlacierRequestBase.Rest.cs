@@ -64,7 +64,7 @@ namespace CloudStorage {
 		public string GetRequestContentType() { return GetContentType(); }
 		public int GetResponseMode() { return responseMode; }
 		/// <summary>The status code of the last response, as text.</summary>
-		public string GetStatusText() { return GetStatusCode().ToString(); }
+		public string GetStatusCodeText() { return GetStatusCode().ToString(); }
 		public int CompareLeading(string a, string b, int count) { return CompareStart(a, b, count); }
 		/// <summary>The Range value of a download: the client's range, else from StartByte on.</summary>
 		public void FormatRangeHeader(TextBuffer range) { range.SetText("bytes=" + (byteRange.GetLength() > 0 ? byteRange.GetText() : transferOffset + "-")); }

@@ -69,7 +69,7 @@ namespace CloudStorage {
 		private bool foq { get { return allowCompression; } set { allowCompression = value; } }
 		private bool ChunkedTransfer { get { return isChunked; } set { isChunked = value; } }
 		private bool fot { get { return encodeHostName; } set { encodeHostName = value; } }
-		private bool TrackProgress { get { return trackProgress; } set { trackProgress = value; } }
+		private bool AlwaysFireTransferEvents { get { return trackProgress; } set { trackProgress = value; } }
 		private bool fpc { get { return isSending; } set { isSending = value; } }
 		private bool fpd { get { return isChunkedEncoding; } set { isChunkedEncoding = value; } }
 		private string RedirectLocation { get { return redirectLocation; } set { redirectLocation = value; } }

@@ -563,7 +563,7 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.HasToken().ToString();
+					 return this.frl.HasAutoRefreshToken().ToString();
 				}
 				this.frl.SetAutoRefresh(v.GetBool());
 				return "";
@@ -672,9 +672,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.TrackProgress.ToString();
+					 return this.AlwaysFireTransferEvents.ToString();
 				}
-				this.TrackProgress = v.GetBool();
+				this.AlwaysFireTransferEvents = v.GetBool();
 				return "";
 			}
 			else if (v.Matches("UsePlatformDeflate"))

@@ -301,9 +301,9 @@ namespace CloudStorage
 			this.ProxySettings.SetUser("");
 			this.ProxySettings.SetPassword("");
 			this.ProxySettings.authorizationValue = "";
-			// authPassword and authUser survive only when connectionPool2 exists, its HasToken() holds
+			// authPassword and authUser survive only when connectionPool2 exists, its HasAutoRefreshToken() holds
 			// and reuseSession is set.
-			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
+			if (!(this.connectionPool2 != null && this.connectionPool2.HasAutoRefreshToken()) || !this.reuseSession)
 				this.authPassword = (this.authUser = "");
 			this.authorization = "";
 			this.cookieJar.Clear();
@@ -1050,7 +1050,7 @@ namespace CloudStorage
 				// decoded.
 				if (value < 32 && value != 13 && value != 10)
 				{
-					builder.Append("0x" + StringUtil2.ToHexBytes(value, 1));
+					builder.Append("0x" + StringUtil2.ToHexPadded(value, 1));
 				}
 				else
 				{

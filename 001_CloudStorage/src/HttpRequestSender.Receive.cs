@@ -29,7 +29,7 @@ namespace CloudStorage
         fpr = ((StatusCode == 401) || (StatusCode == 407)) && !fov;
         if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
         {
-          if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
+          if (BodyFraming == 1 && BodyBytesLeft == 0 && AlwaysFireTransferEvents) { FireStartTransfer(1); }
           foj = 3;
         }
         if (RedirectLocation.Length == 0)
@@ -200,7 +200,7 @@ namespace CloudStorage
             // body phase.
             if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((Index == 204 || Index == 304)) || Index == 101)
             {
-              if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
+              if (BodyFraming == 1 && BodyBytesLeft == 0 && AlwaysFireTransferEvents) { FireStartTransfer(1); }
               foj = 3;
               await v(true, 0);
             }

@@ -79,7 +79,7 @@ namespace CloudStorage
 					WriteVerbose("Upload Size: " + uploadSize, "Info");
 					transferCounters[0].total = uploadSize;
 					ggu = 0L;
-					if (RedirectLocation.Length == 0 || TrackProgress) FireStartTransfer(0);
+					if (RedirectLocation.Length == 0 || AlwaysFireTransferEvents) FireStartTransfer(0);
 					if (postData.Length > 0)
 					{
 						WriteVerbose("Preparing PostData", "Info");
@@ -108,7 +108,7 @@ namespace CloudStorage
 						}
 					}
 				}
-				else { if (TrackProgress) FireStartTransfer(0); }
+				else { if (AlwaysFireTransferEvents) FireStartTransfer(0); }
 
 				WriteVerbose("Request Sent", "Info");
 				await AcceptDataAsync(true);
@@ -139,7 +139,7 @@ namespace CloudStorage
 			{
 				// Runs even if cleanup throws, so a started transfer always gets its end event
 				// under the same condition that started it.
-				if ((uploading && RedirectLocation.Length == 0) || TrackProgress) FireEndTransfer(0);
+				if ((uploading && RedirectLocation.Length == 0) || AlwaysFireTransferEvents) FireEndTransfer(0);
 			}
 		}
 

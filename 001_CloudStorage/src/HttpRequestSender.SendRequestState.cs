@@ -121,8 +121,8 @@ internal partial class HttpRequestSender : FormUploader
                     Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
                     Owner.transferCounters [0].total = BytesSent;
                     Owner.ggu = 0;
-                    // Transfer events fire only when RedirectLocation is empty, unless TrackProgress forces them.
-                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
+                    // Transfer events fire only when RedirectLocation is empty, unless AlwaysFireTransferEvents forces them.
+                    if (Owner.RedirectLocation.Length == 0 || Owner.AlwaysFireTransferEvents)
                     {
                         Owner.FireStartTransfer(0);
                     }
@@ -169,14 +169,14 @@ internal partial class HttpRequestSender : FormUploader
                         Owner.WriteVerbose("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
-                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
+                    if (Owner.RedirectLocation.Length == 0 || Owner.AlwaysFireTransferEvents)
                     {
                         Owner.FireEndTransfer(0);
                     }
                 }
                 else
                 {
-                    if (Owner.TrackProgress)
+                    if (Owner.AlwaysFireTransferEvents)
                     {
                         Owner.FireStartTransfer(0);
                         Owner.FireEndTransfer(0);
@@ -346,7 +346,7 @@ internal partial class HttpRequestSender : FormUploader
                     owner.WriteVerbose("Upload Size: "  + uploadSize, "Info");
                     owner.transferCounters [0].total = uploadSize;
                     owner.ggu = 0;
-                    if (owner.RedirectLocation.Length == 0 || owner.TrackProgress)
+                    if (owner.RedirectLocation.Length == 0 || owner.AlwaysFireTransferEvents)
                     {
                         owner.FireStartTransfer(0);
                     }
@@ -379,7 +379,7 @@ internal partial class HttpRequestSender : FormUploader
                 }
                 else
                 {
-                    if (owner.TrackProgress) owner.FireStartTransfer(0);
+                    if (owner.AlwaysFireTransferEvents) owner.FireStartTransfer(0);
                 }
 
                 owner.WriteVerbose("Request Sent", "Info");
@@ -404,7 +404,7 @@ internal partial class HttpRequestSender : FormUploader
             {
                 // The end event runs in a finally block so it still fires when dataInBuffer or the cleanup
                 // after it throws.
-                if ((uploadPending && owner.RedirectLocation.Length == 0) || owner.TrackProgress) owner.FireEndTransfer(0);
+                if ((uploadPending && owner.RedirectLocation.Length == 0) || owner.AlwaysFireTransferEvents) owner.FireEndTransfer(0);
             }
         }
 

@@ -110,7 +110,7 @@ namespace CloudStorage {
 		public static byte[] FromHex(string hex) { return TextFormat.FromHex(hex); }
 		public static string HexOf(int value) { return value.ToString("x"); }
 		/// <summary>value in hex, 2*bytes digits wide.</summary>
-		public static string ToHexBytes(int value, int bytes) { return value.ToString("x" + (bytes * 2)); }
+		public static string ToHexPadded(int value, int bytes) { return value.ToString("x" + (bytes * 2)); }
 		/// <summary>value in hex, digits wide (upper case when upper).</summary>
 		/// <summary>value in hex, at least byteCount bytes (two digits each) long.</summary>
 		public static string FormatHex(long value, int byteCount, bool upper) { return value.ToString((upper ? "X" : "x") + byteCount * 2); }
