@@ -201,7 +201,6 @@ namespace CloudStorage {
   internal static class ShareFileRequests {
     /// <summary>Appends a number as text.</summary>
     public static void l(this ByteBuffer2 buffer, long number) { buffer.Append(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
-    public static byte[] Encode(this TextDecoder charset, string text) { return charset.Encode(text); }
     public static Task BeginObjectAsync(this JsonTextWriter writer) {
       writer.StartObject(null);
       return Task.FromResult(0);
