@@ -2017,7 +2017,7 @@ errorhandle:
             smtp = New System.Net.Mail.SmtpClient
             smtp.UseDefaultCredentials = False
 
-            smtp.Credentials = New System.Net.NetworkCredential("<SENDGRID_USER>", "<SENDGRID_PASSWORD>")
+            smtp.Credentials = New System.Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
 
             smtp.Port = 587
             smtp.Host = "smtp.sendgrid.com"

@@ -264,7 +264,7 @@ Partial Public Class clsWorkerThread
             msg.Attachments.Add(att)
             ' Port 587 with EnableSsl uses STARTTLS on a plain connection.
             smtp.Port = 587
-            smtp.Credentials = New System.Net.NetworkCredential("YOUR_GMAIL_ADDRESS", "YOUR_GMAIL_PASSWORD")
+            smtp.Credentials = New System.Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             smtp.EnableSsl = True
             smtp.Send(msg)
             NotifyStatus("mail Send")
@@ -327,7 +327,7 @@ Partial Public Class clsWorkerThread
             SmtpClient = New System.Net.Mail.SmtpClient()
 
             SmtpClient.UseDefaultCredentials = False
-            SmtpClient.Credentials = New System.Net.NetworkCredential("apikey", "YOUR_SENDGRID_API_KEY")
+            SmtpClient.Credentials = New System.Net.NetworkCredential("apikey", IRSession.MailPWD)
 
             SmtpClient.Port = 587 ' sendgrid uses 587.
             SmtpClient.Host = "smtp.sendgrid.com"

@@ -243,7 +243,7 @@ Public Class frmEmail
             ' Port 587 with EnableSsl makes SmtpClient use STARTTLS on a plain connection.
             SmtpServer.Port = 587
 
-            SmtpServer.Credentials = New Net.NetworkCredential("sender@mail.example", "xxxxx")
+            SmtpServer.Credentials = New Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             SmtpServer.EnableSsl = True
             SmtpServer.Send(e)
             MessageBox.Show("mail Send")

@@ -428,7 +428,7 @@ Partial Public Class clsWorkerThread
 
             'define port
             smtp.Port = 587
-            smtp.Credentials = New Net.NetworkCredential("YOUR_GMAIL_USER", "YOUR_GMAIL_PASSWORD")
+            smtp.Credentials = New Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             smtp.EnableSsl = True
             smtp.Send(mail)
             NotifyStatus("mail Send")
@@ -505,7 +505,7 @@ Partial Public Class clsWorkerThread
             Using smtp As New SmtpClient()
             smtp.UseDefaultCredentials = False
             'access key is the smtp api key
-            smtp.Credentials = New Net.NetworkCredential("apikey", "YOUR_SENDGRID_API_KEY")
+            smtp.Credentials = New Net.NetworkCredential("apikey", IRSession.MailPWD)
             smtp.Port = 587
 
             smtp.Host = "smtp.sendgrid.com"

@@ -1934,7 +1934,7 @@ ErrHandler:
 
             smtp = New SmtpClient
             smtp.UseDefaultCredentials = False
-            smtp.Credentials = New System.Net.NetworkCredential("SMTP_USER_PLACEHOLDER", "SMTP_PASSWORD_PLACEHOLDER")
+            smtp.Credentials = New System.Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             smtp.Port = 587
             smtp.Host = "smtp.sendgrid.com"
             smtp.EnableSsl = False

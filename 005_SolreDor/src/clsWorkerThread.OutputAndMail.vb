@@ -311,7 +311,7 @@ Partial Public Class clsWorkerThread
             message.Attachments.Add(attachment)
 
             SmtpMail.Port = 587
-            SmtpMail.Credentials = New System.Net.NetworkCredential("account@sender.example", "<SMTP_PASSWORD>")
+            SmtpMail.Credentials = New System.Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             SmtpMail.EnableSsl = True
             SmtpMail.Send(message)
             NotifyStatus("mail Send")
@@ -394,7 +394,7 @@ Partial Public Class clsWorkerThread
             smtp.UseDefaultCredentials = False
 
 
-            Dim SmtpNetCred As New System.Net.NetworkCredential("apikey", "<SENDGRID_API_KEY>")
+            Dim SmtpNetCred As New System.Net.NetworkCredential("apikey", IRSession.MailPWD)
 
             smtp.Credentials = SmtpNetCred
 

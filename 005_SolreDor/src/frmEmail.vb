@@ -205,7 +205,7 @@ Public Class frmEmail
             mail.Attachments.Add(attachment)
 
             SmtpServer.Port = 587
-            SmtpServer.Credentials = New System.Net.NetworkCredential("composer.mailer@mail.example", "xxxxx")
+            SmtpServer.Credentials = New System.Net.NetworkCredential(IRSession.MailUser, IRSession.MailPWD)
             SmtpServer.EnableSsl = True
 
             SmtpServer.Send(mail)
