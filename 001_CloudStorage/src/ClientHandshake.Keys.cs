@@ -330,7 +330,7 @@ namespace CloudStorage {
                 pskModes.WriteUInt8(1);
                 this.WriteExtension(extensions, 45, pskModes.ToArray(), 1);
             }
-            if (IsIpAddress(ServerName)) {
+            if (!StringUtil2.IsNullOrEmpty(ServerName) && !IsIpAddress(ServerName)) {
                 byte[] hostBytes = StringUtil2.GetBytes(ServerName);
                 extensions.WriteUInt16(0);
                 // Extension length is name + 1 (name type) + 2 (name length) + 2 (list length), so

@@ -156,9 +156,9 @@ namespace CloudStorage {
 			} else {
 				try {
 					System.Net.IPAddress.Parse(host);
-					return false;
-				} catch {
 					return true;
+				} catch {
+					return false;
 				}
 			}
 		}

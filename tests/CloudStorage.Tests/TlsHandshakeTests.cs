@@ -10,7 +10,8 @@ using CloudStorage;
 using Xunit;
 
 namespace CloudStorage.Tests {
-  // The managed TLS client (ClientHandshake) against a local openssl s_server (TLS 1.2, self-signed certificate).
+  // The managed TLS client (ClientHandshake) against a local openssl s_server (TLS 1.2, self-signed certificate), and
+  // the engine fed bytes directly.
   public class TlsHandshakeTests {
     // The record layer the client writes to and delivers to: a socket and the data read back.
     sealed class SocketSink : IDataSink {
@@ -31,6 +32,24 @@ namespace CloudStorage.Tests {
       public void ym(bool value) { }
       public string Text() { lock (Received) return Encoding.ASCII.GetString(Received.ToArray()); }
       public TcpClient Connection;
+    }
+
+    // A record layer with no socket: keeps what the engine writes and the status lines it reports.
+    sealed class CaptureSink : IDataSink, ICloudClient {
+      public readonly MemoryStream Written = new MemoryStream();
+      public readonly System.Collections.Generic.List<string> Status = new System.Collections.Generic.List<string>();
+      public Task<int> DeliverDataAsync(byte[] buffer, int offset, int count) { return Task.FromResult(count); }
+      public Task WriteSSLRecord(byte[] data, int offset, int length, int recordType, int plainLength) { Written.Write(data, offset, length); return Task.FromResult(true); }
+      public Task d(byte[] data, int offset, int length, int recordType, int plainLength) { return WriteSSLRecord(data, offset, length, recordType, plainLength); }
+      public void FireDataSent(byte[] data) { }
+      public Task GP() { return Task.FromResult(true); }
+      public void OnHandshakeCompleted() { }
+      public void ReportError(ApiException error) { }
+      public void yf(ApiException error) { }
+      public void SetEndOfStream(bool value) { }
+      public void ym(bool value) { }
+      public void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
+      public void FireSSLStatus(string message) { Status.Add(message); }
     }
 
     static async Task<SocketSink> Connect(int port, string trusted) {
@@ -117,6 +136,26 @@ namespace CloudStorage.Tests {
         server.WaitForExit(5000);
         Directory.Delete(dir, true);
       }
+    }
+
+    static async Task<string> ClientHelloHex(string host) {
+      var sink = new CaptureSink();
+      var client = new ClientHandshake(true, 30);
+      client.SetServerName(host);
+      await client.AttachListenerAsync(sink);
+      return BitConverter.ToString(sink.Written.ToArray());
+    }
+
+    // IsIpAddress tells IP literals from host names, and the hello names the server only when it is a host name.
+    [Fact]
+    public async Task ServerNameExtensionOnlyForHostNames() {
+      Assert.True(ClientHandshake.IsIpAddress("127.0.0.1"));
+      Assert.True(ClientHandshake.IsIpAddress("::1"));
+      Assert.False(ClientHandshake.IsIpAddress("localhost"));
+      // Extension 0, length 14, list length 12, a host-name entry of 9 bytes, then the name.
+      string serverName = BitConverter.ToString(new byte[] { 0, 0, 0, 14, 0, 12, 0, 0, 9 }) + "-" + BitConverter.ToString(Encoding.ASCII.GetBytes("localhost"));
+      Assert.Contains(serverName, await ClientHelloHex("localhost"));
+      Assert.DoesNotContain(BitConverter.ToString(Encoding.ASCII.GetBytes("127.0.0.1")), await ClientHelloHex("127.0.0.1"));
     }
   }
 }
