@@ -51,9 +51,9 @@ namespace CloudStorage
         buffer.Write(bul);
       buffer.Write(payload);
       buffer.Rewind();
-      // The loop needs more than the 4-byte header before it reads a length. A buffer holding
-      // exactly a header with an empty body is carried over instead.
-      while (buffer.GetRemaining() > 4)
+      // The loop needs the 4-byte header before it reads a length. A buffer holding exactly a
+      // header is a message with an empty body and is handled like any other.
+      while (buffer.GetRemaining() >= 4)
       {
         // Each handshake message starts with a 1-byte type and a 3-byte big-endian body length, so
         // a complete message spans messageLength + 4 bytes.

@@ -157,5 +157,15 @@ namespace CloudStorage.Tests {
       Assert.Contains(serverName, await ClientHelloHex("localhost"));
       Assert.DoesNotContain(BitConverter.ToString(Encoding.ASCII.GetBytes("127.0.0.1")), await ClientHelloHex("127.0.0.1"));
     }
+
+    // Handshake data that ends in a message with an empty body (a hello request, four bytes) handles that message too.
+    [Fact]
+    public async Task HandshakeDataEndingInEmptyMessage() {
+      var sink = new CaptureSink();
+      var client = new ClientHandshake(true, 30);
+      client.SetCallbacks(sink);
+      await client.ProcessHandshakeData(new byte[] { 0, 0, 0, 0, 0, 0, 0, 0 });
+      Assert.Equal(2, sink.Status.FindAll(m => m.StartsWith("HelloRequest message received")).Count);
+    }
   }
 }
