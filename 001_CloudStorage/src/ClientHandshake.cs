@@ -695,7 +695,7 @@ namespace CloudStorage
 			}
 			// The low 15 bits give the body length, so a header of 0x8080 means 128 bytes of body
 			// and 130 bytes in total.
-			int ssl2Length = buffer.GetUInt16At(0) & 32767;
+			int ssl2Length = buffer.GetUInt16At(offset) & 32767;
 			if (available < ssl2Length + 2) {
 				SaveRemainder(buffer, offset);
 				return null;

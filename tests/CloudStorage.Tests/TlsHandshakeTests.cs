@@ -167,5 +167,23 @@ namespace CloudStorage.Tests {
       await client.ProcessHandshakeData(new byte[] { 0, 0, 0, 0, 0, 0, 0, 0 });
       Assert.Equal(2, sink.Status.FindAll(m => m.StartsWith("HelloRequest message received")).Count);
     }
+
+    // A server reads an SSL 2.0-framed hello that follows another record in the same read by the hello's own header.
+    [Fact]
+    public async Task Ssl2HelloAfterAnotherRecord() {
+      var sink = new CaptureSink();
+      var server = new ClientHandshake(false, 30);
+      server.SetCallbacks(sink);
+      await server.AttachListenerAsync(sink);
+      var data = new MemoryStream();
+      // A warning alert record, then a 28-byte hello: version 3.1, one 3-byte cipher, no session id, a 16-byte challenge.
+      data.Write(new byte[] { 21, 3, 1, 0, 2, 1, 90 }, 0, 7);
+      data.Write(new byte[] { 0x80, 28, 1, 3, 1, 0, 3, 0, 0, 0, 16, 0, 0, 0x2f }, 0, 14);
+      data.Write(new byte[16], 0, 16);
+      byte[] bytes = data.ToArray();
+      var error = await Assert.ThrowsAsync<ApiException>(() => server.SendDataAsync(bytes, 0, bytes.Length));
+      Assert.Contains("ClientHello (SSL2) message received", sink.Status);
+      Assert.Equal("Could not agree on a cipher suite", error.Message);
+    }
   }
 }
