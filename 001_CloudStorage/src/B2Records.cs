@@ -45,9 +45,8 @@ namespace CloudStorage {
 		private string md5 = "", sha1 = "";
 		private long size, uploadTime;
 		private int partNumber;
-		/// <summary>The size (ParsePartList also passes the upload time through it first).</summary>
 		public void g(long v) { size = v; } public long W() { return size; }
-		public long p() { return uploadTime; }
+		public void p(long v) { uploadTime = v; } public long p() { return uploadTime; }
 		public void v(string v) { md5 = v; } public string U() { return md5; }
 		public void H(int v) { partNumber = v; } public int b() { return partNumber; }
 		public void S(string v) { sha1 = v; } public string x() { return sha1; }

@@ -1674,7 +1674,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       B2PartInfo part = new B2PartInfo();
       if (this.PathExistsWithSuffix(partPath.GetText(), "/uploadTimestamp")) 
       {
-        part.g(ReadLong());
+        part.p(ReadLong());
       }
       if (this.PathExistsWithSuffix(partPath.GetText(), "/contentMd5") && !IsNull()) 
       {
