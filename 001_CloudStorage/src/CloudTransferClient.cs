@@ -526,13 +526,12 @@ namespace CloudStorage {
       CheckIfBusy();
       mLastAction = action;
 
-      // SetupState creates the provider if needed and pushes every local setting into it, so
-      // changes made since the last call take effect for this action. If it throws for an
-      // unsupported provider, the finally block below is not reached, because that try starts
-      // after this call.
-      SetupState();
-
       try {
+        // SetupState creates the provider if needed and pushes every local setting into it, so
+        // changes made since the last call take effect for this action. If it throws, the finally
+        // block below still clears mLastAction.
+        SetupState();
+
         // Dispatch is by numeric action code, not by the public method's name. mLastAction stays
         // set while the provider runs, which is how OnDirList tells a listing apart from other
         // activity.

@@ -44,4 +44,16 @@ namespace CloudStorage.Tests {
       }
     }
   }
+
+  // A failure while the provider is set up for an action ends that action only.
+  public class CloudTransferSetupTests {
+    [Fact]
+    public void FailedProviderSetupLeavesTheClientIdle() {
+      var client = new CloudTransferClient(null, null);
+      client.setServiceProvider(6);
+      client.setTransferOptions(null);
+      Assert.ThrowsAny<Exception>(() => client.ListDirectory());
+      Assert.True(client.isIdle());
+    }
+  }
 }
