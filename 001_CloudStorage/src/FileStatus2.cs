@@ -78,7 +78,14 @@ namespace CloudStorage {
 		#endregion
 		#region ICloneable
 		public object Clone() {
-			return MemberwiseClone();
+			FileStatus2 copy = (FileStatus2) MemberwiseClone();
+			copy.group = new TextBuffer(group.GetText());
+			copy.pathSuffix = new TextBuffer(pathSuffix.GetText());
+			copy.owner = new TextBuffer(owner.GetText());
+			copy.path = new TextBuffer(path.GetText());
+			copy.permission = new TextBuffer(permission.GetText());
+			copy.symlink = new TextBuffer(symlink.GetText());
+			return copy;
 		}
 		#endregion
 		public void CopyFrom(FileStatus2 source) {
