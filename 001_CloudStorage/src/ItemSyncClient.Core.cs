@@ -457,7 +457,7 @@ AddHeaderIfValue("type", userListType.GetText());
   // The message field is sent only while notification is on, even if a message has been set.
   if (notifyOnPermission) {
     body.Append(",\r\n\"Message\":\"");
-    body.Append(permissionMessage.GetText());
+    body.Append(EscapeJson(permissionMessage.GetText()));
     body.Append("\"");
   }
   body.Append("}");

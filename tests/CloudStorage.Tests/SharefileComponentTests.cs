@@ -50,5 +50,40 @@ namespace CloudStorage.Tests {
         Directory.Delete(data, true);
       }
     }
+
+    // A permission's notification message with quotes and a line break reaches the server as one JSON string.
+    [Fact]
+    public async System.Threading.Tasks.Task PermissionMessageIsSentAsOneJsonString() {
+      var free = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+      free.Start();
+      string url = "http://127.0.0.1:" + ((IPEndPoint)free.LocalEndpoint).Port + "/";
+      free.Stop();
+      var http = new HttpListener();
+      http.Prefixes.Add(url);
+      http.Start();
+      var body = System.Threading.Tasks.Task.Run(() => {
+        HttpListenerContext context = http.GetContext();
+        string text = new StreamReader(context.Request.InputStream).ReadToEnd();
+        byte[] answer = Encoding.UTF8.GetBytes("{}");
+        context.Response.ContentType = "application/json";
+        context.Response.OutputStream.Write(answer, 0, answer.Length);
+        context.Response.Close();
+        return text;
+      });
+      try {
+        Environment.SetEnvironmentVariable("CloudStorageShareFileURL", url + "sf/v3");
+        var client = new ItemSyncClient(null, null);
+        await client.ResolveParameterAsync(new CommandRequest("CreatePermissionNotify=true"));
+        await client.ResolveParameterAsync(new CommandRequest("CreatePermissionNotifyMessage=Please sign \"batch 7\"\r\nby Friday"));
+        await client.RunCommandAsync(21);
+        var json = new XmlReader();
+        await json.ParseAsync(await body);
+        json.SelectXPath("/json/Message");
+        Assert.Equal("Please sign \"batch 7\"\r\nby Friday", json.GetXText());
+      } finally {
+        Environment.SetEnvironmentVariable("CloudStorageShareFileURL", null);
+        http.Close();
+      }
+    }
   }
 }
