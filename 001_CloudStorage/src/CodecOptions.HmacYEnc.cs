@@ -215,7 +215,7 @@ namespace CloudStorage
 
                 if (value == -1)
                 {
-                    trailer = StringUtil2.RawText(buffer, 0, length);
+                    if (length != 0) trailer = StringUtil2.RawText(buffer, 0, length);
                     break;
                 }
 

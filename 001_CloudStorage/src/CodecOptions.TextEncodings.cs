@@ -1005,7 +1005,7 @@ namespace CloudStorage {
                     throw new ApiException(ex);
                 }
                 if (value == -1) {
-                    trailer = StringUtil2.RawText(line, 0, length);
+                    if (length != 0) trailer = StringUtil2.RawText(line, 0, length);
                     break;
                 }
                 if (value != 13 && value != 10) {

@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using System.Threading.Tasks;
 using System.Text;
 using Xunit;
@@ -47,6 +48,21 @@ namespace CloudStorage.Tests {
         codec.SetInputBytes(Encoding.ASCII.GetBytes("MZXW6YTBOI"));
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal("foobar", Encoding.ASCII.GetString(codec.GetOutputBytes()));
+      }
+    }
+
+    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
+    [Fact]
+    public async Task YEncTrailerEndingInALineBreakDecodes() {
+      string text = Text(false);
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(5);
+        codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
+        codec.RunMode(2);
+        codec.SetInputBytes(codec.GetInputBytes().Concat(new byte[] { 13, 10 }).ToArray());
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
       }
     }
 
