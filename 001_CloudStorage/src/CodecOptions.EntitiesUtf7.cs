@@ -32,11 +32,11 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 if (current == ';')
                 {
                     string name = entity.GetText();
-                    // Numeric references are parsed as decimal only, from the text after '#'. A
-                    // hex form such as "#x41" or a non-numeric body makes int.Parse throw.
+                    // Numeric references are parsed as hex after "#x" or "#X", else as decimal
+                    // after '#'. A non-numeric body makes the parse throw.
                     if (name.StartsWith("#", StringComparison.Ordinal))
                     {
-                        int code = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                        int code = name.StartsWith("#x", StringComparison.OrdinalIgnoreCase) ? StringUtil2.ParseHexInt(StringUtil2.SubstringFrom(name, 2)) : int.Parse(StringUtil2.SubstringFrom(name, 1));
                         result.Append(CodePointText(code));
                     } else if (StringUtil2.EqualsIgnoreCase(name, "lt"))
                     {

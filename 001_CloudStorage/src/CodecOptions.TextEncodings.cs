@@ -58,7 +58,7 @@ namespace CloudStorage {
                         // decode
                         if (name.StartsWith("#", System.StringComparison.Ordinal)) {
                             // decode number
-                            int codePoint = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                            int codePoint = name.StartsWith("#x", System.StringComparison.OrdinalIgnoreCase) ? StringUtil2.ParseHexInt(StringUtil2.SubstringFrom(name, 2)) : int.Parse(StringUtil2.SubstringFrom(name, 1));
                             decoded.Append(CodePointToString(codePoint));
                         } else if (StringUtil2.EqualsIgnoreCase(name, "lt")) {
                             decoded.Append('<');

@@ -66,6 +66,18 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
+    [Fact]
+    public async Task HexNumericReferencesDecode() {
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(9);
+        codec.SetInputBytes(Encoding.ASCII.GetBytes("caf&#xe9; &#X41;&#66;C"));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal("caf\u00e9 ABC", Encoding.UTF8.GetString(codec.GetOutputBytes()));
+      }
+    }
+
     // A source that gives at most two bytes a read, as a network stream may.
     sealed class ShortReads : ByteArraySource {
       public ShortReads(byte[] data) : base(data) { }
