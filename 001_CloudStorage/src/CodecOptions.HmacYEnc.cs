@@ -31,7 +31,7 @@ namespace CloudStorage
                 {
                     algorithm = "HMACRIPEMD160";
                 }
-                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2)
+                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length >= 2)
                 {
                     lengthIndex = 2;
 

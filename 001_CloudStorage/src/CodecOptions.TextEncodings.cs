@@ -652,7 +652,7 @@ namespace CloudStorage {
                     algorithm = "HMACMD5";
                 } else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0])) {
                     algorithm = "HMACRIPEMD160";
-                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2) {
+                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length >= 2) {
                     lengthIndex = 2;
                     if (StringUtil2.EqualsIgnoreCase("224", parts[1])) {
                         algorithm = "HMACSHA224";

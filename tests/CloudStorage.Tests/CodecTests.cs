@@ -78,6 +78,22 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // HMAC (10) of a SHA-2 hash with a truncation length, "SHA-256-128": the first 128 bits of HMAC-SHA256.
+    [Fact]
+    public async Task TruncatedSha2HmacGivesItsLeadingBytes() {
+      byte[] data = Encoding.ASCII.GetBytes("page 1 of batch 7");
+      byte[] full = new System.Security.Cryptography.HMACSHA256(Encoding.ASCII.GetBytes("key")).ComputeHash(data);
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(10);
+        codec.SetHashName("SHA-256-128");
+        codec.SetKeyHex("key");
+        codec.SetDecodedOutput(data);
+        if (async) await codec.RunModeAsync(2); else codec.RunMode(2);
+        Assert.Equal(full.Take(16), codec.GetInputBytes());
+      }
+    }
+
     // A source that gives at most two bytes a read, as a network stream may.
     sealed class ShortReads : ByteArraySource {
       public ShortReads(byte[] data) : base(data) { }
