@@ -71,10 +71,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
             }
         }
 
-        // An entity left open at end of text is restored without its leading '&'. For example,
-        // "a&b" yields "ab".
-        if (entity.GetLength() > 0)
-            result.Append(entity.GetText());
+        // An entity left open at end of text is written as it stands, with its leading '&'. For
+        // example, "a&b" yields "a&b".
+        if (inEntity)
+            result.Append("&" + entity.GetText());
         this.c.Write(this.awn.Encode(result.GetText()));
     }
 

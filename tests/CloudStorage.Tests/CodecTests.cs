@@ -78,6 +78,18 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // HTML entities (9): an '&' that opens no entity before the text ends stays in the output.
+    [Fact]
+    public async Task AnAmpersandLeftOpenAtTheEndIsKept() {
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(9);
+        codec.SetInputBytes(Encoding.ASCII.GetBytes("Tom & Jerry"));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal("Tom & Jerry", Encoding.UTF8.GetString(codec.GetOutputBytes()));
+      }
+    }
+
     // HMAC (10) of a SHA-2 hash with a truncation length, "SHA-256-128": the first 128 bits of HMAC-SHA256.
     [Fact]
     public async Task TruncatedSha2HmacGivesItsLeadingBytes() {
