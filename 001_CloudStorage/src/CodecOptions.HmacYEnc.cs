@@ -31,7 +31,7 @@ namespace CloudStorage
                 {
                     algorithm = "HMACRIPEMD160";
                 }
-                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2)
+                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length >= 2)
                 {
                     lengthIndex = 2;
 
@@ -215,7 +215,7 @@ namespace CloudStorage
 
                 if (value == -1)
                 {
-                    trailer = StringUtil2.RawText(buffer, 0, length);
+                    if (length != 0) trailer = StringUtil2.RawText(buffer, 0, length);
                     break;
                 }
 
