@@ -269,12 +269,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetItemName()
   {
-      return RangeHeader.GetText();
+      return itemNameValue.GetText();
   }
   
   public void SetItemName(string value)
   {
-      RangeHeader.Set(value);
+      itemNameValue.Set(value);
   }
   
   public string GetRemoteId()

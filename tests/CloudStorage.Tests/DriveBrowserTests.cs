@@ -4,6 +4,7 @@ using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
+using System.Threading;
 using System.Threading.Tasks;
 using Xunit;
 
@@ -55,6 +56,64 @@ namespace CloudStorage.Tests {
         Assert.Equal("hello", Encoding.UTF8.GetString(browser.GetChunkData()));
       } finally {
         listener.Stop();
+      }
+    }
+
+    // A loopback Graph (and Drive) stand-in for the cases below: a content path answers Content, a DELETE answers
+    // 204, anything else the file item a.txt; each request head is kept.
+    internal sealed class GraphServer : IDisposable {
+      readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+      public readonly BlockingCollection<string> Requests = new BlockingCollection<string>();
+      public string Content = "hello";
+      public string Url { get { return "http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port; } }
+
+      public GraphServer() {
+        listener.Start();
+        // Threads of its own, not the pool's: a kept-alive connection holds its thread until the client closes it.
+        new Thread(() => { try { while (true) { TcpClient client = listener.AcceptTcpClient(); new Thread(() => Serve(client)) { IsBackground = true }.Start(); } } catch (SocketException) { } catch (ObjectDisposedException) { } }) { IsBackground = true }.Start();
+      }
+
+      void Serve(TcpClient client) {
+        using (client) {
+          Stream stream = client.GetStream();
+          while (true) {
+            var head = new StringBuilder();
+            while (!head.ToString().EndsWith("\r\n\r\n")) {
+              int b = stream.ReadByte();
+              if (b < 0) return;
+              head.Append((char)b);
+            }
+            Requests.Add(head.ToString());
+            string answer = head.ToString().StartsWith("DELETE ") ? "HTTP/1.1 204 No Content\r\n\r\n"
+              : head.ToString().Contains(":/content") ? "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nContent-Length: " + Content.Length + "\r\n\r\n" + Content
+              : "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 68\r\n\r\n{\"id\":\"X1\",\"name\":\"a.txt\",\"size\":5,\"file\":{\"mimeType\":\"text/plain\"}}";
+            byte[] bytes = Encoding.UTF8.GetBytes(answer);
+            stream.Write(bytes, 0, bytes.Length);
+          }
+        }
+      }
+
+      public void Dispose() { listener.Stop(); }
+    }
+
+    // An item name set before a download is no byte range: the existing local file is kept (Overwrite off).
+    [Fact]
+    public async Task ItemNameLeavesTheLocalFileOfADownloadAlone() {
+      string file = Path.GetTempFileName();
+      File.WriteAllText(file, "mine");
+      using (var server = new GraphServer { Content = "" }) {
+        try {
+          var browser = new DriveBrowser(null, null);
+          browser.SetBaseUrl(server.Url);
+          browser.SetAuthorizationValue("Bearer T0KEN");
+          browser.SetItemName("b.txt");
+          browser.SetLocalFile(file);
+          var error = await Assert.ThrowsAsync<ApiException>(() => browser.DownloadFileAsync("a.txt"));
+          Assert.Equal(608, error.GetCode());
+          Assert.Equal("mine", File.ReadAllText(file));
+        } finally {
+          File.Delete(file);
+        }
       }
     }
   }
