@@ -311,7 +311,7 @@ namespace CloudStorage
 
 		public void SetUserAgent(string value)
 		{
-			parentPath.Set(value);
+			userAgent.Set(value);
 		}
 
 		public int GetMaxSharedDriveResults()
