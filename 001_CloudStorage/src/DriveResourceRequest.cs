@@ -818,6 +818,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer headers = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
     TextBuffer range = new TextBuffer();
+    savedHeaders.Set(GetOtherHeaders());
     try {
       BuildSelectedItemUrl("content", "", url);
       SetDownloadMode(true);
@@ -825,7 +826,6 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       // explicit range is set.
       if (transferOffset > 0L || base.byteRange.Length() > 0) {
         headers.Set(GetOtherHeaders());
-        savedHeaders.Set(GetOtherHeaders());
         if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
           headers.Append("\r\n");
         }

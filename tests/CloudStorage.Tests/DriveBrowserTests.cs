@@ -116,5 +116,22 @@ namespace CloudStorage.Tests {
         }
       }
     }
+
+    // The sync OneDrive client: a download without a range keeps the caller's own headers for later requests.
+    [Fact]
+    public void DownloadKeepsTheCustomHeaders() {
+      using (var server = new GraphServer()) {
+        var drive = new DriveResourceRequest(null, null);
+        drive.SetEndpoint(server.Url);
+        drive.SetAccessToken("T0KEN");
+        drive.SetResponseMode(0); // the REST base reads the JSON replies under mode 0 only
+        drive.SetOtherHeaders("X-Mine: 1");
+        drive.SetRemotePath("a.txt");
+        drive.DownloadContent();
+        Assert.Contains("X-Mine: 1", server.Requests.Take());
+        Assert.StartsWith("GET /v1.0/me/drive/root:/a.txt:/content HTTP/1.1", server.Requests.Take());
+        Assert.Equal("X-Mine: 1", drive.GetOtherHeaders());
+      }
+    }
   }
 }
