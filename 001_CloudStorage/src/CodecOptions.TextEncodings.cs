@@ -58,7 +58,7 @@ namespace CloudStorage {
                         // decode
                         if (name.StartsWith("#", System.StringComparison.Ordinal)) {
                             // decode number
-                            int codePoint = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                            int codePoint = name.StartsWith("#x", System.StringComparison.OrdinalIgnoreCase) ? StringUtil2.ParseHexInt(StringUtil2.SubstringFrom(name, 2)) : int.Parse(StringUtil2.SubstringFrom(name, 1));
                             decoded.Append(CodePointToString(codePoint));
                         } else if (StringUtil2.EqualsIgnoreCase(name, "lt")) {
                             decoded.Append('<');
@@ -652,7 +652,7 @@ namespace CloudStorage {
                     algorithm = "HMACMD5";
                 } else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0])) {
                     algorithm = "HMACRIPEMD160";
-                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2) {
+                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length >= 2) {
                     lengthIndex = 2;
                     if (StringUtil2.EqualsIgnoreCase("224", parts[1])) {
                         algorithm = "HMACSHA224";
@@ -1005,7 +1005,7 @@ namespace CloudStorage {
                     throw new ApiException(ex);
                 }
                 if (value == -1) {
-                    trailer = StringUtil2.RawText(line, 0, length);
+                    if (length != 0) trailer = StringUtil2.RawText(line, 0, length);
                     break;
                 }
                 if (value != 13 && value != 10) {

@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using System.Threading.Tasks;
 using System.Text;
 using Xunit;
@@ -47,6 +48,61 @@ namespace CloudStorage.Tests {
         codec.SetInputBytes(Encoding.ASCII.GetBytes("MZXW6YTBOI"));
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal("foobar", Encoding.ASCII.GetString(codec.GetOutputBytes()));
+      }
+    }
+
+    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
+    [Fact]
+    public async Task YEncTrailerEndingInALineBreakDecodes() {
+      string text = Text(false);
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(5);
+        codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
+        codec.RunMode(2);
+        codec.SetInputBytes(codec.GetInputBytes().Concat(new byte[] { 13, 10 }).ToArray());
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
+      }
+    }
+
+    // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
+    [Fact]
+    public async Task HexNumericReferencesDecode() {
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(9);
+        codec.SetInputBytes(Encoding.ASCII.GetBytes("caf&#xe9; &#X41;&#66;C"));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal("caf\u00e9 ABC", Encoding.UTF8.GetString(codec.GetOutputBytes()));
+      }
+    }
+
+    // HTML entities (9): an '&' that opens no entity before the text ends stays in the output.
+    [Fact]
+    public async Task AnAmpersandLeftOpenAtTheEndIsKept() {
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(9);
+        codec.SetInputBytes(Encoding.ASCII.GetBytes("Tom & Jerry"));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal("Tom & Jerry", Encoding.UTF8.GetString(codec.GetOutputBytes()));
+      }
+    }
+
+    // HMAC (10) of a SHA-2 hash with a truncation length, "SHA-256-128": the first 128 bits of HMAC-SHA256.
+    [Fact]
+    public async Task TruncatedSha2HmacGivesItsLeadingBytes() {
+      byte[] data = Encoding.ASCII.GetBytes("page 1 of batch 7");
+      byte[] full = new System.Security.Cryptography.HMACSHA256(Encoding.ASCII.GetBytes("key")).ComputeHash(data);
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(10);
+        codec.SetHashName("SHA-256-128");
+        codec.SetKeyHex("key");
+        codec.SetDecodedOutput(data);
+        if (async) await codec.RunModeAsync(2); else codec.RunMode(2);
+        Assert.Equal(full.Take(16), codec.GetInputBytes());
       }
     }
 
