@@ -78,13 +78,8 @@ namespace CloudStorage {
 		#endregion
 		#region ICloneable
 		public object Clone() {
-			FileStatus2 copy = (FileStatus2) MemberwiseClone();
-			copy.group = new TextBuffer(group.GetText());
-			copy.pathSuffix = new TextBuffer(pathSuffix.GetText());
-			copy.owner = new TextBuffer(owner.GetText());
-			copy.path = new TextBuffer(path.GetText());
-			copy.permission = new TextBuffer(permission.GetText());
-			copy.symlink = new TextBuffer(symlink.GetText());
+			FileStatus2 copy = new FileStatus2();
+			copy.CopyFrom(this);
 			return copy;
 		}
 		#endregion
