@@ -889,12 +889,15 @@ namespace CloudStorage {
 				return false;
 			}
 
-			// A failed handshake is reported to the listeners and the connection is aborted.
+			// A failed handshake is reported to the listeners and the connection is aborted. Its
+			// buffered handshake bytes are dropped and the receive loop stops.
 			if (ret < 0) {
 				string str = string.Format("Error during handshake: {0}", NSSystem.FormatMessage(ret));
 				handshaking = false;
 				FinishHandshake(new ApiException(276, str));
 				AbortConnection();
+				bufferedBytes = decryptedBytes;
+				return false;
 			}
 
 			// The consumed handshake bytes are discarded by resetting the fill level to the

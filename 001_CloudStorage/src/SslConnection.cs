@@ -562,14 +562,16 @@ namespace CloudStorage {
             if (_Retcode == SEC_E_INCOMPLETE_MESSAGE) {
                 return false;
             }
-            // A hard failure ends the handshake and closes the connection. Processing below still
-            // runs with the negative code, so neither success branch is taken.
+            // A hard failure ends the handshake and closes the connection. The buffered handshake
+            // bytes are dropped and the receive loop stops.
             if (_Retcode < 0) {
                 string s = String.Format("Error during handshake: {0}",
                     NSSystem.FormatMessage(_Retcode));
                 handshaking = false;
                 CompleteHandshake(new ServiceException(276, s));
                 CloseConnection();
+                total_received = uExtraOfs;
+                return false;
             }
             // Keeps only the decrypted prefix and any unused bytes that SaveExtra reports from the
             // input buffer. This drops the handshake bytes that were consumed.
