@@ -76,9 +76,6 @@ Partial Public Class frmMain
             strSearchList = ""	' String for the search field names
             strSearchValues = ""	' String for the search values
             FieldCount = 1
-            arrHiddenFieldName.Clear()
-            arrHiddenFieldType.Clear()
-            arrHiddenFieldValue.Clear()
             For Each childControl In PanelIndexFile.Controls
                 strControlText = "" '      stores text of txtbox
                 strControlTag = "" '      stores the tag property of the control

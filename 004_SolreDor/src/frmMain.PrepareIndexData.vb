@@ -85,10 +85,6 @@ Partial Public Class frmMain
             strOtherData = ""
             FieldCount = 1
 
-            arrHiddenFieldName.Clear()
-            arrHiddenFieldType.Clear()
-            arrHiddenFieldValue.Clear()
-
             Dim strInstr As String = ""
 
             For Each ctl In PanelIndexFile.Controls

@@ -105,9 +105,6 @@ Partial Public Class frmMain
             ' ComboControlIsItemValueField. It must advance for every named control, filled or
             ' not, or the types shift onto the wrong fields.
             FieldCount = 1
-            arrHiddenFieldName.Clear()
-            arrHiddenFieldType.Clear()
-            arrHiddenFieldValue.Clear()
 
             Dim OutDestFile As String
             For Each ctrl In PanelIndexFile.Controls
