@@ -274,7 +274,7 @@ L0:
         Return ""
     End Function
 
-    Public Sub GetTextbyColumn(ByVal InString As String, ByVal inColumns As String, ByVal outString As String)
+    Public Sub GetTextbyColumn(ByVal InString As String, ByVal inColumns As String, ByRef outString As String)
         On Error GoTo L0
 
 
@@ -318,7 +318,7 @@ L0:
         outString = ""
 
     End Sub
-    Public Sub GetTextbyField(ByVal InString As String, ByVal inColumns As String, ByVal outString As String)
+    Public Sub GetTextbyField(ByVal InString As String, ByVal inColumns As String, ByRef outString As String)
         On Error GoTo L0
 
         Dim i_posInter, i_posInter2 As Integer

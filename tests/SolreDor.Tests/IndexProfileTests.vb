@@ -202,6 +202,14 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>The columns given as [(4-7)] take characters 4 to 7 of the text back to the caller.</summary>
+    <Fact>
+    Public Sub TextByColumnGivesTheColumnsText()
+        Dim text As String = "unset"
+        GetTextbyColumn("INV20260114", "[(4-7)]", text)
+        Assert.Equal("2026", text)
+    End Sub
+
     ''' <summary>A dropdown whose source has a blank value before its default still shows the default, and the fields after it.</summary>
     <Fact>
     Public Sub ADropdownShowsItsDefaultPastABlankSourceValue()
