@@ -629,7 +629,7 @@ Module ModuleStartUp
             strval = GetINISetting(inProfile, "Redaction", "AuditInspections")
             If Boolean.TryParse(strval, strBool) Then IRSession.AuditInfractions = CType(strval, Boolean) Else IRSession.AuditInfractions = False
             strval = GetINISetting(inProfile, "Redaction", "AuditDetails")
-            If Boolean.TryParse(strval, strBool) Then IRSession.AuditInfractions = CType(strval, Boolean) Else IRSession.AuditInfractions = False
+            If Boolean.TryParse(strval, strBool) Then IRSession.AuditDetails = CType(strval, Boolean) Else IRSession.AuditDetails = False
 
             ' Indexing and Audits values are copied without checks, so a missing key becomes "".
             IndexProps.IndexProfileName = GetINISetting(inProfile, "Indexing", "IndexProfileName")
