@@ -97,6 +97,7 @@ Partial Public Class frmMain
                             ' The clone can be released once saved, because the file now holds its
                             ' pixels.
                             _gdPictureImaging.ReleaseGdPictureImage(ClonedPictureImage)
+                            _gdPictureImaging.ReleaseGdPictureImage(selectdPage)
                             IRServices.OCRThickenCharacters = False
                             IRServices.OCRSmooth = False
                             IRServices.OCRRemUnderlines = False
@@ -167,6 +168,7 @@ Partial Public Class frmMain
                                 Dim ClonedPictureImage2 As Integer = _gdPictureImaging.CreateClonedGdPictureImageArea(selectdPage, CInt(Left2), CInt(Top2), CInt(Width2), CInt(Height2))
                                 _gdPictureImaging.SaveAsTIFF(ClonedPictureImage2, filePath, TiffCompression.TiffCompressionCCITT4)
                                 _gdPictureImaging.ReleaseGdPictureImage(ClonedPictureImage2)
+                                _gdPictureImaging.ReleaseGdPictureImage(selectdPage)
                                 IRServices.OCRThickenCharacters = False
                                 IRServices.OCRRemUnderlines = False
                                 IRServices.OCRRemoveGridLines = True
