@@ -830,14 +830,15 @@ Module ModDB
 
     ''' <summary>
     ''' Adds the indexed document to the profile's table: the prepared fields plus FilePath and
-    ''' UniqueID. PrepareIndexData doubles the values' quotes for SQL text; as parameters they are single again.
+    ''' UniqueID. PrepareIndexData doubles the values' quotes for SQL text; as parameters they are single again,
+    ''' and its SQL time functions for a [date/time] default become the time.
     ''' </summary>
     Public Function IndexToDB(ByVal FieldNames() As String, ByVal FieldValues() As String, ByVal FieldCount As Integer, ByVal FileName As String, ByVal UniqueID As String) As Boolean
         Dim cols As New List(Of String) From {"FilePath", "UniqueID"}
         Dim vals As New List(Of Object) From {FileName, UniqueID}
-        For i As Integer = 0 To Math.Min(FieldCount, FieldNames.Length) - 1
+        For i As Integer = 0 To Math.Min(FieldCount, FieldNames.Length - 1)
             If FieldNames(i) <> "" AndAlso Not cols.Contains(FieldNames(i), StringComparer.OrdinalIgnoreCase) Then
-                cols.Add(FieldNames(i)) : vals.Add(Replace(FieldValues(i), "''", "'"))
+                cols.Add(FieldNames(i)) : vals.Add(IndexParam(FieldValues(i)))
             End If
         Next
         Dim marks As New List(Of String)
@@ -847,14 +848,19 @@ Module ModDB
         Return ExecSql(IndexConn, IndexType, "INSERT INTO " & IndexTable() & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", marks) & ")", vals.ToArray) > 0
     End Function
 
+    Private Function IndexParam(ByVal Value As String) As Object
+        If Value = "Now()" OrElse Value = "GETDATE()" Then Return Now
+        Return Replace(Value, "''", "'")
+    End Function
+
     ''' <summary>
     ''' Writes new index values to an indexed document (by ID); the values come from PrepareIndexData, as for IndexToDB.
     ''' </summary>
     Public Function UpdateDocProperties(ByVal FieldNames() As String, ByVal FieldValues() As String, ByVal FieldCount As Integer, ByVal IDs As String, ByVal DocID As String) As Boolean
         Dim sets As New List(Of String)
         Dim vals As New List(Of Object)
-        For i As Integer = 0 To Math.Min(FieldCount, FieldNames.Length) - 1
-            If FieldNames(i) <> "" Then sets.Add(FieldNames(i) & "=@p" & vals.Count.ToString) : vals.Add(Replace(FieldValues(i), "''", "'"))
+        For i As Integer = 0 To Math.Min(FieldCount, FieldNames.Length - 1)
+            If FieldNames(i) <> "" Then sets.Add(FieldNames(i) & "=@p" & vals.Count.ToString) : vals.Add(IndexParam(FieldValues(i)))
         Next
         If sets.Count = 0 Then Return False
         vals.Add(CInt(DocID))

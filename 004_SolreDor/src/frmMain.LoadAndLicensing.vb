@@ -568,7 +568,7 @@ Partial Public Class frmMain
                 rbOCRAccurate.Checked = True
             End If
             chkAuditInfractions.Checked = IRSession.AuditInfractions
-            chkAuditDetails.Checked = IRSession.AuditInfractions
+            chkAuditDetails.Checked = IRSession.AuditDetails
             ' An unrecognised audit database type leaves all three radio buttons unchanged. The
             ' index type below behaves the same way.
             If IRSession.AuditDBType.ToLower() = "access" Then
