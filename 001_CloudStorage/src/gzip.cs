@@ -1220,7 +1220,7 @@ namespace CloudStorage
             }
             promisedStreamId = reader.ReadInt32();
             headerBlock = reader.ReadBytes(length - 4);
-            headers = HeadersFrame.DecodeHeaders(headerBlock, 0, headerBlock.Length - padLength, context);
+            headers = HeadersFrame.DecodeHeaders(headerBlock, 0, headerBlock.Length, context);
         }
     }
 
