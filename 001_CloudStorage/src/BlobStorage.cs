@@ -569,7 +569,7 @@ namespace CloudStorage {
 					useHttps = oldUseHttps;
 				}
 				if (this.snapshot.Length () > 0) {
-					url.Append ("?snapshot=" );
+					url.Append (url.IndexOf ('?') == - 1 ? "?snapshot=" : "&snapshot=" );
 					url.AppendUrlEncoded (this.snapshot.GetText ());
 				}
 

@@ -88,5 +88,40 @@ namespace CloudStorage.Tests {
       Assert.Contains("<Name>Batch 7/page1.txt</Name>", Send(azurite.Key, "GET", "/scans", "restype=container&comp=list", null));
       Assert.Equal("page 1 of batch 7", Send(azurite.Key, "GET", blob.GetText(), "", null));
     }
+
+    // The sync family's BlobStorage copying a snapshot with a shared access signature: its request goes through a
+    // loopback HTTP proxy of the test's own, which records it and answers that the copy is pending.
+    [Fact]
+    public void CopyOfASnapshotWithASignatureNamesTheSourceWithOneQuery() {
+      var proxy = new TcpListener(IPAddress.Loopback, 0);
+      proxy.Start();
+      var request = System.Threading.Tasks.Task.Run(() => {
+        using (TcpClient client = proxy.AcceptTcpClient()) {
+          var reader = new StreamReader(client.GetStream(), Encoding.ASCII);
+          var head = new StringBuilder();
+          for (string line = reader.ReadLine(); !string.IsNullOrEmpty(line); line = reader.ReadLine()) head.Append(line).Append("\n");
+          byte[] answer = Encoding.ASCII.GetBytes("HTTP/1.1 202 Accepted\r\nx-ms-copy-id: copy7\r\nx-ms-copy-status: pending\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
+          client.GetStream().Write(answer, 0, answer.Length);
+          return head.ToString();
+        }
+      });
+      try {
+        var blob = new BlobStorage(null, null);
+        blob.setProxy(new ProxySettings { Server = "127.0.0.1", Port = ((IPEndPoint)proxy.LocalEndpoint).Port });
+        blob.SetAccount(AzuriteBlob.Account);
+        blob.SetAccessKey(azurite.Key);
+        blob.SetUseHttps(false);
+        blob.SetContainer("scans");
+        blob.SetSnapshot("2024-05-01T10:00:00.0000000Z");
+        blob.Config("SharedAccessSignature=?sv=2019-12-12&sr=b&sp=r&sig=abc");
+        Assert.Equal("copy7", blob.StartCopyBlob("page1.txt", "page1-copy.txt", ""));
+        string source = "";
+        foreach (string line in request.Result.Split('\n'))
+          if (line.StartsWith("x-ms-copy-source:", StringComparison.OrdinalIgnoreCase)) source = line.Substring(17).Trim();
+        Assert.Equal("https://" + AzuriteBlob.Account + ".blob.core.windows.net/scans/page1.txt?sv=2019-12-12&sr=b&sp=r&sig=abc&snapshot=2024-05-01T10%3A00%3A00.0000000Z", source);
+      } finally {
+        proxy.Stop();
+      }
+    }
   }
 }
