@@ -334,6 +334,10 @@ namespace CloudStorage {
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			encodedCert = ByteArrayHelper.CopyOf(data);
+			if (certStore == null)
+			{
+				this.CreateStore();
+			}
 			this.entry = certStore.FindEntry(subject, data);
 			loaded = true;
 		}
@@ -345,6 +349,10 @@ namespace CloudStorage {
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			encodedCert = ByteArrayHelper.Copy(data, offset, length);
+			if (certStore == null)
+			{
+				this.CreateStore();
+			}
 			this.entry = certStore.FindEntry(subject, encodedCert);
 			loaded = true;
 		}

@@ -67,5 +67,20 @@ namespace CloudStorage.Tests {
         Directory.Delete(dir, true);
       }
     }
+
+    // An empty certificate given its encoded bytes: the store is made for it, as SetPassword makes it.
+    [Fact]
+    public void EmptyCertificateTakesEncodedBytes() {
+      string dir = Path.Combine(Path.GetTempPath(), "c42cert-" + Guid.NewGuid().ToString("N"));
+      try {
+        MakeCertificate(dir, "scan.example.test", null);
+        OpenSsl(dir, "x509 -in cert.pem -outform DER -out cert.der");
+        var cert = new Certificate2();
+        cert.SetKeyBytes(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
+        Assert.Equal("CN=scan.example.test, O=Solre Test, C=US", cert.GetSubjectName());
+      } finally {
+        Directory.Delete(dir, true);
+      }
+    }
   }
 }
