@@ -761,7 +761,7 @@ namespace CloudStorage {
 		// Any entry kind other than "File" is treated as a directory (1).
 		type = CompareNames("File", q()) == 0 ? 0 : 1;
 		path.Set(directory);
-		path.Append('/');
+		if (!path.EndsWith("/")) path.Append('/');
 		U("/EnumerationResults/Entries", i, "/Name");
 		path.Append(GetNodeText());
 		FileEntry entry = new FileEntry();
