@@ -1326,7 +1326,7 @@ namespace CloudStorage
 			case 5:
 				body.Append("{\r\n");
 				body.Append("\"SNSTopic\":\"");
-				body.Append(notificationConfig.r());
+				body.Append(ItemSyncClient.EscapeJson(notificationConfig.r()));
 				body.Append("\",\r\n\"Events\":");
 				body.Append(FormatEvents(notificationConfig.D()));
 				body.Append("\r\n}");
@@ -1344,7 +1344,7 @@ namespace CloudStorage
 					body.Append("\"ArchiveId\":\"");
 					body.Append(archiveId.GetText());
 					body.Append("\",\r\n\"Description\":\"");
-					body.Append(jobDescription.GetText());
+					body.Append(ItemSyncClient.EscapeJson(jobDescription.GetText()));
 					body.Append("\",\r\n");
 					if (retrievalByteRange.Length() > 0)
 					{
@@ -1353,7 +1353,7 @@ namespace CloudStorage
 						body.Append("\",\r\n");
 					}
 					body.Append("\"SNSTopic\":\"");
-					body.Append(snsTopic.GetText());
+					body.Append(ItemSyncClient.EscapeJson(snsTopic.GetText()));
 					body.Append("\"\r\n}");
 				}
 				else if (jobType == 1)
@@ -1361,11 +1361,11 @@ namespace CloudStorage
 					body.Append("{\r\n");
 					body.Append("\"Type\":\"inventory-retrieval\",\r\n");
 					body.Append("\"Description\":\"");
-					body.Append(jobDescription.GetText());
+					body.Append(ItemSyncClient.EscapeJson(jobDescription.GetText()));
 					body.Append("\",\r\n\"Format\":\"");
 					body.Append(GetInventoryFormatValue());
 					body.Append("\",\r\n\"SNSTopic\":\"");
-					body.Append(snsTopic.GetText());
+					body.Append(ItemSyncClient.EscapeJson(snsTopic.GetText()));
 					body.Append("\"\r\n}");
 				}
 				break;
