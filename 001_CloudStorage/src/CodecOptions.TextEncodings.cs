@@ -186,11 +186,18 @@ namespace CloudStorage {
         private void TranscodeFromUtf8() {
             byte[] chunk = new byte[2048];
             int read;
+            // a character split between two chunks is kept by the decoder until its last bytes come
+            System.Text.Decoder decoder = System.Text.Encoding.UTF8.GetDecoder();
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.DefaultEncoding(), chunk, 0, read);
+                char[] chars = new char[decoder.GetCharCount(chunk, 0, read, false)];
+                decoder.GetChars(chunk, 0, read, chars, 0, false);
+                byte[] converted = StringUtil2.DefaultEncoding().GetBytes(chars);
                 OutputStream.Write(converted, 0, converted.Length);
             }
+            char[] rest = new char[decoder.GetCharCount(chunk, 0, 0, true)];
+            decoder.GetChars(chunk, 0, 0, rest, 0, true);
+            OutputStream.Write(StringUtil2.DefaultEncoding().GetBytes(rest));
         }
 
         /// <summary>
@@ -199,11 +206,18 @@ namespace CloudStorage {
         private void TranscodeToUtf8() {
             byte[] chunk = new byte[2048];
             int read;
+            // a character split between two chunks is kept by the decoder until its last bytes come
+            System.Text.Decoder decoder = StringUtil2.DefaultEncoding().GetDecoder();
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(StringUtil2.DefaultEncoding(), System.Text.Encoding.UTF8, chunk, 0, read);
+                char[] chars = new char[decoder.GetCharCount(chunk, 0, read, false)];
+                decoder.GetChars(chunk, 0, read, chars, 0, false);
+                byte[] converted = System.Text.Encoding.UTF8.GetBytes(chars);
                 OutputStream.Write(converted, 0, converted.Length);
             }
+            char[] rest = new char[decoder.GetCharCount(chunk, 0, 0, true)];
+            decoder.GetChars(chunk, 0, 0, rest, 0, true);
+            OutputStream.Write(System.Text.Encoding.UTF8.GetBytes(rest));
         }
 
         /// <summary>

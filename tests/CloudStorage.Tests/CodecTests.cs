@@ -51,6 +51,23 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // Code-page transcoding (11) of text whose two-byte character falls across the 2048-byte chunk
+    // boundary: the character comes through whole, both ways.
+    [Fact]
+    public async Task TranscodingKeepsACharacterSplitBetweenChunks() {
+      string text = new string('x', 2047) + "\u00e9t\u00e9";
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(11);
+        codec.SetInputBytes(Encoding.UTF8.GetBytes(text));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal(Encoding.Default.GetBytes(text), codec.GetOutputBytes());
+        codec.SetDecodedOutput(Encoding.Default.GetBytes(text));
+        if (async) await codec.RunModeAsync(2); else codec.RunMode(2);
+        Assert.Equal(text, Encoding.UTF8.GetString(codec.GetInputBytes()));
+      }
+    }
+
     // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
     [Fact]
     public async Task YEncTrailerEndingInALineBreakDecodes() {
