@@ -133,6 +133,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
           break;
         case 1:
+        case 3:
           flagD = await TrySelectAsync("/json/@odata.nextLink");
 
           SetChildrenNextLink((flagD ? this.GetResponseText() : ""));

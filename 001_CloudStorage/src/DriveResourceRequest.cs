@@ -1000,6 +1000,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetNextLink(base.PathExists("/json/@odata.deltaLink") ? base.NodeText() : "");
       break;
       case 1:
+      case 3:
       SetParentId(base.PathExists("/json/@odata.nextLink") ? base.NodeText() : "");
       break;
       case 2:

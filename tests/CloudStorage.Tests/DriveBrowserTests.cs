@@ -29,11 +29,12 @@ namespace CloudStorage.Tests {
     }
 
     // A loopback Graph (and Drive) stand-in for these cases: a content path answers Content, a DELETE answers
-    // 204, anything else the file item a.txt; each request head is kept.
+    // 204, anything else Json (the file item a.txt unless a case sets it); each request head is kept.
     internal sealed class GraphServer : IDisposable {
       readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
       public readonly BlockingCollection<string> Requests = new BlockingCollection<string>();
       public string Content = "hello";
+      public string Json = "{\"id\":\"X1\",\"name\":\"a.txt\",\"size\":5,\"file\":{\"mimeType\":\"text/plain\"}}";
       public string Url { get { return "http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port; } }
 
       public GraphServer() {
@@ -55,7 +56,7 @@ namespace CloudStorage.Tests {
             Requests.Add(head.ToString());
             string answer = head.ToString().StartsWith("DELETE ") ? "HTTP/1.1 204 No Content\r\n\r\n"
               : head.ToString().Contains(":/content") ? "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nContent-Length: " + Content.Length + "\r\n\r\n" + Content
-              : "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 68\r\n\r\n{\"id\":\"X1\",\"name\":\"a.txt\",\"size\":5,\"file\":{\"mimeType\":\"text/plain\"}}";
+              : "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: " + Encoding.UTF8.GetByteCount(Json) + "\r\n\r\n" + Json;
             byte[] bytes = Encoding.UTF8.GetBytes(answer);
             stream.Write(bytes, 0, bytes.Length);
           }
@@ -100,6 +101,24 @@ namespace CloudStorage.Tests {
         Assert.Contains("X-Mine: 1", server.Requests.Take());
         Assert.StartsWith("GET /v1.0/me/drive/root:/a.txt:/content HTTP/1.1", server.Requests.Take());
         Assert.Equal("X-Mine: 1", drive.GetOtherHeaders());
+      }
+    }
+
+    // The sync OneDrive client listing the items shared with the user: the next ListItems asks for the page
+    // that the first page's nextLink names.
+    [Fact]
+    public void SharedItemsListingFollowsTheNextPageLink() {
+      using (var server = new GraphServer()) {
+        server.Json = "{\"value\":[{\"remoteItem\":{\"id\":\"R1\",\"name\":\"s.txt\"}}],\"@odata.nextLink\":\"" + server.Url + "/v1.0/me/drive/sharedWithMe?$skiptoken=P2\"}";
+        var drive = new DriveResourceRequest(null, null);
+        drive.SetEndpoint(server.Url);
+        drive.SetAccessToken("T0KEN");
+        drive.SetResponseMode(0); // the REST base reads the JSON replies under mode 0 only
+        drive.Config("ListSharedResources=true");
+        drive.ListItems();
+        Assert.StartsWith("GET /v1.0/me/drive/sharedWithMe HTTP/1.1", server.Requests.Take());
+        drive.ListItems();
+        Assert.StartsWith("GET /v1.0/me/drive/sharedWithMe?$skiptoken=P2 HTTP/1.1", server.Requests.Take());
       }
     }
   }
