@@ -228,9 +228,9 @@ namespace CloudStorage
 				}
 				return;
 			}
-			// Only the first data call of an upload opens the connection and sends headers. Later
-			// calls just queue bytes.
-			if (!this.IsConnected())
+			// Only the first data call of an upload (no queue stream yet) opens the connection, or
+			// reuses a kept-alive one, and sends headers. Later calls just queue bytes.
+			if (!this.IsConnected() || this.uploadStream == null)
 			{
 				string method = this.encoding;
 				this.activeAction = (method.Equals("PUT") ? 5 : 2);

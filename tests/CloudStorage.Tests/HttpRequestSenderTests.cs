@@ -152,5 +152,24 @@ namespace CloudStorage.Tests {
         Assert.Equal(161, error.GetCode());
       }
     }
+
+    // An upload written piece by piece (AppendBodyAsync) on a connection kept alive from a GET: its first
+    // piece sends the PUT on that connection, and the empty call ends it with the server's answer.
+    [Fact]
+    public async Task UploadStartsOnAKeptAliveConnection() {
+      using (var server = new Server()) {
+        var http = new HttpRequestSender(null, null);
+        http.SetKeepAlive(true);
+        await http.GetAsync(server.Url("/plain"));
+        Assert.StartsWith("GET /plain HTTP/1.1", server.Requests.Take());
+        http.SetUrl(server.Url("/echo"));
+        http.SetEncoding("PUT");
+        byte[] data = Encoding.UTF8.GetBytes("hello");
+        await http.AppendBodyAsync(data, 0, data.Length);
+        await http.AppendBodyAsync(null, 0, 0);
+        Assert.StartsWith("PUT /echo HTTP/1.1", server.Requests.Take());
+        Assert.Contains("200 OK", http.GetStatusLine());
+      }
+    }
   }
 }
