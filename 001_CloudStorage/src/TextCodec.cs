@@ -2471,25 +2471,41 @@ namespace CloudStorage
         {
             byte[] buffer = new byte[2048];
             int read;
+            // a character split between two chunks is kept by the decoder until its last bytes come
+            System.Text.Decoder decoder = System.Text.Encoding.UTF8.GetDecoder();
 
             while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
-                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, ByteArrayHelper.DefaultEncoding(), buffer, 0, read);
+                char[] chars = new char[decoder.GetCharCount(buffer, 0, read, false)];
+                decoder.GetChars(buffer, 0, read, chars, 0, false);
+                byte[] converted = ByteArrayHelper.DefaultEncoding().GetBytes(chars);
                 output.Write(converted, 0, converted.Length);
             }
+            char[] rest = new char[decoder.GetCharCount(buffer, 0, 0, true)];
+            decoder.GetChars(buffer, 0, 0, rest, 0, true);
+            byte[] last = ByteArrayHelper.DefaultEncoding().GetBytes(rest);
+            output.Write(last, 0, last.Length);
         }
 
         void EncodeUtf8()
         {
             byte[] buffer = new byte[2048];
             int read;
+            // a character split between two chunks is kept by the decoder until its last bytes come
+            System.Text.Decoder decoder = ByteArrayHelper.DefaultEncoding().GetDecoder();
             while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
-                byte[] converted = System.Text.Encoding.Convert(ByteArrayHelper.DefaultEncoding(), System.Text.Encoding.UTF8, buffer, 0, read);
+                char[] chars = new char[decoder.GetCharCount(buffer, 0, read, false)];
+                decoder.GetChars(buffer, 0, read, chars, 0, false);
+                byte[] converted = System.Text.Encoding.UTF8.GetBytes(chars);
                 output.Write(converted, 0, converted.Length);
             }
+            char[] rest = new char[decoder.GetCharCount(buffer, 0, 0, true)];
+            decoder.GetChars(buffer, 0, 0, rest, 0, true);
+            byte[] last = System.Text.Encoding.UTF8.GetBytes(rest);
+            output.Write(last, 0, last.Length);
         }
 
         void EncodePunycodeStream()

@@ -68,6 +68,20 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // The stream codec's UTF-8 (11) in both directions keeps a character split between its 2048-byte chunks.
+    [Fact]
+    public void StreamCodecKeepsACharacterSplitBetweenChunks() {
+      string text = new string('x', 2047) + "\u00e9t\u00e9";
+      var codec = new TextCodec(null, null);
+      codec.SetCodecMode(11);
+      codec.SetOutputBytes(Encoding.UTF8.GetBytes(text));
+      codec.Start2(1);
+      Assert.Equal(Encoding.Default.GetBytes(text), codec.GetEncodedBytes());
+      codec.SetEncodedBytes(Encoding.Default.GetBytes(text));
+      codec.Start2(2);
+      Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
+    }
+
     // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
     [Fact]
     public async Task YEncTrailerEndingInALineBreakDecodes() {
