@@ -583,7 +583,7 @@ Partial Public Class clsWorkerThread
                                         NotifyStatus("   File Rejected:" & errorstring)
                                     Else
                                         'Save 
-                                        rest = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False)
+                                        rest = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False, newguiid)
                                         If rest = True Then
                                             System.Threading.Thread.Sleep(300)
                                             If MiningProps(_ThreadId).TextMining Then
@@ -595,7 +595,7 @@ Partial Public Class clsWorkerThread
                                     End If
                                 End If
                             ElseIf MiningProps(_ThreadId).TextMining Then
-                                rest = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False)
+                                rest = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False, newguiid)
                                 If rest = True Then
                                     System.Threading.Thread.Sleep(300)
                                     If MiningProps(_ThreadId).TextMining Then
@@ -625,7 +625,7 @@ Partial Public Class clsWorkerThread
             If pagecount > 0 Then
                 newguiid = System.Guid.NewGuid.ToString
                 outfilename = Temp_Path() & newguiid & ".pdf"
-                result = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False)
+                result = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False, newguiid)
                 If result = True Then
                     System.Threading.Thread.Sleep(300)
                     ' Unlike inside the loop, both updates run here when both mining modes are on.

@@ -125,7 +125,7 @@ Partial Public Class clsWorkerThread
 
                         PatchCodeFile = Temp_Path() & "\" & newGUID & ".pdf"
 
-                        If SaveDocSPlits(inDocument, doccount, doccount + DocTypePropsArray(_ThreadId).SplitCount - 1) Then
+                        If SaveDocSPlits(inDocument, doccount, doccount + DocTypePropsArray(_ThreadId).SplitCount - 1, False, newGUID) Then
                             System.Threading.Thread.Sleep(300)
                             If MiningProps(_ThreadId).TextMining = True Then
                                 dbUpdateDocumentOCRMining(newGUID, Regexresults, Confidence, newName, newFolder)
@@ -157,7 +157,7 @@ Partial Public Class clsWorkerThread
 
                 PatchCodeFile = Temp_Path() & "\" & newGUID & ".pdf"
 
-                If SaveDocSPlits(inDocument, doccount, doccount + DocTypePropsArray(_ThreadId).SplitCount - 1) Then
+                If SaveDocSPlits(inDocument, doccount, doccount + DocTypePropsArray(_ThreadId).SplitCount - 1, False, newGUID) Then
                     System.Threading.Thread.Sleep(300)
                     If MiningProps(_ThreadId).TextMining = True Then
                         dbUpdateDocumentOCRMining(newGUID, Regexresults, Confidence, newName, newFolder)
@@ -181,7 +181,7 @@ Partial Public Class clsWorkerThread
     ''' or queues it for QA by confidence. It returns False on a zero page count, a failed release
     ''' or an exception.
     ''' </summary>
-    Function SaveDocSPlits(inThreadDoc As BatchItems, startpage As Integer, endpage As Integer, Optional blnRejectFile As Boolean = False) As Boolean
+    Function SaveDocSPlits(inThreadDoc As BatchItems, startpage As Integer, endpage As Integer, Optional blnRejectFile As Boolean = False, Optional inDocID As String = "") As Boolean
         Dim gPDF As New GdPicturePDF
         Dim pagesPDF As New GdPicturePDF
         Dim Imaging1 As New GdPicturePDF
@@ -437,7 +437,7 @@ Partial Public Class clsWorkerThread
             End If
 
             If pagestoSave > 0 Then
-                Dim newGUID1 As String = Guid.NewGuid.ToString
+                Dim newGUID1 As String = If(inDocID = "", Guid.NewGuid.ToString, inDocID)
                 If IsNothing(barcodes) Then barcodes = ""
                 ' The match is case-insensitive and also catches "nobarcodesonpage1". Either a low
                 ' confidence or no barcodes sends the split to the QA path.

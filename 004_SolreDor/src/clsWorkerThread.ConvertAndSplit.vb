@@ -734,7 +734,7 @@ BailOut:
                                 RejectFile(inDocument, inDocument.infilename, rejectFilename, ErrorName)
                                 ModDB.dbUpdateDocumentStatus(inDocument.GUIID, "QC", ErrorName, 0)
                                 NotifyStatus("   File Rejected:" & ErrorName)
-                            ElseIf ThreadSaveDocSPlitsToDITC(inDocument, newMatchcount, newMatchcount + matchcount - 1, False) = True Then
+                            ElseIf ThreadSaveDocSPlitsToDITC(inDocument, newMatchcount, newMatchcount + matchcount - 1, False, newid) = True Then
                                 Thread.Sleep(300)
                                 If MiningProps(_ThreadId).TextMining Then
                                     ModDB.dbUpdateDocumentOCRMining(newid, pageRegexresults, confResults, FileRenameString, FolderString)
@@ -772,7 +772,7 @@ BailOut:
                 newid = System.Guid.NewGuid().ToString
                 localpath = Temp_Path() & newid & ".pdf"
                 PageErrorSummary = ""
-                If ThreadSaveDocSPlitsToDITC(inDocument, newMatchcount, newMatchcount + matchcount - 1, False) = True Then
+                If ThreadSaveDocSPlitsToDITC(inDocument, newMatchcount, newMatchcount + matchcount - 1, False, newid) = True Then
                     Thread.Sleep(300)
                     ' Unlike in the loop, text and barcode values are both written here when both
                     ' mining types are on.

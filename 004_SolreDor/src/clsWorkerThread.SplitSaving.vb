@@ -99,7 +99,7 @@ Partial Public Class clsWorkerThread
                         Dim outOCR As String = System.Guid.NewGuid.ToString
                         Dim tmpfileName As String
                         tmpfileName = Temp_Path() & "\" & outOCR & ".pdf"
-                        If ThreadSaveDocSPlitsToDITC(inDocument, EndPage, EndPage + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
+                        If ThreadSaveDocSPlitsToDITC(inDocument, EndPage, EndPage + DocTypePropsArray(_ThreadId).SplitCount - 1, False, outOCR) Then
                             System.Threading.Thread.Sleep(300)
                             If MiningProps(_ThreadId).TextMining Then
                                 ModDB.dbUpdateDocumentOCRMining(outOCR, outRegExString, inConfidence, FixedFileName, fldrstr)
@@ -138,7 +138,7 @@ Partial Public Class clsWorkerThread
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ThreadSaveDocSPlitsToDITC(ByVal inThreadDoc As clsWorkerThread.BatchItems, ByVal startpage As Integer, ByVal endpage As Integer,
-        Optional blnRejectFile As Boolean = False) As Boolean
+        Optional blnRejectFile As Boolean = False, Optional inDocID As String = "") As Boolean
         'Parameters: Input Document, start page, end page
         'Returns true if the file is saved, sent to QA or has no pages to store
         Dim gdfile As New GdPicturePDF
@@ -338,7 +338,7 @@ Partial Public Class clsWorkerThread
                 End If
             End If
             If noofones > 0 Then
-                Dim outOCR As String = System.Guid.NewGuid.ToString
+                Dim outOCR As String = If(inDocID = "", System.Guid.NewGuid.ToString, inDocID)
                 ' "nobarcodes" is matched case-insensitively, so it also matches the
                 ' "nobarcodesonpage1" marker tested further down.
                 If blnRejectFile = True Or inBarcodeString.ToLower.Contains("nobarcodes") Then 'Reject this file and move on to the next one

@@ -669,7 +669,7 @@ Partial Public Class clsWorkerThread
                                 RejectFile(inDocument, inDocument.infilename, Errordesc, errorString)
                                 ModDB.dbUpdateDocumentStatus(inDocument.GUIID, "QC", errorString, 0)
                                 NotifyStatus("   File Rejected:" & errorString)
-                            ElseIf SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
+                            ElseIf SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False, strGUID) Then
                                 ' A fixed 300 ms pause follows each save before the database
                                 ' update.
                                 System.Threading.Thread.Sleep(300)
@@ -680,7 +680,7 @@ Partial Public Class clsWorkerThread
                                 End If
                             End If
                         ElseIf MiningProps(_ThreadId).TextMining Then
-                            If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
+                            If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False, strGUID) Then
                                 System.Threading.Thread.Sleep(300)
                                 If MiningProps(_ThreadId).TextMining Then
                                     ModDB.dbUpdateDocumentOCRMining(strGUID, strRegexFields, OCRConfidence, strRenamefield, strFolderfield)
@@ -717,7 +717,7 @@ Partial Public Class clsWorkerThread
 
                 ' Unlike inside the loop, text and barcode mining are tested separately here, so
                 ' both records can be written for the last split.
-                If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
+                If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False, strGUID) Then
                     System.Threading.Thread.Sleep(300)
                     If MiningProps(_ThreadId).TextMining Then
                         strRegexFields = threadPages(startPage).RegexResults

@@ -122,9 +122,9 @@ Partial Public Class clsWorkerThread
                     If pageCount > 0 Then
                         newDocID = System.Guid.NewGuid.ToString()
                         tmpFile = Temp_Path() & "\" & newDocID & ".pdf"
-                        ' The mining rows are keyed by the ID made in this method. SaveDocSplits
-                        ' makes its own document ID internally.
-                        If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
+                        ' The mining rows are keyed by the ID made in this method, which SaveDocSplits
+                        ' stores the split under.
+                        If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False, newDocID) Then
                             Thread.Sleep(300)
                             If MiningProps(_ThreadId).TextMining Then
                                 dbUpdateDocumentOCRMining(newDocID, regexString, confString, FRenameString, FolderString)
@@ -151,7 +151,7 @@ Partial Public Class clsWorkerThread
 
                 newDocID = System.Guid.NewGuid.ToString()
                 tmpFile = Temp_Path() & "\" & newDocID & ".pdf"
-                If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
+                If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False, newDocID) Then
                     Thread.Sleep(300)
                     If MiningProps(_ThreadId).TextMining Then
                         dbUpdateDocumentOCRMining(newDocID, regexString, confString, FRenameString, FolderString)
@@ -178,7 +178,7 @@ Partial Public Class clsWorkerThread
     ''' split then goes either to QA or to ReleaseFile. A rejected split still returns True; False
     ''' means an exception, a release failure or an empty range.
     ''' </summary>
-    Public Function SaveDocSplits(ByVal inThreadDoc As BatchItems, ByVal startpage As Integer, ByVal endpage As Integer, Optional ByVal blnRejectFile As Boolean = False) As Boolean
+    Public Function SaveDocSplits(ByVal inThreadDoc As BatchItems, ByVal startpage As Integer, ByVal endpage As Integer, Optional ByVal blnRejectFile As Boolean = False, Optional ByVal inDocID As String = "") As Boolean
 
         Dim gdoutPDF As New GdPicturePDF
         Dim docPDF As New GdPicturePDF
@@ -471,7 +471,7 @@ Partial Public Class clsWorkerThread
             End If
 
             If pagecnt > 0 Then
-                newDocID = System.Guid.NewGuid.ToString()
+                newDocID = If(inDocID = "", System.Guid.NewGuid.ToString(), inDocID)
 
                 If IsNothing(barcode1) Then barcode1 = ""
                 ' The match is case-insensitive, so any "nobarcodes" marker sends the split to QA

@@ -258,6 +258,25 @@ Public Class WorkerJobTests
         End Try
     End Sub
 
+    ''' <summary>A split of a barcode-mined document is stored with the mined values of its split, folder naming included.</summary>
+    <Fact>
+    Public Sub SplitDocumentIsStoredWithTheValuesMinedForIt()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "SPL20417", "")
+        UseMariaDBAudit()
+        Dim name As String = "Split" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        RunBatch(inFolder, New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "%bar1", .WorkflowName = "", .BarcodeMining = True, .SplitFiles = True}, bars)
+        Dim rows As DataSet = getDataSet("SELECT ProfileName, Status, ExtractedBarcodes, FolderName FROM DocsProcessed", strPrivacyAuditConn, "mySQL")
+        Dim split As DataRow = rows.Tables(0).Rows.Cast(Of DataRow).Single(Function(r) r(0).ToString = name AndAlso r(1).ToString = "Split")
+        Assert.Equal("SPL20417", split("ExtractedBarcodes").ToString)
+        Assert.Equal("%bar1", split("FolderName").ToString)
+    End Sub
+
     <Fact>
     Public Sub LanmeRixZoneOfTwoWordsIsReleasedAtTheConfidenceOfItsWords()
         Dim root As String = NewFolder()
