@@ -199,7 +199,7 @@ Partial Public Class frmMain
             If cmbNavigationFields.Items.Count <= 1 Then
                 cmbNavigationFields.Visible = False
             Else
-                cmbNavigationFields.Visible = False
+                cmbNavigationFields.Visible = True
             End If
         Catch EX As Exception
             popupWarning(EX.Message)

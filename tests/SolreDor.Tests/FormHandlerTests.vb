@@ -210,4 +210,32 @@ Public Class FormHandlerTests
                   End Using
               End Sub)
     End Sub
+
+    ''' <summary>A search profile with two navigation fields shows the choice between them.</summary>
+    <Fact>
+    Public Sub ASearchProfileWithTwoNavigationFieldsOffersTheChoice()
+        Dim index As IndexingDef = IndexProps, resp As String = "", shown As Boolean, count As Integer
+        Dim name As String = "Nav" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password="
+        For Each f As String() In {New String() {"Region", "1"}, New String() {"Branch", "2"}}
+            Assert.True(mIndexFile.InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder) VALUES ('" &
+                                                name & "', '" & f(0) & "', 'Text', Yes, '" & f(0) & "', 'DropDownBox', Yes, " & f(1) & ")", conn, "access", resp), resp)
+            mIndexFile.InsertDocumentsColumn(f(0), conn, "Text")
+        Next
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.RibbonTabSearch.PerformClick()
+                          f.cmbSearchDB2.SelectedItem = name
+                          count = f.cmbNavigationFields.Items.Count
+                          shown = f.cmbNavigationFields.Visible
+                      End Using
+                  End Sub)
+            Assert.Equal(2, count)
+            Assert.True(shown)
+        Finally
+            IndexProps = index
+            mIndexFile.InsertRecord("DELETE * FROM dbindex WHERE IndexName='" & name & "'", conn, "access", "")
+        End Try
+    End Sub
 End Class
