@@ -73,6 +73,8 @@ Partial Public Class frmMain
                     ' changes.
                     If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized Then
                         gdSaveToPDF(ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf", GDcurrentPDF, Me.ThumbPages2, False, 0)
+                        ' A plain Save then writes the project file, not the last imported one.
+                        CurrentDoc.FileName = ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf"
                         DesktopAlert.PlaySound = False
                         DesktopAlert.Show("Auto Save Completed.", ChrW(61445).ToString, eSymbolSet.Awesome, Color.Empty, eDesktopAlertColor.Default,
                                           eAlertPosition.BottomRight, 7, Me._RunningAlertId, AddressOf AlertClicked)
