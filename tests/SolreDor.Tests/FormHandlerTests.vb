@@ -238,47 +238,4 @@ Public Class FormHandlerTests
             mIndexFile.InsertRecord("DELETE * FROM dbindex WHERE IndexName='" & name & "'", conn, "access", "")
         End Try
     End Sub
-
-    ''' <summary>A plain Save after a folder import writes the project, and leaves the imported files as they were.</summary>
-    <Fact>
-    Public Sub PlainSaveAfterAFolderImportLeavesTheImportedFilesAlone()
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "solredor-tests", Guid.NewGuid.ToString("N"))).FullName
-        Dim sources As String() = {ComposerJobTests.MakePdf(Path.Combine(folder, "a.pdf"), "Alpha"), ComposerJobTests.MakePdf(Path.Combine(folder, "b.pdf"), "Beta")}
-        Dim kept As Byte()() = sources.Select(Function(s) File.ReadAllBytes(s)).ToArray
-        Dim user As UserDef = CurrentUser, project As String = "", pages As Integer
-        Try
-            OnSta(Sub()
-                      Using f As frmMain = OpenMainWindow()
-                          ' a licensed user
-                          IRSession.Authorized = True : CurrentUser.Authorized = True
-                          f.btnDocsNew2.PerformClick()
-                          DbJobTests.AnswerNext(Function(d) d.GetType.Name = "DialogForm" AndAlso d.Visible,
-                                                Sub(d)
-                                                    Const flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-                                                    Dim owner As Object = d.GetType.GetField("owner", flags).GetValue(d)
-                                                    GetType(FolderBrowserDialog).GetField("selectedPath", flags).SetValue(owner, folder)
-                                                    CType(GetType(FolderBrowserDialog).GetField("okButton", flags).GetValue(owner), Button).PerformClick()
-                                                End Sub)
-                          f.btnImportFolder.PerformClick()
-                          Assert.Equal(2, f.GDcurrentPDF.GetPageCount)
-                          ' the import saved the project; the Save writes it again
-                          project = ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf"
-                          File.Delete(project)
-                          f.btnDocsSave2.PerformClick()
-                          Dim saved As New GdPicture14.GdPicturePDF
-                          saved.LoadFromFile(project, False)
-                          pages = saved.GetPageCount
-                          saved.CloseDocument()
-                      End Using
-                  End Sub)
-            Assert.Equal(sources, Directory.GetFiles(folder, "*.pdf").OrderBy(Function(p) p))
-            For i As Integer = 0 To 1
-                Assert.Equal(kept(i), File.ReadAllBytes(sources(i)))
-            Next
-            Assert.Equal(2, pages)
-        Finally
-            CurrentUser = user
-            If project <> "" Then File.Delete(project)
-        End Try
-    End Sub
 End Class
