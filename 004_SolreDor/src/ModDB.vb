@@ -848,6 +848,7 @@ Module ModDB
         Return ExecSql(IndexConn, IndexType, "INSERT INTO " & IndexTable() & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", marks) & ")", vals.ToArray) > 0
     End Function
 
+    ''' <summary>A value of PrepareIndexData as a parameter (see IndexToDB).</summary>
     Private Function IndexParam(ByVal Value As String) As Object
         If Value = "Now()" OrElse Value = "GETDATE()" Then Return Now
         Return Replace(Value, "''", "'")
