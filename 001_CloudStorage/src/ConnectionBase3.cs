@@ -47,8 +47,8 @@ namespace CloudStorage {
 		}
 
 		public virtual Task ProcessPacketAsync(byte[] data, string host, int port) { return Task.FromResult(0); }
-		/// <summary>Held by the sender's pass and by the processing of a received datagram: both change the connection's
-		/// packet and frame queues.</summary>
+		/// <summary>Held by the sender's pass, by the processing of a received datagram and by a caller's write to a stream:
+		/// all change the connection's packet, frame and stream queues.</summary>
 		protected internal readonly System.Threading.SemaphoreSlim sendLock = new System.Threading.SemaphoreSlim(1, 1);
 		public override async Task HandleDataAsync(byte[] data, string host, int port) {
 			await sendLock.WaitAsync();

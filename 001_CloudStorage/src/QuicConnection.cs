@@ -434,6 +434,9 @@ namespace CloudStorage
 				if (written < length && !stream.IsResetting())
 				{
 					ApiException error = null;
+					// Scheduled and written under the send lock: a pass of the sender between the two would
+					// find the stream still empty and take it off the schedule, and its data would never go out.
+					await sendLock.WaitAsync();
 					try
 					{
 						ScheduleStream(stream);
@@ -442,6 +445,10 @@ namespace CloudStorage
 					catch (ApiException ex)
 					{
 						error = ex;
+					}
+					finally
+					{
+						sendLock.Release();
 					}
 					if (error != null)
 					{

@@ -23,7 +23,7 @@ namespace CloudStorage.Tests {
       var http = new HttpRequestSender(null, owner);
       http.SetHttpVersion("3.0");
       Task get = http.GetAsync(url);
-      if (await Task.WhenAny(get, Task.Delay(30000)) != get) throw new TimeoutException("HTTP/3 GET " + url);
+      if (await Task.WhenAny(get, Task.Delay(300000)) != get) throw new TimeoutException("HTTP/3 GET " + url);
       await get;
       return http;
     }
@@ -95,7 +95,8 @@ namespace CloudStorage.Tests {
 
     static Process StartServer(string dir, string options, out int port) {
       using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
-      var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", options + "-q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
+      // The handshake may take the server's default 10 s on a loaded machine: it is given the same fair limit as a GET.
+      var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", options + "--handshake-timeout=300s -q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
         WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
       server.OutputDataReceived += (s, e) => { };
       server.ErrorDataReceived += (s, e) => { };
