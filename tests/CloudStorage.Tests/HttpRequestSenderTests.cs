@@ -42,6 +42,7 @@ namespace CloudStorage.Tests {
             else if (path == "/moved") answer = "HTTP/1.1 302 Found\r\nLocation: /plain\r\nContent-Length: 0\r\n\r\n";
             else if (path == "/token") answer = "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 81\r\n\r\n{\"access_token\":\"tok123\",\"token_type\":\"Bearer\",\"expires_in\":3600,\"scope\":\"files\"}";
             else if (path == "/close") answer = "HTTP/1.0 200 OK\r\nContent-Type: text/plain\r\n\r\nto the close";
+            else if (path.EndsWith("/jobs")) answer = "HTTP/1.1 202 Accepted\r\nx-amz-job-id: job7\r\nContent-Length: 0\r\n\r\n";
             else if (path == "/echo") answer = "HTTP/1.1 200 OK\r\nContent-Length: " + length + "\r\n\r\n" + Encoding.UTF8.GetString(body);
             else answer = "HTTP/1.1 404 Not Found\r\nContent-Length: 9\r\n\r\nnot found";
             byte[] bytes = Encoding.UTF8.GetBytes(answer);

@@ -145,9 +145,16 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>A loaded document is indexed with the profile's fields, its hidden ones (no input control, a default value; the last one a [date/time]) included.</summary>
     <Fact>
     Public Sub ALoadedDocumentIsIndexedWithTheProfilesFields()
-        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = ""
+        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password="
+        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, DisplayOrder) VALUES ('" &
+                                 profile & "', 'Batch', 'Text', 'B7', No, 'Batch', 'TextBox', 3)", conn, "access", resp), resp)
+        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, DisplayOrder) VALUES ('" &
+                                 profile & "', 'Stamp', 'Text', '[date/time]', No, 'Stamp', 'TextBox', 4)", conn, "access", resp), resp)
+        InsertDocumentsColumn("Batch", conn, "Text") : InsertDocumentsColumn("Stamp", conn, "Text")
         Dim pdf As String = BlankPdf(profile), dest As String = "/tmp/" & profile, fields As String = "", indexed As DataSet = Nothing
         Directory.CreateDirectory(dest)
         Try
@@ -165,35 +172,6 @@ Public Class IndexProfileTests
             Assert.Contains(Shown, Function(m) m.Contains("Indexed as " & dest))
             Assert.True(File.Exists(dest & "/" & profile & ".pdf"))
             Assert.Equal(1, indexed.Tables(0).Rows.Count)
-        Finally
-            IndexProps = index : DeleteProfile(profile)
-            File.Delete(pdf)
-            Directory.Delete(dest, True)
-        End Try
-    End Sub
-
-    ''' <summary>The profile's hidden fields (no input control, a default value; the last one a [date/time]) are written with the indexed document.</summary>
-    <Fact>
-    Public Sub AProfilesHiddenFieldIsWrittenWithTheIndexedDocument()
-        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = ""
-        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password="
-        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, DisplayOrder) VALUES ('" &
-                                 profile & "', 'Batch', 'Text', 'B7', No, 'Batch', 'TextBox', 3)", conn, "access", resp), resp)
-        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, DisplayOrder) VALUES ('" &
-                                 profile & "', 'Stamp', 'Text', '[date/time]', No, 'Stamp', 'TextBox', 4)", conn, "access", resp), resp)
-        InsertDocumentsColumn("Batch", conn, "Text") : InsertDocumentsColumn("Stamp", conn, "Text")
-        Dim pdf As String = BlankPdf(profile), dest As String = "/tmp/" & profile, indexed As DataSet = Nothing
-        Directory.CreateDirectory(dest)
-        Try
-            OnSta(Sub()
-                      Using f As frmMain = OpenMainWindow()
-                          OpenForIndexing(f, profile, pdf, dest)
-                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "Acme"
-                          f.btnIndexDoc2.PerformClick()
-                          Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("Indexed as " & dest))), String.Join(" / ", Shown))
-                          indexed = getDataSet("SELECT Batch, Stamp FROM Documents WHERE FilePath LIKE '%" & profile & ".pdf'", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & SettingDatabaseFile, "access")
-                      End Using
-                  End Sub)
             Assert.Equal("B7", indexed.Tables(0).Rows(0)("Batch").ToString)
             Assert.True(IsDate(indexed.Tables(0).Rows(0)("Stamp").ToString), indexed.Tables(0).Rows(0)("Stamp").ToString)
         Finally
