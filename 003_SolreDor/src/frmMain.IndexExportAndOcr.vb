@@ -102,11 +102,19 @@ Partial Public Class frmMain
                 '/////////////////////////////////////////////////////////////////////////////////
                 'Now the XML data
                 Dim XMLstrout As String = ""
-                ' CreateText overwrites, so a daily or batch XML file holds only the latest
-                ' document.
+                ' A daily or batch XML file keeps its earlier records: the new ones go before
+                ' its closing tag, so the file keeps one root.
+                Dim priorXML As String = ""
+                If DocTypeProps.SaveCSVFrequency <> 0 AndAlso File.Exists(strXMLOut) Then
+                    priorXML = File.ReadAllText(strXMLOut).Replace("</Index>", "").TrimEnd()
+                End If
                 Using xmlOut As StreamWriter = System.IO.File.CreateText(strXMLOut)
-                xmlOut.WriteLine("<?xml version=""1.0"" ?>")
-                xmlOut.WriteLine("<Index>")
+                If priorXML = "" Then
+                    xmlOut.WriteLine("<?xml version=""1.0"" ?>")
+                    xmlOut.WriteLine("<Index>")
+                Else
+                    xmlOut.WriteLine(priorXML)
+                End If
                 Dim fldcount As Integer = 0
                 ' Element numbers follow fldcount, so they stay consecutive when a name is
                 ' skipped.

@@ -124,11 +124,19 @@ Partial Public Class frmMain
                 End If
 
 
-                ' CreateText replaces any existing file, so in batch or daily mode each call
-                ' overwrites the previous document's XML.
+                ' In batch or daily mode an existing file's records are kept: the new ones go
+                ' before its closing tag, so the file keeps one root.
+                Dim priorXML As String = ""
+                If DocTypeProps.SaveCSVFrequency <> 0 AndAlso File.Exists(outXmlFile) Then
+                    priorXML = File.ReadAllText(outXmlFile).Replace("</Index>", "").TrimEnd()
+                End If
                 Using filewriter1 As StreamWriter = File.CreateText(outXmlFile)
-                filewriter1.WriteLine("<?xml version=""1.0"" ?>")
-                filewriter1.WriteLine("<Index>")
+                If priorXML = "" Then
+                    filewriter1.WriteLine("<?xml version=""1.0"" ?>")
+                    filewriter1.WriteLine("<Index>")
+                Else
+                    filewriter1.WriteLine(priorXML)
+                End If
 
                 lngindex = 0
                 Dim strKeyData As String

@@ -94,12 +94,20 @@ Partial Public Class frmMain
         End If
 
         Dim strXML As String
-        ' CreateText replaces an existing file, so with daily or batch naming each call overwrites
-        ' the XML instead of adding to it.
+        ' With daily or batch naming an existing file's records are kept: the new ones go before
+        ' its closing tag, so the file keeps one root.
+        Dim priorXML As String = ""
+        If DocTypeProps.SaveCSVFrequency <> 0 AndAlso File.Exists(strXMLFile) Then
+          priorXML = File.ReadAllText(strXMLFile).Replace("</Index>", "").TrimEnd()
+        End If
         objStreamWriter = File.CreateText(strXMLFile)
         Using objStreamWriter
-        objStreamWriter.WriteLine("<?xml version=""1.0"" ?>")
-        objStreamWriter.WriteLine("<Index>")
+        If priorXML = "" Then
+          objStreamWriter.WriteLine("<?xml version=""1.0"" ?>")
+          objStreamWriter.WriteLine("<Index>")
+        Else
+          objStreamWriter.WriteLine(priorXML)
+        End If
         Dim Index As Integer = 0
         For i = 0 To Math.Min(myCount, arrIndexNames.Length) - 1
           ' Elements are numbered by entries actually written (index1, index2, ...), not by

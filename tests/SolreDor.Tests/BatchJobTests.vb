@@ -324,7 +324,8 @@ Public Class BatchJobTests
 
     ''' <summary>
     ''' Two documents sent to QA by a profile that saves CSV and XML into one file a day, both released
-    ''' from the queue: the day's CSV has its header once and a row for each document, and the XML is whole.
+    ''' from the queue: the day's CSV has its header once and a row for each document, and the XML is whole
+    ''' and holds both documents.
     ''' </summary>
     <Fact>
     Public Sub DocumentsReleasedFromQAShareOneCsvHeaderAndWriteWholeXml()
@@ -364,11 +365,10 @@ Public Class BatchJobTests
         Dim csv As String() = File.ReadAllLines(Path.Combine(outFolder, day & ".csv"))
         Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
         Assert.Equal({"first.png|", "second.png|"}, csv.Skip(1).Select(Function(l) l.Substring(0, l.IndexOf("|") + 1)).OrderBy(Function(l) l))
-        Assert.Equal("Index", System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Name.LocalName)
-        ' the day's XML holds the last document released, as the CSV's last row does: its first entry, Zone1, holds the first mined value
-        Dim first = System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Elements.First
-        Assert.Equal("Zone1", first.Attribute("name").Value)
-        Assert.Equal(csv.Last.Split("|"c)(1), first.Value)
+        Dim xml = System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root
+        Assert.Equal("Index", xml.Name.LocalName)
+        ' the day's XML holds every document released, as the CSV's rows do: each one's Zone1 entry holds its first mined value
+        Assert.Equal(csv.Skip(1).Select(Function(l) l.Split("|"c)(1)), xml.Elements.Where(Function(e) e.Attribute("name").Value = "Zone1").Select(Function(e) e.Value))
     End Sub
 
     ''' <summary>
