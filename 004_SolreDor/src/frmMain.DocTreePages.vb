@@ -435,13 +435,13 @@ Partial Public Class frmMain
 
                         For itmpPage As Integer = 1 To DocumentPDF.GetPageCount
                             ' ClonePage appends, so the clone is the last page until it is moved
-                            ' to insertpage.
+                            ' to its place after the pages already inserted.
                             GDcurrentPDF.ClonePage(DocumentPDF, itmpPage)
 
                             ' Page tag layout: name|size KB|date|document number|type.
                             Dim strItemTag = strname & "|" & sngsize.ToString & "|" & dtdate & "|" & TotalDocCOunt.ToString & "|" & DocType
                             If insertpage > 0 Then
-                                GDcurrentPDF.MovePage(GDcurrentPDF.GetPageCount, insertpage)
+                                GDcurrentPDF.MovePage(GDcurrentPDF.GetPageCount, insertpage - 1 + itmpPage)
                                 strthumbTags(insertpage - 1 + itmpPage) = strItemTag
                             Else
                                 ' intDoCount is the page count before cloning, so new tags follow
