@@ -218,6 +218,7 @@ Partial Public Class clsWorkerThread
                                 End If
                                 For n As Integer = 1 To tmpTotal
                                     tmpLine = lvInfractions.Items.Item(StartCount + n - 1).Text
+                                    CurrentPage = lvInfractions.Items.Item(StartCount + n - 1).Tag
                                     highlightID = 1
 
                                     Dim li As New System.Windows.Forms.ListViewItem
