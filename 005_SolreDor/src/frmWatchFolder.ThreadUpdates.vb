@@ -468,11 +468,12 @@ Partial Public Class frmWatchFolder
             If cboMaxProcesses.SelectedIndex = 2 Then
 
                 ' Quad mode leaves at the first node that is not idle. The Start/Waiting decision
-                ' is made inside the loop, once for each idle node.
+                ' is made once all four nodes read idle.
                 For ItemCount As Integer = 0 To 3
                     If TreeGXThreads.Nodes(0).Nodes(ItemCount).Text.ToLower.Contains("idle") = False Then
                         Exit Sub
                     End If
+                    If ItemCount < 3 Then Continue For
                     If btnStart.Text = "Start" Or ModCCP.IRSession.ProcessFolder Then
                         CircularProgress1.ProgressColor = Color.White
                         TimerWatch.Stop()
