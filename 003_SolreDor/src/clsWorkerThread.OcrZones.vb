@@ -317,6 +317,8 @@ Partial Public Class clsWorkerThread
                     Else
                         strOCRConfidence &= "0|"
                     End If
+                    threadPages(PageNum).RegexResults &= pgTextPDF & "|"
+                    threadPages(PageNum).Confidence &= If(pgTextPDF.Length > 0, "100|", "0|")
 
                 Next
                 NotifyStatus("   Page " & PageNum.ToString & ":" & threadPages(PageNum).RegexResults & ",(" & threadPages(PageNum).Confidence & ")")

@@ -298,11 +298,14 @@ Partial Public Class clsWorkerThread
                         scaleWidth = zoneWidth(_ThreadId) * scaleX 'Calculate the Width Point.
                         scaleHeight = zoneHeight(_ThreadId) * scaleY 'Calculate the Height Point.
                         gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint)
-                        If gdPicturePDF.GetPageTextArea(scaleLeft, scaleTop, scaleWidth, scaleHeight).Length > 0 Then
+                        Dim zoneText As String = gdPicturePDF.GetPageTextArea(scaleLeft, scaleTop, scaleWidth, scaleHeight)
+                        If zoneText.Length > 0 Then
                             strOCRConfidence = strOCRConfidence & "100|"
                         Else
                             strOCRConfidence = strOCRConfidence & "0|"
                         End If
+                        threadPages(pageCnt).RegexResults &= zoneText & "|"
+                        threadPages(pageCnt).Confidence &= If(zoneText.Length > 0, "100|", "0|")
                     End If
                 Next
                 NotifyStatus("   Page " & pageCnt.ToString & ":" & threadPages(pageCnt).RegexResults + ",(" + threadPages(pageCnt).Confidence + ")")

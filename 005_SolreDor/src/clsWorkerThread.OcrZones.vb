@@ -306,11 +306,14 @@ Partial Public Class clsWorkerThread
                         tmpy2 = height(_ThreadId) * yMult
                         gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
 
-                        If gdpPDF.GetPageTextArea(tmpx1, tmpy1, tmpx2, tmpy2).Length > 0 Then
+                        Dim zoneText As String = gdpPDF.GetPageTextArea(tmpx1, tmpy1, tmpx2, tmpy2)
+                        If zoneText.Length > 0 Then
                             strOCRConfidence = strOCRConfidence + "100|"
                         Else
                             strOCRConfidence = strOCRConfidence + "0|"
                         End If
+                        threadPages(PageCnt).RegexResults &= zoneText & "|"
+                        threadPages(PageCnt).Confidence &= If(zoneText.Length > 0, "100|", "0|")
 
                     End If
                 Next
