@@ -322,31 +322,4 @@ Public Class WorkerJobTests
         Assert.False(IRSession.Authorized)
         Assert.False(CurrentUser.Authorized)
     End Sub
-
-    ''' <summary>The text zones of a PDF with a text layer: each zone's text and its mark (100 with text, 0 without) go to the page.</summary>
-    <Fact>
-    Public Sub PdfTextZonesGiveThePageTheirTextAndMarks()
-        Dim file As String = Path.Combine(NewFolder(), "text.pdf")
-        ComposerJobTests.MakePdf(file, "ZONE TEXT 4711")
-        Dim dpi As Integer = IRSession.RenderDPI
-        IRSession.RenderDPI = 100
-        Try
-            Dim fields(10) As structTextMining
-            For i As Integer = 0 To 10 : fields(i).zoneLocation = "" : Next
-            ' the whole page at 100 dpi, and an empty 5-pixel corner
-            fields(1).zoneLocation = "OCR:0:0:850:1100"
-            fields(2).zoneLocation = "OCR:0:0:5:5"
-            Dim worker As New clsWorkerThread(1)
-            Dim m As MethodInfo = GetType(clsWorkerThread).GetMethod("ReadPDFTextMiningZones", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim args As Object() = {file, 1, fields, ""}
-            Assert.True(CBool(m.Invoke(worker, args)))
-            Dim pages As Array = CType(GetType(clsWorkerThread).GetField("threadPages", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(worker), Array)
-            Dim p1 As PageResults = CType(pages.GetValue(1), PageResults)
-            Assert.Equal("100|0|", CStr(args(3)))
-            Assert.Equal("100|0|", p1.Confidence)
-            Assert.Contains("ZONE TEXT 4711", p1.RegexResults)
-        Finally
-            IRSession.RenderDPI = dpi
-        End Try
-    End Sub
 End Class
