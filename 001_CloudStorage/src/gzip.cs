@@ -386,11 +386,11 @@ namespace CloudStorage
                     {
                         byte[] chunk = (byte[])chunks.ItemAt(0);
                         chunks.RemoveAt(0);
-                        queued = queued - chunk.Length;
                         byte[] sizeLine = StringUtil2.RawBytes(StringUtil2.HexOf(chunk.Length) + "\r\n");
                         connection.d(sizeLine, 0, sizeLine.Length, 1);
                         connection.d(chunk, 0, chunk.Length, 2);
                         connection.d(CharsetHolder.awe, 0, 2, 1);
+                        queued = queued - chunk.Length;
                     }
                     else
                     {
@@ -475,9 +475,8 @@ namespace CloudStorage
                         connection.GG();
                     }
                 }
+                buffered = buffered - total;
             }
-
-            buffered = buffered - total;
 
             return total;
         }

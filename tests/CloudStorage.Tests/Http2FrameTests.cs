@@ -1,5 +1,6 @@
 using System.IO;
 using System.Text;
+using System.Threading;
 using Xunit;
 
 namespace CloudStorage.Tests {
@@ -37,6 +38,34 @@ namespace CloudStorage.Tests {
       Assert.Equal(2, headers.Count);
       Assert.Equal("x-batch", ((HeaderField)headers[1]).GetName());
       Assert.Equal("7", ((HeaderField)headers[1]).GetValue());
+    }
+
+    // Takes what the upload queue sends; the first send waits until the test lets it go.
+    class HeldConnection : IConnection {
+      public readonly MemoryStream Sent = new MemoryStream();
+      public readonly ManualResetEventSlim Sending = new ManualResetEventSlim(), Go = new ManualResetEventSlim();
+      public void d(byte[] data, int offset, int count, int option) {
+        Sending.Set();
+        Go.Wait();
+        lock (Sent) Sent.Write(data, offset, count);
+      }
+      public void GG() { }
+    }
+
+    // The chunked upload's queue (in gzip.cs beside the frames) counts a chunk as queued until all of it
+    // is sent, so the upload's end waits for it before the closing chunk goes out.
+    [Fact]
+    public void UploadQueueCountsAChunkUntilItIsSent() {
+      var connection = new HeldConnection();
+      var queue = new WriteQueueStream(new object(), connection);
+      queue.Write(new byte[] { 65, 66, 67 }, 0, 3);
+      Assert.True(connection.Sending.Wait(20000));
+      Assert.Equal(3L, queue.GetQueuedBytes());
+      connection.Go.Set();
+      for (int i = 0; i < 400 && queue.GetQueuedBytes() > 0; i++) Thread.Sleep(50);
+      queue.Close();
+      Assert.Equal(0L, queue.GetQueuedBytes());
+      lock (connection.Sent) Assert.Equal("3\r\nABC\r\n", Encoding.ASCII.GetString(connection.Sent.ToArray()));
     }
   }
 }
