@@ -1299,6 +1299,8 @@ namespace CloudStorage
 							break;
 					}
 				}
+				StartReceive();
+				return;
 			}
 			try
 			{
