@@ -137,7 +137,7 @@ namespace CloudStorage {
 		}
 
 		public void SetCheckClientCertificate(bool val) {
-			this.reuseCredentials = val;
+			this.wantCertificate = val;
 		}
 
 		public void SetFullChain(bool val) {
