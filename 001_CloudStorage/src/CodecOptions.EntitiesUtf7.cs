@@ -231,7 +231,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             if (toOutput)
                 this.Lr();
-            if ((value = reader.ReadByte()) < 0)
+            if ((value = reader.ReadByte()) < 0 && !inBase64)
                 break;
             // Only the low seven bits of each input byte are used, so a byte at or above 128 is
             // read as its ASCII counterpart.
@@ -240,8 +240,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
             {
                 inBase64 = true;
                 encoded.Reset();
-            } else if (inBase64 && current == markers[1])
+            } else if (inBase64 && (value < 0 || current == markers[1] || !(Base64DecodeTable[current] >= 0 && Base64DecodeTable[current] < 64 || this.gxf && current == 44)))
             {
+                // The closer is dropped; the end of input or any other character outside base64
+                // also ends the run, and that character is kept.
                 inBase64 = false;
                 // A marker followed at once by the closer, such as "+-" or "&-", stands for the
                 // marker character itself rather than an empty run.
@@ -274,6 +276,15 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     source = null;
                     bytes = null;
                     text = null;
+                }
+                if (value < 0)
+                    break;
+                if (current != markers[1])
+                {
+                    if (toOutput)
+                        this.c.WriteLowByte(current);
+                    else
+                        decoded.Append((char)(current & 0xFF));
                 }
             } else
             {

@@ -466,14 +466,14 @@ namespace CloudStorage {
             while (true) {
                 if (fromStream) ReportProgress();
                 read = input.ReadByte();
-                if (read < 0) return result.GetText();
+                if (read < 0 && !inBase64) return result.GetText();
                 byte value = (byte)(read & 0x007f);
                 if (!inBase64 && value == shift[0]) {
                     // start decode session
                     inBase64 = true;
                     encoded.Reset();
-                } else if (inBase64 && value == shift[1]) {
-                    // end decode session
+                } else if (inBase64 && (read < 0 || value == shift[1] || !(base64Decode[value] >= 0 && base64Decode[value] < 64 || isModifiedUtf7 && value == 44))) {
+                    // end decode session: '-' is dropped, the end of input or any other non-base64 char also ends it
                     inBase64 = false;
                     if (encoded.GetCount() == 0) {
                         // was + - char 
@@ -493,6 +493,8 @@ namespace CloudStorage {
                         }
                         if (fromStream) OutputStream.Write(StringUtil2.ToRawBytes(chars.GetText())); else result.Append(chars.GetText());
                     }
+                    if (read < 0) return result.GetText();
+                    if (value != shift[1]) { if (fromStream) OutputStream.WriteLowByte(value); else result.Append((char)(value & 0xff)); }
                 } else if (!inBase64) {
                     // normal char                     
                     if (fromStream) OutputStream.WriteLowByte(value); else result.Append((char)(value & 0xff));

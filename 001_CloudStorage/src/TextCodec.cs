@@ -2704,7 +2704,7 @@ namespace CloudStorage
             {
                 if (useStreams) UpdateProgress();
                 c = source.ReadByte();
-                if (c < 0) return result.GetText();
+                if (c < 0 && !inBase64) return result.GetText();
 
                 byte b = (byte)(c & 0x7f);
                 if (!inBase64 && b == markers[0])
@@ -2712,8 +2712,9 @@ namespace CloudStorage
                     inBase64 = true;
                     base64.Clear();
                 }
-                else if (inBase64 && b == markers[1])
+                else if (inBase64 && (c < 0 || b == markers[1] || !(base64DecodeTable[b] >= 0 && base64DecodeTable[b] < 64 || useModifiedUtf7 && b == (byte)',')))
                 {
+                    // '-' is dropped; the end of input or any other non-base64 char also ends the run and is kept
                     inBase64 = false;
                     if (base64.GetCount() == 0)
                     {
@@ -2736,6 +2737,8 @@ namespace CloudStorage
                         }
                         if (useStreams) output.Write(ByteArrayHelper.GetBytes(chars.GetText())); else result.Append(chars.GetText());
                     }
+                    if (c < 0) return result.GetText();
+                    if (b != markers[1]) { if (useStreams) output.Write(b); else result.Append((char)(b & 0xff)); }
                 }
                 else
                 {

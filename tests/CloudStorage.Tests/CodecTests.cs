@@ -97,6 +97,29 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // UTF-7 (12) as RFC 2152 has it: a shifted run ends at any character outside base64, which is kept,
+    // or at the end of the input; a '-' that ends it is dropped. Decoded chars come out one byte each,
+    // from the stream codec as UTF-8.
+    [Fact]
+    public async Task Utf7RunEndsAtANonBase64CharOrTheEnd() {
+      var latin1 = Encoding.GetEncoding(28591);
+      var cases = new[] { new[] { "caf+AOk. ok", "caf\u00e9. ok" }, new[] { "caf+AOk", "caf\u00e9" }, new[] { "a+AOk-b+-", "a\u00e9b+" } };
+      foreach (var c in cases) {
+        foreach (bool async in new[] { false, true }) {
+          var codec = new CodecOptions(null, null);
+          codec.SetFormatCode(12);
+          codec.SetInputBytes(Encoding.ASCII.GetBytes(c[0]));
+          if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+          Assert.Equal(c[1], latin1.GetString(codec.GetOutputBytes()));
+        }
+        var stream = new TextCodec(null, null);
+        stream.SetCodecMode(12);
+        stream.SetOutputBytes(Encoding.ASCII.GetBytes(c[0]));
+        stream.Start2(1);
+        Assert.Equal(c[1], Encoding.UTF8.GetString(stream.GetEncodedBytes()));
+      }
+    }
+
     // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
     [Fact]
     public async Task HexNumericReferencesDecode() {
