@@ -3164,7 +3164,7 @@ namespace CloudStorage
 
                 if (c == -1) /* check EOF */
                 {
-                    trailer = ByteArrayHelper.RawText(line, 0, length);
+                    if (length != 0) trailer = ByteArrayHelper.RawText(line, 0, length);
                     break;
                 }
 

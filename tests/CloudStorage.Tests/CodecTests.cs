@@ -97,6 +97,19 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // The stream codec's yEnc (5) trailer line ending in a line break still has its CRC checked and decodes.
+    [Fact]
+    public void StreamCodecYEncTrailerEndingInALineBreakDecodes() {
+      string text = Text(false);
+      var codec = new TextCodec(null, null);
+      codec.SetCodecMode(5);
+      codec.SetEncodedBytes(Encoding.UTF8.GetBytes(text));
+      codec.Start2(2);
+      codec.SetOutputBytes(codec.GetOutputBytes().Concat(new byte[] { 13, 10 }).ToArray());
+      codec.Start2(1);
+      Assert.Equal(text, Encoding.UTF8.GetString(codec.GetEncodedBytes()));
+    }
+
     // UTF-7 (12) as RFC 2152 has it: a shifted run ends at any character outside base64, which is kept,
     // or at the end of the input; a '-' that ends it is dropped. Decoded chars come out one byte each,
     // from the stream codec as UTF-8.
