@@ -2627,7 +2627,7 @@ namespace CloudStorage
             }
 
             int inputPos = lastDash > 0 ? lastDash + 1 : 0;
-            for (pos = 0; inputPos < text.Length; ++inputPos)
+            for (pos = 0; inputPos < text.Length; )
             {
                 int oldPos = pos;
                 for (int weight = 1, k = 36;

@@ -133,6 +133,13 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // Punycode (RFC 3492 sample L) with several non-ASCII chars decodes in both codecs.
+    [Fact]
+    public void PunycodeWithSeveralNonAsciiCharsDecodes() {
+      Assert.Equal("3\u5e74B\u7d44\u91d1\u516b\u5148\u751f", CodecOptions.PunycodeDecode("3B-ww4c5e180e575a65lsy2b"));
+      Assert.Equal("3\u5e74B\u7d44\u91d1\u516b\u5148\u751f", TextCodec.DecodePunycode("3B-ww4c5e180e575a65lsy2b"));
+    }
+
     // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
     [Fact]
     public async Task HexNumericReferencesDecode() {
