@@ -383,6 +383,7 @@ namespace CloudStorage {
       private TextBuffer2 requestContext;
       private bool lockAcquired;
       private bool savedRetrying;
+      private bool savedEncoding;
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
@@ -399,9 +400,10 @@ namespace CloudStorage {
           if (state < 0) {
             requestContext = new TextBuffer2();
             lockAcquired = false;
-            // cmr is overwritten with cmp during the final step and restored in the finally block,
-            // whatever the outcome.
+            // cmr is overwritten with cmp, and cmc set as AppendBlockMachine sent the blocks, during
+            // the final step; both are restored in the finally block, whatever the outcome.
             savedRetrying = owner.cmr;
+            savedEncoding = owner.cmc;
           }
           bool suspended = false;
           try {
@@ -447,6 +449,7 @@ namespace CloudStorage {
             }
             if (state < 2) {
               owner.cmr = owner.cmp;
+              owner.cmc = true;
               if (Suspend(owner.p(targetPath, ""), 2)) {
                 suspended = true;
                 return;
@@ -457,6 +460,7 @@ namespace CloudStorage {
           } finally {
             if (!suspended) {
               owner.cmr = savedRetrying;
+              owner.cmc = savedEncoding;
               owner.LogRequestResponse = false;
               owner.F.Clear();
               if (lockAcquired) owner.DeleteFileQuietly(requestContext.GetText());

@@ -1857,7 +1857,7 @@ namespace CloudStorage {
 			AddParam ("comp", "block");
 			encodedId.Clear ();
 			if (this.encodeBlockIds) {
-				encodedId.Set (blockId, GetLength (blockId));
+				encodedId.Set (Convert.ToBase64String (TextFormat.RawBytes (blockId)));
 			} else {
 				encodedId.Set (blockId);
 			}
@@ -1923,9 +1923,10 @@ namespace CloudStorage {
 			TextBuffer tempFile = new TextBuffer ();
 			bool tempFileCreated = false;
 			bool oldSendMetadataOnPutBlockList = sendMetadataOnPutBlockList;
+			bool oldEncodeBlockIds = this.encodeBlockIds;
 			try {
-				// N marks that a multi-request upload is in progress. SendRequestBody checks it
-				// and keeps shared state between the block requests.
+				// N marks that a multi-request upload is in progress. CommitBlockList checks it
+				// and leaves N to this method.
 				base.N = true;
 				this.ClearParams ();
 				if (transferOffset < dataSize) {
@@ -1946,16 +1947,19 @@ namespace CloudStorage {
 
 				// The commit inside this upload sends metadata only when SendMetadata is set, the
 				// same rule a single-request create follows. The caller's
-				// SendMetadataOnPutBlockList is put back in finally.
+				// SendMetadataOnPutBlockList is put back in finally. Its block Ids are encoded, as
+				// SendBufferedContent sent them, and the caller's EncodeBlockIds is put back too.
 				sendMetadataOnPutBlockList = sendMetadata;
+				this.encodeBlockIds = true;
 				CommitBlockList (blob, "");
 				// Cleared only after a successful commit. If any step throws, rct keeps the bytes
 				// already sent, so a later CreateBlob call resumes instead of starting over.
 				transferOffset = 0;
 			} finally {
-				// Every temporary change is undone here even on failure: the metadata flag, the N
-				// flag, the upload name and the temp file. The request state is reset too.
+				// Every temporary change is undone here even on failure: the metadata flag, the Id
+				// encoding, the N flag, the upload name and the temp file. The request state is reset too.
 				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
+				this.encodeBlockIds = oldEncodeBlockIds;
 				base.N = false;
 				uploadBlobName.Clear ();
 				if (tempFileCreated) RemoveTempFile (tempFile.GetText ());
@@ -2177,10 +2181,10 @@ namespace CloudStorage {
 				this.SetPostData (data, 0, length);
 				PerformRequest (method, flag);
 			} finally {
-				// During a block upload the base N flag is true, so this reset is skipped and
-				// state survives between blocks. UploadInBlocks and CommitBlockList clear N and
-				// reset the request themselves in their own finally blocks.
-				if (!base.N) this.ClearParams ();
+				// The query parameters belong to this request alone, also during a block upload
+				// (base N true), so the next block does not send them again. UploadInBlocks and
+				// CommitBlockList clear N and reset the request themselves in their own finally blocks.
+				this.ClearParams ();
 				this.ClearPostData ();
 				ResetRequest ();
 			}

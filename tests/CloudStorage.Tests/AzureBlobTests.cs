@@ -123,5 +123,62 @@ namespace CloudStorage.Tests {
         proxy.Stop();
       }
     }
+
+    // The sync family's BlobStorage creating a blob above SimpleUploadLimit, through a loopback HTTP proxy of the test's
+    // own that records each request and answers it (the probe before the commit finds no blob): whatever EncodeBlockIds
+    // is, the block list of the commit names each block by the id its Put Block sent.
+    [Theory]
+    [InlineData(true)]
+    [InlineData(false)]
+    public void BlockUploadCommitsTheIdsItsBlocksWereSentWith(bool encodeBlockIds) {
+      var proxy = new TcpListener(IPAddress.Loopback, 0);
+      proxy.Start();
+      var requests = new System.Collections.Concurrent.ConcurrentQueue<string>();
+      System.Threading.Tasks.Task.Run(() => {
+        try {
+          while (true) using (TcpClient client = proxy.AcceptTcpClient()) {
+            var reader = new StreamReader(client.GetStream(), Encoding.ASCII);
+            string requestLine = reader.ReadLine();
+            int length = 0;
+            for (string line = reader.ReadLine(); !string.IsNullOrEmpty(line); line = reader.ReadLine())
+              if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) length = int.Parse(line.Substring(15).Trim());
+            var body = new char[length];
+            for (int read = 0; read < length; ) read += reader.Read(body, read, length - read);
+            requests.Enqueue(requestLine + "\n" + new string(body));
+            byte[] answer = Encoding.ASCII.GetBytes((requestLine.StartsWith("HEAD ") ? "HTTP/1.1 404 Not Found" : "HTTP/1.1 201 Created") + "\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
+            client.GetStream().Write(answer, 0, answer.Length);
+          }
+        } catch (SocketException) {
+        } catch (ObjectDisposedException) {
+        }
+      });
+      try {
+        var blob = new BlobStorage(null, null);
+        blob.setProxy(new ProxySettings { Server = "127.0.0.1", Port = ((IPEndPoint)proxy.LocalEndpoint).Port });
+        blob.SetAccount(AzuriteBlob.Account);
+        blob.SetAccessKey(azurite.Key);
+        blob.SetUseHttps(false);
+        blob.SetContainer("scans");
+        blob.Config("EncodeBlockIds=" + encodeBlockIds);
+        blob.SetSimpleUploadLimit(4);
+        blob.SetFragmentSize(4);
+        blob.SetBlobData(Encoding.ASCII.GetBytes("page one of ten"));
+        blob.CreateBlob("page1.txt", 0, 0);
+
+        var sent = new System.Collections.Generic.List<string>();
+        string commit = "";
+        foreach (string request in requests) {
+          var id = System.Text.RegularExpressions.Regex.Match(request, "[?&]blockid=([^& ]*)");
+          if (id.Success) sent.Add(Uri.UnescapeDataString(id.Groups[1].Value));
+          if (request.Contains("comp=blocklist")) commit = request;
+        }
+        Assert.Equal(4, sent.Count);
+        var committed = new System.Collections.Generic.List<string>();
+        foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(commit, "<Uncommitted>([^<]*)</Uncommitted>")) committed.Add(m.Groups[1].Value);
+        Assert.Equal(sent, committed);
+      } finally {
+        proxy.Stop();
+      }
+    }
   }
 }
