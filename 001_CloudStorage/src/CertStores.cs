@@ -223,8 +223,11 @@ namespace CloudStorage {
 
 		private sealed class ChainStream : ByteStream {
 			private readonly MemoryStream data = new MemoryStream();
+			private int readOffset;
 			public override void Write(byte[] buffer, int offset, int count) { data.Write(buffer, offset, count); }
 			public override void WriteByte(byte value) { data.WriteByte(value); }
+			/// <summary>Reads back the certificates written, from the first (ByteStream.p gives them all).</summary>
+			public override int Read(byte[] buffer, int offset, int count) { int read = (int)Math.Min(count, data.Length - readOffset); Array.Copy(data.GetBuffer(), readOffset, buffer, offset, read); readOffset += read; return read; }
 		}
 	}
 }

@@ -488,7 +488,8 @@ namespace CloudStorage {
 		{
 			Certificate2[] chain = GetChain();
 			ByteStream stream = StoreHelper.NewChainStream();
-			for (int index = 0; index < chain.Length; index++)
+			// A certificate without a store has no chain (GetChain gives null), so nothing is written.
+			for (int index = 0; chain != null && index < chain.Length; index++)
 			{
 				Certificate2 cert = chain[index];
 				byte[] raw = cert.GetRawBytes();

@@ -82,5 +82,20 @@ namespace CloudStorage.Tests {
         Directory.Delete(dir, true);
       }
     }
+
+    // A chain exported: a certificate read from a PEM file gives its own DER bytes (the only certificate its store
+    // holds); an empty certificate, which has no store and so no chain, gives no bytes.
+    [Fact]
+    public void ExportsTheChainOfACertificate() {
+      string dir = Path.Combine(Path.GetTempPath(), "c67cert-" + Guid.NewGuid().ToString("N"));
+      try {
+        string pemFile = MakeCertificate(dir, "chain.example.test", null);
+        OpenSsl(dir, "x509 -in cert.pem -outform DER -out cert.der");
+        Assert.Equal(File.ReadAllBytes(Path.Combine(dir, "cert.der")), new Certificate2(6, pemFile, "", "*").ExportChainBytes());
+        Assert.Empty(new Certificate2().ExportChainBytes());
+      } finally {
+        Directory.Delete(dir, true);
+      }
+    }
   }
 }
