@@ -169,9 +169,9 @@ Public Class ComposerJobTests
     End Sub
 
     ''' <summary>
-    ''' With page 2 of three selected (a click on its thumbnail), insert after 2 puts the new page after it, insert
-    ''' before 2 before it and add to end at the end; with page 1 selected, insert after puts the new page second
-    ''' and insert before first.
+    ''' With page 2 of three selected (a click on its thumbnail), insert after 2 puts the new two pages after it, in
+    ''' their order, insert before 2 before it and add to end at the end; with page 1 selected, insert after puts
+    ''' them after it and insert before first.
     ''' </summary>
     <Fact>
     Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
@@ -187,11 +187,11 @@ Public Class ComposerJobTests
                                    GetType(Control).GetMethod(ev, Flags).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
                                Next
                                Assert.True(f.ThumbPages2.GetItemSelectState(insert.Item3))
-                               Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2)
+                               Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2, insert.Item2 & " too")
                                insert.Item1.PerformClick()
                            Next
                            Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
-                           Assert.Equal({"Before", "Page one", "After", "Before2", "Page two", "After2", "Page three", "End"}, pages)
+                           Assert.Equal({"Before", "Before too", "Page one", "After", "After too", "Before2", "Before2 too", "Page two", "After2", "After2 too", "Page three", "End", "End too"}, pages)
                        End Sub)
     End Sub
 

@@ -144,39 +144,6 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
-    ''' <summary>A two-page document inserted before the first page goes in with its pages in their order.</summary>
-    <Fact>
-    Public Sub ATwoPageDocumentInsertedBeforeAPageKeepsItsPageOrder()
-        Dim dir As String = WorkerJobTests.NewFolder(), widths As New List(Of Integer)
-        Dim doc As String = Path.Combine(dir, "three.pdf"), insert As String = Path.Combine(dir, "two.pdf")
-        For Each file In {(doc, {300, 400, 500}), (insert, {600, 700})}
-            Dim pdf As New GdPicture14.GdPicturePDF
-            pdf.NewPDF()
-            For Each w As Integer In file.Item2
-                pdf.NewPage(w, 800)
-            Next
-            pdf.SaveToFile(file.Item1) : pdf.CloseDocument()
-        Next
-        OnSta(Sub()
-                  Using f As frmMain = OpenMainWindow()
-                      PickFile(doc)
-                      f.btnDocsOpenFile.PerformClick()
-                      ' a click on the first page's thumbnail selects it
-                      Dim at As Drawing.Point = New Drawing.Point(30, 30) + New Drawing.Size(f.ThumbPages2.AutoScrollPosition)
-                      For Each ev As String In {"OnMouseDown", "OnMouseUp"}
-                          GetType(Control).GetMethod(ev, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
-                      Next
-                      PickFile(insert)
-                      f.btnDocInsertBefore.PerformClick()
-                      For p As Integer = 1 To f.GDcurrentPDF.GetPageCount
-                          f.GDcurrentPDF.SelectPage(p)
-                          widths.Add(CInt(f.GDcurrentPDF.GetPageWidth))
-                      Next
-                  End Using
-              End Sub)
-        Assert.Equal({600, 700, 300, 400, 500}, widths)
-    End Sub
-
     ''' <summary>In the PDF save options, PDF/A clears encryption along with the restrictions, so the PDF/A save is not encrypted.</summary>
     <Fact>
     Public Sub PdfAInTheSaveOptionsClearsEncryptionWithTheRestrictions()
