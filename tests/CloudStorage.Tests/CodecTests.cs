@@ -82,7 +82,8 @@ namespace CloudStorage.Tests {
       Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
     }
 
-    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
+    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes,
+    // in both codecs.
     [Fact]
     public async Task YEncTrailerEndingInALineBreakDecodes() {
       string text = Text(false);
@@ -95,19 +96,13 @@ namespace CloudStorage.Tests {
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
       }
-    }
-
-    // The stream codec's yEnc (5) trailer line ending in a line break still has its CRC checked and decodes.
-    [Fact]
-    public void StreamCodecYEncTrailerEndingInALineBreakDecodes() {
-      string text = Text(false);
-      var codec = new TextCodec(null, null);
-      codec.SetCodecMode(5);
-      codec.SetEncodedBytes(Encoding.UTF8.GetBytes(text));
-      codec.Start2(2);
-      codec.SetOutputBytes(codec.GetOutputBytes().Concat(new byte[] { 13, 10 }).ToArray());
-      codec.Start2(1);
-      Assert.Equal(text, Encoding.UTF8.GetString(codec.GetEncodedBytes()));
+      var stream = new TextCodec(null, null);
+      stream.SetCodecMode(5);
+      stream.SetEncodedBytes(Encoding.UTF8.GetBytes(text));
+      stream.Start2(2);
+      stream.SetOutputBytes(stream.GetOutputBytes().Concat(new byte[] { 13, 10 }).ToArray());
+      stream.Start2(1);
+      Assert.Equal(text, Encoding.UTF8.GetString(stream.GetEncodedBytes()));
     }
 
     // UTF-7 (12) as RFC 2152 has it: a shifted run ends at any character outside base64, which is kept,
