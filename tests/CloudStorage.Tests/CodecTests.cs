@@ -82,7 +82,8 @@ namespace CloudStorage.Tests {
       Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
     }
 
-    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes.
+    // yEnc (5) input whose trailer line ends with a line break, as it normally does, still has its CRC checked and decodes,
+    // in both codecs.
     [Fact]
     public async Task YEncTrailerEndingInALineBreakDecodes() {
       string text = Text(false);
@@ -95,6 +96,43 @@ namespace CloudStorage.Tests {
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
       }
+      var stream = new TextCodec(null, null);
+      stream.SetCodecMode(5);
+      stream.SetEncodedBytes(Encoding.UTF8.GetBytes(text));
+      stream.Start2(2);
+      stream.SetOutputBytes(stream.GetOutputBytes().Concat(new byte[] { 13, 10 }).ToArray());
+      stream.Start2(1);
+      Assert.Equal(text, Encoding.UTF8.GetString(stream.GetEncodedBytes()));
+    }
+
+    // UTF-7 (12) as RFC 2152 has it: a shifted run ends at any character outside base64, which is kept,
+    // or at the end of the input; a '-' that ends it is dropped. Decoded chars come out one byte each,
+    // from the stream codec as UTF-8.
+    [Fact]
+    public async Task Utf7RunEndsAtANonBase64CharOrTheEnd() {
+      var latin1 = Encoding.GetEncoding(28591);
+      var cases = new[] { new[] { "caf+AOk. ok", "caf\u00e9. ok" }, new[] { "caf+AOk", "caf\u00e9" }, new[] { "a+AOk-b+-", "a\u00e9b+" } };
+      foreach (var c in cases) {
+        foreach (bool async in new[] { false, true }) {
+          var codec = new CodecOptions(null, null);
+          codec.SetFormatCode(12);
+          codec.SetInputBytes(Encoding.ASCII.GetBytes(c[0]));
+          if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+          Assert.Equal(c[1], latin1.GetString(codec.GetOutputBytes()));
+        }
+        var stream = new TextCodec(null, null);
+        stream.SetCodecMode(12);
+        stream.SetOutputBytes(Encoding.ASCII.GetBytes(c[0]));
+        stream.Start2(1);
+        Assert.Equal(c[1], Encoding.UTF8.GetString(stream.GetEncodedBytes()));
+      }
+    }
+
+    // Punycode (RFC 3492 sample L) with several non-ASCII chars decodes in both codecs.
+    [Fact]
+    public void PunycodeWithSeveralNonAsciiCharsDecodes() {
+      Assert.Equal("3\u5e74B\u7d44\u91d1\u516b\u5148\u751f", CodecOptions.PunycodeDecode("3B-ww4c5e180e575a65lsy2b"));
+      Assert.Equal("3\u5e74B\u7d44\u91d1\u516b\u5148\u751f", TextCodec.DecodePunycode("3B-ww4c5e180e575a65lsy2b"));
     }
 
     // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
