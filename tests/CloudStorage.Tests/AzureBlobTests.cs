@@ -89,76 +89,78 @@ namespace CloudStorage.Tests {
       Assert.Equal("page 1 of batch 7", Send(azurite.Key, "GET", blob.GetText(), "", null));
     }
 
-    // The sync family's BlobStorage copying a snapshot with a shared access signature: its request goes through a
-    // loopback HTTP proxy of the test's own, which records it and answers that the copy is pending.
-    [Fact]
-    public void CopyOfASnapshotWithASignatureNamesTheSourceWithOneQuery() {
+    // A loopback HTTP proxy of the test's own: it records each request (its head, then its body) and gives the answer
+    // that answerFor makes of the request line.
+    static TcpListener RecordingProxy(System.Collections.Concurrent.ConcurrentQueue<string> requests, Func<string, string> answerFor) {
       var proxy = new TcpListener(IPAddress.Loopback, 0);
       proxy.Start();
-      var request = System.Threading.Tasks.Task.Run(() => {
-        using (TcpClient client = proxy.AcceptTcpClient()) {
-          var reader = new StreamReader(client.GetStream(), Encoding.ASCII);
-          var head = new StringBuilder();
-          for (string line = reader.ReadLine(); !string.IsNullOrEmpty(line); line = reader.ReadLine()) head.Append(line).Append("\n");
-          byte[] answer = Encoding.ASCII.GetBytes("HTTP/1.1 202 Accepted\r\nx-ms-copy-id: copy7\r\nx-ms-copy-status: pending\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
-          client.GetStream().Write(answer, 0, answer.Length);
-          return head.ToString();
-        }
-      });
-      try {
-        var blob = new BlobStorage(null, null);
-        blob.setProxy(new ProxySettings { Server = "127.0.0.1", Port = ((IPEndPoint)proxy.LocalEndpoint).Port });
-        blob.SetAccount(AzuriteBlob.Account);
-        blob.SetAccessKey(azurite.Key);
-        blob.SetUseHttps(false);
-        blob.SetContainer("scans");
-        blob.SetSnapshot("2024-05-01T10:00:00.0000000Z");
-        blob.Config("SharedAccessSignature=?sv=2019-12-12&sr=b&sp=r&sig=abc");
-        Assert.Equal("copy7", blob.StartCopyBlob("page1.txt", "page1-copy.txt", ""));
-        string source = "";
-        foreach (string line in request.Result.Split('\n'))
-          if (line.StartsWith("x-ms-copy-source:", StringComparison.OrdinalIgnoreCase)) source = line.Substring(17).Trim();
-        Assert.Equal("https://" + AzuriteBlob.Account + ".blob.core.windows.net/scans/page1.txt?sv=2019-12-12&sr=b&sp=r&sig=abc&snapshot=2024-05-01T10%3A00%3A00.0000000Z", source);
-      } finally {
-        proxy.Stop();
-      }
-    }
-
-    // The sync family's BlobStorage creating a blob above SimpleUploadLimit, through a loopback HTTP proxy of the test's
-    // own that records each request and answers it (the probe before the commit finds no blob): whatever EncodeBlockIds
-    // is, the block list of the commit names each block by the id its Put Block sent.
-    [Theory]
-    [InlineData(true)]
-    [InlineData(false)]
-    public void BlockUploadCommitsTheIdsItsBlocksWereSentWith(bool encodeBlockIds) {
-      var proxy = new TcpListener(IPAddress.Loopback, 0);
-      proxy.Start();
-      var requests = new System.Collections.Concurrent.ConcurrentQueue<string>();
       System.Threading.Tasks.Task.Run(() => {
         try {
           while (true) using (TcpClient client = proxy.AcceptTcpClient()) {
             var reader = new StreamReader(client.GetStream(), Encoding.ASCII);
             string requestLine = reader.ReadLine();
+            var head = new StringBuilder(requestLine + "\n");
             int length = 0;
-            for (string line = reader.ReadLine(); !string.IsNullOrEmpty(line); line = reader.ReadLine())
+            for (string line = reader.ReadLine(); !string.IsNullOrEmpty(line); line = reader.ReadLine()) {
+              head.Append(line).Append("\n");
               if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) length = int.Parse(line.Substring(15).Trim());
+            }
             var body = new char[length];
             for (int read = 0; read < length; ) read += reader.Read(body, read, length - read);
-            requests.Enqueue(requestLine + "\n" + new string(body));
-            byte[] answer = Encoding.ASCII.GetBytes((requestLine.StartsWith("HEAD ") ? "HTTP/1.1 404 Not Found" : "HTTP/1.1 201 Created") + "\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
+            requests.Enqueue(head + new string(body));
+            byte[] answer = Encoding.ASCII.GetBytes(answerFor(requestLine) + "\r\nConnection: close\r\n\r\n");
             client.GetStream().Write(answer, 0, answer.Length);
           }
         } catch (SocketException) {
         } catch (ObjectDisposedException) {
         }
       });
+      return proxy;
+    }
+
+    // The sync family's BlobStorage on the account's "scans" container, sent through the proxy.
+    BlobStorage BlobThrough(TcpListener proxy) {
+      var blob = new BlobStorage(null, null);
+      blob.setProxy(new ProxySettings { Server = "127.0.0.1", Port = ((IPEndPoint)proxy.LocalEndpoint).Port });
+      blob.SetAccount(AzuriteBlob.Account);
+      blob.SetAccessKey(azurite.Key);
+      blob.SetUseHttps(false);
+      blob.SetContainer("scans");
+      return blob;
+    }
+
+    // The sync family's BlobStorage copying a snapshot with a shared access signature, through the recording proxy,
+    // which answers that the copy is pending.
+    [Fact]
+    public void CopyOfASnapshotWithASignatureNamesTheSourceWithOneQuery() {
+      var requests = new System.Collections.Concurrent.ConcurrentQueue<string>();
+      var proxy = RecordingProxy(requests, requestLine => "HTTP/1.1 202 Accepted\r\nx-ms-copy-id: copy7\r\nx-ms-copy-status: pending\r\nContent-Length: 0");
       try {
-        var blob = new BlobStorage(null, null);
-        blob.setProxy(new ProxySettings { Server = "127.0.0.1", Port = ((IPEndPoint)proxy.LocalEndpoint).Port });
-        blob.SetAccount(AzuriteBlob.Account);
-        blob.SetAccessKey(azurite.Key);
-        blob.SetUseHttps(false);
-        blob.SetContainer("scans");
+        var blob = BlobThrough(proxy);
+        blob.SetSnapshot("2024-05-01T10:00:00.0000000Z");
+        blob.Config("SharedAccessSignature=?sv=2019-12-12&sr=b&sp=r&sig=abc");
+        Assert.Equal("copy7", blob.StartCopyBlob("page1.txt", "page1-copy.txt", ""));
+        string source = "";
+        foreach (string request in requests)
+          foreach (string line in request.Split('\n'))
+            if (line.StartsWith("x-ms-copy-source:", StringComparison.OrdinalIgnoreCase)) source = line.Substring(17).Trim();
+        Assert.Equal("https://" + AzuriteBlob.Account + ".blob.core.windows.net/scans/page1.txt?sv=2019-12-12&sr=b&sp=r&sig=abc&snapshot=2024-05-01T10%3A00%3A00.0000000Z", source);
+      } finally {
+        proxy.Stop();
+      }
+    }
+
+    // The sync family's BlobStorage creating a blob above SimpleUploadLimit, through the recording proxy (the probe
+    // before the commit finds no blob): whatever EncodeBlockIds is, the block list of the commit names each block by
+    // the id its Put Block sent.
+    [Theory]
+    [InlineData(true)]
+    [InlineData(false)]
+    public void BlockUploadCommitsTheIdsItsBlocksWereSentWith(bool encodeBlockIds) {
+      var requests = new System.Collections.Concurrent.ConcurrentQueue<string>();
+      var proxy = RecordingProxy(requests, requestLine => (requestLine.StartsWith("HEAD ") ? "HTTP/1.1 404 Not Found" : "HTTP/1.1 201 Created") + "\r\nContent-Length: 0");
+      try {
+        var blob = BlobThrough(proxy);
         blob.Config("EncodeBlockIds=" + encodeBlockIds);
         blob.SetSimpleUploadLimit(4);
         blob.SetFragmentSize(4);
