@@ -53,6 +53,9 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     } else if (StringUtil2.EqualsIgnoreCase(name, "amp"))
                     {
                         result.Append('&');
+                    } else
+                    {
+                        result.Append("&" + name + ";");
                     }
 
                     inEntity = false;

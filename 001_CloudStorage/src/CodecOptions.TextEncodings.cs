@@ -72,6 +72,8 @@ namespace CloudStorage {
                             decoded.Append('&');
                         } else if (StringUtil2.EqualsIgnoreCase(name, "gt")) {
                             decoded.Append('>');
+                        } else { // an entity not known here is written as it stands
+                            decoded.Append("&" + name + ";");
                         }
                         // end decode
                         inEntity = false;

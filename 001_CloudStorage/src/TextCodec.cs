@@ -2330,7 +2330,7 @@ namespace CloudStorage
                         string name = entity.GetText();                        
                         if (name.StartsWith("#", StringComparison.Ordinal))
                         {
-                            int code = int.Parse(ByteArrayHelper.SubstringFrom(name, 1));
+                            int code = name.StartsWith("#x", StringComparison.OrdinalIgnoreCase) ? StringUtil2.ParseHexInt(ByteArrayHelper.SubstringFrom(name, 2)) : int.Parse(ByteArrayHelper.SubstringFrom(name, 1));
                             result.Append(FromCodePoint(code));
                         }
                         else if (ByteArrayHelper.AreEqual(name, "lt"))
@@ -2356,6 +2356,10 @@ namespace CloudStorage
                         else if (ByteArrayHelper.AreEqual(name, "gt"))
                         {
                             result.Append('>');
+                        }
+                        else
+                        {
+                            result.Append("&" + name + ";");
                         }
                         inEntity = false;
                         entity.SetLength(0);   // reinit

@@ -135,19 +135,26 @@ namespace CloudStorage.Tests {
       Assert.Equal("3\u5e74B\u7d44\u91d1\u516b\u5148\u751f", TextCodec.DecodePunycode("3B-ww4c5e180e575a65lsy2b"));
     }
 
-    // HTML entities (9): hexadecimal numeric references decode as the decimal ones do.
+    // HTML entities (9): hexadecimal numeric references decode as the decimal ones do, and a named entity
+    // that the codec does not know stays as written, in both codecs.
     [Fact]
     public async Task HexNumericReferencesDecode() {
+      string text = "caf&#xe9; &#X41;&#66;C &copy; R&amp;D", decoded = "caf\u00e9 ABC &copy; R&D";
       foreach (bool async in new[] { false, true }) {
         var codec = new CodecOptions(null, null);
         codec.SetFormatCode(9);
-        codec.SetInputBytes(Encoding.ASCII.GetBytes("caf&#xe9; &#X41;&#66;C"));
+        codec.SetInputBytes(Encoding.ASCII.GetBytes(text));
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
-        Assert.Equal("caf\u00e9 ABC", Encoding.UTF8.GetString(codec.GetOutputBytes()));
+        Assert.Equal(decoded, Encoding.UTF8.GetString(codec.GetOutputBytes()));
       }
+      var stream = new TextCodec(null, null);
+      stream.SetCodecMode(9);
+      stream.SetOutputBytes(Encoding.ASCII.GetBytes(text));
+      stream.Start2(1);
+      Assert.Equal(decoded, Encoding.UTF8.GetString(stream.GetEncodedBytes()));
     }
 
-    // HTML entities (9): an '&' that opens no entity before the text ends stays in the output.
+    // HTML entities (9): an '&' that opens no entity before the text ends stays in the output, in both codecs.
     [Fact]
     public async Task AnAmpersandLeftOpenAtTheEndIsKept() {
       foreach (bool async in new[] { false, true }) {
