@@ -2382,7 +2382,7 @@ namespace CloudStorage
                 }
             }
 
-            if (entity.GetLength() > 0) result.Append(entity.GetText());
+            if (inEntity) result.Append("&" + entity.GetText());
 
             output.Write(TextConverter.GetBytes(result.GetText()));
         }

@@ -164,6 +164,11 @@ namespace CloudStorage.Tests {
         if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal("Tom & Jerry", Encoding.UTF8.GetString(codec.GetOutputBytes()));
       }
+      var stream = new TextCodec(null, null);
+      stream.SetCodecMode(9);
+      stream.SetOutputBytes(Encoding.ASCII.GetBytes("Tom & Jerry"));
+      stream.Start2(1);
+      Assert.Equal("Tom & Jerry", Encoding.UTF8.GetString(stream.GetEncodedBytes()));
     }
 
     // HMAC (10) of a SHA-2 hash with a truncation length, "SHA-256-128": the first 128 bits of HMAC-SHA256.
