@@ -602,7 +602,7 @@ namespace CloudStorage
 
         public bool HasPadding()
         {
-            return (GetFlags() & 1) == 1;
+            return (GetFlags() & 8) == 8;
         }
 
         public void SetEndStream()
