@@ -1038,7 +1038,7 @@ namespace CloudStorage
 			if (timer == 0L) return 20;
 			// The result can be zero or negative, in which case the loop runs again without
 			// sleeping.
-			return Math.Min(20, (int)(MonotonicClock.NowMilliseconds() - timer));
+			return Math.Min(20, (int)(timer - MonotonicClock.NowMilliseconds()));
 		}
 
 		private async Task<bool> TrySendPacketAsync(int space, bool probe)

@@ -1085,7 +1085,7 @@ namespace CloudStorage
 
             // Waits until the loss-detection timer, capped at 20 ms; with no timer armed it waits
             // 20 ms. Before the handshake is done it returns 0, so the loop spins without waiting.
-            return System.Math.Min(20, (int)(ArrayUtil.NowMilliseconds() - timer));
+            return System.Math.Min(20, (int)(timer - ArrayUtil.NowMilliseconds()));
         }
         private bool SendForLevel(int level, bool force)
         {
