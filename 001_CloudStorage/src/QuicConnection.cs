@@ -726,12 +726,12 @@ namespace CloudStorage
 						if (stream == null)
 						{
 							// A frame for a stream that already existed and was removed is
-							// dropped. Note that return ends processing of the whole packet, so
-							// the ACK tracker does not record it.
+							// dropped; the rest of the packet is still processed and the ACK
+							// tracker records it.
 							if (streams.WasRemoved(streamFrame.StreamId))
 							{
 								LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
-								return;
+								break;
 							}
 							LogVerbose("Open stream: " + streamFrame.StreamId);
 							stream = streams.OpenPeerStream(streamFrame.StreamId);

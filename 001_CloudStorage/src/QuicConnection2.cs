@@ -766,13 +766,12 @@ namespace CloudStorage
                         QuicStream dataStream = streams.GetStream(streamFrame.StreamId);
                         if (dataStream == null)
                         {
-                            // STREAM frames for a stream that already existed and was closed end
-                            // processing of this whole packet. The remaining frames and the
-                            // loss-detector update are skipped.
+                            // STREAM frames for a stream that already existed and was closed are
+                            // skipped; the remaining frames and the loss-detector update still run.
                             if (streams.WasRemoved(streamFrame.StreamId))
                             {
                                 LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
-                                return;
+                                break;
                             }
 
                             LogVerbose("Open stream: " + streamFrame.StreamId);

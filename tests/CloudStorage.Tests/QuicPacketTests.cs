@@ -79,6 +79,23 @@ namespace CloudStorage.Tests {
       Assert.Equal(2, frames.Count);
     }
 
+    // A STREAM frame sent again (server stream 3, finished by the first packet, then closed) is skipped, and the rest
+    // of its packet is still read: the packet is recorded for acknowledgement. Frames: STREAM id 3 offset 0 "x" FIN, PING.
+    [Fact]
+    public async System.Threading.Tasks.Task FrameForClosedStreamKeepsItsPacket() {
+      QuicConnection connection = new QuicConnection(null, null, null);
+      connection.GetTls().SetInitialKeys(Dcid);
+      PacketKeys keys = new PacketKeys("SHA256", CipherSuiteNames.HkdfExpandLabel("SHA256", CipherSuiteNames.HkdfExtract("SHA256",
+        StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid), System.Text.Encoding.ASCII.GetBytes("server in"), new byte[0], 32, 0), 16);
+      for (int pn = 0; pn < 2; pn++) {
+        byte[] header = StringUtil2.FromHex("c300000001000000401a" + pn.ToString("x8"));
+        byte[] datagram = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Concat(header, keys.Seal(pn, header, StringUtil2.FromHex("0f0300017801"))));
+        keys.ProtectHeader(datagram, 0, header.Length - 4, 4);
+        await connection.ProcessPacketAsync(datagram, "127.0.0.1", 443);
+        Assert.Equal((long)pn, connection.GetTls().GetLargestReceived(0));
+      }
+    }
+
     // An ACK frame with ECN counts (type 3: largest 5, delay 0, no extra ranges, first range 2, counts 1 2 3)
     // followed by a PING: the counts belong to the ACK, and the PING is the next frame.
     [Fact]
