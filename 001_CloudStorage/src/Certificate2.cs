@@ -1241,7 +1241,10 @@ namespace CloudStorage {
 		}
 		public override object Clone()
 		{
-			return this.MemberwiseClone();
+			Certificate2 copy = (Certificate2)this.MemberwiseClone();
+			// The copy opens its own store, so disposing one of them leaves the other's store open.
+			if (certStore != null) copy.CreateStore();
+			return copy;
 		}
 		#endregion
 	};

@@ -43,6 +43,11 @@ namespace CloudStorage.Tests {
         Assert.True(pem.HasPrivateKey());
         Assert.Equal("www.example.test, *.files.example.test", pem.GetSubjectAltNames());
         Assert.Matches("^([0-9a-f]{2}:){19}[0-9a-f]{2}$", pem.GetSha1Thumbprint());
+        // A copy disposed leaves the original's store open: its public key is still found there.
+        string publicKey = pem.GetPublicKeyBlob();
+        Assert.Contains("BEGIN PUBLIC KEY", publicKey);
+        ((Certificate2)pem.Clone()).Dispose();
+        Assert.Equal(publicKey, pem.GetPublicKeyBlob());
 
         // DER bytes through the async family's CertificateHandle: the same certificate and thumbprint.
         var der = new CertificateHandle(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
