@@ -69,6 +69,8 @@ namespace CloudStorage
 		protected bool acceptConnection = false;
 		protected int logLevel = 1;
 		private SocketAsyncEventArgs receiveEventArgs = null;
+		private bool receiveInline = false;
+		private bool receiveAgain = false;
 		protected SocketAsyncEventArgs sendEventArgs = new SocketAsyncEventArgs();
 		protected AsyncSendOperation sendAwaitable = null;
 		private int hostVersion = 0;
@@ -1214,6 +1216,12 @@ namespace CloudStorage
 		
 		internal void StartReceive()
 		{
+			// Called from a receive that completed at once: the loop below that handles it starts the next one.
+			if (receiveInline)
+			{
+				receiveAgain = true;
+				return;
+			}
 			bool flag = false;
 			while (socket != null && !flag)
 			{
@@ -1234,20 +1242,27 @@ namespace CloudStorage
 					{
 						if (!socket.ReceiveMessageFromAsync(receiveEventArgs))
 						{
+							receiveInline = true;
 							OnReceiveCompleted(socket, receiveEventArgs);
+							receiveInline = false;
+							if (receiveAgain) { receiveAgain = false; continue; }
 						}
 					}
 					else
 					{
 						if (!socket.ReceiveFromAsync(receiveEventArgs))
 						{
+							receiveInline = true;
 							OnReceiveCompleted(socket, receiveEventArgs);
+							receiveInline = false;
+							if (receiveAgain) { receiveAgain = false; continue; }
 						}
 					}
 					flag = true;
 				}
 				catch (Exception ex)
 				{
+					receiveInline = false;
 					ApiException ex2 = new ApiException(ex);
 					FireError(ex2.GetCode(), ex2.GetMessage());
 				}
