@@ -726,12 +726,12 @@ namespace CloudStorage
 						if (stream == null)
 						{
 							// A frame for a stream that already existed and was removed is
-							// dropped. Note that return ends processing of the whole packet, so
-							// the ACK tracker does not record it.
+							// dropped; the rest of the packet is still processed and the ACK
+							// tracker records it.
 							if (streams.WasRemoved(streamFrame.StreamId))
 							{
 								LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
-								return;
+								break;
 							}
 							LogVerbose("Open stream: " + streamFrame.StreamId);
 							stream = streams.OpenPeerStream(streamFrame.StreamId);
@@ -1038,7 +1038,7 @@ namespace CloudStorage
 			if (timer == 0L) return 20;
 			// The result can be zero or negative, in which case the loop runs again without
 			// sleeping.
-			return Math.Min(20, (int)(MonotonicClock.NowMilliseconds() - timer));
+			return Math.Min(20, (int)(timer - MonotonicClock.NowMilliseconds()));
 		}
 
 		private async Task<bool> TrySendPacketAsync(int space, bool probe)

@@ -766,13 +766,12 @@ namespace CloudStorage
                         QuicStream dataStream = streams.GetStream(streamFrame.StreamId);
                         if (dataStream == null)
                         {
-                            // STREAM frames for a stream that already existed and was closed end
-                            // processing of this whole packet. The remaining frames and the
-                            // loss-detector update are skipped.
+                            // STREAM frames for a stream that already existed and was closed are
+                            // skipped; the remaining frames and the loss-detector update still run.
                             if (streams.WasRemoved(streamFrame.StreamId))
                             {
                                 LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
-                                return;
+                                break;
                             }
 
                             LogVerbose("Open stream: " + streamFrame.StreamId);
@@ -1085,7 +1084,7 @@ namespace CloudStorage
 
             // Waits until the loss-detection timer, capped at 20 ms; with no timer armed it waits
             // 20 ms. Before the handshake is done it returns 0, so the loop spins without waiting.
-            return System.Math.Min(20, (int)(ArrayUtil.NowMilliseconds() - timer));
+            return System.Math.Min(20, (int)(timer - ArrayUtil.NowMilliseconds()));
         }
         private bool SendForLevel(int level, bool force)
         {
