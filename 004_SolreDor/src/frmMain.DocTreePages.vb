@@ -386,9 +386,10 @@ Partial Public Class frmMain
             strname = Path.GetFileName(strfilename)
             WriteDebug("  LoadFilestoPages: " & strname, 1)
 
-            ' An existing temp file with the same name is reused, not overwritten.
-            If File.Exists(strTempFlenm) = False Then
-                File.Copy(strfilename, strTempFlenm)
+            ' A temp file with the same name is overwritten, unless it is the file itself (a
+            ' converted file is made in the temp folder).
+            If File.Exists(strTempFlenm) = False OrElse Not String.Equals(Path.GetFullPath(strfilename), Path.GetFullPath(strTempFlenm), StringComparison.OrdinalIgnoreCase) Then
+                File.Copy(strfilename, strTempFlenm, True)
             End If
 
             If File.Exists(strTempFlenm) = True Then

@@ -171,7 +171,7 @@ Public Class ComposerJobTests
     ''' <summary>
     ''' With page 2 of three selected (a click on its thumbnail), insert after 2 puts the new two pages after it, in
     ''' their order, insert before 2 before it and add to end at the end; with page 1 selected, insert after puts
-    ''' them after it and insert before first.
+    ''' them after it and insert before first. A second file of the same name, from another folder, is added as itself.
     ''' </summary>
     <Fact>
     Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
@@ -190,8 +190,11 @@ Public Class ComposerJobTests
                                Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2, insert.Item2 & " too")
                                insert.Item1.PerformClick()
                            Next
+                           ' a second End.pdf, from another folder, is added as itself
+                           Answer = MakePdf(Path.Combine(NewFolder(), "End.pdf"), "Other end")
+                           f.btnDocAddToENd.PerformClick()
                            Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
-                           Assert.Equal({"Before", "Before too", "Page one", "After", "After too", "Before2", "Before2 too", "Page two", "After2", "After2 too", "Page three", "End", "End too"}, pages)
+                           Assert.Equal({"Before", "Before too", "Page one", "After", "After too", "Before2", "Before2 too", "Page two", "After2", "After2 too", "Page three", "End", "End too", "Other end"}, pages)
                        End Sub)
     End Sub
 
