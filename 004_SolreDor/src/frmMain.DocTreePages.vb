@@ -456,11 +456,12 @@ Partial Public Class frmMain
                         End If
                         DocumentPDF.CloseDocument()
 
+                    Else
+                        Throw New Exception("The file can't be loaded. Status: " & DocumentPDF.GetStat.ToString)
                     End If
                 End If
             End If
-            ' Added even when the file could not be copied or loaded, in which case sngsize is
-            ' still 0.
+            ' Added also for a file that is not a PDF, which is not loaded.
             TotalFileSize += sngsize
 
             ThumbPages2.LoadFromGdPicturePDF(GDcurrentPDF)
@@ -480,7 +481,8 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            ' The caller reports the error and adds no tree item for the file.
+            Throw
         End Try
     End Sub
 

@@ -96,8 +96,9 @@ Partial Public Class frmMain
             End If
             Me.Cursor = Cursors.Default
         Catch ex As Exception
-            ' A failure only restores the cursor. No message is shown.
+            ' A failure restores the cursor and shows the error.
             Me.Cursor = Cursors.Default
+            MsgBox(ex.Message)
         End Try
 
 

@@ -171,7 +171,8 @@ Public Class ComposerJobTests
     ''' <summary>
     ''' With page 2 of three selected (a click on its thumbnail), insert after 2 puts the new two pages after it, in
     ''' their order, insert before 2 before it and add to end at the end; with page 1 selected, insert after puts
-    ''' them after it and insert before first. A second file of the same name, from another folder, is added as itself.
+    ''' them after it and insert before first. A second file of the same name, from another folder, is added as itself; a file that
+    ''' cannot be read gets no node.
     ''' </summary>
     <Fact>
     Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
@@ -195,6 +196,14 @@ Public Class ComposerJobTests
                            f.btnDocAddToENd.PerformClick()
                            Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
                            Assert.Equal({"Before", "Before too", "Page one", "After", "After too", "Before2", "Before2 too", "Page two", "After2", "After2 too", "Page three", "End", "End too", "Other end"}, pages)
+                           ' an image or a PDF that cannot be read gets no node
+                           Dim nodes As Integer = DocNodes(f).Count
+                           For Each bad As String In {Guid.NewGuid.ToString("N") & ".png", "damaged.pdf"}
+                               Answer = Path.Combine(NewFolder(), bad)
+                               File.WriteAllText(Answer, "%PDF-1.4 cut short")
+                               f.btnDocAddToENd.PerformClick()
+                               Assert.Equal(nodes, DocNodes(f).Count)
+                           Next
                        End Sub)
     End Sub
 
