@@ -25,9 +25,10 @@ Partial Public Class frmMain
         Try
             Dim objnode As DevComponents.Tree.Node = TryCast(sender, DevComponents.Tree.Node)
             objnode = TreeGXDocs.SelectedNode
-            ' Nodes without a data key close the flyout.
+            ' Nodes without a data key close the flyout and show nothing more.
             If objnode.DataKeyString Is Nothing Then
                 FlyStructure.Close()
+                Exit Sub
             End If
             If objnode.DataKeyString.Contains("JSON") Then
                 FlyStructure.Close()
