@@ -461,7 +461,7 @@ Partial Public Class frmMain
             ' not.
             DisplayIndexFields(False)
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
