@@ -25,9 +25,10 @@ Partial Public Class frmMain
         Try
             Dim objnode As DevComponents.Tree.Node = TryCast(sender, DevComponents.Tree.Node)
             objnode = TreeGXDocs.SelectedNode
-            ' Nodes without a data key close the flyout.
+            ' Nodes without a data key close the flyout and show nothing more.
             If objnode.DataKeyString Is Nothing Then
                 FlyStructure.Close()
+                Exit Sub
             End If
             If objnode.DataKeyString.Contains("JSON") Then
                 FlyStructure.Close()
@@ -386,9 +387,10 @@ Partial Public Class frmMain
             strname = Path.GetFileName(strfilename)
             WriteDebug("  LoadFilestoPages: " & strname, 1)
 
-            ' An existing temp file with the same name is reused, not overwritten.
-            If File.Exists(strTempFlenm) = False Then
-                File.Copy(strfilename, strTempFlenm)
+            ' A temp file with the same name is overwritten, unless it is the file itself (a
+            ' converted file is made in the temp folder).
+            If File.Exists(strTempFlenm) = False OrElse Not String.Equals(Path.GetFullPath(strfilename), Path.GetFullPath(strTempFlenm), StringComparison.OrdinalIgnoreCase) Then
+                File.Copy(strfilename, strTempFlenm, True)
             End If
 
             If File.Exists(strTempFlenm) = True Then
@@ -455,11 +457,12 @@ Partial Public Class frmMain
                         End If
                         DocumentPDF.CloseDocument()
 
+                    Else
+                        Throw New Exception("The file can't be loaded. Status: " & DocumentPDF.GetStat.ToString)
                     End If
                 End If
             End If
-            ' Added even when the file could not be copied or loaded, in which case sngsize is
-            ' still 0.
+            ' Added also for a file that is not a PDF, which is not loaded.
             TotalFileSize += sngsize
 
             ThumbPages2.LoadFromGdPicturePDF(GDcurrentPDF)
@@ -479,7 +482,8 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            ' The caller reports the error and adds no tree item for the file.
+            Throw
         End Try
     End Sub
 
