@@ -639,9 +639,11 @@ TextMiner:
                 End If
             Catch ex As Exception
 
-                ' The error is reported per item and the loop goes on. The cleanup after the Try
-                ' block still runs for this item.
+                ' The error is reported and recorded per item, the file rejected, and the loop
+                ' goes on. The cleanup after the Try block still runs for this item.
                 NotifyError(inf.infilename & " - " & ex.Message)
+                DBAddException(inf.GUIID, "PDF Document", "ProcessBatch", ex.Message)
+                RejectFile(inf, inf.sourcefile, "", ex.Message)
             End Try
             ' For VB strings, Nothing = "" is True, so the IsNothing test is what limits this to
             ' an empty, non-Nothing redacttasks. Items with redaction tasks keep their source

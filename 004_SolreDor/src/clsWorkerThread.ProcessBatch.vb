@@ -630,9 +630,11 @@ Partial Public Class clsWorkerThread
 
                 End If
             Catch ex As Exception
-                ' Any error is logged and the loop goes on to the next file; the cleanup below
-                ' still runs for this one.
+                ' Any error is logged, recorded and the file rejected; the loop goes on to the
+                ' next file, and the cleanup below still runs for this one.
                 NotifyError(batch.infilename & " - " & ex.Message)
+                ModDB.DBAddException(batch.GUIID, "PDF Document", "ProcessBatch", ex.Message)
+                RejectFile(batch, batch.sourcefile, "", ex.Message)
             End Try
 
             ' In VB, comparing Nothing with "" by "=" is True, so the IsNothing test is needed to

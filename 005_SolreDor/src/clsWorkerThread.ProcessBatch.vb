@@ -606,6 +606,8 @@ Partial Public Class clsWorkerThread
                 End If
             Catch ex As Exception
                 NotifyError(myBatchItem.infilename & " - " & ex.Message)
+                DBAddException(myBatchItem.GUIID, "PDF Document", "ProcessBatch", ex.Message)
+                RejectFile(myBatchItem, myBatchItem.sourcefile, "", ex.Message)
             End Try
             ' In Visual Basic a Nothing string compares equal to "", so the IsNothing test is
             ' what limits this delete to items whose redacttasks is an actual empty string.

@@ -322,4 +322,27 @@ Public Class WorkerJobTests
         Assert.False(IRSession.Authorized)
         Assert.False(CurrentUser.Authorized)
     End Sub
+
+    ''' <summary>A file whose processing stops on an error is recorded as an exception and rejected, not left pending.</summary>
+    <Fact>
+    Public Sub FileWhoseProcessingFailsIsRecordedAndRejected()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        Dim scan As String = Path.Combine(inFolder, "scan.png")
+        MakePage(scan, "", "")
+        UseMariaDBAudit()
+        Dim name As String = "Fail" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim qa As String = QCFolder, toSource As Boolean = IRSession.RejectToSource
+        QCFolder = "" ' the QA folder box cleared: the worker cannot make that folder
+        IRSession.RejectToSource = True
+        Try
+            RunBatch(inFolder, New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                     .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "", .FolderString = "", .WorkflowName = ""}, LoadProcessingSettings("none"))
+        Finally
+            QCFolder = qa
+            IRSession.RejectToSource = toSource
+        End Try
+        Assert.Equal("Exception", BatchJobTests.Statuses(name))
+        Assert.True(File.Exists(scan & ".rejected"))
+    End Sub
 End Class
