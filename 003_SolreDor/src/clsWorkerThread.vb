@@ -236,7 +236,7 @@ Partial Public Class clsWorkerThread
 
                 Dim ssid As Integer = CInt(drProcessing("ID"))
                 ' Nullable columns fall back to defaults so that CStr/CInt never receives DBNull.
-                ' Comments is read without this check.
+                ' Comments and the work-order file path read as an empty string when null.
                 If Not IsDBNull(drProcessing("emailID")) Then
                     emailTo = CStr(drProcessing("emailid"))
                 Else
@@ -249,7 +249,7 @@ Partial Public Class clsWorkerThread
                 End If
                 If Not IsDBNull(drProcessing("resultid")) Then
                     resultId = CInt(drProcessing("resultid"))
-                    strWorkOrderFile = CStr(drProcessing("WorkOrderResultFilePath"))
+                    strWorkOrderFile = If(IsDBNull(drProcessing("WorkOrderResultFilePath")), "", CStr(drProcessing("WorkOrderResultFilePath")))
                 Else
                     resultId = 0
                 End If
@@ -272,7 +272,7 @@ Partial Public Class clsWorkerThread
                     ScannerResolution = "200"
                 End If
 
-                comments = CStr(drProcessing("Comments"))
+                comments = If(IsDBNull(drProcessing("Comments")), "", CStr(drProcessing("Comments")))
                 LoadProfileDBSettings(rowProfileName, ModuleStartUp.MiningProps)
                 batchItem.EmailTo = Trim(emailTo)
                 batchItem.ScannerSelected = ScannerSelected

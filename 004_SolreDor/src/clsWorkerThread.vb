@@ -353,7 +353,7 @@ Partial Public Class clsWorkerThread
                 ' it is declared outside the loop.
                 If Not IsDBNull(row("resultid")) Then
                     Dim myresultID As Integer = row("resultid")
-                    scanFile = row("WorkOrderResultFilePath")
+                    scanFile = If(IsDBNull(row("WorkOrderResultFilePath")), "", row("WorkOrderResultFilePath"))
                     pth = scanFile
                     xx = 3
                 End If
@@ -375,9 +375,8 @@ Partial Public Class clsWorkerThread
                 Else
                     resolution = "200"
                 End If
-                ' A null Comments value cannot be cast to String and throws here. The catch then
-                ' returns 0 for the whole call, and the items already added to files stay there.
-                Dim comments As String = row("Comments")
+                ' A null Comments value reads as an empty string, so the row is still queued.
+                Dim comments As String = If(IsDBNull(row("Comments")), "", row("Comments"))
 
                 LoadProfileDBSettings(Cmbprofile, ModuleStartUp.MiningProps)
                 curFile.EmailTo = Trim(strSFile)

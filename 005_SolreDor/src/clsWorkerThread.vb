@@ -312,10 +312,10 @@ Partial Public Class clsWorkerThread
                 End If
 
                 ' WorkOrderResultFilePath is read only when resultid is set. A null there, or a
-                ' null Comments below, makes the cast throw and the whole call return 0.
+                ' null Comments below, reads as an empty string.
                 If Not IsDBNull(dRow("resultid")) Then
                     resultsID = CType(dRow("resultid"), Integer)
-                    strWorkOrderFile = CType(dRow("WorkOrderResultFilePath"), String) '7/28/2009
+                    strWorkOrderFile = If(IsDBNull(dRow("WorkOrderResultFilePath")), "", CType(dRow("WorkOrderResultFilePath"), String)) '7/28/2009
                 End If
 
                 If Not IsDBNull(dRow("scannerselected")) Then
@@ -334,7 +334,7 @@ Partial Public Class clsWorkerThread
                     prioritystr3 = "200"
                 End If
 
-                prioritystr2 = CType(dRow("Comments"), String)
+                prioritystr2 = If(IsDBNull(dRow("Comments")), "", CType(dRow("Comments"), String))
                 ' Profile settings load into the shared ModuleStartUp.MiningProps. emailFile is
                 ' set after the load, so it overrides whatever the profile held.
                 LoadProfileDBSettings(docProfileName, ModuleStartUp.MiningProps)
