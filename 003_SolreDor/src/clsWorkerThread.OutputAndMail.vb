@@ -234,7 +234,7 @@ Partial Public Class clsWorkerThread
             Dim arguments As New StringBuilder
             arguments.Append("MailTo:" & sendto)
             arguments.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
-            arguments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            arguments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " & Uri.EscapeDataString(SendFile) & "%0d%0a%0d%0a")
             arguments.Append("&attachment=" + SendFile)
 
             ' The mailto URI is handed to the shell's default mail handler. True means only that

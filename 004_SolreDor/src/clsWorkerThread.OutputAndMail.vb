@@ -392,7 +392,7 @@ Partial Public Class clsWorkerThread
             sb.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
             ' %0d%0a is an encoded CR LF, so the given body is followed by a blank line, then a line
             ' and a blank line.
-            sb.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            sb.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " & Uri.EscapeDataString(SendFile) & "%0d%0a%0d%0a")
             sb.Append("&attachment=" + SendFile)
             ' This opens a mailto URI with the default mail handler. True means the handler
             ' started, not that mail was sent.

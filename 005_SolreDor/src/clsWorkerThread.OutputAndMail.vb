@@ -269,7 +269,7 @@ Partial Public Class clsWorkerThread
             parms.Append("MailTo:" & sendto)
 
             parms.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
-            parms.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            parms.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " & Uri.EscapeDataString(SendFile) & "%0d%0a%0d%0a")
             parms.Append("&attachment=" & SendFile)
 
 
