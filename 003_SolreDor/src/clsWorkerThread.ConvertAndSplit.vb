@@ -534,7 +534,7 @@ Partial Public Class clsWorkerThread
                     regexmined = True
                     threadPages(1).Barcodes &= "|" & Path.GetFileNameWithoutExtension(inDocument.OriginalPDFFile)
                 Else
-                    If regexmined = True Then
+                    If regexmined = True Or pagecount > 0 Then
                         Dim rest As Boolean
                         ' With CoverPage set, a pending group of exactly one page is not saved on
                         ' its own.

@@ -685,7 +685,7 @@ BailOut:
                     ' A new start page closes the previous document, which spans pages
                     ' newMatchcount to newMatchcount + matchcount - 1. For example, a start of 3
                     ' with a count of 4 gives pages 3 to 6.
-                    If MatchFound Then
+                    If MatchFound Or matchcount > 0 Then
                         'PAges found so save them to DB
                         If matchcount > 0 Then
                             If (DocTypePropsArray(_ThreadId).SplitEveryN And newStart) Then

@@ -625,10 +625,9 @@ Partial Public Class clsWorkerThread
                     countpages = countpages + 1
                     bCoverPage = True
                 Else
-                    ' A split is written only once a split start has been seen (bCoverPage) and
-                    ' pages have accumulated. The first start page itself therefore writes
-                    ' nothing.
-                    If bCoverPage = True And countpages > 0 And Not (DocTypePropsArray(_ThreadId).CoverPage And countpages = 1) Then
+                    ' A split is written once pages have accumulated, the pages before the first
+                    ' split start included. A start on page 1 therefore writes nothing.
+                    If countpages > 0 And Not (DocTypePropsArray(_ThreadId).CoverPage And countpages = 1) Then
                         If DocTypePropsArray(_ThreadId).SplitEveryN And bIsEmailSplit = True Then
                             OCRConfidence = threadPages(1).Confidence
                             strRegexFields = threadPages(1).RegexResults

@@ -322,4 +322,22 @@ Public Class WorkerJobTests
         Assert.False(IRSession.Authorized)
         Assert.False(CurrentUser.Authorized)
     End Sub
+
+    ''' <summary>A page before the first separator is stored as a split of its own, not dropped.</summary>
+    <Fact>
+    Public Sub PagesBeforeTheFirstSeparatorAreStoredAsASplit()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        ComposerJobTests.MakePdf(Path.Combine(inFolder, "scan.pdf"), "Cover letter", "")
+        UseMariaDBAudit()
+        IRSession.RenderDPI = 200
+        Dim name As String = "Split" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        RunBatch(inFolder, New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "", .BarcodeMining = True, .SplitFiles = True}, bars)
+        Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed", strPrivacyAuditConn, "mySQL")
+        Assert.Equal(2, rows.Tables(0).Rows.Cast(Of DataRow).Count(Function(r) r(0).ToString = name AndAlso r(1).ToString = "Split"))
+    End Sub
 End Class
