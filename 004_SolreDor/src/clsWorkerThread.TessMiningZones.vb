@@ -86,14 +86,14 @@ Partial Public Class clsWorkerThread
                     'Move to the correct page
                     _gdPictureImaging(_ThreadId).SelectPage(ImageID(_ThreadId), ZonePage)
 
-                    'set OCR Enhancements
-                    PerformOCRZoneEnhancements(ImageID(_ThreadId))
                     SetGDROIFull() 'reset image ROI for cropping sub region
 
                     If inFields(x).zoneLocation.Length > 3 Then
                         If ClonedImageID <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ClonedImageID)
                         ClonedImageID = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight)
                         _gdPictureImaging(_ThreadId).GetStat()
+                        'set OCR Enhancements on the zone's clip, so a page with several zones is not enhanced again for each
+                        PerformOCRZoneEnhancements(ClonedImageID)
 
                         ' Zone clips are saved only at logging level 3 or above. A file with the
                         ' same base name overwrites earlier clips.

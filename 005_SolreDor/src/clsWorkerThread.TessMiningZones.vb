@@ -63,6 +63,9 @@ Partial Public Class clsWorkerThread
                 threadPages(selPage).LanmeRixConfidence = ""
                 threadPages(selPage).OCRText = ""
                 _gdPictureImaging(_ThreadId).SelectPage(ImageID(_ThreadId), selPage)
+                ' Enhancements change the page image itself, once per page before its zones are
+                ' cloned, so every clip inherits them.
+                PerformOCRZoneEnhancements(ImageID(_ThreadId))      'Perform image enhancements configured for OCR
                 For x = 1 To 9
                     ocrResults(x) = ""
                     intOCRLevel(x) = 0
@@ -74,9 +77,6 @@ Partial Public Class clsWorkerThread
                     End If
                     GetZoneLocations(inFields(x).zoneLocation, x1, y1, x2, y2, zonePage, MiningProps(_ThreadId).AnchorLeft, MiningProps(_ThreadId).AnchorTop)
                     _gdPictureImaging(_ThreadId).SelectPage(ImageID(_ThreadId), selPage)
-                    ' Enhancements change the page image itself before the zone is cloned, so the
-                    ' clip inherits them.
-                    PerformOCRZoneEnhancements(ImageID(_ThreadId))      'Perform image enhancements configured for OCR
                     SetGDROIFull()
                     If inFields(x).zoneLocation.Length > 3 Then
                         'Scan once with the default tesseract setting.  Then, scan again if a rotation was detected
