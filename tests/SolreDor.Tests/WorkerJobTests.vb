@@ -345,4 +345,47 @@ Public Class WorkerJobTests
         Assert.Equal("Exception", BatchJobTests.Statuses(name))
         Assert.True(File.Exists(scan & ".rejected"))
     End Sub
+
+    ''' <summary>A page before the first separator is stored as a split of its own, not dropped.</summary>
+    <Fact>
+    Public Sub PagesBeforeTheFirstSeparatorAreStoredAsASplit()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        ComposerJobTests.MakePdf(Path.Combine(inFolder, "scan.pdf"), "Cover letter", "")
+        UseMariaDBAudit()
+        IRSession.RenderDPI = 200
+        Dim name As String = "Split" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        RunBatch(inFolder, New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "", .BarcodeMining = True, .SplitFiles = True}, bars)
+        Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed", strPrivacyAuditConn, "mySQL")
+        Assert.Equal(2, rows.Tables(0).Rows.Cast(Of DataRow).Count(Function(r) r(0).ToString = name AndAlso r(1).ToString = "Split"))
+    End Sub
+
+    ''' <summary>Several zones on one page with zone thickening: each zone is read from a page thickened once, not once more per zone.</summary>
+    <Fact>
+    Public Sub ZonesOfOnePageAreReadFromAPageThickenedOnce()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
+        OCRSettings.OCRMode = "tesseract"
+        UseMariaDBAudit()
+        Dim mining As New MiningDef With {.DocumentType = "Letters", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%field1-%field9", .FolderString = "", .WorkflowName = "", .TextMining = True}
+        ReDim mining.Fields(10)
+        For z As Integer = 1 To 9
+            mining.Fields(z).Name = "Word" & z
+            mining.Fields(z).zoneLocation = "OCR:80:395:230:80"
+        Next
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.enhanceProps.ZoneThickenCharacters = True
+        bars.MandatoryZones = "1|0|0|0|0|0|0|0|0"
+        RunBatch(inFolder, mining, bars)
+        ' the last zone reads what the first one reads
+        Dim words As String() = Path.GetFileNameWithoutExtension(Directory.GetFiles(mining.DestinationFolder).Single).Split("-"c)
+        Assert.Contains("ZEBRA", words(0))
+        Assert.Equal(words(0), words(1))
+    End Sub
 End Class
