@@ -2330,7 +2330,7 @@ namespace CloudStorage
                         string name = entity.GetText();                        
                         if (name.StartsWith("#", StringComparison.Ordinal))
                         {
-                            int code = int.Parse(ByteArrayHelper.SubstringFrom(name, 1));
+                            int code = name.StartsWith("#x", StringComparison.OrdinalIgnoreCase) ? StringUtil2.ParseHexInt(ByteArrayHelper.SubstringFrom(name, 2)) : int.Parse(ByteArrayHelper.SubstringFrom(name, 1));
                             result.Append(FromCodePoint(code));
                         }
                         else if (ByteArrayHelper.AreEqual(name, "lt"))
@@ -2357,6 +2357,10 @@ namespace CloudStorage
                         {
                             result.Append('>');
                         }
+                        else
+                        {
+                            result.Append("&" + name + ";");
+                        }
                         inEntity = false;
                         entity.SetLength(0);   // reinit
                     }					
@@ -2378,7 +2382,7 @@ namespace CloudStorage
                 }
             }
 
-            if (entity.GetLength() > 0) result.Append(entity.GetText());
+            if (inEntity) result.Append("&" + entity.GetText());
 
             output.Write(TextConverter.GetBytes(result.GetText()));
         }
