@@ -228,6 +228,21 @@ Public Class WorkerJobTests
         mining.Fields(1).zoneLocation = "OCR:80:395:230:80"
         RunBatch(inFolder, mining, LoadProcessingSettings("none"))
         Assert.Equal({"ZEBRA.pdf"}, Directory.GetFiles(mining.DestinationFolder).Select(Function(f) Path.GetFileName(f)).ToArray)
+        ' nine zones on the page with zone thickening: the page is thickened once, so the last zone reads what the first one reads
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
+        mining.DestinationFolder = Path.Combine(root, "out9")
+        mining.FileRenameString = "%field1-%field9"
+        For z As Integer = 1 To 9
+            mining.Fields(z).Name = "Word" & z
+            mining.Fields(z).zoneLocation = "OCR:80:395:230:80"
+        Next
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.enhanceProps.ZoneThickenCharacters = True
+        bars.MandatoryZones = "1|0|0|0|0|0|0|0|0"
+        RunBatch(inFolder, mining, bars)
+        Dim words As String() = Path.GetFileNameWithoutExtension(Directory.GetFiles(mining.DestinationFolder).Single).Split("-"c)
+        Assert.Contains("ZEBRA", words(0))
+        Assert.Equal(words(0), words(1))
     End Sub
 
     <Fact>
@@ -362,30 +377,5 @@ Public Class WorkerJobTests
                  .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "", .BarcodeMining = True, .SplitFiles = True}, bars)
         Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed", strPrivacyAuditConn, "mySQL")
         Assert.Equal(2, rows.Tables(0).Rows.Cast(Of DataRow).Count(Function(r) r(0).ToString = name AndAlso r(1).ToString = "Split"))
-    End Sub
-
-    ''' <summary>Several zones on one page with zone thickening: each zone is read from a page thickened once, not once more per zone.</summary>
-    <Fact>
-    Public Sub ZonesOfOnePageAreReadFromAPageThickenedOnce()
-        Dim root As String = NewFolder()
-        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
-        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
-        OCRSettings.OCRMode = "tesseract"
-        UseMariaDBAudit()
-        Dim mining As New MiningDef With {.DocumentType = "Letters", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
-            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%field1-%field9", .FolderString = "", .WorkflowName = "", .TextMining = True}
-        ReDim mining.Fields(10)
-        For z As Integer = 1 To 9
-            mining.Fields(z).Name = "Word" & z
-            mining.Fields(z).zoneLocation = "OCR:80:395:230:80"
-        Next
-        Dim bars As structBarcode = LoadProcessingSettings("none")
-        bars.enhanceProps.ZoneThickenCharacters = True
-        bars.MandatoryZones = "1|0|0|0|0|0|0|0|0"
-        RunBatch(inFolder, mining, bars)
-        ' the last zone reads what the first one reads
-        Dim words As String() = Path.GetFileNameWithoutExtension(Directory.GetFiles(mining.DestinationFolder).Single).Split("-"c)
-        Assert.Contains("ZEBRA", words(0))
-        Assert.Equal(words(0), words(1))
     End Sub
 End Class
