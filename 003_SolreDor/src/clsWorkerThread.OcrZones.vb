@@ -314,11 +314,12 @@ Partial Public Class clsWorkerThread
                     ' with text, none and text give "100|0|100|".
                     If pgTextPDF.Length > 0 Then
                         strOCRConfidence &= "100|"
+                        threadPages(PageNum).Confidence &= "100|"
                     Else
                         strOCRConfidence &= "0|"
+                        threadPages(PageNum).Confidence &= "0|"
                     End If
                     threadPages(PageNum).RegexResults &= pgTextPDF & "|"
-                    threadPages(PageNum).Confidence &= If(pgTextPDF.Length > 0, "100|", "0|")
 
                 Next
                 NotifyStatus("   Page " & PageNum.ToString & ":" & threadPages(PageNum).RegexResults & ",(" & threadPages(PageNum).Confidence & ")")

@@ -301,11 +301,12 @@ Partial Public Class clsWorkerThread
                         Dim zoneText As String = gdPicturePDF.GetPageTextArea(scaleLeft, scaleTop, scaleWidth, scaleHeight)
                         If zoneText.Length > 0 Then
                             strOCRConfidence = strOCRConfidence & "100|"
+                            threadPages(pageCnt).Confidence &= "100|"
                         Else
                             strOCRConfidence = strOCRConfidence & "0|"
+                            threadPages(pageCnt).Confidence &= "0|"
                         End If
                         threadPages(pageCnt).RegexResults &= zoneText & "|"
-                        threadPages(pageCnt).Confidence &= If(zoneText.Length > 0, "100|", "0|")
                     End If
                 Next
                 NotifyStatus("   Page " & pageCnt.ToString & ":" & threadPages(pageCnt).RegexResults + ",(" + threadPages(pageCnt).Confidence + ")")

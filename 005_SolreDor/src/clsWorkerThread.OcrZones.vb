@@ -309,11 +309,12 @@ Partial Public Class clsWorkerThread
                         Dim zoneText As String = gdpPDF.GetPageTextArea(tmpx1, tmpy1, tmpx2, tmpy2)
                         If zoneText.Length > 0 Then
                             strOCRConfidence = strOCRConfidence + "100|"
+                            threadPages(PageCnt).Confidence &= "100|"
                         Else
                             strOCRConfidence = strOCRConfidence + "0|"
+                            threadPages(PageCnt).Confidence &= "0|"
                         End If
                         threadPages(PageCnt).RegexResults &= zoneText & "|"
-                        threadPages(PageCnt).Confidence &= If(zoneText.Length > 0, "100|", "0|")
 
                     End If
                 Next
